@@ -1,0 +1,47 @@
+Partial Public Class XLReport
+
+    '''<summary>
+    '''frmReport control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents frmReport As Global.System.Web.UI.HtmlControls.HtmlForm
+
+    '''<summary>
+    '''lblDatabase control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lblDatabase As Global.System.Web.UI.WebControls.Label
+
+    '''<summary>
+    '''cmbMonths control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents cmbMonths As Global.System.Web.UI.WebControls.DropDownList
+
+    '''<summary>
+    '''lblreport control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lblreport As Global.System.Web.UI.WebControls.Label
+
+    '''<summary>
+    '''cmbReport control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents cmbReport As Global.System.Web.UI.WebControls.DropDownList
+End Class
