@@ -1,4 +1,4 @@
-Imports DAO = Microsoft.Office.Interop.Access.Dao 'Must have this for server.
+Imports DAO 'Must have this for server.
 Partial Public Class PeachDB
     ''' <summary>
     ''' Returns the selling price for one product line. It also appends quantity breaks to
