@@ -10,6 +10,7 @@ Friend Class TranslateResult
     Public Statements As New List(Of String)
     Public BaseAlias As String
     Public BaseTable As String
+    Public Tables As New List(Of String())
 End Class
 
 Friend Module JetSql
@@ -133,6 +134,7 @@ Friend Module JetSql
             Return
         End If
         Dim sql = Emit(toks, 0, toks.Count, ctx) & LimitClause(ctx)
+        res.Tables.AddRange(ctx.Tables)
         Dim simple = forRecordset AndAlso ctx.Tables.Count = 1 AndAlso from > 0 AndAlso
             Not toks.Any(Function(t) t.Is_("JOIN") OrElse t.Is_("GROUP") OrElse t.Is_("DISTINCT") OrElse t.Is_("UNION")) AndAlso
             Not toks.Where(Function(t, i) i + 1 < toks.Count AndAlso toks(i + 1).IsSym("(") AndAlso Aggregates.Contains(t.Text) AndAlso t.Kind = K.Word).Any()
@@ -167,7 +169,8 @@ Friend Module JetSql
         Dim tgt = ctx.Tables.FirstOrDefault(Function(t) qualifier IsNot Nothing AndAlso String.Equals(t(2), qualifier, StringComparison.OrdinalIgnoreCase))
         If tgt Is Nothing Then tgt = ctx.Tables(0)
         Dim whereSql = If(whereAt < toks.Count, " " & Emit(toks, whereAt, toks.Count, ctx), "")
-        Dim sets = assigns.Select(Function(a) """" & Target(toks, a).Text & """ = (SELECT " & Emit(toks, a(1) + 1, a(2), ctx) & " " & fromSql & " WHERE """ & tgt(2) & """.rowid = ""__u"".rowid)")
+        Dim rowMatch = If(whereSql = "", " WHERE ", " WHERE (" & Emit(toks, whereAt + 1, toks.Count, ctx) & ") AND ") & """" & tgt(2) & """.rowid = ""__u"".rowid"
+        Dim sets = assigns.Select(Function(a) """" & Target(toks, a).Text & """ = (SELECT " & Emit(toks, a(1) + 1, a(2), ctx) & " " & fromSql & rowMatch & ")")
         Return "UPDATE """ & tgt(0) & """.""" & tgt(1) & """ AS ""__u"" SET " & String.Join(", ", sets) &
             " WHERE ""__u"".rowid IN (SELECT """ & tgt(2) & """.rowid " & fromSql & whereSql & ")"
     End Function

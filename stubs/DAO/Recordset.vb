@@ -73,6 +73,7 @@ Public Class Recordset
         Dim stmt = tr.Statements(tr.Statements.Count - 1)
         baseTable = tr.BaseTable
         baseAlias = tr.BaseAlias
+        Dim declared As New List(Of Boolean)
         Using cmd As New SqliteCommand(stmt, db.Engine.Conn)
             If params IsNot Nothing Then
                 For Each kv In params
@@ -88,6 +89,7 @@ Public Class Recordset
                     End If
                     Dim c As New ColumnInfo With {.Name = r.GetName(i)}
                     JetTypes.FromDeclared(r.GetDataTypeName(i), c)
+                    declared.Add(c.JetType <> 0)
                     Cols.Add(c)
                 Next
                 While r.Read()
@@ -114,16 +116,21 @@ Public Class Recordset
                 Cols(i).JetType = JetTypes.FromValue(sample)
             End If
         Next
-        If hasRowid AndAlso baseTable IsNot Nothing Then
-            Dim baseCols As New List(Of ColumnInfo)
-            LoadColumns(db, baseAlias, baseTable, baseCols)
-            For Each c In Cols
-                Dim bc = baseCols.FirstOrDefault(Function(x) String.Equals(x.Name, c.Name, StringComparison.OrdinalIgnoreCase))
-                If bc IsNot Nothing Then c.IsAuto = bc.IsAuto
-            Next
-        Else
-            hasRowid = False
-        End If
+        ' A column read straight from a table takes that column's Jet type and size.
+        Dim tableCols As New List(Of ColumnInfo)
+        For Each t In tr.Tables
+            LoadColumns(db, t(0), t(1), tableCols)
+        Next
+        For i = 0 To Cols.Count - 1
+            Dim c = Cols(i)
+            Dim tc = tableCols.FirstOrDefault(Function(x) String.Equals(x.Name, c.Name, StringComparison.OrdinalIgnoreCase))
+            If tc IsNot Nothing AndAlso declared(i) Then
+                c.JetType = tc.JetType
+                c.Size = tc.Size
+                c.IsAuto = tc.IsAuto AndAlso hasRowid
+            End If
+        Next
+        If baseTable Is Nothing Then hasRowid = False
         pos = 0
     End Sub
 
