@@ -247,6 +247,7 @@ Partial Public Class DraleRex
 
             Dim fileInfoList As System.IO.FileInfo() = dirInfo.GetFiles("*.rdl")
             Dim fileInfo As IO.FileInfo
+            Const delim As String = "~_"
             Dim output As String = ""
             Dim fileName As String
             Dim x As Integer
@@ -283,6 +284,7 @@ Partial Public Class DraleRex
 
             Dim fileInfoList As System.IO.FileInfo() = dirInfo.GetFiles(fileName)
             Dim fileInfo As IO.FileInfo
+            Const delim As String = "~_"
             Dim output As String = ""
             Dim x As Integer
             Dim y As Integer = 0

@@ -475,7 +475,7 @@ Partial Public Class DraleRex
                     response = CreateDXFromDataTable(responseDt)
                 Else
 
-                    response = CreateTypedDXFromRecordset(responseDt, recCount)
+                    response = CreateTypedDXFromRecordset(CObj(responseDt), recCount)
 
                 End If
 

@@ -36,8 +36,8 @@ Partial Public Class GenerateStatistics
             sw.Start()
             'get info from database
             Dim r As DataRow
-            r = GetVELVATIXData("Select pbsdate, activated999,CsgnYN,ConsolidateMinMax,SalesIncludeUsage,BOMonths,COMonths,SOMonths from info,businfo", "Info", dbLocation).Tables(0).Rows(0)
-            VELVATIXDate = r.Item("VelvatixDate")
+            r = GetPBSData("Select pbsdate, activated999,CsgnYN,ConsolidateMinMax,SalesIncludeUsage,BOMonths,COMonths,SOMonths from info,businfo", "Info", dbLocation).Tables(0).Rows(0)
+            VELVATIXDate = r.Item("PbsDate")
             If NewPeriodYN Then VELVATIXDate = CDate(DateAdd(DateInterval.Month, 1, VELVATIXDate).ToString("01/MMM/yyyy"))
             If currDate > "" Then
                 If IsDate(currDate) Then
@@ -79,7 +79,7 @@ Partial Public Class GenerateStatistics
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
 
             'open the database
-            db = dbEng.OpenDatabase("velvatix.mdb", False, False, ";pwd=" & dbPwd)
+            db = dbEng.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
             Dim boMonths As Integer = 0
             Dim coMonths As Integer = 0
             Dim soMonths As Integer = 0
@@ -92,14 +92,14 @@ Partial Public Class GenerateStatistics
                 If boMonths > 0 Then
                     delDate = DateAdd(DateInterval.Month, (boMonths + 1) * -1, VELVATIXDate)
                     SQL = "Delete * from pbo.stktrans where id like 'BO*' and stktrans.duedate <=#" & delDate.ToString("dd/MMM/yyyy") & "#"
-                    If UpdateSQL(SQL, dbLocation, "velvatix.mdb", "", True) <> "Success" Then
+                    If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                         Return ErrorMessage
                     End If
                 End If
                 If coMonths > 0 Then
                     delDate = DateAdd(DateInterval.Month, (coMonths + 1) * -1, VELVATIXDate)
                     SQL = "Delete * from pbo.stktrans where id like 'CO*' and stktrans.duedate <=#" & delDate.ToString("dd/MMM/yyyy") & "# and suspended=false and enteredfrom<>'POS'"
-                    If UpdateSQL(SQL, dbLocation, "velvatix.mdb", "", True) <> "Success" Then
+                    If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                         Return ErrorMessage
                     End If
                 End If
@@ -107,7 +107,7 @@ Partial Public Class GenerateStatistics
                 If soMonths > 0 Then
                     delDate = DateAdd(DateInterval.Month, (soMonths + 1) * -1, VELVATIXDate)
                     SQL = "Delete * from pbo.stktrans where id like 'SO*' and stktrans.duedate <=#" & delDate.ToString("dd/MMM/yyyy") & "#"
-                    If UpdateSQL(SQL, dbLocation, "velvatix.mdb", "", True) <> "Success" Then
+                    If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                         Return ErrorMessage
                     End If
                 End If
@@ -115,51 +115,51 @@ Partial Public Class GenerateStatistics
                 ' Lets get rid of endorsements stocktrans which have 0 Quantity and already factored into VELVATIXTrans
 
                 SQL = "DELETE *FROM [pbo].Stktrans WHERE stktrans.id like 'CO*' and (isnull(stktrans.part)=false and stktrans.part>'.') and stktrans.ord=0"
-                If UpdateSQL(SQL, dbLocation, "velvatix.mdb", "", True) <> "Success" Then
+                If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
                 SQL = "DELETE *FROM [pbo].Stktrans WHERE stktrans.id like 'SO*' and (isnull(stktrans.part)=false and stktrans.part>'.') and stktrans.ord=0"
-                If UpdateSQL(SQL, dbLocation, "velvatix.mdb", "", True) <> "Success" Then
+                If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
                 SQL = "update pbo.stktrans left join pbo.pbstrans on pbstrans.id=stktrans.id set stktrans.reference ='DELETE' where  stktrans.id like 'CO*' and isnull(pbstrans.id)"
-                If UpdateSQL(SQL, dbLocation, "velvatix.mdb", "", True) <> "Success" Then
+                If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
                 SQL = "Delete * from stktrans where stktrans.reference ='DELETE' and stktrans.id like 'CO*'"
-                If UpdateSQL(SQL, dbLocation, "velvatix.mdb", "", True) <> "Success" Then
+                If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
                 SQL = "update pbo.stktrans left join pbo.pbstrans on pbstrans.id=stktrans.id set stktrans.reference ='DELETE' where  stktrans.id like 'SO*' and isnull(pbstrans.id)"
-                If UpdateSQL(SQL, dbLocation, "velvatix.mdb", "", True) <> "Success" Then
+                If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
                 SQL = "Delete * from stktrans where stktrans.reference ='DELETE' and stktrans.id like 'SO*'"
-                If UpdateSQL(SQL, dbLocation, "velvatix.mdb", "", True) <> "Success" Then
+                If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
 
                 SQL = "update pbo.pbstrans left join pbo.stktrans on stktrans.id=pbstrans.id set pbstrans.custcode ='DELETE' where  pbstrans.id like 'CO*' and isnull(stktrans.id)"
-                If UpdateSQL(SQL, dbLocation, "velvatix.mdb", "", True) <> "Success" Then
+                If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
                 SQL = "Delete * from pbstrans where pbstrans.custcode ='DELETE' and pbstrans.id like 'CO*'"
-                If UpdateSQL(SQL, dbLocation, "velvatix.mdb", "", True) <> "Success" Then
+                If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
                 SQL = "update pbo.pbstrans left join pbo.stktrans on stktrans.id=pbstrans.id set pbstrans.suppcode ='DELETE' where  pbstrans.id like 'SO*' and isnull(stktrans.id)"
-                If UpdateSQL(SQL, dbLocation, "velvatix.mdb", "", True) <> "Success" Then
+                If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
                 SQL = "Delete * from pbstrans where pbstrans.suppcode ='DELETE' and pbstrans.id like 'SO*'"
-                If UpdateSQL(SQL, dbLocation, "velvatix.mdb", "", True) <> "Success" Then
+                If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
             End If
 
             If toItem = "" Then
                 SQL = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
-                Dim table As DataTable = GetVELVATIXData(SQL, "Product", dbLocation).Tables(0)
+                Dim table As DataTable = GetPBSData(SQL, "Product", dbLocation).Tables(0)
 
                 fromPart = fromItem
                 If table.Rows.Count > maxRecords Then
@@ -181,7 +181,7 @@ Partial Public Class GenerateStatistics
             SQL = "update product set custordqty=0,custordval=0,suppordqty=0,suppordval=0,bkordqty=0,bkordval=0,jcordqty=0,jcordval=0"
             SQL = SQL & " where part >='" & Replace(fromPart, "'", "''") & "' and part <='" & Replace(toPart, "'", "''") & "'"
 
-            If UpdateSQL(SQL, dbLocation, "velvatix.mdb", "", True) <> "Success" Then
+            If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                 Return ErrorMessage
             End If
 
@@ -212,7 +212,7 @@ Partial Public Class GenerateStatistics
             If VELVATIX999Active Then
                 SQL = "Select Part,TrnType,Ord,Supp,Price,Nett,suspended from pbo.Stktrans"
             Else
-                SQL = "Select Part,TrnType,Ord,Supp,Price,Nett,suspended from velvatix.Stktrans"
+                SQL = "Select Part,TrnType,Ord,Supp,Price,Nett,suspended from pbs.Stktrans"
             End If
 
             Dim tempfrom As String = fromPart
@@ -247,7 +247,7 @@ Partial Public Class GenerateStatistics
                                         BkOrdVal = BkOrdVal + (Val(sdRecs1(2, x) & "") * Val(sdRecs1(4, x) & ""))
                                     End If
                                     If Trim(sdRecs1(1, x) & "") = "CO" Then
-                                        If VELVATIX.fnTrue(sdRecs1(6, x)) = True Then
+                                        If PBS.fnTrue(sdRecs1(6, x)) = True Then
                                             JCOrdQty = JCOrdQty + Val(sdRecs1(2, x) & "")
                                             JCOrdVal = JCOrdVal + (Val(sdRecs1(2, x) & "") * Val(sdRecs1(4, x) & ""))
                                         Else

@@ -105,7 +105,7 @@ Partial Public Class GenerateStatistics
             tmpSQL &= ",salqtymtd=0,salqtyytd=0,salqtyly=0,useqtymtd=0,useqtyytd=0,useqtyly=0,purqtymtd=0,purqtyytd=0,purqtyly=0"
             ' Doubling single quotes keeps part codes valid inside SQL string literals.
             tmpSQL &= " where part >='" & Replace(fFromProduct, "'", "''") & "' and part <='" & Replace(fToProduct, "'", "''") & "'"
-            If UpdateSQL(tmpSQL, dbLocation) <> "Success" Then
+            If UpdateSQL(tmpSQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                 Return PBS.errorMessage
             End If
 
@@ -185,7 +185,7 @@ Partial Public Class GenerateStatistics
             tmpSQL &= " from pbs.prodgrph where [year]*12+[month] >= " & monthYear - 24
             tmpSQL &= " and prodgrph.part >='" & Replace(fFromProduct, "'", "''") & "' and prodgrph.part <='" & Replace(fToProduct, "'", "''") & "'"
             tmpSQL &= " GROUP BY prodgrph.part"
-            If UpdateSQL(tmpSQL, dbLocation) <> "Success" Then
+            If UpdateSQL(tmpSQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                 Return PBS.errorMessage
             End If
 
@@ -211,7 +211,7 @@ Partial Public Class GenerateStatistics
             tmpSQL &= ", product.[useqtyly]=iif(isnull(tmpProduct.[useqtyly]),0,tmpProduct.[useqtyly])"
             tmpSQL &= " where product.part >='" & Replace(fFromProduct, "'", "''") & "' and product.part <='" & Replace(fToProduct, "'", "''") & "'"
 
-            If UpdateSQL(tmpSQL, dbLocation) <> "Success" Then
+            If UpdateSQL(tmpSQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                 Return PBS.errorMessage
             End If
             sw.Stop()

@@ -1,4 +1,4 @@
-Imports DAO = Microsoft.Office.Interop.Access.Dao
+Imports DAO
 Imports System.Data.SqlClient
 Imports System.Xml
 Imports System.Web
@@ -49,7 +49,7 @@ Module PBS
             Return ds
         End Try
     End Function
-    Private Function getParamD(ByVal sql As String, ByVal ParamArray values() As String) As DataSet
+    Public Function getParamD(ByVal sql As String, ByVal ParamArray values() As String) As DataSet
         Dim ds As New DataSet
         Try
             Using thisConnection As New SqlConnection(SQLConnectionString)
@@ -106,7 +106,7 @@ Module PBS
         Return True
     End Function
 
-    Public Sub Qrec(ByVal tbl As DAO.Recordset, ByVal fld As String, ByVal SrchFor As String, ByVal qty As Double)
+    Public Sub Qrec(ByVal tbl As DAO.Recordset, ByVal fld As String, Optional ByVal SrchFor As String = "", Optional ByVal qty As Double = 0)
         tbl.Fields(fld).Value = Val(tbl.Fields(fld).Value & "") + qty
     End Sub
     Public Function UpdateRec(ByRef tbl As DAO.Recordset) As Object
@@ -274,6 +274,7 @@ Module PBS
             While myFile.Peek() >= 0
                 myLine = myFile.ReadLine()
                 If InStr(LCase(myLine), "data source") > 0 Then
+                    SQLConnectionString = myLine
                     Return myLine
 
                 End If

@@ -25,15 +25,15 @@ Partial Public Class UpdateGoodsin
             ' Batch rows start at index 1; index 0 is never processed.
             For BatchNo = 1 To stkO.Length - 1
 
-                updatedPart = VELVATIX.getO(stkO, BatchNo, "Part")
+                updatedPart = PBS.getO(stkO, BatchNo, "Part")
 
                 ' KitCost builds up the cost of one kit from its components, so it must start at
                 ' zero for each batch line.
                 KitCost = 0
                 CurrCsgn = CsgnList
 
-                CurrPart = Trim(VELVATIX.getO(stkO, BatchNo, "Part"))
-                recQty = Val(VELVATIX.getO(stkO, BatchNo, "Supp"))
+                CurrPart = Trim(PBS.getO(stkO, BatchNo, "Part"))
+                recQty = Val(PBS.getO(stkO, BatchNo, "Supp"))
 
                 ' An empty part code sorts at or below Space(20), so it is skipped, as are lines
                 ' with nothing received.
@@ -82,7 +82,7 @@ Partial Public Class UpdateGoodsin
                         Prodset.Seek("=", LineText)
                         If Prodset.NoMatch Or LineText <= Space(20) Then GoTo NextKitLinex
 
-                        If VELVATIX.EditRec(Prodset) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                        If PBS.EditRec(Prodset) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
                         InStkQtyOld = Val(Prodset.Fields("InStkQty").Value & "")
                         InStkQtyNew = 0
 
@@ -98,11 +98,11 @@ Partial Public Class UpdateGoodsin
                         If CsgnYN And CurrCsgn <> "" Then
                             CsgnSet.Seek("=", LineText, CurrCsgn)
                             If CsgnSet.NoMatch Then
-                                If VELVATIX.AddNewRec(CsgnSet) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                                If PBS.AddNewRec(CsgnSet) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
                                 CsgnSet.Fields("Part").Value = LineText
                                 CsgnSet.Fields("Area").Value = CurrCsgn
                             Else
-                                If VELVATIX.EditRec(CsgnSet) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                                If PBS.EditRec(CsgnSet) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
                             End If
 
                             CsgnSet.Fields("UseQtyMtd").Value = Val(CsgnSet.Fields("UseQtyMtd").Value & "") + KitQty * recQty * lineM
@@ -134,7 +134,7 @@ Partial Public Class UpdateGoodsin
                                 End If
                             End If
 
-                            If VELVATIX.UpdateRec(CsgnSet) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                            If PBS.UpdateRec(CsgnSet) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
 
                             ' This seek moves CsgnSet to the warehouse row. InStkQtyNew takes the
                             ' warehouse quantity, or 0 when the part has no warehouse row.
@@ -177,7 +177,7 @@ Partial Public Class UpdateGoodsin
                         If Prodset.Fields("ZeroStock").Value = False Or Prodset.Fields("ZeroStock").Value = True Then KitCost += Amt
                         InStkQtyOld = Val(Prodset.Fields("InStkQty").Value & "") 'save new stk level
 
-                        If VELVATIX.UpdateRec(Prodset) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                        If PBS.UpdateRec(Prodset) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
 
                         'update product group file & kit file
                         Mth = Month(DueDateDT)
@@ -188,15 +188,15 @@ Partial Public Class UpdateGoodsin
                         ' first usage in a month and added to after that.
                         PGrphSet.Seek("=", updatedPart, Yr, Mth)
                         If PGrphSet.NoMatch Then
-                            If VELVATIX.AddNewRec(PGrphSet) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                            If PBS.AddNewRec(PGrphSet) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
                             PGrphSet.Fields("Part").Value = updatedPart
                             PGrphSet.Fields("Year").Value = Yr
                             PGrphSet.Fields("Month").Value = Mth
                         Else
-                            If VELVATIX.EditRec(PGrphSet) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                            If PBS.EditRec(PGrphSet) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
                         End If
                         PGrphSet.Fields("UsageQty").Value = Val(PGrphSet.Fields("UsageQty").Value & "") + KitQty * recQty * lineM
-                        If VELVATIX.UpdateRec(PGrphSet) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                        If PBS.UpdateRec(PGrphSet) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
 
                         If CsgnYN Then
                             ' The key uses CsgnList, which equals CurrCsgn (see the assignment at
@@ -204,48 +204,48 @@ Partial Public Class UpdateGoodsin
                             ' whenever CsgnYN is set, even with an empty area.
                             CsgnGrphSet.Seek("=", updatedPart, CsgnList, Yr, Mth)
                             If CsgnGrphSet.NoMatch Then
-                                If VELVATIX.AddNewRec(CsgnGrphSet) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                                If PBS.AddNewRec(CsgnGrphSet) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
                                 CsgnGrphSet.Fields("Part").Value = updatedPart
                                 CsgnGrphSet.Fields("Area").Value = CsgnList
                                 CsgnGrphSet.Fields("Year").Value = Yr
                                 CsgnGrphSet.Fields("Month").Value = Mth
                             Else
-                                If VELVATIX.EditRec(CsgnGrphSet) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                                If PBS.EditRec(CsgnGrphSet) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
                             End If
                             CsgnGrphSet.Fields("UsageQty").Value = Val(CsgnGrphSet.Fields("UsageQty").Value & "") + KitQty * recQty * lineM
-                            If VELVATIX.UpdateRec(CsgnGrphSet) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                            If PBS.UpdateRec(CsgnGrphSet) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
                         End If
 
                         'Load Goodsin3 trn transaction
                         If Pbsinfoset.Fields("SupressKitTrn").Value = False Then
-                            If VELVATIX.AddNewRec(GIStkSet) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                            If PBS.AddNewRec(GIStkSet) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
 
-                            VELVATIX.Qtrn(GIStkSet, "ID", "KM" & Trim(VELVATIX.getO(velvatixO, 1, "InvNo")))
-                            VELVATIX.Qtrn(GIStkSet, "Reference", Trim(VELVATIX.getO(velvatixO, 1, "SuppCode")))
-                            VELVATIX.Qtrn(GIStkSet, "OrderNo", Trim(VELVATIX.getO(velvatixO, 1, "OrderNumber")))
-                            VELVATIX.Qtrn(GIStkSet, "InvNo", VELVATIX.getO(velvatixO, 1, "InvNo"))
+                            PBS.Qtrn(GIStkSet, "ID", "KM" & Trim(PBS.getO(pbsO, 1, "InvNo")))
+                            PBS.Qtrn(GIStkSet, "Reference", Trim(PBS.getO(pbsO, 1, "SuppCode")))
+                            PBS.Qtrn(GIStkSet, "OrderNo", Trim(PBS.getO(pbsO, 1, "OrderNumber")))
+                            PBS.Qtrn(GIStkSet, "InvNo", PBS.getO(pbsO, 1, "InvNo"))
 
-                            VELVATIX.Qtrn(GIStkSet, "DueDate", DueDateDT.ToString("dd/MMM/yyyy"))
-                            VELVATIX.Qtrn(GIStkSet, "TrnType", "KM")
-                            VELVATIX.Qtrn(GIStkSet, "Part", LineText)
+                            PBS.Qtrn(GIStkSet, "DueDate", DueDateDT.ToString("dd/MMM/yyyy"))
+                            PBS.Qtrn(GIStkSet, "TrnType", "KM")
+                            PBS.Qtrn(GIStkSet, "Part", LineText)
                             ' A negative Supp records the component leaving stock. The ID is "KM"
                             ' plus the invoice number, and the header fields come from row 1 of
                             ' velvatixO.
-                            VELVATIX.Qtrn(GIStkSet, "Supp", -KitQty * recQty * lineM)
-                            VELVATIX.Qtrn(GIStkSet, "Cost", Amt)
+                            PBS.Qtrn(GIStkSet, "Supp", -KitQty * recQty * lineM)
+                            PBS.Qtrn(GIStkSet, "Cost", Amt)
                             ' Both quantities are read after the product and area records have
                             ' been saved for this component.
-                            VELVATIX.Qtrn(GIStkSet, "InStkQty", getInStkQtyDAO(LineText, "ALL", CsgnYN))
-                            VELVATIX.Qtrn(GIStkSet, "WHQty", getInStkQtyDAO(LineText, CurrCsgn, CsgnYN))
-                            VELVATIX.Qtrn(GIStkSet, "BatchNo", recBatchNo)
+                            PBS.Qtrn(GIStkSet, "InStkQty", getInStkQtyDAO(LineText, "ALL", CsgnYN))
+                            PBS.Qtrn(GIStkSet, "WHQty", getInStkQtyDAO(LineText, CurrCsgn, CsgnYN))
+                            PBS.Qtrn(GIStkSet, "BatchNo", recBatchNo)
 
-                            VELVATIX.Qtrn(GIStkSet, "EnteredFrom", "GI")
+                            PBS.Qtrn(GIStkSet, "EnteredFrom", "GI")
 
                             ' FromArea is written only when the Infoset area flag is on.
-                            If Infoset.Fields("CsgnYN").Value = True Then VELVATIX.Qtrn(GIStkSet, "FromArea", Trim(CsgnList))
+                            If Infoset.Fields("CsgnYN").Value = True Then PBS.Qtrn(GIStkSet, "FromArea", Trim(CsgnList))
 
 
-                            If VELVATIX.UpdateRec(GIStkSet) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                            If PBS.UpdateRec(GIStkSet) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
 
                         End If
 ' Skipped components jump here so the cursor still advances. Without MoveNext the loop would
@@ -265,7 +265,7 @@ NextKitLinex:
                     InStkQtyOld = Val(Prodset.Fields("InStkQty").Value & "")
 
                     If Prodset.Fields("ZeroStock").Value = False Or Prodset.Fields("ZeroStock").Value = True Then
-                        If VELVATIX.EditRec(Prodset) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                        If PBS.EditRec(Prodset) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
 
                         KitAveCost = Val(Prodset.Fields("AveCost").Value & "")
                         OldKitQty = Val(Prodset.Fields("InStkQty").Value & "") 'save original stk level
@@ -289,11 +289,11 @@ NextKitLinex:
                         If CsgnYN And CurrCsgn <> "" Then
                             CsgnSet.Seek("=", CurrPart, CurrCsgn)
                             If CsgnSet.NoMatch Then
-                                If VELVATIX.AddNewRec(CsgnSet) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                                If PBS.AddNewRec(CsgnSet) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
                                 CsgnSet.Fields("Part").Value = CurrPart
                                 CsgnSet.Fields("Area").Value = CurrCsgn
                             Else
-                                If VELVATIX.EditRec(CsgnSet) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                                If PBS.EditRec(CsgnSet) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
                             End If
 
                             Dim CsgnAveCost As Double = Val(CsgnSet.Fields("AveCost").Value & "")
@@ -326,7 +326,7 @@ NextKitLinex:
                                 End If
                             End If
 
-                            If VELVATIX.UpdateRec(CsgnSet) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                            If PBS.UpdateRec(CsgnSet) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
 
                             CsgnSet.Seek("=", CurrPart, CsgnWH)
                             If Not CsgnSet.NoMatch Then
@@ -349,7 +349,7 @@ NextKitLinex:
 
                         OldAveCost = Val(Prodset.Fields("AveCost").Value & "")
                         InStkQtyOld = Val(Prodset.Fields("InStkQty").Value & "")
-                        If VELVATIX.UpdateRec(Prodset) = False Then Throw New Exception("Error UpdateKits " & VELVATIX.errorMessage)
+                        If PBS.UpdateRec(Prodset) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
                     End If
                 End If
                 ' Kits skipped earlier jump past this point, so Close is reached only for kits
@@ -365,7 +365,7 @@ NextKitx:
             ' are not undone here.
             UpdateKitsDAO = True
         Catch ex As Exception
-            VELVATIX.errorMessage = ex.Message
+            PBS.errorMessage = ex.Message
             UpdateKitsDAO = False
             Exit Function
         End Try

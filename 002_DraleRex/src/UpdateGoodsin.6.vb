@@ -4,8 +4,8 @@ Imports System.IO
 Imports System.IO.StringReader
 Imports System.Xml.serialization
 Imports System.Random
-Imports DraleRex.VELVATIX
-Imports DAO = Microsoft.Office.Interop.Access.Dao
+Imports DraleRex.PBS
+Imports DAO
 Imports ACE = Microsoft.Office.Interop.Access
 Imports Microsoft.Office.Interop
 
@@ -112,13 +112,13 @@ Partial Public Class UpdateGoodsin
                         ' outside kit manufacture; the invoice number is cut to the field size.
                         Prodset.Fields("LastSupp").Value = SupplierCode
                         Prodset.Fields("LPurDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
-                        Prodset.Fields("LastGIInvoice").Value = Mid(getO(velvatixO, 1, "InvNo"), 1, Prodset.Fields("LastGIInvoice").Size)
+                        Prodset.Fields("LastGIInvoice").Value = Mid(getO(pbsO, 1, "InvNo"), 1, Prodset.Fields("LastGIInvoice").Size)
                     End If
 
                     ' The first purchase date is set once, when no valid date is stored.
                     If IsDate(Prodset.Fields("FPurDate").Value) = False Then Prodset.Fields("FpurDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
 
-                    If getO(velvatixO, 1, "UpdatePrefSupp") = "1" Or LCase(getO(velvatixO, 1, "UpdatePrefSupp")) = "true" Then
+                    If getO(pbsO, 1, "UpdatePrefSupp") = "1" Or LCase(getO(pbsO, 1, "UpdatePrefSupp")) = "true" Then
                         Prodset.Fields("PrefSupp").Value = SupplierCode
                     End If
 
@@ -201,7 +201,7 @@ Partial Public Class UpdateGoodsin
                         If (Val(Prodset.Fields("Price1").Value & "") <> Val(getO(stkO, xi, "Price1"))) Or _
                             (Val(Prodset.Fields("Price2").Value & "") <> Val(getO(stkO, xi, "Price2"))) Or _
                             (Val(Prodset.Fields("Price3").Value & "") <> Val(getO(stkO, xi, "Price3"))) Then
-                            Prodset.Fields("PriceUpdated").Value = VELVATIXDateDT.ToString("dd/MMM/yyyy")
+                            Prodset.Fields("PriceUpdated").Value = PBSDateDT.ToString("dd/MMM/yyyy")
                         End If
 
                         Prodset.Fields("Price1").Value = Val(getO(stkO, xi, "Price1"))
@@ -354,7 +354,7 @@ Partial Public Class UpdateGoodsin
                     ' With ActivePartsOnly set, receiving a part sets it active.
                     If Pbsinfoset.Fields("ActivePartsOnly").Value = True Then Prodset.Fields("Active").Value = True
 
-                    Prodset.Fields("LastModified").Value = VELVATIXDateDT.ToString("dd/MMM/yyyy")
+                    Prodset.Fields("LastModified").Value = PBSDateDT.ToString("dd/MMM/yyyy")
 
                     Prodset.Fields("BatchNo").Value = recBatchNo
 
@@ -479,7 +479,7 @@ Partial Public Class UpdateGoodsin
                                 Altset.Fields("SuppFOB").Value = Val(getO(stkO, xi, "PreTax"))
                             End If
 
-                            If getO(velvatixO, 1, "InvNo") > "" Then Altset.Fields("SuppInv").Value = Mid(getO(velvatixO, 1, "InvNo"), 1, Altset.Fields("SuppInv").Size)
+                            If getO(pbsO, 1, "InvNo") > "" Then Altset.Fields("SuppInv").Value = Mid(getO(pbsO, 1, "InvNo"), 1, Altset.Fields("SuppInv").Size)
                             Altset.Fields("SuppDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
 
                             If UpdateRec(Altset) = False Then
@@ -487,17 +487,17 @@ Partial Public Class UpdateGoodsin
                             End If
                         End If
                     End If
-                    If Trim(getO(velvatixO, 1, "InvNo")) > "" Then
+                    If Trim(getO(pbsO, 1, "InvNo")) > "" Then
                         ' The supplier order line matched by supplier, order number and part is
                         ' marked "GI" with this line's quantity and price; QtySupplied is
                         ' replaced, not added to. No row is created without a match, and nothing
                         ' happens without an invoice number.
-                        SOInvSet.Seek("=", SupplierCode, getO(velvatixO, 1, "OrderNo"), getO(stkO, xi, "Part"))
+                        SOInvSet.Seek("=", SupplierCode, getO(pbsO, 1, "OrderNo"), getO(stkO, xi, "Part"))
                         If Not (SOInvSet.NoMatch) Then
                             If EditRec(SOInvSet) = False Then
                                 Throw New System.Exception("Error StkUpdate " & errorMessage)
                             Else
-                                If getO(velvatixO, 1, "InvNo") > "" Then SOInvSet.Fields("InvoiceNumber").Value = getO(velvatixO, 1, "InvNo")
+                                If getO(pbsO, 1, "InvNo") > "" Then SOInvSet.Fields("InvoiceNumber").Value = getO(pbsO, 1, "InvNo")
                                 SOInvSet.Fields("DateSupplied").Value = DueDateDT.ToString("dd/MMM/yyyy")
                                 SOInvSet.Fields("QtySupplied").Value = Val(getO(stkO, xi, "Supp"))
                                 SOInvSet.Fields("PriceSupplied").Value = Val(getO(stkO, xi, "PreTax"))
@@ -539,11 +539,11 @@ Partial Public Class UpdateGoodsin
                         ' Str puts a leading space before a positive number, which Trim removes,
                         ' e.g. batch 12 gives "GI12".
                         GIStkSet.Fields("ID").Value = "GI" & Trim(Str(recBatchNo))
-                        If getO(velvatixO, 1, "InvNo") > "" Then GIStkSet.Fields("InvNo").Value = Mid(getO(velvatixO, 1, "InvNo") & "", 1, GIStkSet.Fields("InvNo").Size)
+                        If getO(pbsO, 1, "InvNo") > "" Then GIStkSet.Fields("InvNo").Value = Mid(getO(pbsO, 1, "InvNo") & "", 1, GIStkSet.Fields("InvNo").Size)
                         GIStkSet.Fields("Reference").Value = SupplierCode
                         GIStkSet.Fields("DueDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
-                        GIStkSet.Fields("LastModified").Value = VELVATIXDateDT.ToString("dd/MMM/yyyy")
-                        If getO(velvatixO, 1, "OrderNo") > "" Then GIStkSet.Fields("OrderNo").Value = Mid(getO(velvatixO, 1, "OrderNo"), 1, GIStkSet.Fields("OrderNo").Size)
+                        GIStkSet.Fields("LastModified").Value = PBSDateDT.ToString("dd/MMM/yyyy")
+                        If getO(pbsO, 1, "OrderNo") > "" Then GIStkSet.Fields("OrderNo").Value = Mid(getO(pbsO, 1, "OrderNo"), 1, GIStkSet.Fields("OrderNo").Size)
                         GIStkSet.Fields("TrnType").Value = "GI"
                         If getO(stkO, xi, "Part") > "" Then GIStkSet.Fields("Part").Value = Trim(getO(stkO, xi, "Part"))
                         If getO(stkO, xi, "Desc") > "" Then GIStkSet.Fields("Desc").Value = Trim(Mid(getO(stkO, xi, "Desc"), 1, GIStkSet.Fields("Desc").Size))
@@ -593,7 +593,7 @@ Partial Public Class UpdateGoodsin
                         GIStkSet.Fields("Lne").Value = xi
                         GIStkSet.Fields("KitUpdated").Value = True
 
-                        If VELVATIXUser > "" Then GIStkSet.Fields("UserID").Value = Mid(VELVATIXUser, 1, GIStkSet.Fields("UserID").Size)
+                        If PBSUser > "" Then GIStkSet.Fields("UserID").Value = Mid(PBSUser, 1, GIStkSet.Fields("UserID").Size)
                         GIStkSet.Fields("PartsLabour").Value = "P"
                         GIStkSet.Fields("BatchNo").Value = recBatchNo
 
@@ -646,8 +646,8 @@ Partial Public Class UpdateGoodsin
                                         SerialSet.Fields("Part").Value = Trim(getO(stkO, xi, "Part"))
                                         SerialSet.Fields("SuppCode").Value = SupplierCode
                                         SerialSet.Fields("PurchaseDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
-                                        SerialSet.Fields("PurchaseInvoice").Value = getO(velvatixO, 1, "InvNo")
-                                        SerialSet.Fields("Reference").Value = getO(velvatixO, 1, "OrderNo")
+                                        SerialSet.Fields("PurchaseInvoice").Value = getO(pbsO, 1, "InvNo")
+                                        SerialSet.Fields("Reference").Value = getO(pbsO, 1, "OrderNo")
                                         UpdateRec(SerialSet)
                                         mStr1 = ""
 

@@ -5,13 +5,6 @@ Imports System.Math
 Imports GemBox.Spreadsheet
 Imports ICSharpCode.SharpZipLib.Zip
 Partial Public Class UpdateGoodsin
-    Dim velvatixO() As String
-    ''' <summary>
-    ''' Doubles single quotes for literals spliced into SQL. Nothing becomes an empty string.
-    ''' </summary>
-    Private Function SqlText(value As String) As String
-        Return If(value, String.Empty).Replace("'", "''")
-    End Function
     ''' <summary>
     ''' Moves each received line out of TRNST into the CsgnList area and recalculates area and
     ''' Product costs. Any exception returns False with errorMessage set.
@@ -21,13 +14,13 @@ Partial Public Class UpdateGoodsin
             Dim cs As String
             Dim tDS As New DataSet
             cs = "Select * from pbstrans in " & trn999DB & " where CustCode = '" & SqlText(Trim(CsgnList)) & _
-                "' and (ID LIKE 'CG*' and Area='" & SqlText(CsgnFrom) & "' and ToArea='TRNST' and InvNo='" & SqlText(Trim(getO(velvatixO, 1, "InvNo"))) & "') order by Duedate desc"
+                "' and (ID LIKE 'CG*' and Area='" & SqlText(CsgnFrom) & "' and ToArea='TRNST' and InvNo='" & SqlText(Trim(getO(pbsO, 1, "InvNo"))) & "') order by Duedate desc"
             ' The header is only re-pointed when a pbstrans row with ID 'CG'+InvNo exists for this
             ' branch. LIKE uses '*' because these statements go through the Jet IN clause.
-            tDS = getD("Select * from Pbstrans in " & trn999DB & " where ID='CG" & SqlText(Trim(getO(velvatixO, 1, "InvNo"))) & "' and CustCode = '" & SqlText(Trim(CsgnList)) & "'")
+            tDS = getD("Select * from Pbstrans in " & trn999DB & " where ID='CG" & SqlText(Trim(getO(pbsO, 1, "InvNo"))) & "' and CustCode = '" & SqlText(Trim(CsgnList)) & "'")
             If tDS.Tables(0).Rows.Count > 0 Then
                 writeD("Update Pbstrans in " & trn999DB & " set ToArea ='" & SqlText(CsgnList) & "' where CustCode = '" & SqlText(Trim(CsgnList)) & _
-                    "' and (ID LIKE 'CG*' and Area='" & SqlText(CsgnFrom) & "' and ToArea='TRNST' and InvNo='" & SqlText(Trim(getO(velvatixO, 1, "InvNo"))) & "')")
+                    "' and (ID LIKE 'CG*' and Area='" & SqlText(CsgnFrom) & "' and ToArea='TRNST' and InvNo='" & SqlText(Trim(getO(pbsO, 1, "InvNo"))) & "')")
             End If
             Dim cnt As Integer
             Dim trnCost, trnVal, trnFrtVal As Double
@@ -47,11 +40,11 @@ Partial Public Class UpdateGoodsin
                     If xDS.Tables(0).Rows.Count > 0 Then
                         trnSup = Val(getO(stkO, p, "Supp"))
                         trnCost = Val(getO(stkO, p, "PreTax"))
-                        If BusinfoDS.Tables(0).Rows(0).Item("BranchTransferFreight") = True And Val(getO(velvatixO, 1, "Freight")) > 0 And Val(getO(velvatixO, 1, "SubTotal")) > 0 And Val(getO(stkO, p, "Supp")) > 0 Then
+                        If BusinfoDS.Tables(0).Rows(0).Item("BranchTransferFreight") = True And Val(getO(pbsO, 1, "Freight")) > 0 And Val(getO(pbsO, 1, "SubTotal")) > 0 And Val(getO(stkO, p, "Supp")) > 0 Then
                             ' Gives this line's share of header freight per supplied unit.
                             ' Example: Freight 50, SubTotal 1000, Nett 200 and Supp 4 give
                             ' 50*200/1000/4 = 2.5. The guards keep both divisors above zero.
-                            trnFrtVal = Val(getO(velvatixO, 1, "Freight")) * Val(getO(stkO, p, "Nett")) / Val(getO(velvatixO, 1, "SubTotal")) / Val(getO(stkO, p, "Supp"))
+                            trnFrtVal = Val(getO(pbsO, 1, "Freight")) * Val(getO(stkO, p, "Nett")) / Val(getO(pbsO, 1, "SubTotal")) / Val(getO(stkO, p, "Supp"))
                         Else
                             trnFrtVal = 0
                         End If
@@ -114,7 +107,7 @@ Partial Public Class UpdateGoodsin
                             End If
                         End If
                         s = "Update Product Set"
-                        s = s & " InStkQty =" & VELVATIX.getInStkQtySQL(p2, "ALL", CsgnYN)
+                        s = s & " InStkQty =" & PBS.getInStkQtySQL(p2, "ALL", CsgnYN)
                         Dim theOldQty, theNewQty As Single
                         Dim theAveCost As Double
                         ' xDS was read before this line's area updates, so these are the Product
@@ -138,14 +131,14 @@ Partial Public Class UpdateGoodsin
                         ' transfer rows are rewritten on every line.
                         s = "Update Stktrans in " & trn999DB & " Set"
                         s = s & " TOArea ='" & SqlText(CsgnList) & "'"
-                        s = s & " where Reference = '" & SqlText(Trim(CsgnList)) & "' and (ID LIKE 'CG*' and FromArea='" & SqlText(CsgnFrom) & "' and ToArea='TRNST' and InvNo='" & SqlText(Trim(getO(velvatixO, 1, "InvNo"))) & "')"
+                        s = s & " where Reference = '" & SqlText(Trim(CsgnList)) & "' and (ID LIKE 'CG*' and FromArea='" & SqlText(CsgnFrom) & "' and ToArea='TRNST' and InvNo='" & SqlText(Trim(getO(pbsO, 1, "InvNo"))) & "')"
                         writeD(s)
                         s = "Update Stktrans in " & trn999DB & " Set"
                         s = s & " TOArea ='" & SqlText(CsgnList) & "'"
                         ' trnOrd is the TRNST quantity read before the deduction, plus the
                         ' supplied quantity.
                         s = s & ", WHQty =" & trnOrd
-                        s = s & " where Reference = '" & SqlText(Trim(CsgnList)) & "' and (ID LIKE 'CT*' and FromArea='" & SqlText(CsgnFrom) & "' and ToArea='TRNST' and InvNo='" & SqlText(Trim(getO(velvatixO, 1, "InvNo"))) & "')"
+                        s = s & " where Reference = '" & SqlText(Trim(CsgnList)) & "' and (ID LIKE 'CT*' and FromArea='" & SqlText(CsgnFrom) & "' and ToArea='TRNST' and InvNo='" & SqlText(Trim(getO(pbsO, 1, "InvNo"))) & "')"
                         writeD(s)
                     End If
                 End If

@@ -8,14 +8,6 @@ Imports M4US
 Partial Public Class UpdateInvoice
 
     ''' <summary>
-    ''' Doubles single quotes so a value can sit inside a single-quoted SQL literal, e.g. O'Neil
-    ''' becomes O''Neil.
-    ''' </summary>
-    Private Shared Function SqlQuote(ByVal value As String) As String
-        Return Replace(value, "'", "''")
-    End Function
-
-    ''' <summary>
     ''' Moves the invoice quantities (TrnList.Supp) from area CsgnFrom to area CsgnTo. Returns False
     ''' with errorMessage set if any step fails; steps after the failing one do not run.
     ''' </summary>

@@ -1,7 +1,5 @@
 Partial Public Class UpdateInvoice
 
-    Public Delegate Sub StatusChangedEventHandler(ByVal value As String)
-
     'genererate reversal transaction for PO-TI
     Public Function generateIntercoTI(ByVal ID As String, ByVal fromFolder As String, ByVal ToFolder As String) As Boolean
         'derived in datasync from ops-ti

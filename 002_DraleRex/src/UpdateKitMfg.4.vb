@@ -4,11 +4,6 @@ Imports System.Data
 
 Partial Public Class UpdateKitMfg
 
-    'Doubles single quotes so a value can sit inside a SQL string literal
-    Private Function SqlQuote(ByVal value As String) As String
-        Return Replace(value, "'", "''")
-    End Function
-
     ''' <summary>
     ''' Posts one transaction (trnID) from TrnList to Product, ProdGrph, consignment and location
     ''' tables, supplier links and supplier orders. Returns False with PBS.errorMessage set when any

@@ -3,18 +3,6 @@ Imports System.Data
 Imports System.Data.SqlClient
 Partial Public Class UpdateSupplierOrder
 
-    Private Pbodb As DAO.Database
-    Private Infoset As DAO.Recordset
-    Private Pbsinfoset As DAO.Recordset
-    Private Businfoset As DAO.Recordset
-    Private Prodset As DAO.Recordset
-    Private PboSet As DAO.Recordset
-    Private Suppset As DAO.Recordset
-    Private Altset As DAO.Recordset
-    Private ProdCsgnSet As DAO.Recordset
-    Private SOInvSet As DAO.Recordset
-    Private StkOrderSet As DAO.Recordset
-    Private csgnareaset As DAO.Recordset
     ''' <summary>
     ''' This builds one row per order line with tax, profit and price figures, then replaces this
     ''' trnID's TrnList rows through GenTrnList. Any failure is logged and the result is False.

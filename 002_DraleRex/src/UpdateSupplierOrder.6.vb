@@ -1,15 +1,6 @@
 Partial Public Class UpdateSupplierOrder
 
     ''' <summary>
-    ''' Doubles single quotes so the value can sit inside a quoted SQL literal. Nothing becomes an
-    ''' empty string.
-    ''' </summary>
-    Private Shared Function SqlText(ByVal value As String) As String
-        If value Is Nothing Then Return ""
-        Return value.Replace("'", "''")
-    End Function
-
-    ''' <summary>
     ''' Posts each order line to Product, ProdCsgn, SOInv, Stktrans and ProdAlt. Any exception stops
     ''' the loop, sets PBS.errorMessage and returns False. Writes already made for earlier lines are
     ''' not rolled back here.

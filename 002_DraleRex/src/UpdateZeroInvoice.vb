@@ -108,15 +108,15 @@ Public Class UpdateZeroInvoice
                 dxT = dxT.Replace("^", "&")
                 ' "~~" has to be replaced before "~_" and "~|". Otherwise "~~_" would be read as
                 ' "~" followed by a column separator.
-                dxT = dxT.Replace("~~", VELVATIX.splitTables)
-                dxT = dxT.Replace("~_", VELVATIX.splitColumns)
-                dxT = dxT.Replace("~|", VELVATIX.splitRows)
-                dxParts = dxT.Split(VELVATIX.splitTables)
+                dxT = dxT.Replace("~~", PBS.splitTables)
+                dxT = dxT.Replace("~_", PBS.splitColumns)
+                dxT = dxT.Replace("~|", PBS.splitRows)
+                dxParts = dxT.Split(PBS.splitTables)
 
-                velvatixO = dxParts(0).Split(VELVATIX.splitRows)
+                velvatixO = dxParts(0).Split(PBS.splitRows)
                 ' The string needs at least one table separator. Without it, dxParts(1) does not
                 ' exist and the error surfaces as a "!" status.
-                stkO = dxParts(1).Split(VELVATIX.splitRows)
+                stkO = dxParts(1).Split(PBS.splitRows)
 
                 SalesCredit()
             Else
@@ -154,15 +154,15 @@ Public Class UpdateZeroInvoice
             DBBeginTrans = -1
             Status = "Updating Zero Invoice..."
 
-            If Not ZeroInvoiceUpdate() Then Throw New Exception("Error-ZeroInvoiceUpdate " + VELVATIX.errorMessage)
+            If Not ZeroInvoiceUpdate() Then Throw New Exception("Error-ZeroInvoiceUpdate " + PBS.errorMessage)
             Status = "Finalising Update ..."
 
-            VELVATIX.EditRec(Businfoset)
+            PBS.EditRec(Businfoset)
             ' The posting counter is advanced only after the journal row is written. It stays
             ' inside the transaction, so a rollback also undoes the increment.
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
-            VELVATIX.UpdateRec(Businfoset)
+            PBS.UpdateRec(Businfoset)
 
             Status = "Finalising Update ..."
 
@@ -172,7 +172,7 @@ Public Class UpdateZeroInvoice
             DBBeginTrans = 0
             DBEngine.CommitTrans()
 
-            If Not CloseRecordsets() Then Throw New Exception("Error-Closing Recordsets " + VELVATIX.errorMessage)
+            If Not CloseRecordsets() Then Throw New Exception("Error-Closing Recordsets " + PBS.errorMessage)
             Status = "Completed..."
         Catch ex As Exception
 
@@ -235,7 +235,7 @@ Public Class UpdateZeroInvoice
     Private Function CloseRecordsets() As Boolean
         Try
             ' The first Close that fails skips the rest, and the error text is left in
-            ' VELVATIX.errorMessage.
+            ' PBS.errorMessage.
             Infoset.Close()
             Pbsinfoset.Close()
             Businfoset.Close()
@@ -253,7 +253,7 @@ Public Class UpdateZeroInvoice
             Pbodb.Close()
             Return True
         Catch ex As Exception
-            VELVATIX.errorMessage = ex.Message
+            PBS.errorMessage = ex.Message
             Return False
         End Try
     End Function
@@ -262,38 +262,38 @@ Public Class UpdateZeroInvoice
 #Region "------ Zero Invoice Update --------"
     Private Function ZeroInvoiceUpdate() As Boolean
         Try
-            DueDateDT = VELVATIX.getO(velvatixO, 1, "Date")
+            DueDateDT = PBS.getO(velvatixO, 1, "Date")
             VelvatixDateDT = Infoset.Fields("VELVATIXDate").Value
             PrimaryGSTRate = Val(Pbsinfoset.Fields("TaxRateG").Value)
             GSTIncPrice = Val(Pbsinfoset.Fields("GSTIncPrice").Value)
 
-            CsgnIEGI = VELVATIX.getO(velvatixO, 1, "CsgnIE")
-            CsgnList = VELVATIX.getO(velvatixO, 1, "CsgnIE")
-            CsgnFrom = VELVATIX.getO(velvatixO, 1, "CsgnIE")
-            VELVATIXUser = VELVATIX.getO(velvatixO, 1, "VELVATIXUser")
+            CsgnIEGI = PBS.getO(velvatixO, 1, "CsgnIE")
+            CsgnList = PBS.getO(velvatixO, 1, "CsgnIE")
+            CsgnFrom = PBS.getO(velvatixO, 1, "CsgnIE")
+            VELVATIXUser = PBS.getO(velvatixO, 1, "VELVATIXUser")
 
             ' If consignment numbering is on but the area code isn't found, the batch number is 0.
             ' Every such journal then gets the ID "JN0".
             recBatchNo = NextBatchNo(-1)
 
             Dim JrnlNo As Double
-            VELVATIX.EditRec(Infoset)
+            PBS.EditRec(Infoset)
             ' The counter is incremented and then read back, so the journal gets the stored value
             ' plus one. For example, 17 becomes 18.
             Infoset.Fields("JrnlNo").Value = Val(Infoset.Fields("JrnlNo").Value & "") + 1
             JrnlNo = Val(Infoset.Fields("JrnlNo").Value & "")
-            VELVATIX.UpdateRec(Infoset)
+            PBS.UpdateRec(Infoset)
 
-            VELVATIX.AddNewRec(VelvatixSet)
+            PBS.AddNewRec(VelvatixSet)
             ' Values are cut to the column width to avoid field-too-long errors. CustCode is
             ' always written, even when blank, while the optional fields below keep their defaults
             ' if blank.
-            VelvatixSet.Fields("CustCode").Value = Left(Trim(VELVATIX.getO(velvatixO, 1, "CustCode")), VelvatixSet.Fields("CustCode").Size)
-            If Trim(VELVATIX.getO(velvatixO, 1, "CustCode")) > "" Then VelvatixSet.Fields("BillTo").Value = Left(Trim(VELVATIX.getO(velvatixO, 1, "CustCode")), VelvatixSet.Fields("BillTo").Size)
-            If Trim(VELVATIX.getO(velvatixO, 1, "Name")) > "" Then VelvatixSet.Fields("Name").Value = Left(Trim(VELVATIX.getO(velvatixO, 1, "Name")), VelvatixSet.Fields("Name").Size)
-            If Trim(VELVATIX.getO(velvatixO, 1, "Address1")) > "" Then VelvatixSet.Fields("Address1").Value = Left(Trim(VELVATIX.getO(velvatixO, 1, "Address1")), VelvatixSet.Fields("Address1").Size)
-            If Trim(VELVATIX.getO(velvatixO, 1, "Address2")) > "" Then VelvatixSet.Fields("Address2").Value = Left(Trim(VELVATIX.getO(velvatixO, 1, "Address2")), VelvatixSet.Fields("Address2").Size)
-            If Trim(VELVATIX.getO(velvatixO, 1, "Address3")) > "" Then VelvatixSet.Fields("Address3").Value = Left(Trim(VELVATIX.getO(velvatixO, 1, "Address3")), VelvatixSet.Fields("Address3").Size)
+            VelvatixSet.Fields("CustCode").Value = Left(Trim(PBS.getO(velvatixO, 1, "CustCode")), VelvatixSet.Fields("CustCode").Size)
+            If Trim(PBS.getO(velvatixO, 1, "CustCode")) > "" Then VelvatixSet.Fields("BillTo").Value = Left(Trim(PBS.getO(velvatixO, 1, "CustCode")), VelvatixSet.Fields("BillTo").Size)
+            If Trim(PBS.getO(velvatixO, 1, "Name")) > "" Then VelvatixSet.Fields("Name").Value = Left(Trim(PBS.getO(velvatixO, 1, "Name")), VelvatixSet.Fields("Name").Size)
+            If Trim(PBS.getO(velvatixO, 1, "Address1")) > "" Then VelvatixSet.Fields("Address1").Value = Left(Trim(PBS.getO(velvatixO, 1, "Address1")), VelvatixSet.Fields("Address1").Size)
+            If Trim(PBS.getO(velvatixO, 1, "Address2")) > "" Then VelvatixSet.Fields("Address2").Value = Left(Trim(PBS.getO(velvatixO, 1, "Address2")), VelvatixSet.Fields("Address2").Size)
+            If Trim(PBS.getO(velvatixO, 1, "Address3")) > "" Then VelvatixSet.Fields("Address3").Value = Left(Trim(PBS.getO(velvatixO, 1, "Address3")), VelvatixSet.Fields("Address3").Size)
             ' Str puts a leading space before positive numbers, and Trim removes it. For example,
             ' batch 42 gives the ID "JN42".
             VelvatixSet.Fields("ID").Value = "JN" & Trim(Str(recBatchNo))
@@ -331,14 +331,14 @@ Public Class UpdateZeroInvoice
 
             If Pbsinfoset.Fields("GLSalesYN").Value = True And Pbsinfoset.Fields("NoReceiptIntegration").Value = False Then
             End If
-            If Trim(VELVATIX.getO(velvatixO, 1, "SalesMan")) > "" Then VelvatixSet.Fields("SalesMan").Value = Left(Trim(VELVATIX.getO(velvatixO, 1, "SalesMan")), VelvatixSet.Fields("SalesMan").Size)
+            If Trim(PBS.getO(velvatixO, 1, "SalesMan")) > "" Then VelvatixSet.Fields("SalesMan").Value = Left(Trim(PBS.getO(velvatixO, 1, "SalesMan")), VelvatixSet.Fields("SalesMan").Size)
 
 
-            VELVATIX.UpdateRec(VelvatixSet)
+            PBS.UpdateRec(VelvatixSet)
 
             Return True
         Catch ex As Exception
-            VELVATIX.errorMessage = ex.Message
+            PBS.errorMessage = ex.Message
             Return False
         End Try
     End Function
@@ -357,9 +357,9 @@ Public Class UpdateZeroInvoice
                 ' value True converts to. Any other value, including 1, only reads the next number
                 ' and leaves the stored counter unchanged.
                 If UpdateCounter = True Then
-                    VELVATIX.EditRec(cnSet)
+                    PBS.EditRec(cnSet)
                     cnSet.Fields("Batchno").Value = recBatchNo
-                    VELVATIX.UpdateRec(cnSet)
+                    PBS.UpdateRec(cnSet)
                 End If
             Else
                 recBatchNo = 0
@@ -368,9 +368,9 @@ Public Class UpdateZeroInvoice
         Else
             recBatchNo = Val(Infoset.Fields("Recbatchno").Value & "") + 1
             If UpdateCounter = True Then
-                VELVATIX.EditRec(Infoset)
+                PBS.EditRec(Infoset)
                 Infoset.Fields("Recbatchno").Value = recBatchNo
-                VELVATIX.UpdateRec(Infoset)
+                PBS.UpdateRec(Infoset)
             End If
         End If
         Return recBatchNo
@@ -397,7 +397,7 @@ Public Class UpdateZeroInvoice
     ''' one, the next number is only previewed.
     ''' </summary>
     Public Function NextNumberSeriesDAO(QOI As String, UpdateCounter As Integer) As String
-        CsgnFrom = VELVATIX.getO(velvatixO, 1, "CsgnFrom")
+        CsgnFrom = PBS.getO(velvatixO, 1, "CsgnFrom")
         Dim i As Double
         If CsgnList > "" And Businfoset.Fields("CsgnInvoiceNumbers").Value = True Then
             If QOI = "X" Then
@@ -407,7 +407,7 @@ Public Class UpdateZeroInvoice
             End If
             If Not CsgnAreaSet.NoMatch Then
                 If UpdateCounter = True Then
-                    VELVATIX.EditRec(CsgnAreaSet)
+                    PBS.EditRec(CsgnAreaSet)
                     If QOI = "I" Then
                         CsgnAreaSet.Fields("InvoiceNo").Value = Val(CsgnAreaSet.Fields("InvoiceNo").Value & "") + 1
                         i = Val(CsgnAreaSet.Fields("InvoiceNo").Value & "")
@@ -422,7 +422,7 @@ Public Class UpdateZeroInvoice
                     End If
                     recBatchNo = Val(CsgnAreaSet.Fields("Batchno").Value & "") + 1
                     CsgnAreaSet.Fields("Batchno").Value = recBatchNo
-                    VELVATIX.UpdateRec(CsgnAreaSet)
+                    PBS.UpdateRec(CsgnAreaSet)
                 Else
                     If QOI = "I" Then i = Val(CsgnAreaSet.Fields("InvoiceNo").Value & "") + 1
                     If QOI = "C" Then i = Val(CsgnAreaSet.Fields("CreditNo").Value & "") + 1
@@ -435,7 +435,7 @@ Public Class UpdateZeroInvoice
             End If
         Else
             If UpdateCounter = True Then
-                VELVATIX.EditRec(Infoset)
+                PBS.EditRec(Infoset)
                 If QOI = "I" Then
                     Infoset.Fields("InvoiceNo").Value = Val(Infoset.Fields("InvoiceNo").Value & "") + 1
                     i = Val(Infoset.Fields("InvoiceNo").Value & "")
@@ -450,7 +450,7 @@ Public Class UpdateZeroInvoice
                 End If
                 recBatchNo = Val(Infoset.Fields("Recbatchno").Value & "") + 1
                 Infoset.Fields("Recbatchno").Value = recBatchNo
-                VELVATIX.UpdateRec(Infoset)
+                PBS.UpdateRec(Infoset)
             Else
                 If QOI = "I" Then i = Val(Infoset.Fields("InvoiceNo").Value & "") + 1
                 If QOI = "C" Then i = Val(Infoset.Fields("CreditNo").Value & "") + 1
