@@ -442,6 +442,7 @@ Friend Module JetSql
     ''' <summary>A Jet #date# literal as the sortable text the stand-in stores; #m/d/y# is read as Jet reads it.</summary>
     Private Function JetDate(s As String) As String
         Dim d As Date
+        If s.Any(Function(c) Char.IsLetter(c)) Then s = s.Replace(".", "") ' month names as a culture abbreviates them, e.g. "Dec."
         Dim us = CultureInfo.GetCultureInfo("en-US")
         If Date.TryParseExact(s.Trim(), {"M/d/yyyy", "M/d/yyyy H:mm:ss", "M/d/yyyy h:mm:ss tt", "MM/dd/yyyy HH:mm:ss"}, us, DateTimeStyles.None, d) OrElse
            Date.TryParseExact(s.Trim(), {"d/MMM/yyyy", "dd/MMM/yyyy", "d/M/yyyy", "yyyy-MM-dd", "yyyy-MM-dd HH:mm:ss", "d/MMM/yyyy H:mm:ss"}, CultureInfo.InvariantCulture, DateTimeStyles.None, d) OrElse

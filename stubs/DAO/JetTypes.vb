@@ -113,7 +113,8 @@ Friend Module JetTypes
                     Dim d As Date
                     If Date.TryParse(s, CultureInfo.CurrentCulture, DateTimeStyles.None, d) OrElse
                        Date.TryParseExact(s, {"dd/MMM/yyyy", "d/MMM/yyyy", "dd/MM/yyyy", DateFormat, "yyyy-MM-dd"}, CultureInfo.InvariantCulture, DateTimeStyles.None, d) OrElse
-                       Date.TryParse(s, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then
+                       Date.TryParse(s, CultureInfo.InvariantCulture, DateTimeStyles.None, d) OrElse
+                       Date.TryParseExact(s.Replace(".", ""), {"d/MMM/yyyy", "dd/MMM/yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then
                         Return d.ToString(DateFormat, CultureInfo.InvariantCulture)
                     End If
                     Throw New DAOException("Data type conversion error.", 3421)

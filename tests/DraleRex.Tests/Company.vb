@@ -1,0 +1,24 @@
+' A company folder with the settings rows, a customer and a product, for posting transactions.
+Imports System.IO
+
+Public Module Company
+    Public Function MakeTradingCompany() As String
+        Dim dir = MakeCompany("PBS", "PBO", "PBSPost")
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"),
+            "INSERT INTO Info (Name, PbsDate, InvoiceNo, CreditNo, CsgnYN) VALUES ('Test Traders', '" & Format(Today, "yyyy-MM-dd") & " 00:00:00', 1000, 500, 0);" &
+            "INSERT INTO PBSInfo (TaxRateG, GSTIncPrice) VALUES (10, 0);" &
+            "INSERT INTO BusInfo (LastPostingUID) VALUES (0);" &
+            "INSERT INTO GLInfo DEFAULT VALUES;" &
+            "INSERT INTO Customer (CustCode, BillTo, Name) VALUES ('C1', 'C1', 'First Customer');" &
+            "INSERT INTO Product (Part, Descr, InStkQty, AveCost, Price1, Active) VALUES ('P1', 'Brake pad', 10, 4, 9, -1);")
+        Return dir
+    End Function
+
+    Public Function InvoiceDX(part As String, qty As Integer, price As Double) As String
+        Dim d = Format(Today, "dd/MM/yyyy")
+        Return "ID~_CustCode~_BillTo~_Name~_InvType~_PbsDate~_DueDate~_EntryDate~_PayDate~_Paymethod~_Account~_AdjustStock~_BatchID~_SubTotal~_SalesTax~_Total" &
+            "~|IE~_C1~_C1~_First Customer~_I~_" & d & "~_" & d & "~_" & d & "~_" & d & "~_0~_1~_1~_0~_" & qty * price & "~_" & qty * price / 10 & "~_" & qty * price * 1.1 &
+            "~~Lne~_UID~_ApplyUID~_Part~_Desc~_Ord~_Supp~_BOrd~_RefPrice~_Disc~_Price~_Nett~_TaxCode~_UnitCost" &
+            "~|1~_0~_0~_" & part & "~_Brake pad~_" & qty & "~_" & qty & "~_0~_" & price & "~_0~_" & price & "~_" & qty * price & "~_G~_4"
+    End Function
+End Module
