@@ -1,0 +1,8 @@
+<%@ Page AutoEventWireup="false" Inherits="DraleRex.ChartDetailsMultiSeries" %>
+<html><body><form id="frmChartDetails" runat="server">
+<asp:Label id="lblDatabase" runat="server" />
+<asp:DropDownList id="cmbMonths" runat="server" AutoPostBack="true"><asp:ListItem>Current</asp:ListItem></asp:DropDownList>
+<asp:Label id="lblReport" runat="server" />
+<asp:DropDownList id="cmbReport" runat="server"><asp:ListItem>Sold</asp:ListItem><asp:ListItem>Value</asp:ListItem></asp:DropDownList>
+<asp:Chart id="chartProduct" runat="server"><Titles><asp:Title Name="T" /></Titles><Series><asp:Series Name="S" /></Series><ChartAreas><asp:ChartArea Name="A" /></ChartAreas></asp:Chart>
+</form></body></html>

@@ -1,0 +1,1 @@
+<%@ Page AutoEventWireup="false" Inherits="DraleRex.DraleRex" ValidateRequest="false" EnableViewState="false" EnableSessionState="false" %>
