@@ -24,6 +24,8 @@ mkdir -p "$run/root"
 ln -sfn "$here/src" "$run/root/peltalia"
 sed -e "s|@PORT@|$port|g" -e "s|@FCGI@|$fcgi|g" -e "s|@ROOT@|$run/root|g" -e "s|@RUN@|$run|g" "$here/nginx.conf" > "$run/nginx.conf"
 export MONO_IOMAP=all LANG=en_AU.UTF-8
+# Mono's CodeDom VB provider (formula checks) runs "vbnc" from PATH: stubs/vbnc hands on to Roslyn's vbc.exe.
+export PATH="$here/../stubs/vbnc:$PATH"
 nohup fastcgi-mono-server4 /applications=/peltalia:"$here/src" /socket=tcp:127.0.0.1:$fcgi \
   /logfile="$run/fastcgi.log" /printlog=false > "$run/fastcgi.out" 2>&1 &
 echo $! > "$run/fastcgi.pid"

@@ -317,7 +317,8 @@ Friend Module JetSql
         Return Emit(toks, from, [to], ctx, True)
     End Function
 
-    ''' <summary>Writes toks(from..to-1) as SQLite SQL, qualifying each table with the schema of its file.</summary>
+    ''' <summary>Writes toks(from..to-1) as SQLite SQL, qualifying each table with the schema of its file. Names in
+    ''' expressions are bracketed: SQLite would read an unknown "name" as a string where Jet reports the field.</summary>
     Private Function Emit(toks As List(Of Tok), from As Integer, [to] As Integer, ctx As Ctx, Optional startInTables As Boolean = False) As String
         Dim out As New List(Of String)
         Dim expectTable = startInTables
@@ -381,7 +382,7 @@ Friend Module JetSql
                 Case K.Num
                     out.Add(t.Text)
                 Case K.Brk
-                    out.Add(If(ctx.Params.Contains(t.Text), "@" & t.Text, """" & t.Text & """"))
+                    out.Add(If(ctx.Params.Contains(t.Text), "@" & t.Text, "[" & t.Text & "]"))
                 Case K.Sym
                     If t.Text = "&" Then
                         out.Add("||")
@@ -399,7 +400,7 @@ Friend Module JetSql
                         Continue While
                     End If
                     If (u = "GROUP" OrElse u = "ORDER") AndAlso Not (nextTok IsNot Nothing AndAlso nextTok.Is_("BY")) Then
-                        out.Add("""" & t.Text & """")
+                        out.Add("[" & t.Text & "]")
                     ElseIf u = "TRUE" Then
                         out.Add("-1")
                     ElseIf u = "FALSE" Then
@@ -415,7 +416,7 @@ Friend Module JetSql
                         If u = "FROM" Then inFrom = True
                         If u = "SELECT" Then inFrom = False
                     Else
-                        out.Add("""" & t.Text & """")
+                        out.Add("[" & t.Text & "]")
                     End If
                     If ClauseEnd.Contains(t.Text) AndAlso u <> "JOIN" Then inFrom = inFrom AndAlso (u = "INNER" OrElse u = "LEFT" OrElse u = "RIGHT" OrElse u = "OUTER" OrElse u = "CROSS")
                     If u = "JOIN" Then inFrom = True
