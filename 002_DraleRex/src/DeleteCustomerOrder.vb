@@ -140,6 +140,7 @@ Public Class DeleteCustomerOrder
                 StkTset.MoveFirst()
                 While Not StkTset.EOF
 
+                    prod = Trim(StkTset.Fields.Item("Part").Value & "")
                     'Delete Coinv
                     COInvSet.Seek("=", cust, Trim(dd), prod)
                     ' Matching invoice lines are flagged "DEL", not removed.
@@ -150,7 +151,6 @@ Public Class DeleteCustomerOrder
                     End If
 
                     'Stktrans update 
-                    prod = Trim(StkTset.Fields.Item("Part").Value & "")
                     qty = Trim(StkTset.Fields.Item("Ord").Value & "")
 
                     If prod > "" Then
@@ -160,7 +160,7 @@ Public Class DeleteCustomerOrder
                         If Not Prodset.NoMatch Then
                             EditRec(Prodset)
                             Prodset.Fields.Item("CustOrdQty").Value = Val(Prodset.Fields.Item("CustOrdQty").Value & "") - qty
-                            Prodset.Fields.Item("CustOrdVal").Value = Val(Prodset.Fields.Item("CustOrdQty").Value & "") - qty * Val(StkTset.Fields.Item("Price").Value & "")
+                            Prodset.Fields.Item("CustOrdVal").Value = Val(Prodset.Fields.Item("CustOrdVal").Value & "") - qty * Val(StkTset.Fields.Item("Price").Value & "")
                             ' Must follow the CustOrdQty change because it uses the new value. For
                             ' example, InStk 20 - CustOrd 7 - JCOrd 2 = 11.
                             Prodset.Fields.Item("LocalQty").Value = Val(Prodset.Fields.Item("InStkQty").Value & "") - Val(Prodset.Fields.Item("CustOrdQty").Value & "") _
@@ -179,7 +179,7 @@ Public Class DeleteCustomerOrder
                                 End If
 
                                 ProdCsgnSet.Fields.Item("CustOrdQty").Value = Val(ProdCsgnSet.Fields.Item("CustOrdQty").Value & "") - qty
-                                ProdCsgnSet.Fields.Item("CustOrdVal").Value = Val(ProdCsgnSet.Fields.Item("CustOrdQty").Value & "") - qty * Val(StkTset.Fields.Item("Price").Value & "")
+                                ProdCsgnSet.Fields.Item("CustOrdVal").Value = Val(ProdCsgnSet.Fields.Item("CustOrdVal").Value & "") - qty * Val(StkTset.Fields.Item("Price").Value & "")
                                 ProdCsgnSet.Fields.Item("LocalQty").Value = Val(ProdCsgnSet.Fields.Item("InStkQty").Value & "") - Val(ProdCsgnSet.Fields.Item("CustOrdQty").Value & "") _
                                                                             - Val(ProdCsgnSet.Fields.Item("JCOrdQty").Value & "")
                                 If UpdateRec(ProdCsgnSet) = False Then

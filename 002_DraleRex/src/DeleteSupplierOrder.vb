@@ -241,6 +241,7 @@ Public Class DeleteSupplierOrder
             Dim Area As String = Trim(PboSet("Area").Value & "")
             ' The layby reference is characters 3 to 12 of the ID, e.g. "SO1234" gives "1234".
             Dim aLaybyRef As String = Mid(Trim(dxID), 3, 10)
+            SupplierOrdNo = Val(aLaybyRef)
             Dim IfLaybyOrder As Boolean = False
             CsgnYN = Infoset("CsgnYN").Value & ""
 
@@ -260,13 +261,13 @@ Public Class DeleteSupplierOrder
                 SOSet.MoveFirst()
 
                 Do While SOSet.EOF = False
+                    ProdFilter = Trim(SOSet("Part").Value & "")
                     SOInvSet.Seek("=", aSupplierCode, Trim(SupplierOrdNo), ProdFilter)
                     If SOInvSet.NoMatch = False Then
                         PBS.EditRec(SOInvSet)
                         SOInvSet("Status").Value = "DEL"
                         PBS.UpdateRec(SOInvSet)
                     End If
-                    ProdFilter = Trim(SOSet("Part").Value & "")
                     aSOQty = Trim(SOSet("Ord").Value & "")
                     If ProdFilter > "" Then
                         Prodset.Seek("=", ProdFilter)

@@ -351,8 +351,8 @@ Partial Public Class UpdateCustomerOrder
             Dim SQL2 As String
             ' A LEFT JOIN gives order headers with no stock lines a count of 0. Those headers for
             ' this customer are then deleted. This runs after the commit, outside the transaction.
-            SQL2 = "select pbstrans.id, count(stktrans.uid) as Lines from pbstrans LEFT join stktrans on pbstrans.id = stktrans.id where pbstrans.suppcode = '" & Replace(CustomerCode, "'", "''") & "' and Pbstrans.TrnType='CO' group by pbstrans.id"
-            rsStkPbsLines = Pbsdb.OpenRecordset(SQL2)
+            SQL2 = "select pbstrans.id, count(stktrans.uid) as Lines from pbstrans LEFT join stktrans on pbstrans.id = stktrans.id where pbstrans.custcode = '" & Replace(CustomerCode, "'", "''") & "' and Pbstrans.TrnType='CO' group by pbstrans.id"
+            rsStkPbsLines = Pbodb.OpenRecordset(SQL2)
             Try
                 If rsStkPbsLines.RecordCount > 0 Then
                     rsStkPbsLines.MoveFirst()

@@ -214,7 +214,7 @@ Partial Public Class UpdateSupplierOrder
             DBBeginTrans = 0
             DBEngine.CommitTrans()
             sLinesSQL = "select pbstrans.id, count(stktrans.uid) as Lines from pbstrans LEFT join stktrans on pbstrans.id = stktrans.id where pbstrans.suppcode = '" & Replace(SupplierCode, "'", "''") & "' and Pbstrans.TrnType ='SO' group by pbstrans.id"
-            rsLines = Pbsdb.OpenRecordset(sLinesSQL)
+            rsLines = Pbodb.OpenRecordset(sLinesSQL)
             Try
                 If rsLines.RecordCount > 0 Then
                     rsLines.MoveFirst()
