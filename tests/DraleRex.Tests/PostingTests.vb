@@ -1,0 +1,247 @@
+Imports System.IO
+
+' Each transaction type posted the way the program joins it: DraleRex.UpdateTransactionDX(dx, type, folder).
+Public Class PostingTests
+    Private Shared Function Num(dir As String, sql As String, Optional db As String = "PBS.Mdb") As Double
+        Return Val(Cell(dir, db, sql) & "")
+    End Function
+
+    Private Shared Sub UseBranches(dir As String)
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Info SET CsgnYN = -1;")
+    End Sub
+
+    <Fact>
+    Public Sub GoodsIn_AddsStockAndSupplierBalance()
+        Dim dir = MakePostingCompany()
+        Assert.Equal("GI201", Post(GoodsInDX(), "GI", dir))
+        Assert.Equal(20.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
+        Assert.Equal(55.0, Num(dir, "Select Total from Supplier where SuppCode = 'S1'"))
+        Assert.Contains("GI201", LogText(dir))
+    End Sub
+
+    <Fact>
+    Public Sub GoodsIn_DeliveryDocket_LeavesSupplierAlone()
+        Dim dir = MakePostingCompany()
+        Assert.Equal("GI201", Post(GoodsInDX().Replace("INV77", "DEL DKT"), "GI", dir))
+        Assert.Equal(20.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
+        Assert.Equal(0.0, Num(dir, "Select Total from Supplier where SuppCode = 'S1'"))
+    End Sub
+
+    <Fact>
+    Public Sub GoodsIn_ConsignmentTransferReceipt_MovesTransitStockToBranch()
+        Dim dir = MakePostingCompany()
+        UseBranches(dir)
+        Post(GoodsInDX(";CsgnFrom=A1;CsgnList=A2"), "GI", dir)
+        Assert.Equal(-10.0, Num(dir, "Select InStkQty from ProdCsgn where Part = 'P1' and Area = 'TRNST'"))
+        Assert.Equal(14.0, Num(dir, "Select InStkQty from ProdCsgn where Part = 'P1' and Area = 'A2'"))
+        Assert.Equal("CT", Cell(dir, "PBS.Mdb", "Select TrnType from StkTrans where ID = 'CT201'"))
+    End Sub
+
+    <Fact>
+    Public Sub GoodsImport_AddsStockAtLandedCost()
+        Dim dir = MakePostingCompany()
+        Dim dx = PostingData.Dx("SuppCode=S1;BillTo=S1;Name=First Supplier;InvNo=IMP9;DueDate=" & D & ";PbsDate=" & D & ";BatchID=0;Total=80;Duty=5;FOBTotal=70;ExRate=1",
+                               "UID=0;Part=P2;StoredPart=P2;Supp=5;Price=16;FOB=14;Duty=1;Nett=80;Desc=Disc rotor")
+        Assert.Equal("GI201", Post(dx, "GIM", dir))
+        Assert.Equal(25.0, Num(dir, "Select InStkQty from Product where Part = 'P2'"))
+        Assert.Equal(11.2, Num(dir, "Select AveCost from Product where Part = 'P2'"), 6)
+        Assert.Equal(70.0, Num(dir, "Select FOBValMtd from Supplier where SuppCode = 'S1'"))
+    End Sub
+
+    <Fact>
+    Public Sub ReturnToSupplier_TakesStockAndCreditsSupplier()
+        Dim dir = MakePostingCompany()
+        Dim dx = PostingData.Dx("SuppCode=S1;BillTo=S1;Name=First Supplier;InvNo=RET1;RFCNo=;DueDate=" & D & ";BatchID=0;PBSUser=tester;SubTotal=-20;SalesTax=-2;Total=-22",
+                               "UID=0;Part=P1;Desc=Brake pad;Ord=-4;Supp=-4;PreTax=5;Nett=-20")
+        Assert.Equal("GI201", Post(dx, "RFC", dir))
+        Assert.Equal(6.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
+        Assert.Equal(-22.0, Num(dir, "Select Total from Supplier where SuppCode = 'S1'"))
+        Assert.Equal(901.0, Num(dir, "Select RfcNo from Info"))
+    End Sub
+
+    <Fact>
+    Public Sub Invoice_CreditAndConsignmentTransfer()
+        Dim dir = MakePostingCompany()
+        Dim credit = InvoiceDX("P1", 2, 9).Replace("~_I~_", "~_C~_")
+        Assert.Equal("IE501", Post(credit, "IE", dir))
+        Assert.Equal(12.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
+        Assert.Equal(-19.8, Num(dir, "Select Total from Customer where CustCode = 'C1'"), 6)
+
+        UseBranches(dir)
+        Dim transfer = PostingData.Dx("ID=IE;CustCode=A2;BillTo=A2;Name=Branch two;InvType=X;CsgnFrom=A1;CsgnIE=A1;CsgnList=A2;PbsDate=" & D & ";DueDate=" & D & ";EntryDate=" & D & ";Paymethod=0;Account=1;AdjustStock=1;BatchID=0;Total=0",
+                                     "Lne=1;UID=0;ApplyUID=0;Part=P1;Desc=Brake pad;Ord=3;Supp=3;BOrd=0;RefPrice=9;Price=9;Nett=27;TaxCode=G;UnitCost=4")
+        Assert.Equal("CG701", Post(transfer, "IE", dir))
+        Assert.Equal(3.0, Num(dir, "Select InStkQty from ProdCsgn where Part = 'P1' and Area = 'A1'"))
+        Assert.Equal(7.0, Num(dir, "Select InStkQty from ProdCsgn where Part = 'P1' and Area = 'A2'"))
+    End Sub
+
+    <Fact>
+    Public Sub BatchCustomerInvoice_ChargesCustomer()
+        Dim dir = MakePostingCompany()
+        Dim dx = PostingData.Dx("CustCode=C1;BillTo=C1;Name=First Customer;Date=" & D & ";DueDate=" & D & ";PbsDate=" & D & ";PBSUser=tester;Parts=100;Labour=50;SubTotal=150;GST=15;Total=165")
+        Assert.Equal("IE1001", Post(dx, "CI", dir))
+        Assert.Equal("BCI", Cell(dir, "PBS.Mdb", "Select EnteredFrom from PbsTrans where ID = 'IE1001'"))
+        Assert.Equal(165.0, Num(dir, "Select Total from Customer where CustCode = 'C1'"))
+        Assert.Contains("IE1001", LogText(dir))
+    End Sub
+
+    <Fact>
+    Public Sub PointOfSale_InvoiceSuspendAndQuote()
+        Dim dir = MakePostingCompany()
+        Dim head = "InvType=I;CustCode=C1;BillTo=C1;Name=First Customer;BatchID=0;PbsDate=" & D & ";DueDate=" & D & ";EntryDate=" & D & ";UserID=tester;SubTotal=25;SalesTax=2.5;Total=27.5;InvPaid=27.5;PayMethod=1;Deposit=0;QOIType="
+        Dim line = "Part=P2;Desc=Disc rotor;Disc=0;Ord=1;Supp=1;UnitCost=10;Price=25;RefPrice=25;Nett=25;TaxCode=G"
+        Assert.Equal("IE1001", Post(PostingData.Dx(head & "I", line), "POS", dir))
+        Assert.Equal(19.0, Num(dir, "Select InStkQty from Product where Part = 'P2'"))
+        Assert.Equal("CO301", Post(PostingData.Dx(head & "S", line), "POS", dir))
+        Assert.Equal("QT401", Post(PostingData.Dx(head & "Q", line), "POS", dir))
+        Assert.Equal(2.0, Num(dir, "Select Count(*) from StkTrans where ID in ('CO301', 'QT401')", "PBO.Mdb"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerOrder_OrdersQuotesAndDropsAnEmptiedOrder()
+        Dim dir = MakePostingCompany()
+        Assert.Equal("CO301", Post(OrderDX("O"), "CO", dir))
+        Assert.Equal(2.0, Num(dir, "Select CustOrdQty from Product where Part = 'P2'"))
+        Assert.Equal("QT401", Post(OrderDX("Q"), "CO", dir))
+
+        Dim lineUID = Num(dir, "Select UID from StkTrans where ID = 'CO301'", "PBO.Mdb")
+        Dim recall = PostingData.Dx("ID=CO301;PackSlipNo=301;Recall=R;QOType=O;CustCode=C1;BillTo=C1;UserID=tester;PbsDate=" & D & ";DueDate=" & D & ";BatchID=0;DeletedRows=" & lineUID) & "~~UID~_Part"
+        Assert.Equal("CO301", Post(recall, "CO", dir))
+        Assert.Equal(0.0, Num(dir, "Select CustOrdQty from Product where Part = 'P2'"))
+        Assert.Null(Cell(dir, "PBO.Mdb", "Select ID from PbsTrans where ID = 'CO301'"))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteCustomerOrder_ReversesOrderQuantityAndValue()
+        Dim dir = MakePostingCompany()
+        Assert.Equal("CO301", Post(OrderDX("O"), "CO", dir))
+        Assert.Equal("CO301", Post("CO301", "COX", dir))
+        Assert.Equal(0.0, Num(dir, "Select CustOrdQty from Product where Part = 'P2'"))
+        Assert.Equal(0.0, Num(dir, "Select CustOrdVal from Product where Part = 'P2'"))
+        Assert.Equal("DEL", Cell(dir, "PBS.Mdb", "Select Status from COInv where PackSlip = '301' and Part = 'P2'"))
+        Assert.Null(Cell(dir, "PBO.Mdb", "Select ID from PbsTrans where ID = 'CO301'"))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierOrder_OrdersAndDropsAnEmptiedOrder()
+        Dim dir = MakePostingCompany()
+        Assert.Equal("SO601", Post(SupplierOrderDX(), "SO", dir))
+        Assert.Equal(8.0, Num(dir, "Select SuppOrdQty from Product where Part = 'P1'"))
+
+        Dim lineUID = Num(dir, "Select UID from StkTrans where ID = 'SO601'", "PBO.Mdb")
+        Dim recall = PostingData.Dx("ID=SO601;SupplierOrdNo=601;Recall=R;SuppCode=S1;BillTo=S1;PBSUser=tester;PbsDate=" & D & ";ShipDate=" & D & ";BatchID=0;DeletedRows=" & lineUID) & "~~UID~_Part"
+        Assert.Equal("SO601", Post(recall, "SO", dir))
+        Assert.Equal(0.0, Num(dir, "Select SuppOrdQty from Product where Part = 'P1'"))
+        Assert.Null(Cell(dir, "PBO.Mdb", "Select ID from PbsTrans where ID = 'SO601'"))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteSupplierOrder_ReversesOrderAndMarksOrderLines()
+        Dim dir = MakePostingCompany()
+        Assert.Equal("SO601", Post(SupplierOrderDX(), "SO", dir))
+        Assert.Equal("SO601", Post("SO601", "SOX", dir))
+        Assert.Equal(0.0, Num(dir, "Select SuppOrdQty from Product where Part = 'P1'"))
+        Assert.Equal("DEL", Cell(dir, "PBS.Mdb", "Select Status from SOInv where OrderNumber = '601' and Part = 'P1'"))
+        Assert.Null(Cell(dir, "PBO.Mdb", "Select ID from PbsTrans where ID = 'SO601'"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerReceipt_PaysTheInvoice()
+        Dim dir = MakePostingCompany()
+        Post(InvoiceDX("P1", 3, 9), "IE", dir)
+        Dim uid = Num(dir, "Select UID from PbsTrans where ID = 'IE1001'")
+        Dim dx = PostingData.Dx("CustCode=C1;BillTo=C1;Name=First Customer;Date=" & D & ";DueDate=" & D & ";PbsDate=" & D & ";PBSUser=tester;BatchID=0;Discount=0;Received=29.7;Reference=chq 5;PmtType=Q",
+                               "UID=" & uid & ";Amount=29.7;Apply=29.7")
+        Assert.Equal("CR202", Post(dx, "CR", dir))
+        Assert.Equal(0.0, Num(dir, "Select Unpaid from PbsTrans where ID = 'IE1001'"))
+        Assert.Equal(0.0, Num(dir, "Select Total from Customer where CustCode = 'C1'"), 6)
+        Assert.Contains("CR202", LogText(dir))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierPayment_PaysTheGoodsIn()
+        Dim dir = MakePostingCompany()
+        Post(GoodsInDX(), "GI", dir)
+        Dim uid = Num(dir, "Select UID from PbsTrans where ID = 'GI201'")
+        Dim dx = PostingData.Dx("SuppCode=S1;BillTo=S1;Name=First Supplier;Date=" & D & ";PbsDate=" & D & ";PbsUser=tester;BatchID=0;Discount=0;Received=55;Reference=chq 9;Presented=0",
+                               "UID=" & uid & ";Amount=55;InvNo=INV77;Apply=55")
+        Assert.Equal("SP202", Post(dx, "SP", dir))
+        Assert.Equal(0.0, Num(dir, "Select Unpaid from PbsTrans where ID = 'GI201'"))
+        Assert.Equal(0.0, Num(dir, "Select Total from Supplier where SuppCode = 'S1'"))
+    End Sub
+
+    <Fact>
+    Public Sub BatchSupplierInvoices_OneRowPerLine()
+        Dim dir = MakePostingCompany()
+        Dim dx = PostingData.Dx("SuppCode=S1;BillTo=S1;Name=First Supplier;PbsDate=" & D & ";PbsUser=tester",
+                               "UID=0;Amount=110;InvNo=B1;Date=" & D & ";DueDate=" & D & ";GST=10;Details=Rent",
+                               "UID=0;Amount=55;InvNo=B2;Date=" & D & ";DueDate=" & D & ";GST=5;Details=Power")
+        Assert.Equal("GI201", Post(dx, "SI", dir))
+        Assert.Equal(2.0, Num(dir, "Select Count(*) from PbsTrans where ID = 'GI201'"))
+        Assert.Equal(165.0, Num(dir, "Select Total from Supplier where SuppCode = 'S1'"))
+    End Sub
+
+    <Fact>
+    Public Sub Stocktake_SetsCountedQuantities()
+        Dim dir = MakePostingCompany()
+        Dim dx = PostingData.Dx("PbsDate=" & D & ";Comment=Count;Status=;PbsUser=tester", "Part=P1;Qty=7", "Part=P2;Qty=22")
+        Assert.Equal("201", Post(dx, "ST", dir))
+        Assert.Equal(7.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
+        Assert.Equal(2.0, Num(dir, "Select Supp from StkTrans where TrnType = 'ST' and Part = 'P2'"))
+    End Sub
+
+    <Fact>
+    Public Sub KitManufactureAndJobCosting()
+        Dim dir = MakePostingCompany()
+        Dim head = "KitPart=;JobNo=;DueDate=" & D & ";PbsDate=" & D & ";PBSUser=tester;CustCode=C1;TransactionType="
+        Assert.Equal("KM201", Post(PostingData.Dx(head & "KM", "Part=K1;Qty=2;Lne=1"), "KM", dir))
+        Assert.Equal(2.0, Num(dir, "Select InStkQty from Product where Part = 'K1'"))
+        Assert.Equal(18.0, Num(dir, "Select InStkQty from Product where Part = 'P2'"))
+        Assert.Equal("JC801", Post(PostingData.Dx(head & "JC", "Part=K1;Qty=3;Lne=1"), "JC", dir))
+        Assert.Equal(6.0, Num(dir, "Select JCOrdQty from Product where Part = 'P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub BranchTransfer_PickTransitAndDirect()
+        Dim dir = MakePostingCompany()
+        UseBranches(dir)
+        Assert.Equal("BT701", Post(TransferDX("R"), "BT", dir))
+        Assert.Equal(2.0, Num(dir, "Select JCOrdQty from ProdCsgn where Part = 'P1' and Area = 'A1'"))
+        Assert.Equal(2.0, Num(dir, "Select SuppOrdQty from ProdCsgn where Part = 'P1' and Area = 'A2'"))
+        Assert.Equal("BT702", Post(TransferDX("T"), "BT", dir))
+        Assert.Equal(2.0, Num(dir, "Select InStkQty from ProdCsgn where Part = 'P1' and Area = 'TRNST'"))
+        Assert.Equal("BT703", Post(TransferDX("F"), "BT", dir))
+        Assert.Equal(2.0, Num(dir, "Select InStkQty from ProdCsgn where Part = 'P1' and Area = 'A1'"))
+        Assert.Equal(6.0, Num(dir, "Select InStkQty from ProdCsgn where Part = 'P1' and Area = 'A2'"))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteBranchTransfer_PutsStockBack()
+        Dim dir = MakePostingCompany()
+        UseBranches(dir)
+        Assert.Equal("BT701", Post(TransferDX("T"), "BT", dir))
+        Assert.Equal("BT701", Post("BT701", "BTX", dir))
+        Assert.Equal(6.0, Num(dir, "Select InStkQty from ProdCsgn where Part = 'P1' and Area = 'A1'"))
+        Assert.Equal(0.0, Num(dir, "Select InStkQty from ProdCsgn where Part = 'P1' and Area = 'TRNST'"))
+        Assert.Null(Cell(dir, "PBS.Mdb", "Select ID from PbsTrans where ID = 'BT701'"))
+    End Sub
+
+    <Fact>
+    Public Sub Refused_EmptyLockedDuplicateAndOutOfPeriod()
+        Dim dir = MakePostingCompany()
+        Assert.StartsWith("!", Post("", "IE", dir))
+
+        Dim web As New DraleRex.DraleRex
+        Assert.Equal("Success", web.LockDatabase(dir, "LOCKWRITE", "EOM", 300))
+        Assert.StartsWith("!Server Lock", Post(InvoiceDX("P1", 1, 9), "IE", dir))
+        web.UnLockDatabase(dir)
+
+        Dim batch = InvoiceDX("P1", 1, 9).Replace("~_0~_1~_1~_0~_", "~_0~_1~_1~_B7~_")
+        Assert.Equal("IE1001", Post(batch, "IE", dir))
+        Assert.StartsWith("!Duplicate", Post(batch, "IE", dir))
+
+        Dim past = Format(Today.AddMonths(-2), "dd/MM/yyyy")
+        Assert.StartsWith("!Server Date", Post(InvoiceDX("P1", 1, 9).Replace(D, past), "IE", dir))
+        Assert.Equal(9.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
+    End Sub
+End Class
