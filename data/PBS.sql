@@ -106,7 +106,8 @@ CREATE TABLE "PBSInfo" (
   "TaxRateG" DOUBLE,
   "TaxRateH" DOUBLE,
   "MarkupCurrentCost" BOOLEAN, -- joined SELECT, frmMain.aspx.vb:287
-  "POSFreightIncGST" BOOLEAN -- joined SELECT, qualenia.3.vb:36
+  "POSFreightIncGST" BOOLEAN, -- joined SELECT, qualenia.3.vb:36
+  "RFCNo" DOUBLE -- DraleRex.7.vb:389
 );
 
 CREATE TABLE "BusInfo" (
@@ -308,7 +309,16 @@ CREATE TABLE "Product" (
   "Weight" DOUBLE,
   "ZeroStock" BOOLEAN,
   "CompressedPart" TEXT(255) COLLATE NOCASE, -- index CompressedPart, DraleRex.2.asmx.vb:169
-  "PriceList" BOOLEAN -- qualenia.4.vb:44
+  "PriceList" BOOLEAN, -- qualenia.4.vb:44
+  "futstartdt" DATETIME,
+  "labprint" BOOLEAN,
+  "labprice" DOUBLE,
+  "labretail" DOUBLE,
+  "sample" BOOLEAN,
+  "future3" DOUBLE,
+  "future4" DOUBLE,
+  "future5" DOUBLE,
+  "future6" DOUBLE -- field list, DraleRex.21.asmx.vb:56
 );
 CREATE UNIQUE INDEX "Product.UID" ON "Product" ("UID");
 CREATE INDEX "Product.Part" ON "Product" ("Part");
@@ -768,7 +778,29 @@ CREATE TABLE "Customer" (
   "total" DOUBLE,
   "transly" DOUBLE,
   "TransMtd" DOUBLE,
-  "TransYtd" DOUBLE
+  "TransYtd" DOUBLE,
+  "notes" MEMO COLLATE NOCASE,
+  "contact1" TEXT(255) COLLATE NOCASE,
+  "contact2" TEXT(255) COLLATE NOCASE,
+  "frtrate" DOUBLE,
+  "budget" DOUBLE,
+  "crdlmt" DOUBLE,
+  "cashdisc" DOUBLE,
+  "days" LONG,
+  "fee" DOUBLE,
+  "bkord" BOOLEAN,
+  "requireordernumber" BOOLEAN,
+  "nofreight" BOOLEAN,
+  "financed" BOOLEAN,
+  "chkcredit" BOOLEAN,
+  "avesale" DOUBLE,
+  "posdktonly" BOOLEAN,
+  "posinvonly" BOOLEAN,
+  "emailstmtyn" BOOLEAN,
+  "emailinvoiceyn" BOOLEAN,
+  "pricedisk" BOOLEAN,
+  "primarysupplierpricef" BOOLEAN,
+  "nostatement" BOOLEAN -- field list, DraleRex.22.asmx.vb:330
 );
 CREATE UNIQUE INDEX "Customer.UID" ON "Customer" ("UID");
 CREATE INDEX "Customer.CustCode" ON "Customer" ("custcode");
@@ -911,7 +943,37 @@ CREATE TABLE "Supplier" (
   "status" TEXT(255) COLLATE NOCASE,
   "suppcode" TEXT(255) COLLATE NOCASE,
   "ThirtyDays" DOUBLE,
-  "Total" DOUBLE
+  "Total" DOUBLE,
+  "pcode" TEXT(255) COLLATE NOCASE,
+  "contact1" TEXT(255) COLLATE NOCASE,
+  "email" TEXT(255) COLLATE NOCASE,
+  "editp" TEXT(255) COLLATE NOCASE,
+  "contact2" TEXT(255) COLLATE NOCASE,
+  "mobile" TEXT(255) COLLATE NOCASE,
+  "import" BOOLEAN,
+  "bkord" BOOLEAN,
+  "active" BOOLEAN,
+  "emailsupplierorderyn" BOOLEAN,
+  "markupyn" BOOLEAN,
+  "taxinc" BOOLEAN,
+  "gsteligible" BOOLEAN,
+  "method" TEXT(255) COLLATE NOCASE,
+  "currency" TEXT(255) COLLATE NOCASE,
+  "payee" TEXT(255) COLLATE NOCASE,
+  "delpcode" TEXT(255) COLLATE NOCASE,
+  "delad3" TEXT(255) COLLATE NOCASE,
+  "delad2" TEXT(255) COLLATE NOCASE,
+  "delad1" TEXT(255) COLLATE NOCASE,
+  "acnno" TEXT(255) COLLATE NOCASE,
+  "abn" TEXT(20) COLLATE NOCASE,
+  "cycle" LONG,
+  "glcode" TEXT(255) COLLATE NOCASE,
+  "lastpaid" DOUBLE,
+  "days" LONG,
+  "discount" DOUBLE,
+  "bank" TEXT(30) COLLATE NOCASE,
+  "notes" MEMO COLLATE NOCASE,
+  "terms" TEXT(255) COLLATE NOCASE -- field list, DraleRex.23.asmx.vb:186
 );
 CREATE UNIQUE INDEX "Supplier.UID" ON "Supplier" ("UID");
 CREATE INDEX "Supplier.SuppCode" ON "Supplier" ("suppcode");

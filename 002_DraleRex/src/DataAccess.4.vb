@@ -59,7 +59,11 @@ Partial Public Module DataAccess
                 db = "peachrpt.mdb"
                 DBLocation = DBLocation.Replace("\peachrpt.mdb", "")
             End If
-            If DBLocation > "" And InStr(DBLocation, "\") = 0 Then
+            If InStr(DBLocation, "\pbz.mdb") > 0 Then
+                db = "pbz.mdb"
+                DBLocation = DBLocation.Replace("\pbz.mdb", "")
+            End If
+            If DBLocation > "" And InStr(DBLocation, "\") = 0 And Left(DBLocation, 1) <> "/" Then
                 If InStr(DBLocation, ".") = 0 Then
                     DBLocation = "\" + DBLocation
                 End If
@@ -339,7 +343,7 @@ Partial Public Module DataAccess
         Dim ds As New DataSet
         Try
             If remoteServerIP = "" Then
-                ds = GetPBSData(sqlCmd, "Data", DBLocation)
+                ds = GetPBSData(sqlCmd, "Data", DBLocation & "\" & db)
             Else
                 Dim dx As String = GetPBSDataDX(sqlCmd, DBLocation, db, maxRecords, TypedData, remoteServerIP, pageField, ownerLock)
                 If Mid(dx, 1, 1) = "!" Then

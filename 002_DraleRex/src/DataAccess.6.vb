@@ -349,7 +349,7 @@ Partial Public Module DataAccess
                     Next
                     If Val(DXFieldNames(UIDPos)) < 0 Then
                         If Not InStr(LCase(tables(rec)), "info") > 0 Then
-                            sSql = "Delete from " & tables(rec) & " where uid = " & Val(DXFieldNames(UIDPos))
+                            sSql = "Delete from " & tables(rec) & " where uid = " & -Val(DXFieldNames(UIDPos))
                         End If
                     Else
                         If InStr(LCase(tables(rec)), "info") > 0 Then

@@ -299,7 +299,7 @@ Partial Public Class DraleRex
 
         If remoteServerIP > "" Then
 
-            param = "f=updateInfoFields" & "&dbLocation=" & dbLocation & "&dxInfo=" & dxInfo & "&serverIP=" & "ÃÃ"
+            param = "f=updateInfoFields" & "&dbLocation=" & dbLocation & "&dxInfo=" & dxInfo & "&serverIP="
 
             updateInfoFields = getServerDataDX(remoteServerIP, param)
             Exit Function
@@ -457,7 +457,7 @@ Partial Public Class DraleRex
     Public Function getInfoFields(ByVal dbLocation As String, ByVal remoteServerIP As String) As String
 
         If remoteServerIP > "" Then
-            Dim remoteParameters As String = "f=getInfoFields" & "&dbLocation=" & dbLocation & "&serverIP=" & "ÃÃ"
+            Dim remoteParameters As String = "f=getInfoFields" & "&dbLocation=" & dbLocation & "&serverIP="
 
             getInfoFields = getServerDataDX(remoteServerIP, remoteParameters)
             Exit Function

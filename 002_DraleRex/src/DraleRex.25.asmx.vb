@@ -234,6 +234,7 @@ Partial Public Class DraleRex
                             If AddNewRec(rs1) = False Then Throw New Exception("Error-AddNew " & rs1.Name & "-" & errorMessage)
                         End If
 
+                        If uidField > -1 AndAlso Val(Values(uidField)) < 0 Then Continue For
                         For nFld = 0 To NumEntries
                             nm = LCase(valueList(nFld))
                             If nm <> "uid" And nm <> "recordcount" Then

@@ -429,7 +429,7 @@ Partial Public Class DraleRex
 
     Public Function CreateTableCommand(Tbl As String, DBLocation As String, db As String) As String
         Dim WS As DAO.DBEngine = New DAO.DBEngine
-        Dim SourceDB As DAO.Database = WS.OpenDatabase("c:\pbsvb\pbs.mdb", False, False)
+        Dim SourceDB As DAO.Database = WS.OpenDatabase(DBLocation & "\" & db, False, False)
         Dim RS As DAO.Recordset
         Dim F As DAO.Field
 

@@ -117,7 +117,7 @@ Public Class Indexes
 
     Public Sub Append(obj As Object)
         Dim ix = DirectCast(obj, Index)
-        Dim cols = String.Join(", ", ix.Fields.Cast(Of Field)().Select(Function(f) """" & f.Name & """"))
+        Dim cols = String.Join(", ", DirectCast(ix.Fields, IEnumerable).Cast(Of Field)().Select(Function(f) """" & f.Name & """"))
         db.Exec("CREATE " & If(ix.Unique OrElse ix.Primary, "UNIQUE ", "") & "INDEX """ & db.SchemaAlias & """.""" & table & "." & ix.Name & """ ON """ & table & """ (" & cols & ")")
         list.Add(ix)
     End Sub
