@@ -385,7 +385,6 @@ CREATE INDEX "ProdCsgn.Part" ON "ProdCsgn" ("Part", "Area");
 CREATE TABLE "ProdAlt" (
   "UID" INTEGER PRIMARY KEY AUTOINCREMENT,
   "active" TEXT(255) COLLATE NOCASE,
-  "Part" TEXT(255) COLLATE NOCASE,
   "refprice" DOUBLE,
   "SuppBCode" TEXT(255) COLLATE NOCASE,
   "suppchoice" TEXT(255) COLLATE NOCASE,

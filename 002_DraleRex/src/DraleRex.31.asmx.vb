@@ -75,7 +75,7 @@ Partial Public Class DraleRex
             Dim excludeAveCostTax As Integer = Val(pChangeOptions(5))
             Dim includeTax As Integer = Val(pChangeOptions(6))
             Dim excludeTax As Integer = Val(pChangeOptions(7))
-            Dim fourthDec As Single = Val(pChangeOptions(8))
+            Dim fourthDec As Double = Val(pChangeOptions(8))
 
             updateSelectedPrice = LCase(updateSelectedPrice).Replace(" ", "")
             updateSelectedPrice = updateSelectedPrice.Replace("pricea", "price1")

@@ -49,8 +49,8 @@ Partial Public Class DraleRex
             wsCustPrce = wsdb.OpenRecordset("ProdCsgn")
             wsCustPrce.Index = "Part"
             Dim ReturnFieldsCount(1) As Object
-            Dim ReturnFieldsData(7) As Object
-            ReturnFieldsCount(0) = String.Join("~_", New String() {"1", "part", "orderqty", "refprice", "price", "disc", "qtypricelevels", "customerpricelevel"})
+            Dim ReturnFieldsData(8) As Object
+            ReturnFieldsCount(0) = String.Join("~_", New String() {"1", "part", "orderqty", "refprice", "price", "disc", "qtypricelevels", "customerpricelevel", "customerpart"})
             For i = 0 To ReturnFieldsData.Length - 1
                 ReturnFieldsData(i) = ""
             Next
@@ -63,7 +63,7 @@ Partial Public Class DraleRex
                     Dim obj As Recordset = wsdb.OpenRecordset("Select custpart from custprce where custcode ='" + CustCode.Replace("'", "''") + "' and part ='" + Trim(wsProd.Fields("Part").Value & "").Replace("'", "''") + "'")
                     If obj.RecordCount > 0 Then
                         obj.MoveFirst()
-                        ReturnFieldsData(51) = Trim(obj.Fields!CustPart.Value & "")
+                        ReturnFieldsData(8) = Trim(obj.Fields!CustPart.Value & "")
                     End If
                     obj.Close()
                 End If

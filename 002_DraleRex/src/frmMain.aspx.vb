@@ -362,9 +362,9 @@ Partial Public Class DraleRex
                                     If Val(tMarkup.Fields("Pc6").Value & "") > 0 Then price6Ex = markupNewCost * (100 + Val(tMarkup.Fields("Pc6").Value & "")) / 100 * TaxRate
                                     MKRoundTo = Trim(tMarkup.Fields("Roundto").Value & "")
 
-                                    If MKHigherOnly = False Or Val(rs.Fields("Price1").Value & "") < MURound(Val(rs.Fields("Price1").Value & ""), MKRoundTo) Then
-                                        Pricing1Ex = MURound(Val(rs.Fields("Price1").Value & ""), MKRoundTo)
-                                        If NoCostDecimal Then price2Ex = MURound(Val(rs.Fields("Price2").Value & ""), MKRoundTo)
+                                    If MKHigherOnly = False Or Val(rs.Fields("Price1").Value & "") < MURound(Pricing1Ex, MKRoundTo) Then
+                                        Pricing1Ex = MURound(Pricing1Ex, MKRoundTo)
+                                        If NoCostDecimal Then price2Ex = MURound(price2Ex, MKRoundTo)
                                     End If
 
                                     If part > "" Then

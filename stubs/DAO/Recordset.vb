@@ -88,6 +88,8 @@ Public Class Recordset
                         Continue For
                     End If
                     Dim c As New ColumnInfo With {.Name = r.GetName(i)}
+                    ' Jet names a repeated output column as it names an unnamed expression: Expr1 and its 3-digit position.
+                    If Cols.Exists(Function(x) String.Equals(x.Name, c.Name, StringComparison.OrdinalIgnoreCase)) Then c.Name = "Expr1" & i.ToString("000")
                     JetTypes.FromDeclared(r.GetDataTypeName(i), c)
                     declared.Add(c.JetType <> 0)
                     Cols.Add(c)
@@ -608,6 +610,20 @@ Public Class Field
     Public Overrides Function ToString() As String
         Return Convert.ToString(Value)
     End Function
+
+    ' A Field compared late-bound (rs!Name = True) compares its Value, DAO's default member.
+    Public Shared Operator =(a As Field, b As Object) As Object
+        Return CompilerServices.Operators.CompareObjectEqual(a.Value, b, False)
+    End Operator
+    Public Shared Operator <>(a As Field, b As Object) As Object
+        Return CompilerServices.Operators.CompareObjectNotEqual(a.Value, b, False)
+    End Operator
+    Public Shared Operator <(a As Field, b As Object) As Object
+        Return CompilerServices.Operators.CompareObjectLess(a.Value, b, False)
+    End Operator
+    Public Shared Operator >(a As Field, b As Object) As Object
+        Return CompilerServices.Operators.CompareObjectGreater(a.Value, b, False)
+    End Operator
 
     Private Function V() As Object
         Dim x = Value
