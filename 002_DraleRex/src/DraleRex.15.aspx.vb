@@ -271,6 +271,7 @@ Partial Public Class DraleRex
                             fields(44) = Trim(prodT.Fields("Barcode").Value & "")
                             fields(45) = Trim(prodT.Fields("SubGroup").Value & "")
                             fields(48) = Trim(prodT.Fields("Deposit").Value & "")
+                            fields(52) = prodT.Fields("FixPrice").Value
                             fields(53) = Trim(prodT.Fields("Duty").Value & "")
 
                             fields(46) = createAreaQty(WHArea, prodT, csgnoT)

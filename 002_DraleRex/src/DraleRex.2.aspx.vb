@@ -1939,6 +1939,7 @@ Partial Public Class DraleRex
                 month = rp(1)
 
                 res = generateEOMSummary(month) 'Blank data handled by function
+                threadResult = res
                 Return res
             End If
 

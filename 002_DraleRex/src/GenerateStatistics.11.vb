@@ -136,7 +136,7 @@ Partial Public Class GenerateStatistics
             ' Every row in the batch range is zeroed first. Rows with no matching transactions
             ' then end with zero totals, because the merge below only writes rows it reaches.
             SqlStr4 = "update prodcsgn set custordqty=0,custordval=0,suppordqty=0,suppordval=0,bkordqty=0,bkordval=0,jcordqty=0,jcordval=0"
-            SqlStr4 = SqlStr4 & " where part >='" & Replace(fromitmout, "'", "''") & "' and part <='" & Replace(toitmout, "'", "''") & "'"
+            SqlStr4 = SqlStr4 & " where part >'" & Replace(fromitmout, "'", "''") & "' and part <='" & Replace(toitmout, "'", "''") & "'"
             ' UpdateSQL reports "Success". Any other result returns errorMessage to the caller.
             If UpdateSQL(SqlStr4, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                 Return errorMessage
@@ -191,7 +191,7 @@ Partial Public Class GenerateStatistics
             ' Jet SQL through DAO uses * as the LIKE wildcard, so these match ids starting with
             ' BO, CO or SO.
             SqlWhr = SqlWhr & " and (id like 'BO*' or id like 'CO*' or id like 'SO*')"
-            SqlWhr = SqlWhr & " order by part"
+            SqlWhr = SqlWhr & " order by part, fromarea"
 
 
             daoYBwRs = daoYBwDb.OpenRecordset(SqlWhr)
@@ -259,11 +259,11 @@ Partial Public Class GenerateStatistics
                                         ' Suspended customer orders are counted as job-card
                                         ' orders, and all others as customer orders.
                                         If fnTrue(arrArray2(7, intRow2)) = True Then
-                                            openJCQty = openJCQty + Val(arrArray2(2, intRow2) & "")
-                                            openJCVal = openJCVal + Val(arrArray2(2, intRow2) & "") * Val(arrArray2(4, intRow2) & "")
+                                            openJCQty = openJCQty + Val(arrArray2(3, intRow2) & "")
+                                            openJCVal = openJCVal + Val(arrArray2(3, intRow2) & "") * Val(arrArray2(5, intRow2) & "")
                                         Else
-                                            custQty = custQty + Val(arrArray2(2, intRow2) & "")
-                                            custVal = custVal + Val(arrArray2(2, intRow2) & "") * Val(arrArray2(4, intRow2) & "")
+                                            custQty = custQty + Val(arrArray2(3, intRow2) & "")
+                                            custVal = custVal + Val(arrArray2(3, intRow2) & "") * Val(arrArray2(5, intRow2) & "")
                                         End If
                                     End If
 

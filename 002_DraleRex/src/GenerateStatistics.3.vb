@@ -142,7 +142,7 @@ Partial Public Class GenerateStatistics
             SQL = SQL & ",s13=0,s14=0,s15=0,s16=0,s17=0,s18=0,s19=0,s20=0,s21=0,s22=0,s23=0,s24=0"
             SQL = SQL & ",p1=0,p2=0,p3=0,p4=0,p5=0,p6=0,p7=0,p8=0,p9=0,p10=0,p11=0,p12=0"
             SQL = SQL & ",p13=0,p14=0,p15=0,p16=0,p17=0,p18=0,p19=0,p20=0,p21=0,p22=0,p23=0,p24=0"
-            SQL = SQL & " where  prodstat.part >='" & maxFromPart.Replace("'", "''") & "' and prodstat.part <='" & ProcessedUpTo.Replace("'", "''") & "'"
+            SQL = SQL & " where  prodstat.part >'" & maxFromPart.Replace("'", "''") & "' and prodstat.part <='" & ProcessedUpTo.Replace("'", "''") & "'"
             'Initialise Prodstat 
             If DataAccess.UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                 Return PBS.errorMessage
@@ -245,7 +245,7 @@ Partial Public Class GenerateStatistics
                             rsProdStat.Fields("x" & Trim(Str(rii))).Value = Val(ss(4, nn) & "") 'UsageQty
                             rsProdStat.Fields("s" & Trim(Str(rii))).Value = Val(ss(5, nn) & "") 'SalesVal
                             rsProdStat.Fields("p" & Trim(Str(rii))).Value = Val(ss(8, nn) & "") 'ProfitVal
-                        Else
+                        ElseIf rsProdStat.NoMatch Then
                             rsProdStat.Fields("u" & Trim(Str(rii))).Value = 0
                             rsProdStat.Fields("x" & Trim(Str(rii))).Value = 0
                             rsProdStat.Fields("s" & Trim(Str(rii))).Value = 0

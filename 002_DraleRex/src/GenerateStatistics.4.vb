@@ -171,7 +171,7 @@ Partial Public Class GenerateStatistics
 
             ' All 96 monthly columns are zeroed first, so months with no history stay zero and
             ' only non-zero values need writing below.
-            strSQL3 = strSQL3 & " where  CsgnStat.part >='" & fromItem2.Replace("'", "''") & "' and CsgnStat.part <='" & toItem2.Replace("'", "''") & "'"
+            strSQL3 = strSQL3 & " where  CsgnStat.part >'" & fromItem2.Replace("'", "''") & "' and CsgnStat.part <='" & toItem2.Replace("'", "''") & "'"
 
             Dim results2 As String = DataAccess.UpdateSQL(strSQL3, dbLocation, "pbs.mdb", "", True)
             If results2 <> "Success" Then

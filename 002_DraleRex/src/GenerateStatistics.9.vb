@@ -179,7 +179,7 @@ Partial Public Class GenerateStatistics
             'make the mods to the Transactions
             'clear the order quantities
             SQL = "update product set custordqty=0,custordval=0,suppordqty=0,suppordval=0,bkordqty=0,bkordval=0,jcordqty=0,jcordval=0"
-            SQL = SQL & " where part >='" & Replace(fromPart, "'", "''") & "' and part <='" & Replace(toPart, "'", "''") & "'"
+            SQL = SQL & " where part >'" & Replace(fromPart, "'", "''") & "' and part <='" & Replace(toPart, "'", "''") & "'"
 
             If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                 Return ErrorMessage

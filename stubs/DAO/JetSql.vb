@@ -96,6 +96,8 @@ Friend Module JetSql
                 res.Statements.Add(TranslateDelete(toks, ctx))
             Case "CREATE", "ALTER", "DROP"
                 res.Statements.AddRange(TranslateDdl(toks, ctx))
+            Case "INSERT"
+                res.Statements.Add(TranslateInsert(toks, ctx))
             Case Else
                 res.Statements.Add(Emit(toks, 0, toks.Count, ctx) & LimitClause(ctx))
         End Select
@@ -146,6 +148,20 @@ Friend Module JetSql
         End If
         res.Statements.Add(sql)
     End Sub
+
+    ''' <summary>INSERT INTO t SELECT ... with no column list: Jet appends by the output names, SQLite by position, so the names become the list.</summary>
+    Private Function TranslateInsert(toks As List(Of Tok), ctx As Ctx) As String
+        Dim sel = FindTop(toks, "SELECT", 0)
+        If sel < 1 OrElse toks(sel - 1).IsSym(")") Then Return Emit(toks, 0, toks.Count, ctx) & LimitClause(ctx)
+        Dim first = sel + 1
+        If toks(first).Is_("DISTINCT") OrElse toks(first).Is_("DISTINCTROW") Then first += 1
+        If toks(first).Is_("TOP") Then first += 2
+        Dim from = FindTop(toks, "FROM", sel)
+        Dim items = SplitTop(toks, first, If(from < 0, toks.Count, from))
+        If items.Any(Function(p) toks(p(2) - 1).IsSym("*")) Then Return Emit(toks, 0, toks.Count, ctx) & LimitClause(ctx)
+        Dim names = items.Select(Function(p) """" & toks(p(2) - 1).Text & """")
+        Return Emit(toks, 0, sel, ctx) & " (" & String.Join(", ", names) & ") " & Emit(toks, sel, toks.Count, ctx) & LimitClause(ctx)
+    End Function
 
     Private Function TranslateUpdate(toks As List(Of Tok), ctx As Ctx) As String
         Dim setAt = FindTop(toks, "SET", 0)
