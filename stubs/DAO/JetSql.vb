@@ -1,6 +1,6 @@
 ' Stand-in for the Jet SQL engine: translates the Jet SQL the code sends into SQLite SQL
 ' (#dates#, &, IIf/IsNull/Val/Year/Month/Left, True/False, Like with * and ?, TOP n, DELETE *,
-' UPDATE and DELETE over joins, SELECT INTO, PARAMETERS, Jet DDL, and tables in other files named
+' UPDATE and DELETE over joins, SELECT INTO, INSERT ... SELECT by name, PARAMETERS, Jet DDL, and tables in other files named
 ' by a "file." prefix or an IN clause, found beside the current folder).
 Imports System.Globalization
 Imports System.Text

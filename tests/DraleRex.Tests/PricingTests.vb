@@ -1,0 +1,124 @@
+' Pricing, search, ordering and period statistics jobs of dralerex.aspx, posted as the page does: positional values to getFunction.
+Imports System.IO
+
+Public Class PricingTests
+    <Fact>
+    Public Sub CustomerSpecialPrice_BeatsPriceLevel_AndShowsCustomerPart()
+        Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE PBSInfo SET CustomerPart = -1;")
+        Dim dx = Rpc("getspecificproductpricedx", "P1", "MAIN", Loc(dir), "C1", "S1", "false", "1")
+        Assert.Equal("36", Cell(dx, 1, "refprice"))
+        Assert.Equal("25", Cell(dx, 1, "price"))
+        Assert.Equal("B", Cell(dx, 1, "customerpricelevel"))
+        Assert.Equal("BOB-PAD", Cell(dx, 1, "customerpart"))
+    End Sub
+
+    <Fact>
+    Public Sub QuantityBreak_TakesTheLowerTierPrice()
+        Dim dir = MakePricingCompany()
+        Assert.Equal("40.00", Cell(Rpc("getproductpricedx", "Part = 'P1'", "MAIN", Loc(dir), "10", "C2", "false", "1"), 1, "PriceExGst"))
+        Assert.Equal("28.00", Cell(Rpc("getproductpricedx", "Part = 'P1'", "MAIN", Loc(dir), "10", "C2", "false", "10"), 1, "PriceExGst"))
+    End Sub
+
+    <Fact>
+    Public Sub Markup_RoundsTheMarkedUpPriceByItsCode()
+        Dim dir = MakePricingCompany()
+        Assert.Equal("Success", Rpc("repriceproducts", Loc(dir), "", "", "(ALL)"))
+        Dim db = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb")
+        ' Price1 = highest cost * 2 (Pc1 100): A gives .95, B .50 or .90, C .99.
+        Assert.Equal(36.95, db.OpenRecordset("Select Price1 from Product where Part = 'P1'").Fields(0).Value)
+        Assert.Equal(10.5, db.OpenRecordset("Select Price1 from Product where Part = 'P2'").Fields(0).Value)
+        Assert.Equal(6.99, db.OpenRecordset("Select Price1 from Product where Part = 'P3'").Fields(0).Value)
+        Assert.Equal(40.0, db.OpenRecordset("Select OldPrice1 from Product where Part = 'P1'").Fields(0).Value)
+    End Sub
+
+    <Fact>
+    Public Sub ProductSearch_FindsByDescription()
+        Dim dir = MakePricingCompany()
+        Dim dx = Rpc("getproductsearchdx", "Descr like '*filter*'", "ProdAlt.SuppPart like 'S2*'", "MAIN", Loc(dir), "10")
+        Assert.Equal("P2", Cell(dx, 1, "part"))
+        Assert.DoesNotContain("~_P3~_", dx)
+    End Sub
+
+    <Fact>
+    Public Sub MinMaxOrder_OrdersUpToMaximum()
+        Dim dir = MakePricingCompany()
+        Dim dx = Rpc("generateorderdx", "GenerateType~_SuppCode~_SecondarySupplier~_UpToMin~_UpToMax~|1. MinMax~_S2~_false~_false~_true", "MAIN", Loc(dir))
+        Assert.Equal("P2", Cell(dx, 1, "part"))
+        Assert.Equal("17", Cell(dx, 1, "orderqty"))
+    End Sub
+
+    <Fact>
+    Public Sub ProdStat24_InBatchesUntilDone_KeepsEveryMonth()
+        Dim dir = MakePricingCompany()
+        Dim last = "", n = 0
+        Do
+            last = Rpc("generateprodstat24", Loc(dir), "false", last, "", "2")
+            Assert.DoesNotContain("!", last)
+            n += 1
+        Loop Until last = "" OrElse n > 5
+        Assert.Equal(2, n)
+        Dim db = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb")
+        Dim rs = db.OpenRecordset("Select part, u22, u23 from ProdStat order by part")
+        Assert.Equal({"P1", 2.0, 3.0}, {rs.Fields(0).Value, rs.Fields(1).Value, rs.Fields(2).Value})
+        rs.MoveNext()
+        Assert.Equal({"P2", 2.0, 0.0}, {rs.Fields(0).Value, rs.Fields(1).Value, rs.Fields(2).Value})
+    End Sub
+
+    <Fact>
+    Public Sub SetNewPeriod_RollsToTheFirstOfNextMonth()
+        Dim dir = MakePricingCompany()
+        Assert.Equal("Success", Rpc("setnewperiod", Loc(dir)))
+        Dim rs = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb").OpenRecordset("Select PbsDate, PeriodNo, YearNo from Info")
+        Assert.Equal(#1/1/2027#, rs.Fields(0).Value)
+        Assert.Equal(1, CInt(rs.Fields(1).Value))
+        Assert.Equal(2027, CInt(rs.Fields(2).Value))
+    End Sub
+
+    ''' <summary>Positional values as the page hands them to getFunction (13, the rest Nothing).</summary>
+    Private Function Rpc(ParamArray a() As String) As String
+        Dim rp(12) As String
+        Array.Copy(a, rp, a.Length)
+        Return New DraleRex.DraleRex().getFunction(rp)
+    End Function
+
+    ''' <summary>The company folder as clients send it: a path with backslashes.</summary>
+    Private Function Loc(dir As String) As String
+        Return dir.Replace("/", "\")
+    End Function
+
+    Private Function Cell(dx As String, row As Integer, col As String) As String
+        Dim rows = dx.Split({"~|"}, StringSplitOptions.None)
+        Dim names = rows(0).Split({"~_"}, StringSplitOptions.None)
+        Return rows(row).Split({"~_"}, StringSplitOptions.None)(Array.FindIndex(names, Function(x) String.Equals(x, col, StringComparison.OrdinalIgnoreCase)))
+    End Function
+
+    ''' <summary>Products with prices 1-6 and quantity tiers, a price level customer with a special price, markups A/B/C, two areas, sales history.</summary>
+    Private Function MakePricingCompany() As String
+        Dim dir = MakeCompany("PBS", "PBO")
+        Dim pbs = Path.Combine(dir, "PBS.Mdb")
+        RunSqlite(pbs,
+            "INSERT INTO Info (Name, PbsDate, CsgnYN, CsgnWH, QtyPrice, PeriodNo, YearNo) VALUES ('Alpha Motors', '2026-12-15 00:00:00', -1, 'MAIN', -1, 12, 2026);" &
+            "INSERT INTO PBSInfo (TaxRateG) VALUES (10); INSERT INTO BusInfo (LastPostingUID) VALUES (0);" &
+            "INSERT INTO CsgnArea (Area, Name) VALUES ('MAIN', 'Main'), ('NTH', 'North');" &
+            "INSERT INTO Markup (Code, Pc1, Roundto) VALUES ('MA', 100, 'A'), ('MB', 100, 'B'), ('MC', 100, 'C');" &
+            "INSERT INTO Product (Part, Descr, GrpCode, Markup, PrefSupp, Price1, Price2, Price3, Price4, Price5, Price6, PQty1, PQty4, PQty5, CurrCost, LastCost, AveCost, InStkQty, MinLvlQty, MaxLvlQty, TaxCode, Active) VALUES" &
+            " ('P1', 'Brake pad set', 'BRK', 'MA', 'S1', 40, 36, 32, 30, 28, 26, 1, 5, 10, 18, 17, 17.5, 12, 4, 20, 'G', -1)," &
+            " ('P2', 'Oil filter', 'FLT', 'MB', 'S2', 12.34, 11, 10, 9, 8, 7, 0, 0, 0, 5.1, 5, 5.05, 3, 5, 20, 'G', -1)," &
+            " ('P3', 'Spark plug', 'FLT', 'MC', 'S1', 8.2, 7.5, 7, 6.5, 6, 5.5, 0, 0, 0, 3.3, 3.2, 3.25, 40, 10, 60, 'G', -1);" &
+            "INSERT INTO ProdCsgn (Part, Area, InStkQty, MinLvlQty, MaxLvlQty) VALUES ('P1', 'MAIN', 8, 2, 10), ('P1', 'NTH', 4, 2, 8), ('P2', 'MAIN', 3, 5, 20), ('P3', 'MAIN', 40, 6, 40);" &
+            "INSERT INTO ProdAlt (SuppProd, SuppCode, SuppPart) VALUES ('P2', 'S2', 'S2-OF5');" &
+            "INSERT INTO Customer (custcode, Billto, Name, PriceLvl) VALUES ('C1', 'C1', 'Bob Garage', 'B'), ('C2', 'C2', 'Retail Cash', 'A');" &
+            "INSERT INTO CustPrce (CustCode, Part, Price, CustPart) VALUES ('C1', 'P1', 25, 'BOB-PAD');" &
+            "INSERT INTO ProdGrph (Part, year, month, salesqty) VALUES ('P1', 2026, 10, 2), ('P1', 2026, 11, 3), ('P2', 2026, 10, 2);")
+        ' Jet keeps Yes/No and number fields at 0, never Null.
+        Dim db = New DAO.DBEngine().OpenDatabase(pbs)
+        For Each t In {"Info", "PBSInfo", "BusInfo", "CsgnArea", "Markup", "Product", "ProdCsgn", "ProdAlt", "Customer", "CustPrce", "ProdGrph"}
+            For Each f As DAO.Field In db.OpenRecordset(t).Fields
+                If f.Type >= 1 AndAlso f.Type <= 7 AndAlso f.Name <> "UID" Then db.Execute("UPDATE [" & t & "] SET [" & f.Name & "] = 0 WHERE [" & f.Name & "] Is Null")
+            Next
+        Next
+        db.Close()
+        Return dir
+    End Function
+End Class
