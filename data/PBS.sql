@@ -395,7 +395,6 @@ CREATE INDEX "ProdCsgn.Part" ON "ProdCsgn" ("Part", "Area");
 CREATE TABLE "ProdAlt" (
   "UID" INTEGER PRIMARY KEY AUTOINCREMENT,
   "active" TEXT(255) COLLATE NOCASE,
-  "Part" TEXT(255) COLLATE NOCASE,
   "refprice" DOUBLE,
   "SuppBCode" TEXT(255) COLLATE NOCASE,
   "suppchoice" TEXT(255) COLLATE NOCASE,
@@ -713,6 +712,7 @@ CREATE TABLE "Customer" (
   "Address2" TEXT(255) COLLATE NOCASE,
   "Address3" TEXT(255) COLLATE NOCASE,
   "Area" TEXT(255) COLLATE NOCASE,
+  "AveSale" DOUBLE, -- GenerateStatistics.vb:126
   "Bank" TEXT(30) COLLATE NOCASE,
   "BatchNo" TEXT(255) COLLATE NOCASE,
   "Billto" TEXT(255) COLLATE NOCASE,
