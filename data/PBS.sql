@@ -712,7 +712,6 @@ CREATE TABLE "Customer" (
   "Address2" TEXT(255) COLLATE NOCASE,
   "Address3" TEXT(255) COLLATE NOCASE,
   "Area" TEXT(255) COLLATE NOCASE,
-  "AveSale" DOUBLE, -- GenerateStatistics.vb:126
   "Bank" TEXT(30) COLLATE NOCASE,
   "BatchNo" TEXT(255) COLLATE NOCASE,
   "Billto" TEXT(255) COLLATE NOCASE,
