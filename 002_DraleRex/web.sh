@@ -11,6 +11,7 @@ stop() {
   [ -f "$run/nginx.pid" ] && kill "$(cat "$run/nginx.pid")" 2>/dev/null || true
   [ -f "$run/fastcgi.pid" ] && kill "$(cat "$run/fastcgi.pid")" 2>/dev/null || true
   rm -f "$run/nginx.pid" "$run/fastcgi.pid"
+  for i in $(seq 1 20); do ss -ltn 2>/dev/null | grep -q "127.0.0.1:$fcgi " || break; sleep 0.5; done
 }
 case "${1:-start}" in
   stop) stop; exit 0 ;;
