@@ -72,7 +72,7 @@ Partial Public Class DraleRex
 
     Private Function isInsideFolder(ByVal baseFolder As String, ByVal filePath As String) As Boolean
         Try
-            Dim basePath As String = Path.GetFullPath(baseFolder).TrimEnd("\"c) & "\"
+            Dim basePath As String = Path.GetFullPath(baseFolder).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
             Return Path.GetFullPath(filePath).StartsWith(basePath, StringComparison.OrdinalIgnoreCase)
         Catch ex As Exception
             Return False

@@ -97,6 +97,9 @@ Partial Class DraleRex
 
                 End If
 
+                ' The worker has no HttpContext, and Mono finds Web.config's settings only from a request thread:
+                ' reading them here once keeps them for the worker (the Oscar service address).
+                Dim oscarURL As String = My.MySettings.Default.DraleRex_OscarWS_TeltenixASPwebservice
                 Dim t1 As Thread = New Thread(AddressOf getFunction)
                 t1.SetApartmentState(ApartmentState.STA)
                 t1.CurrentCulture = New System.Globalization.CultureInfo("en-AU")
