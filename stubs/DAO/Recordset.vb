@@ -609,6 +609,20 @@ Public Class Field
         Return Convert.ToString(Value)
     End Function
 
+    ' A Field compared late-bound (rs!Name = True) compares its Value, DAO's default member.
+    Public Shared Operator =(a As Field, b As Object) As Object
+        Return CompilerServices.Operators.CompareObjectEqual(a.Value, b, False)
+    End Operator
+    Public Shared Operator <>(a As Field, b As Object) As Object
+        Return CompilerServices.Operators.CompareObjectNotEqual(a.Value, b, False)
+    End Operator
+    Public Shared Operator <(a As Field, b As Object) As Object
+        Return CompilerServices.Operators.CompareObjectLess(a.Value, b, False)
+    End Operator
+    Public Shared Operator >(a As Field, b As Object) As Object
+        Return CompilerServices.Operators.CompareObjectGreater(a.Value, b, False)
+    End Operator
+
     Private Function V() As Object
         Dim x = Value
         Return If(IsDBNull(x), Nothing, x)
