@@ -1384,7 +1384,10 @@ CREATE UNIQUE INDEX "Category.UID" ON "Category" ("UID");
 
 CREATE TABLE "PpAdHoc" (
   "UID" INTEGER PRIMARY KEY AUTOINCREMENT,
-  "part" TEXT(255) COLLATE NOCASE
+  "part" TEXT(255) COLLATE NOCASE,
+  "YYear" TEXT(255) COLLATE NOCASE, -- ChartDetails.aspx.vb:80
+  "SalAmt" DOUBLE, -- ChartDetails.aspx.vb:88
+  "CurrBal" DOUBLE -- ChartDetails.aspx.vb:92
 );
 CREATE UNIQUE INDEX "PpAdHoc.UID" ON "PpAdHoc" ("UID");
 

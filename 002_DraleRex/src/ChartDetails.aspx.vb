@@ -23,9 +23,9 @@ Public Class ChartDetails
         ' "Current" reads the base folder; any other selection is used as a subfolder name as it
         ' stands.
         If cmbMonths.Text = "Current" Then
-            filesPath = "C:\PbsVb"
+            filesPath = "\PbsVb"
         Else
-            filesPath = "C:\PbsVb" & "\" & cmbMonths.Text
+            filesPath = "\PbsVb" & "\" & cmbMonths.Text
         End If
 
         strSQL = "Select Name, PbsDate from Info"
@@ -52,9 +52,9 @@ Public Class ChartDetails
 
 
         If cmbMonths.Text = "Current" Then
-            filesPath = "C:\PbsVb"
+            filesPath = "\PbsVb"
         Else
-            filesPath = "C:\PbsVb" & "\" & cmbMonths.Text
+            filesPath = "\PbsVb" & "\" & cmbMonths.Text
         End If
 
         strSQL = "Select GrpCode, Part, Descr, BarCode, CurrCost, LastCost, AveCost, InStkQty, AveCost * InStkQty as Total, SalQtyYtd, SalQtyLY, CreateDate from Product Order By Total Desc"
@@ -77,7 +77,7 @@ Public Class ChartDetails
         dt = p2.GetPBSData(strSQL, "PpAdHoc", filesPath).Tables(0)
 
         p2.PpAdHoc = dt
-        p2.dvPpAdHoc.RowFilter = " (Mid(Part,4,1) <> '1' or YYear = '2006') and (Mid(Part,4,1) <> '1' Or YYear ='2007') and (Mid(Part,4,1) <> '1' Or YYear ='2008')and (Mid(Part,4,1) <> '1' Or YYear ='2009')and (Mid(Part,4,1) <> '1' Or YYear ='2010')"
+        p2.dvPpAdHoc.RowFilter = " (SUBSTRING(Part,4,1) <> '1' or YYear = '2006') and (SUBSTRING(Part,4,1) <> '1' Or YYear ='2007') and (SUBSTRING(Part,4,1) <> '1' Or YYear ='2008')and (SUBSTRING(Part,4,1) <> '1' Or YYear ='2009')and (SUBSTRING(Part,4,1) <> '1' Or YYear ='2010')"
         Dim Name As String
         ChartAdHoc.Titles.Add("Ad Hoc")
 
@@ -103,9 +103,6 @@ Public Class ChartDetails
         chartAdHoc.ChartAreas(0).AxisY.MajorGrid.Enabled = False
 
 
-        ' Redirect ends this response, so the browser goes to ChartDetailsShow.aspx instead of
-        ' receiving this page.
-        Response.Redirect("ChartDetailsShow.aspx")
 
     End Sub
 

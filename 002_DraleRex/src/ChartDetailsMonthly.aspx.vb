@@ -24,9 +24,9 @@ Public Class ChartDetailsMonthly
 
 
         If cmbMonths.Text = "Current" Then
-            filesPath = "C:\PbsVb"
+            filesPath = "\PbsVb"
         Else
-            filesPath = "C:\PbsVb" & "\" & cmbMonths.Text
+            filesPath = "\PbsVb" & "\" & cmbMonths.Text
         End If
 
         strSQL = "Select Name, PbsDate from Info"
@@ -51,9 +51,9 @@ Public Class ChartDetailsMonthly
 
 
         If cmbMonths.Text = "Current" Then
-            filesPath = "C:\PbsVb"
+            filesPath = "\PbsVb"
         Else
-            filesPath = "C:\PbsVb" & "\" & cmbMonths.Text
+            filesPath = "\PbsVb" & "\" & cmbMonths.Text
         End If
 
         ' The second chart uses average cost instead, so a product can rank differently in the two

@@ -23,9 +23,9 @@ Public Class ChartDetailsMultiSeries
 
 
         If cmbMonths.Text = "Current" Then
-            filesPath = "C:\PbsVb"
+            filesPath = "\PbsVb"
         Else
-            filesPath = "C:\PbsVb" & "\" & cmbMonths.Text
+            filesPath = "\PbsVb" & "\" & cmbMonths.Text
         End If
 
         strSQL = "Select Name, PbsDate from Info"
@@ -34,6 +34,7 @@ Public Class ChartDetailsMultiSeries
         strSQL = "Select GrpCode, Part, Descr, BarCode,CurrCost, LastCost, AveCost,InStkQty, AveCost * InStkQty as Total,SalQtyYtd, SalQtyLY, CreateDate from Product Order By part"
 
         dt = p2.GetPBSData(strSQL, "Xls", filesPath).Tables(0)
+        chartProduct.Series(0).Points.DataBindXY(dt.DefaultView, "Part", dt.DefaultView, "Total")
 
         ' A "Sold" selection titles the chart by costs; any other selection titles it by total.
         If cmbReport.Text = "Sold" Then

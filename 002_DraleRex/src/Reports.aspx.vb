@@ -42,6 +42,7 @@ Public Class Reports
         Dim Sqlstr As String
         Dim ReportPath As String = AppDomain.CurrentDomain.BaseDirectory
         Dim CustID As String
+        Try
         If Request.QueryString.Count > 1 Then
             tbl = xS(Request.QueryString(0))
             sCalledForm = xS(Request.QueryString(1))
@@ -212,6 +213,15 @@ Public Class Reports
             End Try
 
         End If
+        ' Reading the query string and the spreadsheet branch run on the worker thread too: a failure there
+        ' is answered like a report error instead of ending the process.
+        Catch ex As Exception
+            Response.ClearContent()
+            Response.ClearHeaders()
+            Response.Write("!Error in Report: " & ex.Message)
+            Response.Flush()
+            Response.Close()
+        End Try
 
 
     End Sub

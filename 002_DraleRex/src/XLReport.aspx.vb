@@ -32,9 +32,9 @@ Public Class XLReport
         rowtmp1 = ""
 
         If cmbMonths.Text = "Current" Then
-            filesPath = "c:\pbsvb"
+            filesPath = "\pbsvb"
         Else
-            filesPath = "c:\pbsvb\" & cmbMonths.Text
+            filesPath = "\pbsvb\" & cmbMonths.Text
         End If
         strSQL = "Select Name, PbsDate from Info"
         dsPbsInfo = pos.GetPBSData(strSQL, "Info", filesPath).Tables(0)
