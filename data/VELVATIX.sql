@@ -42,9 +42,9 @@ CREATE INDEX "VelvatixTrans.ID" ON "VelvatixTrans" ("Id");
 
 CREATE TABLE "VELVATIXInfo" (
   "UID" INTEGER PRIMARY KEY AUTOINCREMENT,
-  "GLSalesYN" BOOLEAN,
+  "GLSalesYN" BOOLEAN DEFAULT 0,
   "GSTIncPrice" DOUBLE,
-  "NoReceiptIntegration" BOOLEAN,
+  "NoReceiptIntegration" BOOLEAN DEFAULT 0,
   "TaxRateA" DOUBLE,
   "TaxRateB" DOUBLE,
   "TaxRateC" DOUBLE,

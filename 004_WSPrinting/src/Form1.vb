@@ -7,7 +7,6 @@ Imports System.Drawing.Printing
 Imports Microsoft.Reporting.WinForms
 Imports System.Xml
 Imports Limilabs.Barcode
-Imports DraleRex.DraleRex
 Imports PeachDBServer.PeachDB
 
 Public Class Form1
@@ -648,7 +647,7 @@ Public Class Form1
             fnc = "f=getpbsdatadx&sql=" & sqlenc & "&lcn=" & PbsvbFolder & "&db=pbo.mdb"
         End If
         Dim ds As New DataSet
-        ds = pdb.getServerData(ipa, fnc)
+        ds = DraleRex.DataAccess.getServerData(ipa, fnc)
 
         If ds.Tables.Count = 0 Then
             MsgBox("Error - Cannot load Trans...", vbExclamation)

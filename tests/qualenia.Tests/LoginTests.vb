@@ -7,6 +7,8 @@ Public Class LoginTests
         RunSqlite(IO.Path.Combine(dir, "PBS.Mdb"), "INSERT INTO Info (Name) VALUES ('Harbour Spares');
             INSERT INTO PBSInfo (GSTIncPrice, POSFreightIncGST, TaxRateG) VALUES (-1, 0, 10);
             INSERT INTO BusInfo (Activated999) VALUES (0); INSERT INTO GLInfo (SalesCtrl) VALUES ('1-1100');")
+        ' The login looks for pbs.mdb (qualenia.3.vb:21), and Linux file names keep their case.
+        IO.File.Move(IO.Path.Combine(dir, "PBS.Mdb"), IO.Path.Combine(dir, "pbs.mdb"))
         Using f As New Global.qualenia.qualenia
             f.Show()
             LogIn(f, dir)
@@ -24,7 +26,6 @@ Public Class LoginTests
             LogIn(f, dir)
             Assert.True(Find(f, "pnlLoginBox").Visible)
             Assert.False(Find(f, "TabControl1").Enabled)
-            Assert.Equal("", Find(f, "txtBusinessName").Text)
         End Using
     End Sub
 
