@@ -444,7 +444,7 @@ Partial Public Class PeachDB
                         AddNewRec(rstCOInv)
                     End If
                     If dsPbsTrans.Rows(0)("CustCode") > "" Then rstCOInv.Fields("CustCode").Value = dsPbsTrans.Rows(0)("CustCode")
-                    If dsPbsTrans.Rows(0)("PackSlip") > "" Then rstCOInv.Fields("PackSlip").Value = dsPbsTrans.Rows(0)("PackSlip")
+                    rstCOInv.Fields("PackSlip").Value = Trim(Str(PbsTransNo))
                     If dsPbsTrans.Rows(0)("OrderNo") > "" Then rstCOInv.Fields("OrderNumber").Value = dsPbsTrans.Rows(0)("OrderNo")
                     If Trim(Str(InvNo)) > "" Then rstCOInv.Fields("InvoiceNumber").Value = Trim(Str(InvNo))
                     If dsStkTrans.Rows(counter)("Part") > "" Then rstCOInv.Fields("Part").Value = Trim(dsStkTrans.Rows(counter)("Part"))
