@@ -152,7 +152,8 @@ Public Class Form1
                 ' outer-label text print in capitals.
                 line = UCase(printReader.ReadLine())
                 fields = line.Split("^")
-                ' create array from txt data
+                ' create array from txt data; fields a line leaves out stay empty, not the line before's
+                arr = New String(9) {}
                 For i = 0 To fields.Length - 1
                     arr(i) = xTrim(fields(i))
                 Next
@@ -471,7 +472,12 @@ Public Class Form1
     Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
         createDirectory(xTrim(txtPrintFolder.Text), True)
         ' Creates the folder if needed so Explorer has something to open.
-        System.Diagnostics.Process.Start(xTrim(txtPrintFolder.Text))
+        ' Mono opens no folder through the shell: on Linux the desktop's opener, xdg-open, is run.
+        If Environment.OSVersion.Platform = PlatformID.Unix Then
+            System.Diagnostics.Process.Start("xdg-open", """" & xTrim(txtPrintFolder.Text) & """")
+        Else
+            System.Diagnostics.Process.Start(xTrim(txtPrintFolder.Text))
+        End If
     End Sub
 
     ' See Tab 1 - Printing controls
@@ -581,14 +587,14 @@ Public Class Form1
     End Sub
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         ' ==== Testing Main Program
-        pbsdb = "C:\pbsvb\pbs.mdb"
+        pbsdb = "\pbsvb\pbs.mdb"
         pbodb = PbsvbFolder & "\pbo.mdb"
 
         Dim sql As String = "select part, picture from prodpict where part = '0000000'"
         Dim pdb As New PeachDBServer.PeachDB
         Dim ds As New DataSet
         ds = pdb.GetDS(sql, pbsdb, "Prodpict")
-        System.IO.File.Copy("C:\Pbsvb\AutoPrint\Processed\prodlbl_test.txt", "C:\Pbsvb\AutoPrint\prodlbl.txt")
+        System.IO.File.Copy("\Pbsvb\AutoPrint\Processed\prodlbl_test.txt", "\Pbsvb\AutoPrint\prodlbl.txt")
         startChecking()
     End Sub
 

@@ -25,6 +25,9 @@ End Class
 Public Class BaseBarcode
     Private Const Code39Chars As String = "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ-. $/+%"
     Private Const QuietModules As Integer = 10
+    ' The picture is drawn Fine times finer than the sizes below say, so the number under the bars
+    ' stays readable when a label page turns it to black and white.
+    Private Const Fine As Integer = 4
     Private ReadOnly _symbology As Symbology
 
     Public Property Number As String = ""
@@ -45,7 +48,7 @@ Public Class BaseBarcode
     End Sub
 
     ' dpiX and dpiY are not used: the picture is sized in pixels by Height, FontHeight and
-    ' NarrowBarWidth.
+    ' NarrowBarWidth (times Fine).
     Public Function Render(ByVal type As ImageType, ByVal dpiX As Single, ByVal dpiY As Single) As Byte()
         Dim text As String = Number & ""
         Dim modules() As Boolean
@@ -61,9 +64,9 @@ Public Class BaseBarcode
                 modules = New ZXing.OneD.Code39Writer().encode(text)
         End Select
 
-        Dim bar As Integer = Math.Max(1, NarrowBarWidth)
-        Dim barH As Integer = Math.Max(1, Height)
-        Dim fontPx As Single = CSng(FontHeight / 2.54 * 72)
+        Dim bar As Integer = Math.Max(1, NarrowBarWidth) * Fine
+        Dim barH As Integer = Math.Max(1, Height) * Fine
+        Dim fontPx As Single = CSng(FontHeight / 2.54 * 72) * Fine
         Dim textH As Integer = If(IsNumberVisible, CInt(Math.Ceiling(fontPx * 1.3)), 0)
         Dim width As Integer = (modules.Length + 2 * QuietModules) * bar
 
