@@ -18,7 +18,7 @@ Public Class PrintOrders
             Me.Cursor = Cursors.WaitCursor
 
             ' The old source is dropped before columns are rebound to the new field names.
-            DataGridOrders.DataSource = ""
+            DataGridOrders.DataSource = Nothing
             ' Only the designer columns are shown, and their order sets the indexes used below.
             DataGridOrders.AutoGenerateColumns = False
             DataGridOrders.Columns(0).DataPropertyName = "Lne"
@@ -26,7 +26,7 @@ Public Class PrintOrders
             DataGridOrders.Columns(2).DataPropertyName = "PackSlip"
             DataGridOrders.Columns(2).HeaderText = "PackSlip"
             If radInvoice.Checked = True Then
-                DataGridOrders.Columns(2).DataPropertyName = "Invoice"
+                DataGridOrders.Columns(2).DataPropertyName = "InvNo"
                 DataGridOrders.Columns(2).HeaderText = "Invoice"
             End If
             DataGridOrders.Columns(3).DataPropertyName = "CustCode"
@@ -384,7 +384,7 @@ SkipThisProcess:
         fs.Write(b, 0, b.Length)
         fs.Close()
         ' Opens the PDF with whatever program is registered for it.
-        Process.Start(My.Forms.qualenia.txtOrderImportLocation.Text & "\PDF\PrintedOrders.pdf")
+        My.Forms.qualenia.openWithDesktop(My.Forms.qualenia.txtOrderImportLocation.Text & "\PDF\PrintedOrders.pdf")
     End Sub
 
     ''' <summary>

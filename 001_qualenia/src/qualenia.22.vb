@@ -58,6 +58,7 @@ Partial Public Class qualenia
         dt.Columns.Add("RptCode", strType)
         dt.Columns.Add("Drawer", strType)
         dt.Columns.Add("GSTExempt", strType)
+        dt.Columns.Add("BillTo", strType)
 
         ' Only the ChannelAdvisor definition gets the delivery address columns. The match ignores
         ' case.
@@ -350,9 +351,9 @@ Partial Public Class qualenia
         If destination = "#4" Then destination = Trim(txtOrderImportLocation.Text & "\Error\Deleted\" & FileName)
         If destination = "#E" Then destination = Trim(txtOrderImportLocation.Text & "\Original\" & FileName)
 
-        ' The whole path is lowercased. Windows paths ignore case, so this only changes the file
-        ' name's case and the text that the .csv and .txt replaces below look for.
-        destination = LCase(destination)
+        ' Only the file name is lowercased (the folders keep their case, as Linux paths need), so
+        ' the .csv and .txt replaces below find the extension whatever its case.
+        destination = IO.Path.Combine(IO.Path.GetDirectoryName(destination), LCase(IO.Path.GetFileName(destination)))
 
         ' File.Move throws if the target exists, so an earlier file with the same name is first
         ' renamed with a tick suffix. For example, orders.csv becomes orders_<ticks>.csv.
@@ -366,18 +367,30 @@ Partial Public Class qualenia
     End Sub
 
     Private Sub btnOpenProduct_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpenProduct.Click
-        System.Diagnostics.Process.Start(txtProdExportLocation.Text)
+        openWithDesktop(txtProdExportLocation.Text)
     End Sub
 
 
     Private Sub btnOpenOrders_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpenOrders.Click
         ' Opens the folder only when a path has been entered. Passing an empty string to
         ' Process.Start would throw.
-        If (Trim(txtOrderImportLocation.Text & "")) > "" Then System.Diagnostics.Process.Start(txtOrderImportLocation.Text)
+        If (Trim(txtOrderImportLocation.Text & "")) > "" Then openWithDesktop(txtOrderImportLocation.Text)
     End Sub
 
     Private Sub btnOpenCustomer_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpenCustomer.Click
-        System.Diagnostics.Process.Start(txtCustExportLocation.Text)
+        openWithDesktop(txtCustExportLocation.Text)
+    End Sub
+
+    ''' <summary>
+    ''' Opens a folder or file with the desktop's program for it. On Linux Process.Start cannot
+    ''' open a folder or a document by itself, so the desktop's opener xdg-open is run with it.
+    ''' </summary>
+    Public Sub openWithDesktop(ByVal target As String)
+        If Environment.OSVersion.Platform = PlatformID.Unix Then
+            System.Diagnostics.Process.Start("xdg-open", """" & target.Replace("\", "/") & """")
+        Else
+            System.Diagnostics.Process.Start(target)
+        End If
     End Sub
 
     Private Sub btnViewLog_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnViewLog.Click
