@@ -340,7 +340,7 @@ Public Class Recordset
 
     Public ReadOnly Property EOF As Boolean
         Get
-            Return pos >= rows.Count OrElse (afterDelete AndAlso pos + 1 >= rows.Count AndAlso rows.Count = 0)
+            Return pos >= rows.Count OrElse (afterDelete AndAlso rows.Count = 0)
         End Get
     End Property
 
@@ -377,7 +377,7 @@ Public Class Recordset
 
     Public Sub MoveNext()
         If pos >= rows.Count Then Throw New DAOException("No current record.", 3021)
-        MoveTo(If(afterDelete, pos + 1, pos + 1))
+        MoveTo(pos + 1)
     End Sub
 
     Public Sub MovePrevious()
@@ -507,11 +507,7 @@ Public Class Fields
 
     Default Public ReadOnly Property Item(Index As Object) As Field
         Get
-            If TypeOf Index Is String Then
-                Dim f = list.FirstOrDefault(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                If f Is Nothing Then Throw New DAOException("Item not found in this collection.", 3265)
-                Return f
-            End If
+            If TypeOf Index Is String Then Return ByName(list, CStr(Index), Function(x) x.Name)
             Dim i = CInt(Index)
             If i < 0 OrElse i >= list.Count Then Throw New DAOException("Item not found in this collection.", 3265)
             Return list(i)

@@ -2,6 +2,15 @@
 ' read from and written to the SQLite schema (Jet index N of table T is the SQLite index "T.N").
 Imports Mono.Data.Sqlite
 
+Friend Module DAOCollections
+    ''' <summary>The item of a DAO collection with this name (ignoring case); DAO's error when there is none.</summary>
+    Function ByName(Of T As Class)(list As IEnumerable(Of T), name As String, nameOfItem As Func(Of T, String), Optional message As String = "Item not found in this collection.", Optional number As Integer = 3265) As T
+        Dim item = list.FirstOrDefault(Function(x) String.Equals(nameOfItem(x), name, StringComparison.OrdinalIgnoreCase))
+        If item Is Nothing Then Throw New DAOException(message, number)
+        Return item
+    End Function
+End Module
+
 Public Class TableDefs
     Implements IEnumerable
     Private ReadOnly db As Database
@@ -100,11 +109,7 @@ Public Class Indexes
 
     Default Public ReadOnly Property Item(Index As Object) As Index
         Get
-            If TypeOf Index Is String Then
-                Dim ix = list.FirstOrDefault(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                If ix Is Nothing Then Throw New DAOException("Item not found in this collection.", 3265)
-                Return ix
-            End If
+            If TypeOf Index Is String Then Return ByName(list, CStr(Index), Function(x) x.Name)
             Return list(CInt(Index))
         End Get
     End Property
@@ -203,11 +208,7 @@ Public Class Parameters
 
     Default Public ReadOnly Property Item(Index As Object) As Parameter
         Get
-            If TypeOf Index Is String Then
-                Dim p = list.FirstOrDefault(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                If p Is Nothing Then Throw New DAOException("Item not found in this collection.", 3265)
-                Return p
-            End If
+            If TypeOf Index Is String Then Return ByName(list, CStr(Index), Function(x) x.Name)
             Return list(CInt(Index))
         End Get
     End Property
@@ -247,11 +248,7 @@ Public Class Properties
 
     Default Public ReadOnly Property Item(Index As Object) As [Property]
         Get
-            If TypeOf Index Is String Then
-                Dim p = list.FirstOrDefault(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                If p Is Nothing Then Throw New DAOException("Property not found.", 3270)
-                Return p
-            End If
+            If TypeOf Index Is String Then Return ByName(list, CStr(Index), Function(x) x.Name, "Property not found.", 3270)
             Return list(CInt(Index))
         End Get
     End Property
