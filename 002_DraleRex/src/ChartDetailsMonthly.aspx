@@ -1,7 +1,9 @@
 <%@ Page AutoEventWireup="false" Inherits="DraleRex.ChartDetailsMonthly" %>
 <html><body><form id="frmChartDetails" runat="server">
 <asp:Label id="lblDatabase" runat="server" />
-<asp:DropDownList id="cmbMonths" runat="server" AutoPostBack="true"><asp:ListItem>Current</asp:ListItem></asp:DropDownList>
+<asp:DropDownList id="cmbMonths" runat="server" AutoPostBack="true"><asp:ListItem>Current</asp:ListItem>
+<asp:ListItem>January</asp:ListItem><asp:ListItem>February</asp:ListItem><asp:ListItem>March</asp:ListItem><asp:ListItem>April</asp:ListItem><asp:ListItem>May</asp:ListItem><asp:ListItem>June</asp:ListItem>
+<asp:ListItem>July</asp:ListItem><asp:ListItem>August</asp:ListItem><asp:ListItem>September</asp:ListItem><asp:ListItem>October</asp:ListItem><asp:ListItem>November</asp:ListItem><asp:ListItem>December</asp:ListItem></asp:DropDownList>
 <asp:Chart id="chartProduct" runat="server"><Series><asp:Series Name="S" /></Series><ChartAreas><asp:ChartArea Name="A" /></ChartAreas></asp:Chart>
 <asp:Chart id="chartProductCurrent" runat="server"><Series><asp:Series Name="S" /></Series><ChartAreas><asp:ChartArea Name="A" /></ChartAreas></asp:Chart>
 </form></body></html>
