@@ -1,5 +1,6 @@
 ' Stand-in for the GemBox.Spreadsheet library (outside code, not available here): the workbook members
-' DraleRex calls. Reading and writing .xls and .xlsx files is handed on to NPOI (NpoiBridge.vb).
+' DraleRex calls. Reading and writing .xls and .xlsx files is handed on to NPOI, writing .pdf to the report
+' stand-in (NpoiBridge.vb).
 
 ''' <summary>Keeps the key the caller passes; the stand-in itself needs none.</summary>
 Public NotInheritable Class SpreadsheetInfo
@@ -30,7 +31,7 @@ Public Class ExcelFile
         End Using
     End Function
 
-    ''' <summary>Writes the workbook in the format the extension names (.xls or .xlsx).</summary>
+    ''' <summary>Writes the workbook in the format the extension names (.xls, .xlsx or .pdf).</summary>
     Public Sub Save(ByVal fileName As String)
         File.WriteAllBytes(fileName, NpoiBridge.Write(Me, fileName))
     End Sub

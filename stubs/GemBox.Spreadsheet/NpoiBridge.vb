@@ -1,5 +1,5 @@
 ' Stand-in for the GemBox.Spreadsheet library (outside code, not available here): moves the workbook model
-' to and from .xls (HSSF) and .xlsx (XSSF) files through NPOI.
+' to and from .xls (HSSF) and .xlsx (XSSF) files through NPOI, and writes .pdf through the report stand-in.
 
 Friend Module NpoiBridge
 
@@ -47,8 +47,10 @@ Friend Module NpoiBridge
                 wb = New HSSFWorkbook()
             Case ".xlsx"
                 wb = New XSSFWorkbook()
+            Case ".pdf"
+                Return WritePdf(book)
             Case Else
-                Throw New NotSupportedException("Saving as '" & ext & "' is not supported; only .xls and .xlsx are.")
+                Throw New NotSupportedException("Saving as '" & ext & "' is not supported; only .xls, .xlsx and .pdf are.")
         End Select
         Dim styles As New StyleCache(wb)
         For Each ws As ExcelWorksheet In book.Worksheets.List
@@ -58,6 +60,24 @@ Friend Module NpoiBridge
             wb.Write(ms)
             Return ms.ToArray()
         End Using
+    End Function
+
+    ''' <summary>Each sheet's cells, row by row, as lines of text in the plain PDF that the report stand-in's
+    ''' renderer draws: a sheet goes to it as a table whose columns are named by their letters.</summary>
+    Private Function WritePdf(ByVal book As ExcelFile) As Byte()
+        Dim report As New LocalReport()
+        For Each ws As ExcelWorksheet In book.Worksheets.List
+            Dim table As New DataTable(ws.Name)
+            For Each r As ExcelRow In ws.RowMap.Values
+                Dim cells As List(Of ExcelCell) = r.AllocatedCells.ToList()
+                While table.Columns.Count < cells.Count
+                    table.Columns.Add(CellReference.ConvertNumToColString(table.Columns.Count), GetType(Object))
+                End While
+                table.Rows.Add(cells.Select(Function(c) c.Value).ToArray())
+            Next
+            report.DataSources.Add(New ReportDataSource(ws.Name, table))
+        Next
+        Return report.Render("PDF", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
     End Function
 
     Private Sub WriteSheet(ByVal wb As IWorkbook, ByVal ws As ExcelWorksheet, ByVal styles As StyleCache)
