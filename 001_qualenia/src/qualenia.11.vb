@@ -123,12 +123,11 @@ Partial Public Class qualenia
                                 lineRandEQ &= lineSeg
 
                                 If lineChangeCount = ordQuotePos.Count - 2 Then
-                                    lineRandEQ &= Mid(ordLineToParse, ordQuotePos.Item(lineChangeCount + 1) + 1, ordQuotePos.Item(ordQuotePos.Count - 1) - ordQuotePos.Item(lineChangeCount))
+                                    lineRandEQ &= Mid(ordLineToParse, ordQuotePos.Item(lineChangeCount + 1) + 1)
                                 Else
                                     lineRandEQ &= Mid(ordLineToParse, ordQuotePos.Item(lineChangeCount + 1) + 1, ordQuotePos.Item(lineChangeCount + 2) - ordQuotePos.Item(lineChangeCount + 1) - 1)
 
                                 End If
-                                lineChangeCount += 1
                                 lineChangeCount += 1
 
 
