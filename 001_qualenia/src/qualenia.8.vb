@@ -199,6 +199,7 @@ Partial Public Class qualenia
                 End If
             End While
             sr.Close()
+            CalcPbstransTotals(PbstransDT, StktransDT, False)
 
         Catch ex As Exception
             ' Any exception, including a missing file, shows the message and marks the import
@@ -208,8 +209,8 @@ Partial Public Class qualenia
         End Try
     End Sub
     ''' <summary>
-    ''' Reads the 20-field export. Unlike the other format, delivery copies billing, a customer
-    ''' error aborts, and totals are calculated at the end.
+    ''' Reads the 20-field export. Unlike the other format, delivery copies billing and a customer
+    ''' error aborts.
     ''' </summary>
     Public Sub importFoxWebOrder(ByVal OrderFilename)
         Try
