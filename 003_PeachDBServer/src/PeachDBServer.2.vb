@@ -293,9 +293,9 @@ Partial Public Class PeachDB
             For counter = 0 To dsStkTrans.Rows.Count - 1
 
 
-                ProdStatus = Trim(dsStkTrans.Rows(counter)("Part"))
+                ProdStatus = Trim(dsStkTrans.Rows(counter)("Part") & "")
 
-                If Val(dsStkTrans.Rows(counter)("Ord")) <> 0 Or Val(dsStkTrans.Rows(counter)("Supp")) <> 0 Then
+                If Val(dsStkTrans.Rows(counter)("Ord") & "") <> 0 Or Val(dsStkTrans.Rows(counter)("Supp") & "") <> 0 Then
                     linitems = linitems + 1
                     If Val(dsStkTrans.Rows(counter)("UID")) = 0 Then
                         If AddNewRec(rstStkTrans) = False Then Throw New Exception("Error-AddNew " & rstStkTrans.Name & "-" & errorMessage)
