@@ -55,10 +55,10 @@ Partial Public Class qualenia
             For irc = 0 To stkitemsDS.Tables(0).Rows.Count - 1
                 If Val(stkitemsDS.Tables(0).Rows(irc).Item("UID") & "") = 0 Then
                     ' Pairs each returned row with the invoice line at the same index. A part is
-                    ' queued for creation only when its UID is blank or 0 and its Part matches the
-                    ' invoice line in that position. Rows whose positions do not match are
-                    ' skipped.
-                    If Trim(stkitemsDS.Tables(0).Rows(irc).Item("Part") & "") = Trim(StktransDT.Rows(irc).Item("Part") & "") Then
+                    ' queued for creation only when its UID is blank or 0 and its Part is not blank
+                    ' and matches the invoice line in that position. Rows whose positions do not
+                    ' match are skipped.
+                    If Trim(stkitemsDS.Tables(0).Rows(irc).Item("Part") & "") > "" And Trim(stkitemsDS.Tables(0).Rows(irc).Item("Part") & "") = Trim(StktransDT.Rows(irc).Item("Part") & "") Then
                         Dim updaterow As DataRow
                         updaterow = updateDT.NewRow
                         updaterow.Item("UID") = 0
