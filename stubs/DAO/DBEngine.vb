@@ -32,7 +32,10 @@ Public Class DBEngine
 
     Public Sub RepairDatabase(Name As String)
         Dim db = OpenDatabase(Name)
-        db.Exec("PRAGMA " & db.SchemaAlias & ".integrity_check")
+        Using cmd As New SqliteCommand("PRAGMA """ & db.SchemaAlias & """.integrity_check", Conn)
+            Dim answer = Convert.ToString(cmd.ExecuteScalar())
+            If answer <> "ok" Then Throw New DAOException("The database '" & Name & "' is damaged and could not be repaired: " & answer, 3049)
+        End Using
     End Sub
 
     Public Sub Idle(Optional Action As Object = Nothing)

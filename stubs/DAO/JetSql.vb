@@ -168,13 +168,14 @@ Friend Module JetSql
         Dim whereAt = FindTop(toks, "WHERE", setAt)
         If whereAt < 0 Then whereAt = toks.Count
         Dim assigns = SplitTop(toks, setAt + 1, whereAt)
+        Dim values = SetValues(toks, assigns)
         Dim hasJoin = toks.Take(setAt).Any(Function(t) t.Is_("JOIN"))
         If Not hasJoin Then
             Dim sb As New StringBuilder("UPDATE ")
             ctx.Tables.Clear()
             Dim tablePart = EmitTables(toks, 1, setAt, ctx)
             sb.Append(tablePart).Append(" SET ")
-            sb.Append(String.Join(", ", assigns.Select(Function(a) """" & Target(toks, a).Text & """ = " & Emit(toks, a(1) + 1, a(2), ctx))))
+            sb.Append(String.Join(", ", assigns.Select(Function(a, k) """" & Target(toks, a).Text & """ = " & Emit(values(k), 0, values(k).Count, ctx))))
             If whereAt < toks.Count Then sb.Append(" ").Append(Emit(toks, whereAt, toks.Count, ctx))
             Return sb.ToString()
         End If
@@ -186,9 +187,35 @@ Friend Module JetSql
         If tgt Is Nothing Then tgt = ctx.Tables(0)
         Dim whereSql = If(whereAt < toks.Count, " " & Emit(toks, whereAt, toks.Count, ctx), "")
         Dim rowMatch = If(whereSql = "", " WHERE ", " WHERE (" & Emit(toks, whereAt + 1, toks.Count, ctx) & ") AND ") & """" & tgt(2) & """.rowid = ""__u"".rowid"
-        Dim sets = assigns.Select(Function(a) """" & Target(toks, a).Text & """ = (SELECT " & Emit(toks, a(1) + 1, a(2), ctx) & " " & fromSql & rowMatch & ")")
+        Dim sets = assigns.Select(Function(a, k) """" & Target(toks, a).Text & """ = (SELECT " & Emit(values(k), 0, values(k).Count, ctx) & " " & fromSql & rowMatch & ")")
         Return "UPDATE """ & tgt(0) & """.""" & tgt(1) & """ AS ""__u"" SET " & String.Join(", ", sets) &
             " WHERE ""__u"".rowid IN (SELECT """ & tgt(2) & """.rowid " & fromSql & whereSql & ")"
+    End Function
+
+    ''' <summary>The value of each SET item as tokens. Jet applies the items left to right, so a field set by an
+    ''' earlier item is read as that item's value.</summary>
+    Private Function SetValues(toks As List(Of Tok), assigns As List(Of Integer())) As List(Of List(Of Tok))
+        Dim values As New List(Of List(Of Tok))
+        For Each a In assigns
+            Dim v As New List(Of Tok)
+            For i = a(1) + 1 To a(2) - 1
+                Dim t = toks(i)
+                Dim qualifier = If(i - 2 > a(1) AndAlso toks(i - 1).IsSym("."), toks(i - 2).Text, Nothing)
+                Dim j = Enumerable.Range(0, values.Count).Where(Function(x) (t.Kind = K.Word OrElse t.Kind = K.Brk) AndAlso
+                    String.Equals(t.Text, Target(toks, assigns(x)).Text, StringComparison.OrdinalIgnoreCase) AndAlso
+                    (qualifier Is Nothing OrElse TargetQualifier(toks, assigns(x)) Is Nothing OrElse String.Equals(qualifier, TargetQualifier(toks, assigns(x)), StringComparison.OrdinalIgnoreCase))).DefaultIfEmpty(-1).Last()
+                If j < 0 Then
+                    v.Add(t)
+                Else
+                    If qualifier IsNot Nothing Then v.RemoveRange(v.Count - 2, 2)
+                    v.Add(New Tok With {.Kind = K.Sym, .Text = "("})
+                    v.AddRange(values(j))
+                    v.Add(New Tok With {.Kind = K.Sym, .Text = ")"})
+                End If
+            Next
+            values.Add(v)
+        Next
+        Return values
     End Function
 
     Private Function TranslateDelete(toks As List(Of Tok), ctx As Ctx) As String
@@ -226,8 +253,10 @@ Friend Module JetSql
                 Dim col = toks(i).Text
                 Dim typeToks = toks.Skip(i + 1).ToList()
                 If typeToks.Any(Function(t) t.Is_("COUNTER") OrElse t.Is_("AUTOINCREMENT")) Then
-                    out.Add("ALTER TABLE """ & own & """.""" & name & """ ADD COLUMN """ & col & """ LONG")
+                    ' The AutoNumber numbers the rows there are, and a trigger numbers each row inserted without one.
+                    out.Add("ALTER TABLE """ & own & """.""" & name & """ ADD COLUMN """ & col & """ COUNTER")
                     out.Add("UPDATE """ & own & """.""" & name & """ SET """ & col & """ = rowid")
+                    out.Add("CREATE TRIGGER """ & own & """.""" & name & "." & col & """ AFTER INSERT ON """ & name & """ WHEN new.""" & col & """ IS NULL BEGIN UPDATE """ & name & """ SET """ & col & """ = (SELECT coalesce(max(""" & col & """), 0) + 1 FROM """ & name & """) WHERE rowid = new.rowid; END")
                 Else
                     out.Add("ALTER TABLE """ & own & """.""" & name & """ ADD COLUMN """ & col & """ " & JetDeclared(typeToks))
                 End If

@@ -151,7 +151,8 @@ Public Class Recordset
                 While r.Read()
                     Dim c As New ColumnInfo With {.Name = r("name").ToString()}
                     JetTypes.FromDeclared(r("type").ToString(), c)
-                    If Convert.ToInt32(r("pk")) = 1 AndAlso r("type").ToString().ToUpperInvariant().Contains("INT") Then
+                    Dim decl = r("type").ToString().ToUpperInvariant()
+                    If Convert.ToInt32(r("pk")) = 1 AndAlso decl.Contains("INT") OrElse decl = "COUNTER" Then
                         c.IsAuto = True
                         c.JetType = 4
                     End If

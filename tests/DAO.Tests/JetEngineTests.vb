@@ -122,4 +122,26 @@ Public Class JetEngineTests
         qd.Parameters("pCode").Value = "A1"
         Assert.Equal("Red cap", qd.OpenRecordset()("Descr").Value)
     End Sub
+
+    <Fact>
+    Public Sub UpdateLeftToRight_AggregateRecordCount_AddedCounter_AndDamagedFile()
+        Rows("INSERT INTO Product (Part, InStkQty, AveCost) VALUES ('A1', 4, 84.2), ('B2', NULL, 1);" &
+             "CREATE TABLE Notes (Code TEXT(20)); INSERT INTO Notes VALUES ('N1'), ('N2');")
+        Dim db = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb")
+        ' A later SET item reads the value an earlier one has just set.
+        db.Execute("update product set openqty= iif(isnull(instkqty),0,instkqty), openval = openqty * iif(isnull(avecost),0,avecost)")
+        Assert.Equal(336.8, CDbl(db.OpenRecordset("Select OpenVal from Product where Part = 'A1'").Fields(0).Value), 6)
+        Assert.Equal(0.0, db.OpenRecordset("Select OpenVal from Product where Part = 'B2'").Fields(0).Value)
+        Assert.Equal(1, db.OpenRecordset("Select max(AveCost) as m from Product").RecordCount)
+        ' A COUNTER added to a table numbers the rows there and each row added after it.
+        db.Execute("ALTER TABLE [Notes] ADD COLUMN UID COUNTER ")
+        Dim rs = db.OpenRecordset("Notes")
+        rs.AddNew()
+        rs!Code = "N3"
+        rs.Update()
+        db.Execute("Insert into Notes (Code) Values ('N4')")
+        Assert.Equal({1, 2, 3, 4}, Enumerable.Range(1, 4).Select(Function(n) CInt(db.OpenRecordset("Select UID from Notes where Code = 'N" & n & "'").Fields(0).Value)).ToArray())
+        Rows("PRAGMA writable_schema = ON; UPDATE sqlite_master SET sql = 'CREATE INDEX ""Product.Part"" ON ""Product"" (""Descr"")' WHERE name = 'Product.Part';")
+        Assert.Throws(Of DAO.DAOException)(Sub() Call New DAO.DBEngine().RepairDatabase(dir & "\PBS.Mdb"))
+    End Sub
 End Class
