@@ -121,4 +121,10 @@ Public Class PricingTests
         db.Close()
         Return dir
     End Function
+
+    <Fact>
+    Public Sub MultiSearch_FindsAProductByItsSupplierAlternate()
+        Dim dx = Rpc("getproductmultisearchdx", "S2-OF", "", "false", "true", "false", "MAIN", Loc(MakePricingCompany()), "10", "", "", "false", "1")
+        Assert.Equal({"P2", "S2-OF5", "S2"}, {Cell(dx, 2, "part"), Cell(dx, 2, "refpart"), Cell(dx, 2, "suppcode")})
+    End Sub
 End Class
