@@ -97,6 +97,7 @@ Partial Module DataAccess
                 PBSDb.Execute(sql)
 
                 sql = "UPDATE Customer Set PriceAS = '" + custToSql + "' WHERE PriceAS = '" + custFromSql + "' "
+                PBSDb.Execute(sql)
 
                 sql = "UPDATE InvPmt Set CustSupp = '" + custToSql + "' WHERE CustSupp = '" + custFromSql + "' "
                 PBSDb.Execute(sql)
@@ -261,6 +262,7 @@ Partial Module DataAccess
             PBSDb.Execute(sql)
 
             sql = "UPDATE Customer Set PriceAS = '" + custToSql + "' WHERE PriceAS = '" + custFromSql + "' "
+            PBSDb.Execute(sql)
 
             sql = "UPDATE InvPmt Set CustSupp = '" + custToSql + "' WHERE CustSupp = '" + custFromSql + "' "
             PBSDb.Execute(sql)

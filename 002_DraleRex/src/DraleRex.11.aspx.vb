@@ -188,6 +188,7 @@ Partial Public Class DraleRex
                         drv("Price6") = Val(rs_prod.Fields("Price6").Value & "")
                     drv("AveCost") = Val(rs_prod.Fields("AveCost").Value & "")
                     drv("LastCost") = Val(rs_prod.Fields("LastCost").Value & "")
+                    drv("CurrCost") = Val(rs_prod.Fields("CurrCost").Value & "")
                         drv("GrpCode") = Trim(rs_prod.Fields("GrpCode").Value & "")
                         drv("SubGroup") = Trim(rs_prod.Fields("SubGroup").Value & "")
                         drv("FixPrice") = rs_prod.Fields("FixPrice").Value

@@ -179,6 +179,7 @@ Partial Public Class DraleRex
                 rowStr(5) = uPrice4
                 rowStr(6) = uPrice5
                 rowStr(7) = uPrice6
+                rowStr(8) = prodRS.Fields("UID").Value
                 tbDetail(1) = String.Join("~_", rowStr)
             End If
 

@@ -275,6 +275,8 @@ Partial Public Class DraleRex
             vFields(5) = BasePrice3
             vFields(6) = BasePrice4
             vFields(7) = BasePrice5
+            rstProduct.Seek("=", srchPart)
+            If rstProduct.NoMatch Then vFields(8) = "" Else vFields(8) = rstProduct.Fields("UID").Value
 
             DXresult(1) = String.Join("~_", vFields)
 

@@ -140,7 +140,7 @@ Partial Class DraleRex
         End If
 
         If PBS.fnTrue(PBS.getO(orderO, 1, "ActiveOnly")) Then orderFilter = orderFilter & _
-                                                          " and  .Active = true  "
+                                                          " and  Product.Active = true  "
 
         If PBS.fnTrue(PBS.getO(orderO, 1, "DailyOrder")) Then orderFilter = orderFilter & _
                                                             " and Stktrans.StockOrder = false"

@@ -247,7 +247,7 @@ Partial Public Class DraleRex
                                     If Val(rsCsgn.Fields("LastCost").Value & "") = 0 And Val(rsProd.Fields("LastCost").Value & "") > 0 Then rsCsgn.Fields("LastCost").Value = Val(rsProd.Fields("LastCost").Value & "")
 
                                     rsCsgn.Fields("CustOrdQty").Value = Val(rsCsgn.Fields("CustOrdQty").Value & "") - suppP
-                                    rsCsgn.Fields("CustOrdVal").Value = Val(rsProd.Fields("CustOrdVal").Value & "") - suppP * Val(rsUPdt.Fields("Price").Value & "")
+                                    rsCsgn.Fields("CustOrdVal").Value = Val(rsCsgn.Fields("CustOrdVal").Value & "") - suppP * Val(rsUPdt.Fields("Price").Value & "")
                                     rsCsgn.Fields("LocalQty").Value = Val(rsCsgn.Fields("InStkQty").Value & "") - Val(rsCsgn.Fields("CustOrdQty").Value & "")
                                     rsCsgn.Fields("LocalVal").Value = Val(rsCsgn.Fields("InStkQty").Value & "") * Val(rsCsgn.Fields("AveCost").Value & "")
                                     If UpdateRec(rsCsgn) = False Then Throw New Exception("Error-Update " & rsCsgn.Name & "-" & errorMessage)
@@ -491,7 +491,7 @@ Partial Public Class DraleRex
                                 If Val(rsCsgn.Fields("LastCost").Value & "") = 0 And Val(rsProd.Fields("LastCost").Value & "") > 0 Then rsCsgn.Fields("LastCost").Value = Val(rsProd.Fields("LastCost").Value & "")
 
                                 rsCsgn.Fields("CustOrdQty").Value = Val(rsCsgn.Fields("CustOrdQty").Value & "") + Val(rsStkTrn.Fields("supp").Value & "")
-                                rsCsgn.Fields("CustOrdVal").Value = Val(rsProd.Fields("CustOrdVal").Value & "") + Val(rsStkTrn.Fields("Supp").Value & "") * Val(rsStkTrn.Fields("Price").Value & "")
+                                rsCsgn.Fields("CustOrdVal").Value = Val(rsCsgn.Fields("CustOrdVal").Value & "") + Val(rsStkTrn.Fields("Supp").Value & "") * Val(rsStkTrn.Fields("Price").Value & "")
 
                                 rsCsgn.Fields("LocalQty").Value = Val(rsCsgn.Fields("InStkQty").Value & "") - Val(rsCsgn.Fields("CustOrdQty").Value & "")
                                 rsCsgn.Fields("LocalVal").Value = Val(rsCsgn.Fields("InStkQty").Value & "") * Val(rsCsgn.Fields("AveCost").Value & "")
@@ -517,13 +517,6 @@ Partial Public Class DraleRex
                     rsStkTrn.Fields("PartsLabour").Value = "P"
                     TotalProfit += Val(rsStkTrn.Fields("Profit").Value & "")
 
-                    If rsPbs.Fields("GSTIncPrice").Value = False Then
-                        TotalGST += Freight * TaxRate / 100
-                    Else
-                        TotalGST += Freight / ((100 + TaxRate) / 100) * TaxRate / 100
-                    End If
-
-                    Total = SubTotal + TotalGST + Freight
                     rsStkTrn.Fields("ID").Value = "CO" & Trim(Str(NewPackSlipNo))
                     rsStkTrn.Fields("PackSlip").Value = Trim(Str(NewPackSlipNo))
                     rsStkTrn.Fields("TrnType").Value = "CO"
@@ -569,6 +562,14 @@ Partial Public Class DraleRex
 
 
             Next
+
+            If rsPbs.Fields("GSTIncPrice").Value = False Then
+                TotalGST += Freight * TaxRate / 100
+            Else
+                TotalGST += Freight / ((100 + TaxRate) / 100) * TaxRate / 100
+            End If
+
+            Total = SubTotal + TotalGST + Freight
 
             If Val(PackSlip) > 0 Then
                 Dim rsStkTrnCk As DAO.Recordset

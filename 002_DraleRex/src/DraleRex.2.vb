@@ -327,9 +327,9 @@ Inherits System.Web.UI.Page
                         End If
 
                         strRecord(11) = Format(Val(drvresult("Price1") & ""), "#####0")
-                        strRecord(12) = drvResult("Notes") & ""
+                        strRecord(12) = drvResult("PackSize") & ""
 
-                        strRecord(13) = drvResult("PackSize") & ""
+                        strRecord(13) = drvResult("Notes") & ""
 
                         If File.Exists(picpath & Trim(drvResult("Part")) & ".jpg") Then
                             strRecord(14) = Trim(drvResult("Part")) & ".jpg"

@@ -190,6 +190,7 @@ Partial Public Class DraleRex
                     If Len(Trim(strPart)) > 3 Then
                         ProdSupp.Seek("=", strPart)
                         If Not ProdSupp.NoMatch Then
+                            prod.Index = "Part"
                             prod.Seek("=", Trim(CStr(ProdSupp.Fields("SuppProd").Value & "")))
                             If Not prod.NoMatch Then
                                 PS(CInt(PartIdx)) = CStr(prod.Fields("Part").Value & "")
@@ -203,6 +204,7 @@ Partial Public Class DraleRex
                     If Len(Trim(strRefPart)) > 3 Then
                         ProdSupp.Seek("=", strRefPart)
                         If Not ProdSupp.NoMatch Then
+                            prod.Index = "Part"
                             prod.Seek("=", Trim(CStr(ProdSupp.Fields("SuppProd").Value & "")))
                             If Not prod.NoMatch Then
                                 PS(CInt(PartIdx)) = CStr(prod.Fields("Part").Value & "")

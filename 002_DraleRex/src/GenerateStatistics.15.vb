@@ -245,7 +245,7 @@ Partial Public Class GenerateStatistics
 
             ' The left join plus the null test keeps only prodcsgn rows with no history row yet
             ' for this month and year.
-            sqlStr = "insert into csgngrph select prodcsgn.part as part," & Month(pbsDate) & " as [month], " & Year(pbsDate) & " as [year]"
+            sqlStr = "insert into csgngrph select prodcsgn.part as part, prodcsgn.area as area," & Month(pbsDate) & " as [month], " & Year(pbsDate) & " as [year]"
             sqlStr &= " from prodcsgn left join csgngrph on (csgngrph.part = prodcsgn.part and csgngrph.area = prodcsgn.area"
             sqlStr &= " and csgngrph.[month]=" & Month(pbsDate) & " and csgngrph.[year] = " & Year(pbsDate) & " )"
             sqlStr &= " where isnull(csgngrph.part) "

@@ -54,7 +54,7 @@ Partial Public Class GenerateStatistics
             CustGr.Index = "CustCode"
 
             If fromItem > "" Then
-                Custs.Seek("=", fromItem)
+                Custs.Seek(">", fromItem)
                 If Custs.NoMatch = True Then
                     CustGr.Close()
                     Custs.Close()
@@ -135,10 +135,10 @@ Partial Public Class GenerateStatistics
                 strNext = Custs("CustCode").Value & ""
 
                 itemCount = itemCount + 1
-                If maxRecords > 0 And itemCount >= maxRecords Then Exit While
                 Custs.MoveNext()
+                If maxRecords > 0 And itemCount >= maxRecords Then Exit While
             End While
-            If (Custs.EOF = True And maxRecords = 0) Or (maxRecords > 0 And itemCount < maxRecords) Then strNext = ""
+            If Custs.EOF = True Then strNext = ""
             Custs.Close()
             CustGr.Close()
             PBOdb.Close()
@@ -204,7 +204,7 @@ Partial Public Class GenerateStatistics
             SuppGr = PBOdb.OpenRecordset("SuppGrph")
             SuppGr.Index = "SuppCode"
             If fromItem > "" Then
-                Supps.Seek("=", fromItem)
+                Supps.Seek(">", fromItem)
                 If Supps.NoMatch = True Then
                     Supps.Close()
                     SuppGr.Close()
@@ -269,10 +269,10 @@ Partial Public Class GenerateStatistics
                 strNext = Supps("SuppCode").Value & ""
 
                 itemCount = itemCount + 1
-                If maxRecords > 0 And itemCount >= maxRecords Then Exit While
                 Supps.MoveNext()
+                If maxRecords > 0 And itemCount >= maxRecords Then Exit While
             End While
-            If (Supps.EOF = True And maxRecords = 0) Or (maxRecords > 0 And itemCount < maxRecords) Then strNext = ""
+            If Supps.EOF = True Then strNext = ""
             Supps.Close()
             SuppGr.Close()
             PBOdb.Close()

@@ -264,6 +264,7 @@ Partial Public Class UpdateGoodsin
                         ' the batch number.
                         AddNewRec(pbstset)
                         pbstset.Fields("ID").Value = "CT" & Trim(Str(recBatchNo))
+                        _TransactionID = pbstset.Fields("ID").Value
                         pbstset.Fields("FromArea").Value = CsgnFrom ' this is consignment location being received
                         pbstset.Fields("TOArea").Value = CsgnList
                         ' Text values are cut to the column size so the write does not fail on

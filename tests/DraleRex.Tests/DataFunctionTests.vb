@@ -83,4 +83,15 @@ Public Class DataFunctionTests
     Public Sub UnknownCode_RepliesFunctionNotFound()
         Assert.Equal("!DraleRex:( Version 14 March 2017.) - Function not found: nosuchcode", Post("nosuchcode"))
     End Sub
+
+    <Fact>
+    Public Sub ChangeCustCode_MovesPriceAsOnRenameAndMerge()
+        Dim dir = Company()
+        RunSqlite(Path.Combine(dir, "PBSTRN.Mdb"), File.ReadAllText(Path.Combine(RepoRoot(), "data", "PBO.sql")))
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Customer SET PriceAs = 'C2' WHERE CustCode = 'C1'; INSERT INTO Customer (CustCode, BillTo, Name) VALUES ('C3', 'C3', 'Third Customer');")
+        Assert.Equal("Success", Post("changecustcode", "C2", "C20", "false", dir))
+        Assert.Equal("C20", Scalar(dir, "Select PriceAs from Customer where CustCode = 'C1'"))
+        Assert.Equal("Success", Post("changecustcode", "C20", "C3", "true", dir))
+        Assert.Equal("C3", Scalar(dir, "Select PriceAs from Customer where CustCode = 'C1'"))
+    End Sub
 End Class

@@ -31,7 +31,8 @@ Public Class PostingTests
     Public Sub GoodsIn_ConsignmentTransferReceipt_MovesTransitStockToBranch()
         Dim dir = MakePostingCompany()
         UseBranches(dir)
-        Post(GoodsInDX(";CsgnFrom=A1;CsgnList=A2"), "GI", dir)
+        Assert.Equal("CT201", Post(GoodsInDX(";CsgnFrom=A1;CsgnList=A2"), "GI", dir))
+        Assert.Contains("CT201", LogText(dir))
         Assert.Equal(-10.0, Num(dir, "Select InStkQty from ProdCsgn where Part = 'P1' and Area = 'TRNST'"))
         Assert.Equal(14.0, Num(dir, "Select InStkQty from ProdCsgn where Part = 'P1' and Area = 'A2'"))
         Assert.Equal("CT", Cell(dir, "PBS.Mdb", "Select TrnType from StkTrans where ID = 'CT201'"))
@@ -243,5 +244,23 @@ Public Class PostingTests
         Dim past = Format(Today.AddMonths(-2), "dd/MM/yyyy")
         Assert.StartsWith("!Server Date", Post(InvoiceDX("P1", 1, 9).Replace(D, past), "IE", dir))
         Assert.Equal(9.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateCustomerOrderDX_TaxesFreightOnce_AndKeepsTheAreaOrderValue()
+        Dim dir = MakePostingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Info SET CsgnYN = -1, CsgnWH = 'A1'; UPDATE Product SET TaxCode = 'G';")
+        Dim head = "UID=0;CustCode=C1;BillTo=C1;PackSlip=;OrderNo=77;Status=O;UserID=tester;SalesMan=;Freight=5;Area=A1;DueDate=" & D & ";Reference=;Courier=;ConNote=;Cartons=;Weight=;Message=;DelName=;DelAd1=;DelAd2=;DelAd3=;" &
+            "Paid=0;Tendered=0;Change=0;InvoicedBy=;PackedBy=;CheckedBy=;CashDiscRate=;CashDiscAmount=;CommRate=;CommAmount=;PayDays=;PayDate=;DeptCode=;GLCode="
+        Dim line = "RecordCount=0;Part=P1;RefPart=;Description=Brake pad;Status=ORD;Ord=2;Supp=2;RefPrice=40;Disc=;Price=40;UID="
+        Dim order = Function(slip As String, uid1 As String, uid2 As String) New DraleRex.DraleRex().getFunction({"updatecustomerorderdx",
+            PostingData.Dx(head.Replace("PackSlip=", "PackSlip=" & slip), line & uid1, line.Replace("P1", "P2").Replace("=2", "=8").Replace("=40", "=10") & uid2), dir})
+        Assert.Equal("301", order("", "", ""))
+        Assert.Equal(16.5, Num(dir, "Select GST from PbsTrans where ID = 'CO301'", "PBO.Mdb"), 6)
+        Assert.Equal(181.5, Num(dir, "Select Total from PbsTrans where ID = 'CO301'", "PBO.Mdb"), 6)
+        Assert.Equal(80.0, Num(dir, "Select CustOrdVal from ProdCsgn where Part = 'P1' and Area = 'A1'"))
+        Dim uid = Function(p As String) Num(dir, "Select UID from StkTrans where ID = 'CO301' and Part = '" & p & "'", "PBO.Mdb").ToString()
+        Assert.Equal("301", order("301", uid("P1"), uid("P2")))
+        Assert.Equal(80.0, Num(dir, "Select CustOrdVal from ProdCsgn where Part = 'P1' and Area = 'A1'"))
     End Sub
 End Class

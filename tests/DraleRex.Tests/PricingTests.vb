@@ -35,9 +35,12 @@ Public Class PricingTests
     <Fact>
     Public Sub ProductSearch_FindsByDescription()
         Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET Notes = 'fits V8', PackSize = 6 WHERE Part = 'P2';")
         Dim dx = Rpc("getproductsearchdx", "Descr like '*filter*'", "ProdAlt.SuppPart like 'S2*'", "MAIN", Loc(dir), "10")
         Assert.Equal("P2", Cell(dx, 1, "part"))
         Assert.DoesNotContain("~_P3~_", dx)
+        Assert.Equal("6", Cell(dx, 1, "packsize"))
+        Assert.Equal("fits V8", Cell(dx, 1, "notes"))
     End Sub
 
     <Fact>
@@ -73,6 +76,60 @@ Public Class PricingTests
         Assert.Equal(#1/1/2027#, rs.Fields(0).Value)
         Assert.Equal(1, CInt(rs.Fields(1).Value))
         Assert.Equal(2027, CInt(rs.Fields(2).Value))
+    End Sub
+
+    <Fact>
+    Public Sub CostPlusCustomer_PricesFromCurrentCost()
+        Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Customer SET PriceLvl = 'X25' WHERE CustCode = 'C2';")
+        Assert.Equal("22.5", Cell(Rpc("getcustomerpricingdx", "1~_Part~|1~_P1", Loc(dir), "C2", "false", "false"), 1, "CustomerPrice"))
+    End Sub
+
+    <Fact>
+    Public Sub GoodsInAndNewPartPrices_CarryTheProductUID()
+        Dim dir = MakePricingCompany()
+        Assert.Equal("1", Cell(Rpc("getgipricesdx", "P1", "20", "", "false", "false", "true", "S1", "", Loc(dir)), 1, "uid"))
+        Dim rp = {"getcalculatedpricesdx", "P1", "20", "", "false", "false", "false", "0", "", "", "", "S1", "", Loc(dir)}
+        Assert.Equal("1", Cell(New DraleRex.DraleRex().getFunction(rp), 1, "uid"))
+    End Sub
+
+    <Fact>
+    Public Sub ProductDetails_FindsTheProductBySupplierPart()
+        Dim dir = MakePricingCompany()
+        Dim dx = Rpc("getproductdetailsdx", "h~|S2-OF5~_~_1", "", "C1", "", Loc(dir), "false")
+        Assert.Equal("P2", Cell(dx, 1, "part"))
+        Assert.Equal("Oil filter", Cell(dx, 1, "descr"))
+    End Sub
+
+    <Fact>
+    Public Sub FillOrders_ActiveOnly_LeavesOutInactiveProduct()
+        Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET Active = 0 WHERE Part = 'P3';")
+        RunSqlite(Path.Combine(dir, "PBO.Mdb"), "INSERT INTO StkTrans (ID, Part, Ord, TrnType, Status) VALUES ('CO1', 'P1', 3, 'CO', 'O'), ('CO2', 'P3', 2, 'CO', 'O');")
+        Dim dx = Rpc("generateorderdx", "GenerateType~_SuppCode~_FillCO~_ActiveOnly~|4. Fill Orders~_S1~_true~_true", "", Loc(dir))
+        Assert.Equal("P1", Cell(dx, 1, "part"))
+        Assert.DoesNotContain("~_P3~_", dx)
+    End Sub
+
+    <Fact>
+    Public Sub CustomerAndSupplierStatistics_InBatchesOfOne_ReachDone()
+        Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "INSERT INTO Supplier (SuppCode, BillTo, Name) VALUES ('S1', 'S1', 'One'), ('S2', 'S2', 'Two');" &
+            "INSERT INTO CustGrph (CustCode, year, month, SalesVal) VALUES ('C2', 2026, 12, 50);")
+        Assert.Equal("C1", Rpc("generatecustomerstatistics", Loc(dir), "false", "", "", "1"))
+        Assert.Equal("", Rpc("generatecustomerstatistics", Loc(dir), "false", "C1", "", "1"))
+        Assert.Equal("S1", Rpc("generatesupplierstatistics", Loc(dir), "false", "", "", "1"))
+        Assert.Equal("", Rpc("generatesupplierstatistics", Loc(dir), "false", "S1", "", "1"))
+        Assert.Equal(50.0, New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb").OpenRecordset("Select SalValMtd from Customer where CustCode = 'C2'").Fields(0).Value)
+    End Sub
+
+    <Fact>
+    Public Sub ProdCsgnEOMSQL_WritesTheMonthRowOfEachArea()
+        Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "pbzsql.mdb"), File.ReadAllText(Path.Combine(RepoRoot(), "data", "pbssql.sql")))
+        Assert.Equal("", Rpc("generateprodcsgneomsql", Loc(dir), "false", "", "", "10"))
+        Dim rs = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb").OpenRecordset("Select InStkQty from CsgnGrph where Part = 'P1' and Area = 'NTH' and year = 2026 and month = 12")
+        Assert.Equal(4.0, rs.Fields(0).Value)
     End Sub
 
     ''' <summary>Positional values as the page hands them to getFunction (13, the rest Nothing).</summary>
