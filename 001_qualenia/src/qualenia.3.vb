@@ -18,7 +18,7 @@ Partial Public Class qualenia
         ' find the machine type
         DetectApp()
 
-        If File.Exists(Trim(txtLoginLcn.Text & "\pbs.mdb")) = True Then
+        If File.Exists(Trim(txtLoginLcn.Text & "\PBS.MDB")) = True Then
             Me.Cursor = Cursors.WaitCursor
             txtDBLcn.Text = Trim(txtLoginLcn.Text & "")
             TabControl1.Enabled = True
@@ -28,7 +28,7 @@ Partial Public Class qualenia
             tb = TabControl1.TabPages(2)
             TabControl1.Controls.Remove(TabControl1.TabPages(2))
             tabMissing = True
-            If File.Exists(Trim(txtDBLcn.Text & "\pbs.mdb")) = True Then
+            If File.Exists(Trim(txtDBLcn.Text & "\PBS.MDB")) = True Then
                 Dim dbP As String = Trim(txtDBLcn.Text) & "\pbs.mdb"
                 Dim tmpInfo As New DataTable
                 ' The four tables are listed without a join, so only the first row of the combined

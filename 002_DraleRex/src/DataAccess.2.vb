@@ -36,7 +36,7 @@ Partial Public Module DataAccess
 
             Dim pbsPic As String
             ' ChDir makes relative names resolve against the database folder. This covers the
-            ' PBS.mdb existence check.
+            ' PBS.MDB existence check.
             Dim CurPath As String = CurDir()
             ChDir(DBLocation)
             If Mid(DBLocation, 2, 1) = ":" Then ChDrive(Mid(DBLocation, 1, 1))
@@ -55,7 +55,7 @@ Partial Public Module DataAccess
             rts = mDb.OpenRecordset("Select PictureDB from PbsInfo")
             pbsPic = "PBS"
             If Trim(rts.Fields("PictureDB").Value & "") > "" Then
-                If System.IO.File.Exists(pbsPic & ".mdb") Then
+                If System.IO.File.Exists(pbsPic & ".MDB") Then
                     pbsPic = Trim(rts.Fields("PictureDB").Value & "")
                 End If
             End If

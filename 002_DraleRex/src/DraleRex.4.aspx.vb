@@ -189,8 +189,8 @@ Partial Public Class DraleRex
 
             Dim country = ";LANGID=0x0809;CP=1252;COUNTRY=0"
 
-            If System.IO.File.Exists(dbLocation + "\PBSNEW.MDB") Then System.IO.File.Delete(dbLocation + "\PBSNEW.mdb")
-            If System.IO.File.Exists(dbLocation + "\PBONEW.MDB") Then System.IO.File.Delete(dbLocation + "\PBONEW.mdb")
+            If System.IO.File.Exists(dbLocation + "\PBSNEW.MDB") Then System.IO.File.Delete(dbLocation + "\PBSNEW.MDB")
+            If System.IO.File.Exists(dbLocation + "\PBONEW.MDB") Then System.IO.File.Delete(dbLocation + "\PBONEW.MDB")
 
             PBSDB = WS.CreateDatabase(dbLocation + "\PBSNEW.MDB", country, dbVersion)
             PBODB = WS.CreateDatabase(dbLocation + "\PBONEW.MDB", country, dbVersion)

@@ -328,7 +328,7 @@ Partial Public Class DraleRex
             If Right(fromLcn, 1) <> "\" Then fromLcn += "\"
 
             If File.Exists(fromLcn & "pbz.mdb") = False Then Return ("!" & fromLcn & "\pbz.mdb not found.")
-            If File.Exists(toLcn & "\pbs.mdb") = False Then Return ("!" & toLcn & "\pbs.mdb not found.")
+            If File.Exists(toLcn & "\PBS.MDB") = False Then Return ("!" & toLcn & "\PBS.MDB not found.")
 
             ozdb = dbe.OpenDatabase(fromLcn & "pbz.mdb", False, True, "")
             osdb = dbe.OpenDatabase(toLcn & "\pbs.mdb", False, False, "")

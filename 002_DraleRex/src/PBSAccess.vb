@@ -269,7 +269,7 @@ Module PBS
         Try
             Dim myFile As IO.StreamReader
             Dim myLine As String
-            myFile = IO.File.OpenText("\Pbsvb\SQLConnection.txt")
+            myFile = IO.File.OpenText("\pbsvb\SQLConnection.txt")
 
             While myFile.Peek() >= 0
                 myLine = myFile.ReadLine()

@@ -594,7 +594,7 @@ Public Class Form1
         Dim pdb As New PeachDBServer.PeachDB
         Dim ds As New DataSet
         ds = pdb.GetDS(sql, pbsdb, "Prodpict")
-        System.IO.File.Copy("\Pbsvb\AutoPrint\Processed\prodlbl_test.txt", "\Pbsvb\AutoPrint\prodlbl.txt")
+        System.IO.File.Copy("\pbsvb\AutoPrint\Processed\prodlbl_test.txt", "\pbsvb\AutoPrint\prodlbl.txt")
         startChecking()
     End Sub
 

@@ -83,4 +83,19 @@ Public Class DataFunctionTests
     Public Sub UnknownCode_RepliesFunctionNotFound()
         Assert.Equal("!DraleRex:( Version 14 March 2017.) - Function not found: nosuchcode", Post("nosuchcode"))
     End Sub
+
+    <Fact>
+    Public Sub InitialiseDatabases_RunTwice_ThenResetRestoresPBSAndPBO()
+        ' PBS.MDB and PBO.MDB spelt as initialisedatabases/resetdatabases test them on the file system
+        Dim dir = MakeCompany()
+        RunSqlite(Path.Combine(dir, "PBS.MDB"), File.ReadAllText(Path.Combine(RepoRoot(), "data", "PBS.sql")) & "INSERT INTO Product (Part, Descr) VALUES ('P1', 'Brake pad');")
+        RunSqlite(Path.Combine(dir, "PBO.MDB"), File.ReadAllText(Path.Combine(RepoRoot(), "data", "PBO.sql")))
+        Assert.Equal("Success", Post("initialisedatabases", dir))
+        Assert.Equal("Success", Post("resetdatabases", dir))
+        ' the second run replaces the PBSNEW/PBONEW files the first one left
+        Assert.Equal("Success", Post("initialisedatabases", dir))
+        Assert.Equal("Success", Post("resetdatabases", dir))
+        Assert.Equal("Brake pad", Scalar(dir, "Select Descr from Product where Part = 'P1'"))
+        Assert.True(File.Exists(Path.Combine(dir, "PBO.MDB")))
+    End Sub
 End Class

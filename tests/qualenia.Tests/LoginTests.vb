@@ -1,5 +1,5 @@
 ' The login job on qualenia's main form: a company folder shows its business name and opens the
-' tabs; a folder without pbs.mdb leaves the login panel up.
+' tabs; a folder without PBS.MDB leaves the login panel up.
 Public Class LoginTests
     <Fact>
     Public Sub Login_ShowsBusinessNameAndOpensTabs()
@@ -7,8 +7,8 @@ Public Class LoginTests
         RunSqlite(IO.Path.Combine(dir, "PBS.Mdb"), "INSERT INTO Info (Name) VALUES ('Harbour Spares');
             INSERT INTO PBSInfo (GSTIncPrice, POSFreightIncGST, TaxRateG) VALUES (-1, 0, 10);
             INSERT INTO BusInfo (Activated999) VALUES (0); INSERT INTO GLInfo (SalesCtrl) VALUES ('1-1100');")
-        ' The login looks for pbs.mdb (qualenia.3.vb:21), and Linux file names keep their case.
-        IO.File.Move(IO.Path.Combine(dir, "PBS.Mdb"), IO.Path.Combine(dir, "pbs.mdb"))
+        ' The login looks for PBS.MDB (qualenia.3.vb:21), and Linux file names keep their case.
+        IO.File.Move(IO.Path.Combine(dir, "PBS.Mdb"), IO.Path.Combine(dir, "PBS.MDB"))
         Using f As New Global.qualenia.qualenia
             f.Show()
             LogIn(f, dir)

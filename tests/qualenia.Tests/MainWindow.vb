@@ -9,7 +9,7 @@ Imports System.Reflection
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Module MainWindow
-    ''' <summary>A company folder with the settings rows and two products, its pbs.mdb named as the login wants it.</summary>
+    ''' <summary>A company folder with the settings rows and two products, its PBS.MDB named as the login wants it.</summary>
     Public Function MakeShop() As String
         Dim dir = MakeCompany("PBS", "PBO", "PBSPost", "Online")
         RunSqlite(Path.Combine(dir, "PBS.Mdb"),
@@ -18,7 +18,7 @@ Public Module MainWindow
             INSERT INTO BusInfo (Activated999) VALUES (0); INSERT INTO GLInfo (SalesCtrl) VALUES ('1-1100');
             INSERT INTO Product (Part, Descr, GrpCode, InStkQty, Price1, CurrCost, AveCost, Weight, Active, TaxCode) VALUES
               ('BP100', 'Brake pad', 'BRK', 150, 49.5, 20, 20, 1.5, -1, 'G'), ('OLD1', 'Old part', 'BRK', 5, 1, 1, 1, 0, 0, 'G');")
-        File.Move(Path.Combine(dir, "PBS.Mdb"), Path.Combine(dir, "pbs.mdb"))
+        File.Move(Path.Combine(dir, "PBS.Mdb"), Path.Combine(dir, "PBS.MDB"))
         Return dir
     End Function
 
