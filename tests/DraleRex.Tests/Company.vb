@@ -1,5 +1,9 @@
 ' A company folder with the settings rows, a customer and a product, for posting transactions.
 Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading.Tasks
+Imports System.Web
 
 Public Module Company
     Public Function MakeTradingCompany() As String
@@ -21,4 +25,31 @@ Public Module Company
             "~~Lne~_UID~_ApplyUID~_Part~_Desc~_Ord~_Supp~_BOrd~_RefPrice~_Disc~_Price~_Nett~_TaxCode~_UnitCost" &
             "~|1~_0~_0~_" & part & "~_Brake pad~_" & qty & "~_" & qty & "~_0~_" & price & "~_0~_" & price & "~_" & qty * price & "~_G~_4"
     End Function
+    ''' <summary>Serves dralerex.aspx of another company on a free localhost port while act runs with its ServerIP
+    ''' ("localhost:port"): each of the requests posts its values, by position, to getFunction of this process.</summary>
+    Public Sub ServeDraleRexPage(requests As Integer, act As Action(Of String))
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Using server As New HttpListener()
+            server.Prefixes.Add("http://localhost:" & port & "/peltalia/")
+            server.Start()
+            Dim page = Task.Run(Sub()
+                                    For n = 1 To requests
+                                        Dim ctx = server.GetContext()
+                                        Dim form = HttpUtility.ParseQueryString(New StreamReader(ctx.Request.InputStream).ReadToEnd())
+                                        Dim rp(12) As String
+                                        For i = 0 To form.Count - 1
+                                            rp(i) = form(i)
+                                        Next
+                                        Dim reply = Text.Encoding.ASCII.GetBytes(New DraleRex.DraleRex().getFunction(rp))
+                                        ctx.Response.OutputStream.Write(reply, 0, reply.Length)
+                                        ctx.Response.Close()
+                                    Next
+                                End Sub)
+            act("localhost:" & port)
+            Assert.True(page.Wait(10000))
+        End Using
+    End Sub
 End Module

@@ -1,8 +1,4 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Threading.Tasks
-Imports System.Web
 
 Public Class TransactionTests
     <Fact>
@@ -27,32 +23,12 @@ Public Class TransactionTests
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE PbsTrans SET FileStatus = 'Z' WHERE ID = 'IE1001';")
         Dim other = MakeTradingCompany()
         RunSqlite(Path.Combine(other, "PBS.Mdb"), "UPDATE Product SET Price1 = 7;")
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Using server As New HttpListener()
-            server.Prefixes.Add("http://localhost:" & port & "/peltalia/")
-            server.Start()
-            ' dralerex.aspx of the other company: the customer's prices, then the invoice; the posted values by position to getFunction
-            Dim page = Task.Run(Sub()
-                                    For n = 1 To 2
-                                        Dim ctx = server.GetContext()
-                                        Dim form = HttpUtility.ParseQueryString(New StreamReader(ctx.Request.InputStream).ReadToEnd())
-                                        Dim rp(12) As String
-                                        For i = 0 To form.Count - 1
-                                            rp(i) = form(i)
-                                        Next
-                                        Dim reply = Text.Encoding.ASCII.GetBytes(New DraleRex.DraleRex().getFunction(rp))
-                                        ctx.Response.OutputStream.Write(reply, 0, reply.Length)
-                                        ctx.Response.Close()
-                                    Next
-                                End Sub)
-            Dim rpIE(12) As String
-            Array.Copy({"updateintercompanyie", "", dir.Replace("/", "\"), "localhost:" & port, other.Replace("/", "\"), "C1"}, rpIE, 6)
-            Assert.Equal("Success", New DraleRex.DraleRex().getFunction(rpIE))
-            Assert.True(page.Wait(10000))
-        End Using
+        ' the other company's page answers the customer's prices, then the invoice
+        ServeDraleRexPage(2, Sub(serverIP)
+                                 Dim rpIE(12) As String
+                                 Array.Copy({"updateintercompanyie", "", dir.Replace("/", "\"), serverIP, other.Replace("/", "\"), "C1"}, rpIE, 6)
+                                 Assert.Equal("Success", New DraleRex.DraleRex().getFunction(rpIE))
+                             End Sub)
         Dim posted = New DAO.DBEngine().OpenDatabase(other & "\PBS.Mdb").OpenRecordset("Select CustCode, SubTotal, Total from PbsTrans")
         Assert.Equal({"C1", 21.0, 23.1}, {posted.Fields(0).Value, posted.Fields(1).Value, Math.Round(CDbl(posted.Fields(2).Value), 2)})
         Assert.Equal("I", New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb").OpenRecordset("Select FileStatus from PbsTrans where ID = 'IE1001'").Fields(0).Value)

@@ -2,11 +2,7 @@
 ' reading them from the DraleRex RPC page at the ServerIP setting; W4 prints a job file, the barcode kind following
 ' the barcode's length. Both change the current folder, so they share one class and run one after the other.
 Imports System.Drawing.Imaging
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Reflection
-Imports System.Threading.Tasks
-Imports System.Web
 Imports ZXing
 
 Public Class LabelJobTests
@@ -18,45 +14,25 @@ Public Class LabelJobTests
         Dim lcn = dir.Replace("/", "\")
         Dim printFolder = MakeCompany()
 
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Using server As New HttpListener()
-            server.Prefixes.Add("http://localhost:" & port & "/peltalia/")
-            server.Start()
-            ' dralerex.aspx: the posted values, by position, to getFunction
-            Dim page = Task.Run(Sub()
-                                    Dim ctx = server.GetContext()
-                                    Dim form = HttpUtility.ParseQueryString(New StreamReader(ctx.Request.InputStream).ReadToEnd())
-                                    Dim rp(12) As String
-                                    For i = 0 To form.Count - 1
-                                        rp(i) = form(i)
-                                    Next
-                                    Dim reply = Text.Encoding.ASCII.GetBytes(New DraleRex.DraleRex().getFunction(rp))
-                                    ctx.Response.OutputStream.Write(reply, 0, reply.Length)
-                                    ctx.Response.Close()
-                                End Sub)
-
-            Dim f As New Global.WSPrinting.Form1
-            Ctl(Of TextBox)(f, "txtDBLcn").Text = lcn
-            Ctl(Of TextBox)(f, "txtServerIP").Text = "localhost:" & port
-            Ctl(Of TextBox)(f, "txtPrintFolder").Text = printFolder
-            Ctl(Of TextBox)(f, "txtTrans").Text = "1001"
-            Ctl(Of RadioButton)(f, "radInvoice").Checked = True
-            Ctl(Of RadioButton)(f, "radQtyLab").Checked = True
-            ' "Print Labels for 1 Products?" is answered Yes
-            Dim answer As New Timer With {.Interval = 200}
-            AddHandler answer.Tick, Sub()
-                                        For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(w) w IsNot f).ToList()
-                                            box.DialogResult = DialogResult.Yes
-                                        Next
-                                    End Sub
-            answer.Start()
-            GetType(Global.WSPrinting.Form1).GetMethod("btnLoadTrans_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {Nothing, EventArgs.Empty})
-            answer.Stop()
-            Assert.True(page.Wait(10000))
-        End Using
+        ServeDraleRexPage(1, Sub(serverIP)
+                                 Dim f As New Global.WSPrinting.Form1
+                                 Ctl(Of TextBox)(f, "txtDBLcn").Text = lcn
+                                 Ctl(Of TextBox)(f, "txtServerIP").Text = serverIP
+                                 Ctl(Of TextBox)(f, "txtPrintFolder").Text = printFolder
+                                 Ctl(Of TextBox)(f, "txtTrans").Text = "1001"
+                                 Ctl(Of RadioButton)(f, "radInvoice").Checked = True
+                                 Ctl(Of RadioButton)(f, "radQtyLab").Checked = True
+                                 ' "Print Labels for 1 Products?" is answered Yes
+                                 Dim answer As New Timer With {.Interval = 200}
+                                 AddHandler answer.Tick, Sub()
+                                                             For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(w) w IsNot f).ToList()
+                                                                 box.DialogResult = DialogResult.Yes
+                                                             Next
+                                                         End Sub
+                                 answer.Start()
+                                 GetType(Global.WSPrinting.Form1).GetMethod("btnLoadTrans_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {Nothing, EventArgs.Empty})
+                                 answer.Stop()
+                             End Sub)
 
         Dim line = "prodlbl^" & lcn & "^P1^Brake pad^9300601234561^A1^9.00^1"
         Assert.Equal({line, line, line}, File.ReadAllLines(Directory.GetFiles(printFolder, "prodlbl-*.txt").Single()))
