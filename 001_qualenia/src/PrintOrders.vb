@@ -162,11 +162,11 @@ Public Class PrintOrders
                 strSQL &= "where pbstrans.trntype = 'CO' "
             End If
 
-            If cboOrdSman.SelectedIndex <> 0 Then
+            If cboOrdSman.SelectedIndex > 0 Then
                 strSQL &= " and pbstrans.Salesman = '" & SqlLiteral(cboOrdSman.Text.Split(" "c)(0)) & "' "
             End If
 
-            If cboOrdArea.SelectedIndex <> 0 Then
+            If cboOrdArea.SelectedIndex > 0 Then
                 strSQL &= " and pbstrans.Area = '" & SqlLiteral(cboOrdArea.Text.Split(" "c)(0)) & "' "
             End If
             ' When printing the selection, the Not Printed box is ignored and only the picked flag
@@ -250,7 +250,7 @@ Public Class PrintOrders
                                             ' Trim drops the space after the colon, so prefsupp
                                             ' "abc" with 5 in stock gives "{ABC:5}  " before the
                                             ' description.
-                                            .Item("Desc") = "{" & UCase(Trim(dsKitList.Rows(ix2)("PrefSupp") & ": ")) & Val(Trim(dsKitList.Rows(ix2)("InStkQty"))) & "}  " & .Item("Desc")
+                                            .Item("Desc") = "{" & UCase(Trim(dsKitList.Rows(ix2)("PrefSupp") & ": ")) & Val(Trim(dsKitList.Rows(ix2)("InStkQty") & "")) & "}  " & .Item("Desc")
                                             If Trim(dsKitList.Rows(ix2)("OEM") & "") > "" Then
                                                 .Item("Part") = "*** " & UCase(Trim(dsKitList.Rows(ix2)("OEM") & ""))
                                             End If
@@ -320,11 +320,11 @@ Public Class PrintOrders
             For ixOrd = 0 To dsAllOrders.Tables(0).Rows.Count - 1
                 If dsAllOrders.Tables(0).Rows(ixOrd)("UID").ToString <> "" Then
                     If OnlySelectedYN = True Then
-                        ' Grid rows are read by the same index as dsAllOrders rows, so this relies
-                        ' on the grid showing the table rows in their loaded order.
+                        ' Grid rows and their UID are both read through dvOrders by the same
+                        ' index, so they match in whatever order the grid shows them.
                         If DataGridOrders.Rows(ixOrd).Cells("picked").Value = True Then
                             myRow = dsExport.Tables(0).NewRow
-                            myRow("UID") = Val(dsAllOrders.Tables(0).Rows(ixOrd)("UID"))
+                            myRow("UID") = Val(dvOrders.Item(ixOrd)("UID"))
                             ' Printed is set and Picked cleared, so the row leaves the picked set
                             ' and drops out of the Not Printed view.
                             myRow("Printed") = True
