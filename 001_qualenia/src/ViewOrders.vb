@@ -13,7 +13,7 @@ Public Class ViewOrders
         If File.Exists(orderPath & "\" & ListBox1.SelectedItem) Then
             ' FileShare.ReadWrite lets the order open even while another process still holds it
             ' for writing.
-            Dim FileStream As New FileStream(orderPath & "\" & ListBox1.SelectedItem, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+            Dim FileStream As New FileStream(orderPath & "\" & ListBox1.SelectedItem, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Dim sr As New StreamReader(FileStream)
             txtViewOrder.Text = sr.ReadToEnd
             sr.Close()
