@@ -6,7 +6,7 @@ Partial Public Class qualenia
     ''' Builds one invoice ("IE") transaction from the first PbstransDT row and every StktransDT
     ''' row, and posts it. Returns the new transaction id, or an error text in the same string.
     ''' Failures from posting or from adding parts start with "!". Any other exception returns its
-    ''' plain message.
+    ''' message after a "!".
     ''' </summary>
     Function importISWInvoice() As String
         Try
@@ -69,7 +69,7 @@ Partial Public Class qualenia
                         ' The month is written as an abbreviated name in the current culture.
                         newPartrow.Item("CreateDate") = Format(Now, "dd/MMM/yyyy")
                         partsRecord.Rows.Add(newPartrow)
-                        addNewParts = addNewParts & ", "
+                        addNewParts = addNewParts & Trim(StktransDT.Rows(ptrx).Item("Part") & "") & ", "
                     End If
                 Else
                     If Trim(outds.Tables(0).Rows(ptrx).Item("Part") & "") = StktransDT.Rows(ptrx).Item("Part") Then
@@ -325,7 +325,7 @@ Partial Public Class qualenia
             End If
             importISWInvoice = IE.TransactionID
         Catch ex As Exception
-            importISWInvoice = ex.Message
+            importISWInvoice = "!" & ex.Message
         End Try
     End Function
 
