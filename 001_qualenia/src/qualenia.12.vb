@@ -15,9 +15,10 @@ Partial Public Class qualenia
     Public Sub importeBayOrder(ByVal OrderFilename)
 
         Dim noAddress = False
+        Dim fs As FileStream = Nothing
 
         Try
-            Dim fs As FileStream = New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+            fs = New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Dim sr As StreamReader = New StreamReader(fs)
 
             Dim srLine As String = ""
@@ -88,6 +89,7 @@ Partial Public Class qualenia
                             If Mid(custCode, 1, 1) = "!" Then
                                 MsgBox(custCode)
                                 PbstransDT.TableName = custCode
+                                sr.Close()
                                 Exit Sub
                             End If
                         End If
@@ -249,6 +251,7 @@ Partial Public Class qualenia
             CalcPbstransTotals(PbstransDT, StktransDT, autPostCode)
 
         Catch ex As Exception
+            If fs IsNot Nothing Then fs.Close()
             MsgBox(ex.Message, vbCritical)
             PbstransDT.TableName = "!Format Incorrect"
             Exit Sub
@@ -408,6 +411,7 @@ Partial Public Class qualenia
                 reader = New StreamReader(request.GetResponse().GetResponseStream())
 
                 Dim allOrderFiles As String = reader.ReadToEnd
+                reader.Close()
 
                 Dim files As String()
                 Dim filename As String
@@ -444,6 +448,7 @@ Partial Public Class qualenia
                         requestFileDownload.KeepAlive = True
                         requestFileDownload.Method = System.Net.WebRequestMethods.Ftp.DownloadFile
                         requestFileDownload.Proxy = Nothing
+                        requestFileDownload.EnableSsl = True
 
                         readerFileDownload = New StreamReader(requestFileDownload.GetResponse().GetResponseStream())
                         fileData = readerFileDownload.ReadToEnd
@@ -469,6 +474,7 @@ Partial Public Class qualenia
                         requestDeleteOrderFile = DirectCast(System.Net.WebRequest.Create(fileAddressDeleteOrder), System.Net.FtpWebRequest)
                         requestDeleteOrderFile.Credentials = request.Credentials
                         requestDeleteOrderFile.Method = System.Net.WebRequestMethods.Ftp.DeleteFile
+                        requestDeleteOrderFile.EnableSsl = True
 
                         readerDeleteOrderFil = New StreamReader(requestDeleteOrderFile.GetResponse().GetResponseStream())
                         readerDeleteOrderFil.Close()
@@ -477,8 +483,6 @@ Partial Public Class qualenia
                     End If
 
                 Next
-
-                reader.Close()
 
                 txtOrderStatus.AppendText(vbCrLf)
                 txtOrderStatus.AppendText("Total Orders Downloaded: " & totalOrders & vbCrLf & vbCrLf)
