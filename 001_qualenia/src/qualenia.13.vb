@@ -47,7 +47,7 @@ Partial Public Class qualenia
 
             For Each strSourceFilename In sFiles
                 strFilename = Path.GetFileName(strSourceFilename)
-                If (LCase(Mid(strFilename, 1, 12)) = "peach_order_") Or (LCase(Mid(strFilename, 1, 3)) = "ord") And InStr(LCase(strFilename), ".csv") > 0 Then
+                If ((LCase(Mid(strFilename, 1, 12)) = "peach_order_") Or (LCase(Mid(strFilename, 1, 3)) = "ord")) And InStr(LCase(strFilename), ".csv") > 0 Then
                     txtOrderStatus.AppendText("# Converting: " & strFilename & vbNewLine)
                     Application.DoEvents()
                     userDefName = ""
@@ -57,7 +57,7 @@ Partial Public Class qualenia
                         userDefName = xtrim(strFilename.Split("_")(2).Replace(".csv", ""))
                     End If
                     '############## begin import solution for CSV files.
-                    xFS = New FileStream(strSourceFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                    xFS = New FileStream(strSourceFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                     xSR = New StreamReader(xFS)
                     possStrings = New List(Of String)
                     rStr = ""
@@ -179,6 +179,7 @@ Partial Public Class qualenia
     End Function
 
     Sub importNetoOrder(ByVal OrderFilename)
+        Dim xSR As StreamReader = Nothing
         Try
             Dim justFields() As String
             Dim ordDate, fromDate, toDate As Date
@@ -189,12 +190,11 @@ Partial Public Class qualenia
             Dim line As String
             Dim xFS As FileStream
             Dim newRow As DataRow
-            Dim xSR As StreamReader
             Dim insert As Boolean
             Dim tempStringAdd As String
             Dim altCountry As String
 
-            xFS = New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+            xFS = New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             xSR = New StreamReader(xFS)
 
             line = ""
@@ -340,6 +340,8 @@ Partial Public Class qualenia
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)
             PbstransDT.TableName = "!Format Incorrect"
+        Finally
+            If xSR IsNot Nothing Then xSR.Close()
         End Try
     End Sub
 End Class
