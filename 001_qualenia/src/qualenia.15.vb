@@ -39,11 +39,12 @@ Partial Public Class qualenia
         Dim textLine1 As String
         Dim amount As Double
         Dim stockDR As DataRow
+        Dim filestreamPbsimport As FileStream = Nothing
 
 
         Try
             ' FileShare.ReadWrite lets the file open while another program still holds it open.
-            Dim filestreamPbsimport As FileStream = New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+            filestreamPbsimport = New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Dim StreamPbsimport As StreamReader = New StreamReader(filestreamPbsimport)
             Dim firstline = ""
             AccountCode2 = ""
@@ -329,6 +330,8 @@ Partial Public Class qualenia
             ' Any exception marks the whole import as incorrectly formatted.
             PbstransDT.TableName = "!Format Incorrect"
 
+        Finally
+            If filestreamPbsimport IsNot Nothing Then filestreamPbsimport.Close()
         End Try
 
 
