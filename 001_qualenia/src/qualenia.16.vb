@@ -20,9 +20,11 @@ Partial Public Class qualenia
 
     Sub importMagnetoOrder(ByVal OrderFilename)
 
+        Dim strmInput As FileStream = Nothing
+        Dim strmRead As StreamReader = Nothing
         Try
-            Dim strmInput As New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
-            Dim strmRead As New StreamReader(strmInput)
+            strmInput = New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            strmRead = New StreamReader(strmInput)
             Dim fileIn As String = ""
             Dim CustCode As String = ""
             Dim CodeChk As Boolean = False
@@ -363,6 +365,9 @@ Partial Public Class qualenia
             MsgBox(ex.Message, MsgBoxStyle.Critical)
             ' A table name starting with "!" tells the caller why the import stopped.
             PbstransDT.TableName = "!Format Incorrect"
+        Finally
+            If strmRead IsNot Nothing Then strmRead.Close()
+            If strmInput IsNot Nothing Then strmInput.Close()
         End Try
 
     End Sub
