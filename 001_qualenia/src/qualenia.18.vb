@@ -8,9 +8,11 @@ Partial Public Class qualenia
     ''' Each rejection is reported by setting PbstransDT.TableName to a text starting with "!".
     ''' </summary>
     Sub importChannelAdvisorOrder(OrderFilename)
+        Dim fsc As FileStream = Nothing
+        Dim streadin As StreamReader = Nothing
         Try
-            Dim fsc As New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
-            Dim streadin As New StreamReader(fsc)
+            fsc = New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            streadin = New StreamReader(fsc)
             Dim tc, FilterWrite, custN, GstEx As String
             tc = ""
             custN = ""
@@ -184,10 +186,11 @@ Partial Public Class qualenia
             streadin.Close()
             With PbstransDT.Rows(0)
                 If gstInc = True Then
-                    ' Total is treated as including tax, so 110 gives a Subtotal of 100 and gst of
-                    ' 10.
-                    .Item("Subtotal") = Val(.Item("Total") & "") / 1.1
-                    .Item("gst") = Val(.Item("Total") & "") - Val(.Item("Subtotal") & "")
+                    ' Total is summed from prices without tax, so 100 gives a Subtotal of 100, gst
+                    ' of 10 and a Total of 110.
+                    .Item("Subtotal") = Val(.Item("Total") & "")
+                    .Item("gst") = Val(.Item("Subtotal") & "") * 1.1 - Val(.Item("Subtotal") & "")
+                    .Item("Total") = Val(.Item("Subtotal") & "") + Val(.Item("gst") & "")
                 End If
                 If GstEx = True Then
                     .Item("Subtotal") = Val(.Item("Total") & "")
@@ -220,6 +223,9 @@ Partial Public Class qualenia
             ' Any exception is shown and reported as "!Format Incorrect", whatever its cause.
             MsgBox(ex.Message, vbCritical)
             PbstransDT.TableName = "!Format Incorrect"
+        Finally
+            If streadin IsNot Nothing Then streadin.Close()
+            If fsc IsNot Nothing Then fsc.Close()
         End Try
     End Sub
 

@@ -1,5 +1,6 @@
-' Import web orders (Q6) in the eBay, FSWeb and NetoMan formats from the main window: the file a shop
-' exports, dropped in the import folder, ends in its customer orders or invoices.
+' Import web orders (Q6) in the eBay, FSWeb, NetoMan and ChannelAdvisor formats from the main
+' window: the file a shop exports, dropped in the import folder, ends in its customer orders or
+' invoices.
 Imports System.IO
 
 Partial Public Class ImportOrdersTests
@@ -50,6 +51,20 @@ Partial Public Class ImportOrdersTests
 
         Assert.Equal(2, Rows(Path.Combine(dir, "pbs.mdb"), "Select ID from PbsTrans where TrnType = 'IE'").Count)
         Assert.Equal(0, Rows(Path.Combine(dir, "pbs.mdb"), "Select UID from Product where Part Is Null or Trim(Part) = ''").Count)
+    End Sub
+
+    <Fact>
+    Public Sub ImportChannelAdvisor_TaxInclusiveShopAddsTheTaxOnce()
+        Dim dir = MakeShop()
+        RunSqlite(Path.Combine(dir, "PBS.MDB"), "UPDATE PBSInfo SET GSTIncPrice = -1;")
+        Dim line = Enumerable.Repeat("", 33).ToArray()
+        line(0) = "C300" : line(1) = "2024/05/15" : line(16) = "ann@example.com" : line(17) = "Ann" : line(18) = "Lee"
+        line(28) = "Brake pad" : line(29) = "BP100" : line(30) = "22.00" : line(31) = "3"
+        ImportFile(dir, "ChannelAdvisor", False, True, "C300.csv", "ChannelAdvisor Order ID|Date" & vbCrLf & String.Join("|", line) & vbCrLf)
+
+        Dim co = Rows(Path.Combine(dir, "PBO.Mdb"), "Select SalesTax, Total from PbsTrans where TrnType = 'CO' and OrderNo = 'C300'")
+        Assert.Equal(6.0, co(0)("SalesTax"))
+        Assert.Equal(66.0, co(0)("Total"))
     End Sub
 
     ''' <summary>The values, each in quotes, then empty quoted fields up to count, comma separated.</summary>
