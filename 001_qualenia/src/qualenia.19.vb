@@ -6,7 +6,7 @@ Partial Public Class qualenia
     ''' <summary>
     ''' Books the order in StktransDT and PbstransDT as one invoice. Returns the server status when
     ''' it starts with "!", otherwise the transaction ID; any exception comes back as its message
-    ''' instead of being thrown.
+    ''' after a "!" instead of being thrown.
     ''' </summary>
     Public Function importChannelAdvisorInvoice() As String
         Try
@@ -169,7 +169,7 @@ Partial Public Class qualenia
                 Return IE.TransactionID
             End If
         Catch ex As Exception
-            Return ex.Message
+            Return "!" & ex.Message
         End Try
     End Function
 
@@ -216,7 +216,6 @@ Partial Public Class qualenia
         If OrdExGST = "true" Then
             rowGST = 0
             linetotal = linetotal * 1.1
-            linetotal = linetotal * 1.1
             rowTotal = rowTotal * 1.1
             dsPBST.Rows(0).Item("Subtotal") = Math.Round(rowTotal, 2)
         End If
@@ -224,7 +223,7 @@ Partial Public Class qualenia
 
         ' Truncates rather than rounds to cents: 123.456 gives 123.45.
         calcTotal = CDbl(Format(rowTotal + linetotal + rowGST, "0.00#"))
-        calcTotal = Math.Truncate(calcTotal * 100) / 100
+        calcTotal = Math.Truncate(Math.Round(calcTotal * 100, 4)) / 100
 
         ' A positive channel Total is compared with the calculated one. The difference goes into
         ' rowGST, which feeds the Total written below. A zero or missing Total skips this.

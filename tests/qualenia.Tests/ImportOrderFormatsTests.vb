@@ -54,6 +54,18 @@ Partial Public Class ImportOrdersTests
     End Sub
 
     <Fact>
+    Public Sub ImportNetoMan_OverseasOrderTotalHoldsTheFreightOnce()
+        Dim dir = MakeShop()
+        ImportFile(dir, "NetoMan", False, True, "peach_order_6.csv",
+            Quoted({"Order ID", "Ship First Name", "Ship Last Name"}, 25) & vbCrLf &
+            Quoted({"N102", "Ann", "Lee", "", "3 Quay St", "", "Auckland", "", "1010", "New Zealand", "Courier", "BP100", "2", "True", "49.50", "11", "PayPal", "", "Web", "", "", "", "ann"}, 25) & vbCrLf)
+
+        Dim co = Rows(Path.Combine(dir, "PBO.Mdb"), "Select SalesTax, Total from PbsTrans where TrnType = 'CO' and OrderNo = 'N102'")
+        Assert.Equal(0.0, co(0)("SalesTax"))
+        Assert.Equal(110.0, co(0)("Total"))
+    End Sub
+
+    <Fact>
     Public Sub ImportChannelAdvisor_TaxInclusiveShopAddsTheTaxOnce()
         Dim dir = MakeShop()
         RunSqlite(Path.Combine(dir, "PBS.MDB"), "UPDATE PBSInfo SET GSTIncPrice = -1;")
