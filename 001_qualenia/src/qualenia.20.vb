@@ -301,7 +301,7 @@ Partial Public Class qualenia
             Return CO.TransactionID
 
         Catch ex As Exception
-            Return ex.Message
+            Return "!" & ex.Message
         End Try
 
     End Function
