@@ -439,11 +439,12 @@ Partial Public Class qualenia
                         ' With alternates off, missing parts go straight to addNewParts; with
                         ' alternates on, only parts without an alternate are listed, further down.
                         If chkAlternates.Checked = False Then
-                            ' InStr matches substrings, so a part whose number appears inside one
-                            ' already listed, such as "AB1" after "AB12, ", is not added again.
+                            ' Parts are matched together with their separators, so a part whose
+                            ' number appears inside one already listed, such as "AB1" after
+                            ' "AB12, ", is still added.
                             ' addNewParts is a ", "-separated list with a trailing separator and
                             ' keeps growing across calls.
-                            If InStr(addNewParts, Trim("" & dsTmp.Tables(0).Rows(i).Item("Part"))) = 0 Then
+                            If InStr(", " & addNewParts, ", " & Trim("" & dsTmp.Tables(0).Rows(i).Item("Part")) & ", ") = 0 Then
                                 addNewParts = addNewParts & Trim("" & dsTmp.Tables(0).Rows(i).Item("Part")) & ", "
                             End If
                         End If
@@ -459,7 +460,7 @@ Partial Public Class qualenia
                 For i = 0 To dsTmp2.Tables(0).Rows.Count - 1
                     'Alternate not found, add to list of parts to add
                     If Val(dsTmp2.Tables(0).Rows(i).Item("UID") & "") = 0 Then
-                        If InStr(addNewParts, Trim("" & dsTmp2.Tables(0).Rows(i).Item("SuppPart"))) = 0 Then
+                        If InStr(", " & addNewParts, ", " & Trim("" & dsTmp2.Tables(0).Rows(i).Item("SuppPart")) & ", ") = 0 Then
                             addNewParts = addNewParts & Trim("" & dsTmp2.Tables(0).Rows(i).Item("SuppPart")) & ", "
                         End If
                     Else
