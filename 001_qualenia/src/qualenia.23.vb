@@ -23,13 +23,14 @@ Partial Public Class qualenia
         ucCountry = ucCountry.Replace("AFGHANISTAN", "AF")
         ucCountry = ucCountry.Replace("ALBANIA", "AL")
         ucCountry = ucCountry.Replace("ALGERIA", "DZ")
-        ucCountry = ucCountry.Replace("ANDORIA", "AD")
+        ucCountry = ucCountry.Replace("ANDORRA", "AD")
         ucCountry = ucCountry.Replace("ANGOLA", "AO")
         ucCountry = ucCountry.Replace("ANGUILLA", "AI")
 
         ucCountry = ucCountry.Replace("ANTIGUA AND BARBUDA", "AG")
         ucCountry = ucCountry.Replace("ARGENTINA", "AR")
         ucCountry = ucCountry.Replace("ARMENIA", "AM")
+        ucCountry = ucCountry.Replace("NETHERLANDS ANTILLES AND ARUBA", "AN")
         ucCountry = ucCountry.Replace("ARUBA", "AW")
         ucCountry = ucCountry.Replace("ASCENSION AND ST HELENA", "SH")
         ucCountry = ucCountry.Replace("AUSTRALIA", "AU")
@@ -68,8 +69,8 @@ Partial Public Class qualenia
         ucCountry = ucCountry.Replace("CHINA, PEOPLE'S REPUBLIC", "CN")
         ucCountry = ucCountry.Replace("COLOMBIA", "CO")
         ucCountry = ucCountry.Replace("COMOROS", "KM")
-        ucCountry = ucCountry.Replace("CONGO", "CG")
         ucCountry = ucCountry.Replace("CONGO, DEMOCRATIC REPUBLIC OF", "CD")
+        ucCountry = ucCountry.Replace("CONGO", "CG")
         ucCountry = ucCountry.Replace("COOK ISLANDS", "CK")
         ucCountry = ucCountry.Replace("COSTA RICA", "CR")
         ucCountry = ucCountry.Replace("CÔTE D'IVOIRE", "CI")
@@ -100,6 +101,7 @@ Partial Public Class qualenia
         ucCountry = ucCountry.Replace("MALAWI", "MW")
         ucCountry = ucCountry.Replace("MALAYSIA", "MY")
         ucCountry = ucCountry.Replace("MALDIVES", "MV")
+        ucCountry = ucCountry.Replace("SOMALIA", "SO")
         ucCountry = ucCountry.Replace("MALI", "ML")
         ucCountry = ucCountry.Replace("LIBYAN ARAB JAMAHIRIYA", "LY")
         ucCountry = ucCountry.Replace("MALTA", "MT")
@@ -147,8 +149,8 @@ Partial Public Class qualenia
         ucCountry = ucCountry.Replace("CZECH REPUBLIC", "CZ")
         ucCountry = ucCountry.Replace("DENMARK", "DK")
         ucCountry = ucCountry.Replace("DJIBOUTI", "DJ")
-        ucCountry = ucCountry.Replace("DOMINICA", "DM")
         ucCountry = ucCountry.Replace("DOMINICAN REPUBLIC", "DO")
+        ucCountry = ucCountry.Replace("DOMINICA", "DM")
         ucCountry = ucCountry.Replace("EAST TIMOR (TIMOR-LESTE)", "TP")
         ucCountry = ucCountry.Replace("ECUADOR", "EC")
         ucCountry = ucCountry.Replace("EGYPT", "EG")
@@ -176,8 +178,9 @@ Partial Public Class qualenia
         ucCountry = ucCountry.Replace("GUADELOUPE", "GP")
         ucCountry = ucCountry.Replace("GUAM", "GU")
         ucCountry = ucCountry.Replace("GUATEMALA", "GT")
-        ucCountry = ucCountry.Replace("GUINEA", "GN")
         ucCountry = ucCountry.Replace("GUINEA-BISSAU", "GW")
+        ucCountry = ucCountry.Replace("PAPUA NEW GUINEA", "PG")
+        ucCountry = ucCountry.Replace("GUINEA", "GN")
         ucCountry = ucCountry.Replace("GUYANA", "GY")
         ucCountry = ucCountry.Replace("HAITI", "HT")
         ucCountry = ucCountry.Replace("HOLY SEE (VATICAN CITY STATE)", "VA")
@@ -191,19 +194,18 @@ Partial Public Class qualenia
         ucCountry = ucCountry.Replace("IRAQ", "IQ")
         ucCountry = ucCountry.Replace("IRELAND", "IE")
 
-        ucCountry = ucCountry.Replace("NETHERLANDS ANTILLES AND ARUBA", "AN")
         ucCountry = ucCountry.Replace("NEW CALEDONIA", "NC")
         ucCountry = ucCountry.Replace("NEW ZEALAND", "NZ")
         ucCountry = ucCountry.Replace("NICARAGUA", "NI")
-        ucCountry = ucCountry.Replace("NIGER", "NE")
         ucCountry = ucCountry.Replace("NIGERIA", "NG")
+        ucCountry = ucCountry.Replace("NIGER", "NE")
         ucCountry = ucCountry.Replace("NIUE ISLAND", "NU")
         ucCountry = ucCountry.Replace("NORWAY", "NO")
+        ucCountry = ucCountry.Replace("ROMANIA", "RO")
         ucCountry = ucCountry.Replace("OMAN", "OM")
         ucCountry = ucCountry.Replace("PAKISTAN", "PK")
         ucCountry = ucCountry.Replace("PALAU, REPUBLIC OF", "PW")
         ucCountry = ucCountry.Replace("PANAMA, REPUBLIC OF", "PA")
-        ucCountry = ucCountry.Replace("PAPUA NEW GUINEA", "PG")
         ucCountry = ucCountry.Replace("PARAGUAY", "PY")
         ucCountry = ucCountry.Replace("PERU", "PE")
         ucCountry = ucCountry.Replace("PHILIPPINES", "PH")
@@ -213,7 +215,6 @@ Partial Public Class qualenia
         ucCountry = ucCountry.Replace("PUERTO RICO", "PR")
         ucCountry = ucCountry.Replace("QATAR", "QA")
         ucCountry = ucCountry.Replace("REUNION", "RE")
-        ucCountry = ucCountry.Replace("ROMANIA", "RO")
         ucCountry = ucCountry.Replace("RUSSIAN FEDERATION", "RU")
         ucCountry = ucCountry.Replace("RWANDA", "RW")
         ucCountry = ucCountry.Replace("SAINT CHRISTOPHER (ST KITTS) AND NEVIS", "KN")
@@ -230,7 +231,6 @@ Partial Public Class qualenia
         ucCountry = ucCountry.Replace("SLOVAKIA", "SK")
         ucCountry = ucCountry.Replace("SLOVENIA", "SI")
         ucCountry = ucCountry.Replace("SOLOMON ISLANDS", "SB")
-        ucCountry = ucCountry.Replace("SOMALIA", "SO")
         ucCountry = ucCountry.Replace("SOUTH AFRICA", "ZA")
         ucCountry = ucCountry.Replace("SPAIN", "ES")
         ucCountry = ucCountry.Replace("SRI LANKA", "LK")
@@ -243,8 +243,8 @@ Partial Public Class qualenia
         ucCountry = ucCountry.Replace("SWEDEN", "SE")
         ucCountry = ucCountry.Replace("UNITED ARAB EMIRATES", "AE")
         ucCountry = ucCountry.Replace("UNITED KINGDOM", "GB")
-        ucCountry = ucCountry.Replace("UNITED STATES", "US")
         ucCountry = ucCountry.Replace("UNITED STATES MINOR OUTLYING ISLANDS", "UM")
+        ucCountry = ucCountry.Replace("UNITED STATES", "US")
         ucCountry = ucCountry.Replace("URUGUAY", "UY")
         ucCountry = ucCountry.Replace("UZBEKISTAN", "UZ")
         ucCountry = ucCountry.Replace("VANUATU", "VU")
@@ -340,8 +340,9 @@ Partial Public Class qualenia
 
     ''' <summary>
     ''' Uploads path\flename to the address in the form and returns True when the data has been
-    ''' written and the stream closed. Any exception is shown to the user, written to the status
-    ''' label, and turned into False, so callers never see the exception.
+    ''' written, the stream closed and the server has accepted the transfer. Any exception is
+    ''' shown to the user, written to the status label, and turned into False, so callers never
+    ''' see the exception.
     ''' </summary>
     Function sendftp(ByVal path As String, ByVal flename As String) As Boolean
         ' Get the object used to communicate with the server.
@@ -372,11 +373,17 @@ Partial Public Class qualenia
             fileContents = System.IO.File.ReadAllBytes(full)
             Dim request_strm As Stream
             request_strm = request.GetRequestStream
-            request_strm.Write(fileContents, 0, fileContents.Length)
-            lblFTPStatus.Text = "Sending File ..."
-            Application.DoEvents()
-            request_strm.Close()
-            request_strm.Dispose()
+            Try
+                request_strm.Write(fileContents, 0, fileContents.Length)
+                lblFTPStatus.Text = "Sending File ..."
+                Application.DoEvents()
+            Finally
+                request_strm.Close()
+                request_strm.Dispose()
+            End Try
+            ' The server's reply to the completed transfer is read here, so a rejected upload
+            ' raises an error instead of counting as sent.
+            request.GetResponse().Close()
             lblFTPStatus.Text = "File Sent ..."
             Application.DoEvents()
             sendftp = True
@@ -514,6 +521,8 @@ Partial Public Class qualenia
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
             Application.DoEvents()
+        Finally
+            streamToPrint.Close()
         End Try
 
     End Sub
