@@ -37,11 +37,11 @@ Partial Public Class qualenia
                 tmpInfo = pdb.GetDS(sqltxt, dbP, "info").Tables(0)
                 If tmpInfo.Rows.Count > 0 Then
                     frmLoaded = True
-                    ' These three fields are assigned without & "", so a null in any of them
-                    ' throws. The later fields turn null into "".
-                    txtBusinessName.Text = tmpInfo.Rows(0).Item("Name")
-                    gstInc = tmpInfo.Rows(0).Item("gstincprice")
-                    FreightGstInc = tmpInfo.Rows(0).Item("posfreightincgst")
+                    ' A null in either GST flag leaves its current value. The other fields turn
+                    ' null into "".
+                    txtBusinessName.Text = tmpInfo.Rows(0).Item("Name") & ""
+                    If Not IsDBNull(tmpInfo.Rows(0).Item("gstincprice")) Then gstInc = tmpInfo.Rows(0).Item("gstincprice")
+                    If Not IsDBNull(tmpInfo.Rows(0).Item("posfreightincgst")) Then FreightGstInc = tmpInfo.Rows(0).Item("posfreightincgst")
                     ' Val gives 0 for an empty or non-numeric rate.
                     GSTRate = Val(tmpInfo.Rows(0).Item("taxRateG") & "")
                     GLSalesCtrl = Trim(tmpInfo.Rows(0).Item("salesctrl") & "")
@@ -68,7 +68,7 @@ Partial Public Class qualenia
 
             txtOrderStatus.Select()
         Else
-            MsgBox("Database does not exist...", MsgBoxStyle.Exclamation)
+            If Not autoExport Then MsgBox("Database does not exist...", MsgBoxStyle.Exclamation)
             txtLoginLcn.Select()
         End If
         Me.Cursor = Cursors.Default
@@ -98,7 +98,7 @@ Partial Public Class qualenia
             ' window.
             autoExport = True    ' don't popup any windows
             StartLogin()         ' get the login confirmed
-            exportProducts()     ' export any products
+            If TabControl1.Enabled Then exportProducts()     ' export any products
             End
         End If
 
