@@ -75,143 +75,143 @@ Partial Public Class qualenia
                     strFileName = Trim(txtProdExportLocation.Text) & "\Product.txt"
                     ' FileMode.Create replaces any existing Product.txt.
                     sr = New FileStream(strFileName, FileMode.Create, System.IO.FileAccess.ReadWrite, FileShare.ReadWrite)
-                    Dim strOut As New StreamWriter(sr)
-                    Dim strValue As String
-                    strValue = ""
-                    intExportCount = 0
-                    If chkExportProdHeaders.Checked Then
-                        ' Header names come from the query's column aliases, such as Brand and
-                        ' Cost, so renaming an alias changes the header.
-                        For intExportCount = 0 To myDataSet1.Tables(0).Columns.Count - 1
-                            strValue = strValue & myDataSet1.Tables(0).Columns(intExportCount).ColumnName & ","
-                        Next
-                        ' Removes the comma that the loop adds after the last column name.
-                        If Mid(strValue, strValue.Length, 1) = "," Then
-                            strValue = Mid(strValue, 1, strValue.Length - 1)
-                        End If
-                        strOut.WriteLine(strValue)
-                    End If
-
-                    'procecess values from dataset
-                    strValue = ""
-                    intcount = 0
-                    Dim row As DataRow
-                    Dim intStkQty As Integer
-                    Dim intMaxStkQty As Integer
-                    For intcount = 0 To myDataSet1.Tables(0).Rows.Count - 1
-                        row = myDataSet1.Tables(0).Rows(intcount)
-                        If (intcount Mod 10) <> 0 Then
-                            lblProdStatus.Text = "Exporting Products: " & intcount & " of " & myDataSet1.Tables(0).Rows.Count & " - " & myDataSet1.Tables(0).Rows(intcount).Item("Part")
-                            Application.DoEvents()
-                        End If
-
-                        If isWebOrderDef Then
-                            'this code turns off kit parts as standard stock parts - only will work if order in def is set to 4wdweb
-                            Dim intCountKit As Integer = 0
-                            Dim dvFindKit As New DataView
-                            For intCountKit = 0 To myDataSet.Tables(0).Rows.Count - 1
-                                ' Linear scan of every kit row for each product. Both sides are
-                                ' trimmed, and the & "" turns a null into an empty string before
-                                ' comparing.
-                                If Trim(CStr(row.Item("Part") & "")) = Trim(CStr(myDataSet.Tables(0).Rows(intCountKit).Item("KitCode") & "")) Then
-                                    ' Rows that aren't kits keep the query's literal 'FALSE' in
-                                    ' the KitYN column. Only kit rows get the value set here.
-                                    row.Item("KitYn") = True
-                                    ' The filter works on a copy, so deducting stock below never
-                                    ' changes the kit table. Every kit that shares a component
-                                    ' starts from that component's full stock.
-                                    dvFindKit.Table = myDataSet.Tables(0).Copy
-                                    dvFindKit.RowFilter = "KitCode = '" & Trim(CStr(row.Item("Part") & "")) & "'"
-                                    'Deduct from instkqty 
-                                    Dim boolHasStock As Boolean = True
-                                    Dim intInStk As Integer = 0
-                                    Dim intCountKitStock As Integer = 0
-                                    ' Counts how many whole kits the component stock can build.
-                                    ' Each pass takes KitQty from every component and stops at the
-                                    ' first one that can't cover it. For example, component A has
-                                    ' stock 5 and needs 2, and component B has stock 3 and needs
-                                    ' 1. That gives passes (3,2) and (1,1), then A fails, so the
-                                    ' result is 2.
-                                    While boolHasStock = True
-                                        For intCountKitStock = 0 To dvFindKit.Count - 1
-                                            ' A component with no product row has a null InStkQty,
-                                            ' which Val reads as 0. So any kit that uses it
-                                            ' exports a stock of 0.
-                                            If Val(CStr(dvFindKit.Item(intCountKitStock).Item("InStkQty") & "")) >= Val(CStr(dvFindKit.Item(intCountKitStock).Item("KitQty") & "")) Then
-                                                dvFindKit.Item(intCountKitStock).Item("InStkQty") = Val(CStr(dvFindKit.Item(intCountKitStock).Item("InStkQty") & "")) - Val(CStr(dvFindKit.Item(intCountKitStock).Item("KitQty") & ""))
-                                            Else
-                                                boolHasStock = False
-                                                Exit While
-                                            End If
-                                        Next
-                                        intInStk = intInStk + 1
-                                    End While
-                                    ' For a kit, the exported stock is the number of buildable
-                                    ' kits, not the kit's own stock figure.
-                                    row.Item("InStkQty") = intInStk
-                                    ' The first matching kit row is enough, because the filtered
-                                    ' view already holds all of that kit's components.
-                                    Exit For
-                                End If
-                            Next
-                        End If
-
-                        ' Val accepts blank or null stock as 0. CInt then rounds half to even, so
-                        ' 2.5 becomes 2.
-                        intStkQty = CInt(Val(CStr(row.Item("instkqty") & "")))
-                        ' A blank or zero mask turns the cap off, because Val of an empty string
-                        ' is 0.
-                        intMaxStkQty = CInt(Val(txtQtyMask.Text & ""))
-                        If intMaxStkQty > 0 And Val(intStkQty) > intMaxStkQty Then
-                            intStkQty = CInt(CStr(intMaxStkQty) & "+")
-                        End If
-
-                        ' This runs after the cap, so zeroing applies to the capped value. Kit
-                        ' stock is never negative.
-                        If chkNegStkAsZero.Checked = True And Val(intStkQty) < 0 Then
-                            intStkQty = CInt("0")
-                        End If
-
-                        ' Free-text fields have their commas removed so each line keeps the same
-                        ' number of columns. The fields are written in the same order as the
-                        ' query's columns, which is what the header row lists.
-                        strValue = Trim(CStr(row.Item("Part") & "")) & ","
-                        strValue = strValue & Trim(CStr(row.Item("descr") & "")).Replace(",", "") & ","
-                        strValue = strValue & Trim(CStr(row.Item("barcode") & "")).Replace(",", "") & ","
-                        strValue = strValue & Trim(CStr(row.Item("brand") & "")).Replace(",", "") & ","
-                        strValue = strValue & Trim(CStr(row.Item("grpcode") & "")) & ","
-                        strValue = strValue & Trim(CStr(row.Item("grpname") & "")).Replace(",", "") & ","
-                        strValue = strValue & Trim(CStr(row.Item("subgroup") & "")) & ","
-                        strValue = strValue & Trim(CStr(row.Item("subname") & "")).Replace(",", "") & ","
-                        strValue = strValue & Trim(CStr(intStkQty) & "") & ","
-                        ' The pattern forces two decimals, so 3.456 is written as 3.46 and 0 as
-                        ' 0.00. The shorter integer part in this pattern changes nothing, since
-                        ' leading # digits are optional.
-                        strValue = strValue & Format(Val(row.Item("price1") & ""), "####0.#0") & ","
-                        strValue = strValue & Format(Val(row.Item("price2") & ""), "#####0.#0") & ","
-                        strValue = strValue & Format(Val(row.Item("price3") & ""), "#####0.#0") & ","
-                        strValue = strValue & Format(Val(row.Item("price4") & ""), "#####0.#0") & ","
-                        strValue = strValue & Format(Val(row.Item("price5") & ""), "#####0.#0") & ","
-                        strValue = strValue & Format(Val(row.Item("price6") & ""), "#####0.#0") & "," 'price 6
-                        strValue = strValue & Format(Val(row.Item("cost") & ""), "#####0.#0") & ","
-                        strValue = strValue & Trim(CStr(row.Item("weight") & "")) & ","
-                        strValue = strValue & Trim(CStr(row.Item("notes") & "")).Replace(",", "")
-                        ' This adds the FixPrice column only when the query selected it. Both
-                        ' checks must compare the same lower-cased name.
-                        If LCase(cboOrderDef.Text) = "foxweb" Then
-                            strValue = strValue & "," & Trim(CStr(row.Item("FixPrice") & "")) 'fixed price for fox
-                        End If
-                        If isWebOrderDef Then
-                            strValue = strValue & "," & Trim(CStr(row.Item("KitYN") & ""))
-                        End If
-
-                        ' Line breaks inside fields such as Notes are removed so each product
-                        ' stays on one line.
-                        strValue = strValue.Replace(vbLf, "").Replace(vbCr, "")
-                        strOut.WriteLine(strValue)
+                    Using strOut As New StreamWriter(sr)
+                        Dim strValue As String
                         strValue = ""
-                    Next
-                    strOut.Close()
+                        intExportCount = 0
+                        If chkExportProdHeaders.Checked Then
+                            ' Header names come from the query's column aliases, such as Brand and
+                            ' Cost, so renaming an alias changes the header.
+                            For intExportCount = 0 To myDataSet1.Tables(0).Columns.Count - 1
+                                strValue = strValue & myDataSet1.Tables(0).Columns(intExportCount).ColumnName & ","
+                            Next
+                            ' Removes the comma that the loop adds after the last column name.
+                            If Mid(strValue, strValue.Length, 1) = "," Then
+                                strValue = Mid(strValue, 1, strValue.Length - 1)
+                            End If
+                            strOut.WriteLine(strValue)
+                        End If
+
+                        'procecess values from dataset
+                        strValue = ""
+                        intcount = 0
+                        Dim row As DataRow
+                        Dim intStkQty As Integer
+                        Dim intMaxStkQty As Integer
+                        For intcount = 0 To myDataSet1.Tables(0).Rows.Count - 1
+                            row = myDataSet1.Tables(0).Rows(intcount)
+                            If (intcount Mod 10) <> 0 Then
+                                lblProdStatus.Text = "Exporting Products: " & intcount & " of " & myDataSet1.Tables(0).Rows.Count & " - " & myDataSet1.Tables(0).Rows(intcount).Item("Part")
+                                Application.DoEvents()
+                            End If
+
+                            If isWebOrderDef Then
+                                'this code turns off kit parts as standard stock parts - only will work if order in def is set to 4wdweb
+                                Dim intCountKit As Integer = 0
+                                Dim dvFindKit As New DataView
+                                For intCountKit = 0 To myDataSet.Tables(0).Rows.Count - 1
+                                    ' Linear scan of every kit row for each product. Both sides are
+                                    ' trimmed, and the & "" turns a null into an empty string before
+                                    ' comparing.
+                                    If Trim(CStr(row.Item("Part") & "")) = Trim(CStr(myDataSet.Tables(0).Rows(intCountKit).Item("KitCode") & "")) Then
+                                        ' Rows that aren't kits keep the query's literal 'FALSE' in
+                                        ' the KitYN column. Only kit rows get the value set here.
+                                        row.Item("KitYn") = True
+                                        ' The filter works on a copy, so deducting stock below never
+                                        ' changes the kit table. Every kit that shares a component
+                                        ' starts from that component's full stock.
+                                        dvFindKit.Table = myDataSet.Tables(0).Copy
+                                        dvFindKit.RowFilter = "KitCode = '" & Trim(CStr(row.Item("Part") & "")).Replace("'", "''") & "'"
+                                        'Deduct from instkqty 
+                                        Dim boolHasStock As Boolean = True
+                                        Dim intInStk As Integer = 0
+                                        Dim intCountKitStock As Integer = 0
+                                        ' Counts how many whole kits the component stock can build.
+                                        ' Each pass takes KitQty from every component and stops at the
+                                        ' first one that can't cover it. For example, component A has
+                                        ' stock 5 and needs 2, and component B has stock 3 and needs
+                                        ' 1. That gives passes (3,2) and (1,1), then A fails, so the
+                                        ' result is 2.
+                                        While boolHasStock = True
+                                            For intCountKitStock = 0 To dvFindKit.Count - 1
+                                                ' A component with no product row has a null InStkQty,
+                                                ' which Val reads as 0. So any kit that uses it
+                                                ' exports a stock of 0.
+                                                If Val(CStr(dvFindKit.Item(intCountKitStock).Item("InStkQty") & "")) >= Val(CStr(dvFindKit.Item(intCountKitStock).Item("KitQty") & "")) Then
+                                                    dvFindKit.Item(intCountKitStock).Item("InStkQty") = Val(CStr(dvFindKit.Item(intCountKitStock).Item("InStkQty") & "")) - Val(CStr(dvFindKit.Item(intCountKitStock).Item("KitQty") & ""))
+                                                Else
+                                                    boolHasStock = False
+                                                    Exit While
+                                                End If
+                                            Next
+                                            intInStk = intInStk + 1
+                                        End While
+                                        ' For a kit, the exported stock is the number of buildable
+                                        ' kits, not the kit's own stock figure.
+                                        row.Item("InStkQty") = intInStk
+                                        ' The first matching kit row is enough, because the filtered
+                                        ' view already holds all of that kit's components.
+                                        Exit For
+                                    End If
+                                Next
+                            End If
+
+                            ' Val accepts blank or null stock as 0. CInt then rounds half to even, so
+                            ' 2.5 becomes 2.
+                            intStkQty = CInt(Val(CStr(row.Item("instkqty") & "")))
+                            ' A blank or zero mask turns the cap off, because Val of an empty string
+                            ' is 0.
+                            intMaxStkQty = CInt(Val(txtQtyMask.Text & ""))
+                            If intMaxStkQty > 0 And Val(intStkQty) > intMaxStkQty Then
+                                intStkQty = CInt(CStr(intMaxStkQty) & "+")
+                            End If
+
+                            ' This runs after the cap, so zeroing applies to the capped value. Kit
+                            ' stock is never negative.
+                            If chkNegStkAsZero.Checked = True And Val(intStkQty) < 0 Then
+                                intStkQty = CInt("0")
+                            End If
+
+                            ' Free-text fields have their commas removed so each line keeps the same
+                            ' number of columns. The fields are written in the same order as the
+                            ' query's columns, which is what the header row lists.
+                            strValue = Trim(CStr(row.Item("Part") & "")) & ","
+                            strValue = strValue & Trim(CStr(row.Item("descr") & "")).Replace(",", "") & ","
+                            strValue = strValue & Trim(CStr(row.Item("barcode") & "")).Replace(",", "") & ","
+                            strValue = strValue & Trim(CStr(row.Item("brand") & "")).Replace(",", "") & ","
+                            strValue = strValue & Trim(CStr(row.Item("grpcode") & "")) & ","
+                            strValue = strValue & Trim(CStr(row.Item("grpname") & "")).Replace(",", "") & ","
+                            strValue = strValue & Trim(CStr(row.Item("subgroup") & "")) & ","
+                            strValue = strValue & Trim(CStr(row.Item("subname") & "")).Replace(",", "") & ","
+                            strValue = strValue & Trim(CStr(intStkQty) & "") & ","
+                            ' The pattern forces two decimals, so 3.456 is written as 3.46 and 0 as
+                            ' 0.00. The shorter integer part in this pattern changes nothing, since
+                            ' leading # digits are optional.
+                            strValue = strValue & Format(Val(row.Item("price1") & ""), "####0.#0") & ","
+                            strValue = strValue & Format(Val(row.Item("price2") & ""), "#####0.#0") & ","
+                            strValue = strValue & Format(Val(row.Item("price3") & ""), "#####0.#0") & ","
+                            strValue = strValue & Format(Val(row.Item("price4") & ""), "#####0.#0") & ","
+                            strValue = strValue & Format(Val(row.Item("price5") & ""), "#####0.#0") & ","
+                            strValue = strValue & Format(Val(row.Item("price6") & ""), "#####0.#0") & "," 'price 6
+                            strValue = strValue & Format(Val(row.Item("cost") & ""), "#####0.#0") & ","
+                            strValue = strValue & Trim(CStr(row.Item("weight") & "")) & ","
+                            strValue = strValue & Trim(CStr(row.Item("notes") & "")).Replace(",", "")
+                            ' This adds the FixPrice column only when the query selected it. Both
+                            ' checks must compare the same lower-cased name.
+                            If LCase(cboOrderDef.Text) = "foxweb" Then
+                                strValue = strValue & "," & Trim(CStr(row.Item("FixPrice") & "")) 'fixed price for fox
+                            End If
+                            If isWebOrderDef Then
+                                strValue = strValue & "," & Trim(CStr(row.Item("KitYN") & ""))
+                            End If
+
+                            ' Line breaks inside fields such as Notes are removed so each product
+                            ' stays on one line.
+                            strValue = strValue.Replace(vbLf, "").Replace(vbCr, "")
+                            strOut.WriteLine(strValue)
+                            strValue = ""
+                        Next
+                    End Using
                     lblProdStatus.Text = "Completed Export...  Total Lines: " & myDataSet1.Tables(0).Rows.Count
                     Application.DoEvents()
                 Else
