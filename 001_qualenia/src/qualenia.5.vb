@@ -68,7 +68,7 @@ Partial Public Class qualenia
 
             Dim filearray() As String
             filearray = Directory.GetFiles(Trim(txtOrderImportLocation.Text))
-            ViewOrders.lblFileCount.Text = "Total Files: " & filearray.Length
+            lblFileCount.Text = "Total Files: " & filearray.Length
 
             If filearray.Length = 0 Then
                 MsgBox("No Orders to import...", MsgBoxStyle.Exclamation)
