@@ -20,10 +20,11 @@ Partial Public Class qualenia
         Dim buyerAddress, payment, action, Pmt As String
         Dim StkRows As DataRow : Dim Pbstrn As DataRow
         Dim nett, frght As String
+        Dim SReader As System.IO.StreamReader = Nothing
 
         Try
-            Dim FStream As New FileStream(CStr(OrderFilename), FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
-            Dim SReader As New System.IO.StreamReader(FStream)
+            Dim FStream As New FileStream(CStr(OrderFilename), FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            SReader = New System.IO.StreamReader(FStream)
             drOnTheFile = ""
             CustCode = ""
             customerOK = False
@@ -178,7 +179,7 @@ Partial Public Class qualenia
                     Dim buyermsg As String = ""
                     ' The line was upper-cased on reading, so a literal "\n" arrives as "\N". Both
                     ' forms become line breaks.
-                    If Trim(fields(11) & "") > "" Then buyermsg = vbCrLf & "  |  MSG from Buyer: " & Trim(fields(22).Replace("\n", vbCrLf).Replace("\N", vbCrLf) & "")
+                    If Trim(fields(22) & "") > "" Then buyermsg = vbCrLf & "  |  MSG from Buyer: " & Trim(fields(22).Replace("\n", vbCrLf).Replace("\N", vbCrLf) & "")
                     Pbstrn("Message") = "Est Delivery: " & delinst & " | Trans Created: " & tradate & " | Buyer ID: " & Trim(fields(7) & "") & " | Payment: " & Trim(Mid(fields(20), 1, 10) & "") & buyermsg
                     Pbstrn("Freight") = Val(fields(17) & "")
                     Pbstrn("Status") = "F"
@@ -221,9 +222,9 @@ Partial Public Class qualenia
                         StkRows("RefPrice") = Val(fields(16) & "")
                         StkRows("Disc") = "0"
                         StkRows("Price") = Val(fields(16) & "")
-                        ' Nett is price times quantity, e.g. 12.50 x 2 = 25. A non-numeric value
-                        ' throws and is caught below as a format error.
-                        StkRows("Nett") = Val(fields(16) * fields(13) & "")
+                        ' Nett is price times quantity, e.g. 12.50 x 2 = 25. A blank or non-numeric
+                        ' value counts as 0, as it does for the price and quantity above.
+                        StkRows("Nett") = Val(fields(16) & "") * Val(fields(13) & "")
                         StkRows("StoreID") = Trim(Mid(fields(10), 1, 10) & "")
                         Pbstrn("Total") = Val(Pbstrn("Total") & "") + Val(StkRows("Nett") & "")
                         StktransDT.Rows.Add(StkRows)
@@ -269,8 +270,10 @@ Partial Public Class qualenia
             Pbstrn("Freight") = System.Math.Round(Val(Pbstrn("Freight") & ""), 2)
         Catch Ex As Exception
             MsgBox(Ex.Message, MsgBoxStyle.Critical)
-            ' Any exception while reading, including bad numbers, is reported as a format error.
+            ' Any exception while reading is reported as a format error.
             PbstransDT.TableName = "!Format Incorrect"
+        Finally
+            If SReader IsNot Nothing Then SReader.Close()
         End Try
     End Sub
 
