@@ -3,9 +3,8 @@ Partial Public Class qualenia
 
 #Region "QB4WD"
     ''' <summary>
-    ''' Returns the transaction reference on success. On failure it returns the service status
-    ''' starting with "!", or an exception message. Callers must tell these apart by content,
-    ''' because all three are plain strings.
+    ''' Returns the transaction reference on success. On failure it returns the service status or
+    ''' an exception message, both starting with "!".
     ''' </summary>
     Public Function import4WDInvoice() As String
         Try
@@ -70,7 +69,7 @@ Partial Public Class qualenia
                         newRecord("CreateDate") = Format(Now, "dd/MMM/yyyy")
                         NewDT.Rows.Add(newRecord)
 
-                        addNewParts += ", "
+                        addNewParts += Trim(StktransDT.Rows(x)("Part") & "") & ", "
 
                     End If
                 Else
@@ -330,8 +329,8 @@ Partial Public Class qualenia
 
         Catch ex As Exception
             ' Any failure, including a missing column or a missing row, comes back as its message
-            ' text.
-            Return ex.Message
+            ' text after a "!", so the caller counts it as an error.
+            Return "!" & ex.Message
         End Try
     End Function
 #End Region
