@@ -39,7 +39,7 @@ Partial Public Class qualenia
         Dim bp As String
         Dim FD As String
         Try
-            filetoOpen = New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+            filetoOpen = New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             strmReader = New StreamReader(filetoOpen)
             instring = ""
             buyerSW = ""
@@ -98,6 +98,7 @@ Partial Public Class qualenia
                         If Mid(buyerID, 1, 1) = "!" Then
                             MsgBox(buyerID)
                             PbstransDT.TableName = buyerID
+                            strmReader.Close()
                             Exit Sub
                         End If
                     End If
@@ -212,7 +213,7 @@ Partial Public Class qualenia
                             StktransRW.Item("Disc") = "0"
                             StktransRW.Item("Price") = Val("" & worder(15))
                             ' Nett is price times quantity: 12.50 × 2 gives 25.
-                            StktransRW.Item("Nett") = Val("" & (worder(15) * worder(13)) & "")
+                            StktransRW.Item("Nett") = Val("" & worder(15)) * Val("" & worder(13))
                             StktransRW.Item("StoreID") = Trim(Mid(worder(10), 1, 10) & "")
                             ' Total accumulates the nett of every item line.
                             .Item("Total") = Val(.Item("Total") & "") + Val(StktransRW.Item("Nett") & "")
@@ -257,6 +258,7 @@ Partial Public Class qualenia
                 .Item("Freight") = Math.Round(Val(.Item("Freight") & ""), 2)
             End With
         Catch ex As Exception
+            If filetoOpen IsNot Nothing Then filetoOpen.Close()
             MsgBox(ex.Message, MsgBoxStyle.Critical)
             ' Any exception is reported the same way as a wrong field count.
             PbstransDT.TableName = "!Format Incorrect"
