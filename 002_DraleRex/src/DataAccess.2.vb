@@ -16,6 +16,7 @@ Partial Public Module DataAccess
         Dim rts As DAO.Recordset
         Dim rts2 As DAO.Recordset
         Dim sql As String = ""
+        Dim CurPath As String = ""
 
         Try
             Dim status As String = getLockStatus(DBLocation, "WRITE")
@@ -37,7 +38,7 @@ Partial Public Module DataAccess
             Dim pbsPic As String
             ' ChDir makes relative names resolve against the database folder. This covers the
             ' PBS.MDB existence check.
-            Dim CurPath As String = CurDir()
+            CurPath = CurDir()
             ChDir(DBLocation)
             If Mid(DBLocation, 2, 1) = ":" Then ChDrive(Mid(DBLocation, 1, 1))
             mDb = dbengine.OpenDatabase(DBLocation & "\" & pbsDBstr, False, False, ";pwd=" & dbPwd)
@@ -119,10 +120,10 @@ Partial Public Module DataAccess
                     ' DueDate is the system date from Info, not the clock. A month name in the
                     ' #...# literal avoids day/month ambiguity.
                     sql = "Insert into pbo.StkTrans (ID, Trntype, DueDate,Part,[Desc]) Values "
-                    sql = sql & "('STChange', 'ST',#" & PbsDate.ToString("dd/MMM/yyyy") & "#,'" & sqlPartTo & "','Change:" & sqlPartFrom & "')"
+                    sql = sql & "('STChange', 'ST',#" & PbsDate.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "#,'" & sqlPartTo & "','Change:" & sqlPartFrom & "')"
                 Else
                     sql = "Insert into pbs.StkTrans (ID, Trntype, DueDate,Part,[Desc]) Values "
-                    sql = sql & "('STChange', 'ST',#" & PbsDate.ToString("dd/MMM/yyyy") & "#,'" & sqlPartTo & "','Change:" & sqlPartFrom & "')"
+                    sql = sql & "('STChange', 'ST',#" & PbsDate.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "#,'" & sqlPartTo & "','Change:" & sqlPartFrom & "')"
                 End If
                 mDb.Execute(sql)
                 ' The old code is stored as an alternate of the new one and tagged with the change
@@ -136,6 +137,19 @@ Partial Public Module DataAccess
                 rts2.Close()
                 mDb.Close()
             Else
+                If String.Compare(partFrom, partTo, True) = 0 Then
+                    rts.Close()
+                    rts2.Close()
+                    mDb.Close()
+                    Return "!Part: " & partTo & " cannot be merged into itself..."
+                End If
+                rts.Seek("=", partTo)
+                If rts.NoMatch = True Then
+                    rts.Close()
+                    rts2.Close()
+                    mDb.Close()
+                    Return "!Part: " & partTo & " not found..."
+                End If
                 'Check graph for merge
                 Dim rtsTemp As DAO.Recordset = mDb.OpenRecordset("Select * from Prodgrph where Part ='" & sqlPartFrom & "'")
                 Dim rtsGrph As DAO.Recordset = mDb.OpenRecordset("Prodgrph")
@@ -263,10 +277,10 @@ Partial Public Module DataAccess
                 mDb.Execute(sql)
                 If hasOnlineDB Then
                     sql = "Insert into pbo.StkTrans (ID, Trntype, DueDate,Part,[Desc]) Values "
-                    sql = sql & "('STChange', 'ST',#" & PbsDate.ToString("dd/MMM/yyyy") & "#,'" & sqlPartTo & "','Change:" & sqlPartFrom & "')"
+                    sql = sql & "('STChange', 'ST',#" & PbsDate.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "#,'" & sqlPartTo & "','Change:" & sqlPartFrom & "')"
                 Else
                     sql = "Insert into pbs.StkTrans (ID, Trntype, DueDate,Part,[Desc]) Values "
-                    sql = sql & "('STChange', 'ST',#" & PbsDate.ToString("dd/MMM/yyyy") & "#,'" & sqlPartTo & "','Change:" & sqlPartFrom & "')"
+                    sql = sql & "('STChange', 'ST',#" & PbsDate.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "#,'" & sqlPartTo & "','Change:" & sqlPartFrom & "')"
                 End If
                 mDb.Execute(sql)
                 PBS.AddNewRec(rts2)
@@ -278,7 +292,7 @@ Partial Public Module DataAccess
                 If csgnYN = True Then
                     Dim rtsCsgnFrom As DAO.Recordset
                     Dim rtsCsgnTo As DAO.Recordset
-                    Dim sqlCsgn As String = "Select * from prodcsgn where Part = '" & sqlPartTo & "'"
+                    Dim sqlCsgn As String = "Select * from prodcsgn where Part = '" & sqlPartTo & "' Order by Area"
                     rtsCsgnFrom = mDb.CreateDynaset(sqlCsgn)
                     rtsCsgnTo = mDb.OpenTable("Prodcsgn")
                     rtsCsgnTo.Index = "Part"
@@ -324,10 +338,19 @@ Partial Public Module DataAccess
             End If
             Return "Success"
         Catch ex As Exception
+            If mDb IsNot Nothing Then
+                Try
+                    mDb.Close()
+                Catch
+                End Try
+            End If
             Dim emsg As String = ex.Message
             ' Both codes are logged. The message is returned with the "!" failure prefix.
             PBS.logError("Function:ChangePartNumber Part=" & partFrom & ":" & partTo, ex.Message)
             Return "!" & ex.Message
+        Finally
+            If Mid(CurPath, 2, 1) = ":" Then ChDrive(Mid(CurPath, 1, 1))
+            If CurPath <> "" Then ChDir(CurPath)
         End Try
     End Function
 

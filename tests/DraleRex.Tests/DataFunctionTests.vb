@@ -51,7 +51,9 @@ Public Class DataFunctionTests
         Assert.Equal("Success", Post("changepartnumber", "P2", "P1", "true", dir))
         Assert.Equal(15.0, Scalar(dir, "Select InStkQty from Product where Part = 'P1'"))
         Assert.Equal(0, CInt(Scalar(dir, "Select Count(*) from Product where Part = 'P2'")))
-        Assert.Equal("P1", Scalar(dir, "Select Part from pbo.StkTrans where ID = 'CO2001'"))
+        Assert.StartsWith("!Part: P1 cannot be merged into itself", Post("changepartnumber", "P1", "P1", "true", dir))
+        Assert.Equal(15.0, Scalar(dir, "Select InStkQty from Product where Part = 'P1'"))
+        Assert.Equal("P1", Scalar(dir, "Select Part from StkTrans in '" & dir & "\PBO.Mdb' where ID = 'CO2001'"))
     End Sub
 
     <Fact>
