@@ -146,6 +146,23 @@ Partial Public Module DataAccess
             Dim msg As String
             msg = ex1.Message
             logError("Function:GetPBSData sql=" & SrchSQL, ex1.Message)
+            Try
+                If rs IsNot Nothing Then rs.Close()
+            Catch
+            End Try
+            Try
+                If dbCur IsNot Nothing Then dbCur.Close()
+            Catch
+            End Try
+            Try
+                If path > "" Then
+                    ChDir(path)
+                    If Mid(path, 2, 1) = ":" Then
+                        ChDrive(Mid(path, 1, 1))
+                    End If
+                End If
+            Catch
+            End Try
             dsPBS.DataSetName = "!" & Mid(msg, 1, 250)
             Return dsPBS
         End Try
@@ -220,9 +237,15 @@ Partial Public Module DataAccess
             logError("Function:InsertDataSQL updsql=" & updSQL & " getSQL=" & getSQL, ex.Message)
             errorMessage = "!" & ex.Message
             Try
+                If dbCur IsNot Nothing Then dbCur.Close()
             Catch ex2 As Exception
-
-
+            End Try
+            Try
+                ChDir(path)
+                If Mid(path, 2, 1) = ":" Then
+                    ChDrive(Mid(path, 1, 1))
+                End If
+            Catch ex3 As Exception
             End Try
             Return "!" & ex.Message
         End Try
@@ -275,7 +298,7 @@ Partial Public Module DataAccess
             Try
                 sTime = New System.Diagnostics.Stopwatch()
                 sTime.Start()
-                dbCur = DBase.OpenDatabase(db)
+                dbCur = DBase.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
                 dbCur.Execute(SQL)
 
                 dbCur.Close()
@@ -289,9 +312,15 @@ Partial Public Module DataAccess
                 logError("Function:UpdateSQL sql=" & SQL, ex.Message)
                 errorMessage = "!" & ex.Message
                 Try
-
+                    If dbCur IsNot Nothing Then dbCur.Close()
                 Catch ex2 As Exception
-
+                End Try
+                Try
+                    ChDir(path)
+                    If Mid(path, 2, 1) = ":" Then
+                        ChDrive(Mid(path, 1, 1))
+                    End If
+                Catch ex3 As Exception
                 End Try
                 UpdateSQL = "!" & ex.Message
             End Try
@@ -303,7 +332,7 @@ Partial Public Module DataAccess
             Dim URI As String = "http://" & ServerIP & "/peltalia/dralerex.aspx"
             Dim arg As String
             Dim response As String = ""
-            arg = "f=updatesql&sql=" & updSQL & "&lcn=" & DBLocation & "&db=" & db & "&serverip="
+            arg = "f=updatesql&sql=" & formValue(updSQL) & "&lcn=" & formValue(DBLocation) & "&db=" & formValue(db) & "&serverip="
             arg = arg & "&ownerLock=" & ownerLock
             Using wClient As WebClient = New WebClient()
                 wClient.Proxy = Nothing
@@ -323,7 +352,7 @@ Partial Public Module DataAccess
             Dim URI As String = "http://" & ServerIP & "/peltalia/dralerex.aspx"
             Dim arg As String
             Dim response As String = ""
-            arg = "f=insertdatasql&updsql=" & updSQL & "&getsql=" & getSQL & "&lcn=" & DBLocation & "&db=" & db
+            arg = "f=insertdatasql&updsql=" & formValue(updSQL) & "&getsql=" & formValue(getSQL) & "&lcn=" & formValue(DBLocation) & "&db=" & formValue(db)
             Using wClient As WebClient = New WebClient()
                 wClient.Proxy = Nothing
                 wClient.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
@@ -336,6 +365,12 @@ Partial Public Module DataAccess
             errorMessage = ex.Message
             Return "!" & ex.Message
         End Try
+    End Function
+    ''' <summary>
+    ''' A value encoded for a form posted to dralerex.aspx, which keeps a literal "+": spaces go as %20.
+    ''' </summary>
+    Friend Function formValue(ByVal value As String) As String
+        Return WebUtility.UrlEncode(value & "").Replace("+", "%20")
     End Function
 #End Region 'Update, Insert data
 
