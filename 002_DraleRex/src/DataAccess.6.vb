@@ -64,14 +64,15 @@ Partial Public Module DataAccess
         End If
         If dbLocation = "" Then dbLocation = "c:\pbsvb"
         If Right(dbLocation, 1) <> "\" Then dbLocation = dbLocation & "\"
+        Dim CurPath As String = CurDir()
+        Dim PbsDb As DAO.Database = Nothing
+        Dim Pbo As DAO.Database = Nothing
         Try
-            Dim CurPath As String = CurDir()
             Dim HasPBO As Boolean = False
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
 
-            Dim PbsDb As DAO.Database = dbEngine.OpenDatabase(dbLocation & db, False, False, ";pwd=" & dbPwd)
-            Dim Pbo As DAO.Database
+            PbsDb = dbEngine.OpenDatabase(dbLocation & db, False, False, ";pwd=" & dbPwd)
             If LCase(db) = "pbs.mdb" Then
                 Pbo = dbEngine.OpenDatabase(dbLocation & "pbo", False, False, ";pwd=" & dbPwd)
                 RsBusinfo = PbsDb.OpenRecordset("Select Activated999 from Pbs.BusInfo")
@@ -206,7 +207,7 @@ Partial Public Module DataAccess
                 Dim PostType As String = LSet("DX", 10)
                 Using logFile = New FileStream(dbLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                     Using logWriter = New StreamWriter(logFile)
-                        logWriter.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & UID & " " & PostType & " " & dxLogEntry.Replace(vbCr, "").Replace(vbLf, ""))
+                        logWriter.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & UID & " " & PostType & " " & dxLogEntry.Replace(vbCr, "").Replace(vbLf, ""))
                     End Using
                 End Using
             End If
@@ -215,6 +216,16 @@ Partial Public Module DataAccess
             Return Trim("Success")
         Catch ex As Exception
             If tempresult = -1 Then dbEngine.Rollback()
+            Try
+                If Pbo IsNot Nothing Then Pbo.Close()
+            Catch
+            End Try
+            Try
+                If PbsDb IsNot Nothing Then PbsDb.Close()
+            Catch
+            End Try
+            ChDir(CurPath)
+            If Mid(CurPath, 2, 1) = ":" Then ChDrive(Mid(CurPath, 1, 1))
             Return "!" & ex.Message
         End Try
 
@@ -253,16 +264,25 @@ Partial Public Module DataAccess
         End If
         If dbLocation = "" Then dbLocation = "c:\pbsvb"
         If Right(dbLocation, 1) <> "\" Then dbLocation = dbLocation & "\"
+        Dim CurPath As String = CurDir()
+        Dim cmd As New OleDbCommand
+        Dim DBConnection As OleDbConnection = Nothing
+        Dim dbTrans As OleDbTransaction = Nothing
         Try
-            Dim CurPath As String = CurDir()
             Dim HasPBO As Boolean = False
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
 
-            Dim cmd As New OleDbCommand
             Dim cs As String = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & dbLocation & db & ";Jet OLEDB:Database Password=YOUR_DB_PASSWORD;"
-            Dim DBConnection As New OleDbConnection(cs)
+            DBConnection = New OleDbConnection(cs)
             DBConnection.Open()
+            If LCase(db) = "pbs.mdb" Then
+                cmd.Connection = DBConnection
+                cmd.CommandText = "Select Activated999 from Pbs.BusInfo"
+                HasPBO = cmd.ExecuteScalar()
+            End If
+            dbTrans = DBConnection.BeginTransaction()
+            cmd.Transaction = dbTrans
             For rec = 0 To records.Length - 1
                 recs = records(rec).Split(CType(ASCI155, Char))
                 Dim tableName As String = findDxSchemaName(DBConnection, OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, Nothing}, "TABLE_NAME", tables(rec))
@@ -286,6 +306,7 @@ Partial Public Module DataAccess
                 Dim dataAdapter As OleDbDataAdapter
                 sSql = "Select top 1 " & sColumns & " from " & tables(rec)
                 dataAdapter = New OleDbDataAdapter(sSql, DBConnection)
+                dataAdapter.SelectCommand.Transaction = dbTrans
                 Dim dbDataSet As New DataSet()
                 dataAdapter.Fill(dbDataSet, tables(rec))
                 dataAdapter.Dispose()
@@ -318,11 +339,11 @@ Partial Public Module DataAccess
                                 Else
                                     dbValue = "NULL"
                                 End If
-                            ElseIf fldType Is GetType(System.Double) OrElse fldType Is GetType(System.Int16) OrElse fldType Is GetType(System.Int32) OrElse fldType Is GetType(System.Int64) OrElse fldType Is GetType(System.Single) OrElse fldType Is GetType(System.Decimal) Then
+                            ElseIf fldType Is GetType(System.Double) OrElse fldType Is GetType(System.Int16) OrElse fldType Is GetType(System.Int32) OrElse fldType Is GetType(System.Int64) OrElse fldType Is GetType(System.Single) OrElse fldType Is GetType(System.Decimal) OrElse fldType Is GetType(System.Byte) Then
                                 dbValue = Trim(Str(Val(DXFieldNames(f) & "")))
                             ElseIf fldType Is GetType(System.DateTime) Then
                                 If DXFieldNames(f) > "" Then
-                                    If IsDate(DXFieldNames(f)) Then dbValue = "#" & CDate(DXFieldNames(f)).ToString("MM/dd/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "#"
+                                    If IsDate(DXFieldNames(f)) Then dbValue = "#" & CDate(DXFieldNames(f)).ToString("MM/dd/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "#" Else dbValue = "NULL"
                                 Else
                                     dbValue = "NULL"
                                 End If
@@ -331,6 +352,12 @@ Partial Public Module DataAccess
                                     dbValue = "true"
                                 Else
                                     dbValue = "false"
+                                End If
+                            Else
+                                If DXFieldNames(f) > "" Then
+                                    dbValue = "'" & DXFieldNames(f).Replace("'", "''") & "'"
+                                Else
+                                    dbValue = "NULL"
                                 End If
                             End If
                             If Val(DXFieldNames(UIDPos)) = 0 Then
@@ -370,12 +397,21 @@ Partial Public Module DataAccess
                     Dim iRowsAffected As Int32 = cmd.ExecuteNonQuery()
                 Next
             Next
+            dbTrans.Commit()
             cmd.Dispose()
             DBConnection.Close()
             ChDir(CurPath)
             If Mid(CurPath, 2, 1) = ":" Then ChDrive(Mid(CurPath, 1, 1))
             Return Trim("Success")
         Catch ex As Exception
+            Try
+                If dbTrans IsNot Nothing Then dbTrans.Rollback()
+            Catch
+            End Try
+            cmd.Dispose()
+            If DBConnection IsNot Nothing Then DBConnection.Close()
+            ChDir(CurPath)
+            If Mid(CurPath, 2, 1) = ":" Then ChDrive(Mid(CurPath, 1, 1))
             Return "!" & ex.Message
         End Try
 

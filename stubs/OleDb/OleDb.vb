@@ -12,6 +12,7 @@ Namespace Global.System.Data.OleDb
         Implements IDisposable
         Public Property ConnectionString As String
         Friend Db As DAO.Database
+        Friend Engine As DAO.DBEngine
 
         Public Sub New(Optional connectionString As String = "")
             Me.ConnectionString = connectionString
@@ -28,8 +29,15 @@ Namespace Global.System.Data.OleDb
         End Property
 
         Public Sub Open()
-            Db = New DAO.DBEngine().OpenDatabase(DataSource)
+            Engine = New DAO.DBEngine()
+            Db = Engine.OpenDatabase(DataSource)
         End Sub
+
+        ''' <summary>Hands on to the DAO engine's BeginTrans; the statements of every command on this connection join it.</summary>
+        Public Function BeginTransaction() As OleDbTransaction
+            Engine.BeginTrans()
+            Return New OleDbTransaction With {.Engine = Engine}
+        End Function
 
         Public Sub Close()
             If Db IsNot Nothing Then Db.Close()
@@ -71,6 +79,7 @@ Namespace Global.System.Data.OleDb
         Implements IDisposable
         Public Property Connection As OleDbConnection
         Public Property CommandText As String
+        Public Property Transaction As OleDbTransaction
 
         Public Sub New(Optional cmdText As String = "", Optional connection As OleDbConnection = Nothing)
             CommandText = cmdText
@@ -83,7 +92,28 @@ Namespace Global.System.Data.OleDb
             Return -1
         End Function
 
+        ''' <summary>The first field of the first row, or Nothing when the query has no rows.</summary>
+        Public Function ExecuteScalar() As Object
+            Dim rs = Connection.Db.OpenRecordset(CommandText)
+            Dim value As Object = Nothing
+            If Not rs.EOF Then value = rs.Fields(0).Value
+            rs.Close()
+            Return value
+        End Function
+
         Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
+    Public Class OleDbTransaction
+        Friend Engine As DAO.DBEngine
+
+        Public Sub Commit()
+            Engine.CommitTrans()
+        End Sub
+
+        Public Sub Rollback()
+            Engine.Rollback()
         End Sub
     End Class
 
