@@ -94,12 +94,13 @@ Partial Public Module DataAccess
         Try
 
             wksEng.BeginTrans()
+            useTransactions = -1
 
             For i = 1 To numRows
                 arValue = dxArray(i)
                 arHeaderData = arValue.Split(Chr151)
                 j = arHeaderData.GetUpperBound(0)
-                If arHeaderData.Length < 2 Then Exit For
+                If arHeaderData.Length < 2 Then Continue For
                 rs.Seek("=", Val(arHeaderData(0)))
 
                 If rs.NoMatch = False Then
@@ -154,6 +155,7 @@ Partial Public Module DataAccess
             Next
 
             wksEng.CommitTrans()
+            useTransactions = 0
             rs.Close()
             wks.Close()
 
@@ -163,6 +165,14 @@ Partial Public Module DataAccess
             If useTransactions = -1 Then
                 wksEng.Rollback()
             End If
+            Try
+                rs.Close()
+            Catch
+            End Try
+            Try
+                wks.Close()
+            Catch
+            End Try
             tmpUpdateReportDX = "!" & ex.Message
         End Try
 
@@ -178,14 +188,14 @@ Partial Public Module DataAccess
             Dim postData As String
             Dim response As String = ""
 
-            postData = "f=updatepbsdatadx&dx=" & dx & "&dxTable=" & dxTable & "&dbLocation=" & dbLocation & "&db=" & db & "&serverip=" & "&ownerLock = " & ownerLock
+            postData = "f=updatepbsdatadx&dx=" & formValue(dx) & "&dxTable=" & formValue(dxTable) & "&dbLocation=" & formValue(dbLocation) & "&db=" & formValue(db) & "&serverip=" & "&ownerLock=" & ownerLock
 
             Using client As New WebClient
                 client.Proxy = Nothing
                 client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                Dim postBytes As Byte() = Encoding.ASCII.GetBytes(postData)
+                Dim postBytes As Byte() = Encoding.UTF8.GetBytes(postData)
                 Dim responseBytes As Byte() = client.UploadData(New Uri(url), "POST", postBytes)
-                response = Encoding.ASCII.GetString(responseBytes)
+                response = Encoding.UTF8.GetString(responseBytes)
                 tmpUpdateRemotePbsDataDX = response
             End Using
 
@@ -276,6 +286,20 @@ Partial Public Module DataAccess
 
         Catch ex As System.Exception
             tmpRefreshPBSDate = "!" & ex.Message
+            Try
+                rs.Close()
+            Catch
+            End Try
+            Try
+                wks.Close()
+            Catch
+            End Try
+            If pbsDriveID > "" Then
+                ChDir(pbsDriveID)
+                If Mid(pbsDriveID, 2, 1) = ":" Then
+                    ChDrive(Mid(pbsDriveID, 1, 1))
+                End If
+            End If
         End Try
 
         Return tmpRefreshPBSDate
@@ -527,6 +551,7 @@ Partial Public Module DataAccess
                     For j = 0 To maxNumColumns - 1
                         i = i + 1
                         columns(i) = rowData(j, reccount) & ""
+                        columns(i) = columns(i).Replace("~", "-").Replace(Chr(151), "_").Replace(Chr(155), "_") 'Replace ~ with -
                     Next
                     'Find Col for Part and PictureFile
                     If picFile > -1 And partCode > -1 Then

@@ -68,6 +68,14 @@ Public Class DataFunctionTests
     End Sub
 
     <Fact>
+    Public Sub UpdatePBSDataDX_OnAnotherServer_KeepsAccentsAndTheOwnersLock()
+        Dim dir = Company()
+        Assert.Equal("Success", Post("lockdatabase", dir, "LOCKWRITE", "Stocktake", "600"))
+        ServeDraleRexPage(1, Sub(serverIP) Assert.Equal("Success", DraleRex.DataAccess.UpdatePBSDataDX("UID~_CustCode~_Name~|0~_C4~_Café Müller", "Customer", dir, "pbs.mdb", serverIP, True)))
+        Assert.Equal("Café Müller", Scalar(dir, "Select Name from Customer where CustCode = 'C4'"))
+    End Sub
+
+    <Fact>
     Public Sub RefreshDB_AddsMissingTableFieldAndIndex()
         Dim template = MakeCompany("PBS")
         RunSqlite(Path.Combine(template, "PBS.Mdb"), "INSERT INTO Info (Name, LastDate) VALUES ('Template', '2024-02-01 00:00:00');")
