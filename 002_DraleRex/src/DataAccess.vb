@@ -28,7 +28,7 @@ Partial Public Module DataAccess
             If Mid(lockStat, 1, 1) = "!" Then Throw New Exception(lockStat)
 
             'Lock database for writing
-            Using aFs As System.IO.FileStream = New System.IO.FileStream(DBLocation & "\Lock.PBS", IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write, System.IO.FileShare.ReadWrite)
+            Using aFs As System.IO.FileStream = New System.IO.FileStream(DBLocation & "\Lock.PBS", IO.FileMode.Create, System.IO.FileAccess.Write, System.IO.FileShare.ReadWrite)
                 Dim sw As New System.IO.StreamWriter(aFs)
                 Dim lockStart As String, lockFinish As String, stringOut As String
                 lockStart = Date.Now.ToString("dd/MMM/yyyy HH:mm:ss")

@@ -62,6 +62,8 @@ Public Class DataFunctionTests
         Assert.Equal("Success", Post("lockdatabase", dir, "LOCKWRITE", "Stocktake", "600"))
         Assert.StartsWith("!Server Lock: Stocktake", Post("updatesql", "Update Product set Descr = 'x'", dir, "p"))
         Assert.Equal("Brake pad", Scalar(dir, "Select Descr from Product where Part = 'P1'"))
+        Assert.Equal("Success", Post("lockdatabase", dir, "LOCKREAD", "Backup", "600"))
+        Assert.StartsWith("!Server Lock: Backup", Post("updatesql", "Update Product set Descr = 'x'", dir, "p"))
         Assert.Equal("Success", Post("unlockdatabase", dir))
         Assert.Equal("Success", Post("updatesql", "Update Product set Descr = 'x' where Part = 'P1'", dir, "p"))
         Assert.Equal("x", Scalar(dir, "Select Descr from Product where Part = 'P1'"))
