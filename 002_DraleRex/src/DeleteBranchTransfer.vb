@@ -226,12 +226,16 @@ Public Class DeleteBranchTransfer
 
             'Finally update the database postinguid
             Status = "Finalising Update ..."
-            PBS.EditRec(Businfoset)
+            If PBS.EditRec(Businfoset) = False Then
+                Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
+            End If
             ' The posting number is issued inside the transaction, so a rollback also undoes it,
             ' e.g. 41 becomes 42.
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = CDbl(Businfoset.Fields("LastPostingUID").Value)
-            PBS.UpdateRec(Businfoset)
+            If PBS.UpdateRec(Businfoset) = False Then
+                Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
+            End If
             Status = "Finalising Update ..."
             ' The flag is cleared before the commit, so the catch block does not roll back after a
             ' failed commit.
@@ -296,16 +300,16 @@ Public Class DeleteBranchTransfer
 
     Private Function CloseRecordsets() As Boolean
         Try
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            Prodset.Close()
-            CsgnSet.Close()
-            PbsSet.Close()
-            StkSet.Close()
-            CsgnAreaSet.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
+            If Not Infoset Is Nothing Then Infoset.Close() : Infoset = Nothing
+            If Not Pbsinfoset Is Nothing Then Pbsinfoset.Close() : Pbsinfoset = Nothing
+            If Not Businfoset Is Nothing Then Businfoset.Close() : Businfoset = Nothing
+            If Not Prodset Is Nothing Then Prodset.Close() : Prodset = Nothing
+            If Not CsgnSet Is Nothing Then CsgnSet.Close() : CsgnSet = Nothing
+            If Not PbsSet Is Nothing Then PbsSet.Close() : PbsSet = Nothing
+            If Not StkSet Is Nothing Then StkSet.Close() : StkSet = Nothing
+            If Not CsgnAreaSet Is Nothing Then CsgnAreaSet.Close() : CsgnAreaSet = Nothing
+            If Not Pbsdb Is Nothing Then Pbsdb.Close() : Pbsdb = Nothing
+            If Not Pbodb Is Nothing Then Pbodb.Close() : Pbodb = Nothing
             CloseRecordsets = True
         Catch Ex As Exception
             PBS.errorMessage = Ex.Message
