@@ -187,7 +187,9 @@ Public Class DeleteSupplierOrder
             Dim aCurdir As String
             aString = _dxTransaction
             aCurdir = CurDir()
-            ChDir(dbLocation)
+            If LCase(dbLocation) <> "sqlserver" Then
+                ChDir(dbLocation)
+            End If
             ' ChDir does not change the current drive, so for a path such as "C:\Data" the drive
             ' is switched separately.
             If Mid(dbLocation, 2, 1) = ":" Then
@@ -202,7 +204,7 @@ Public Class DeleteSupplierOrder
             Else
                 Status = "Empty dxTransaction ..."
             End If
-            If Mid(aCurdir, 1, 2) = ":" Then
+            If Mid(aCurdir, 2, 1) = ":" Then
                 ChDrive(Mid(aCurdir, 1, 1))
             End If
             ChDir(aCurdir)
@@ -221,6 +223,8 @@ Public Class DeleteSupplierOrder
         Dim BOQty As Double
         Dim aSOQty As Double
         Dim rsReturnCode As Boolean
+        Dim SOSet As DAO.Recordset = Nothing
+        Dim LaybySet As DAO.Recordset = Nothing
         Try
             ' Reset before the recordsets open, so a failure while opening does not roll back a
             ' transaction that was never begun.
@@ -247,9 +251,9 @@ Public Class DeleteSupplierOrder
 
             Orders = "Select * from Stktrans where ID = '" & Replace(dxID, "'", "''") & "'"
 
-            Dim SOSet As DAO.Recordset = Pbodb.OpenRecordset(Orders)
+            SOSet = Pbodb.OpenRecordset(Orders)
             ' to find out ifit is a lay by order
-            Dim LaybySet As DAO.Recordset = Pbodb.OpenRecordset("Select * from Stktrans where ID Like 'CO*' and  LaybyOrd = '" & Replace(aLaybyRef, "'", "''") & "'")
+            LaybySet = Pbodb.OpenRecordset("Select * from Stktrans where ID Like 'CO*' and  LaybyOrd = '" & Replace(aLaybyRef, "'", "''") & "'")
             If LaybySet.RecordCount > 0 Then
                 IfLaybyOrder = True
             Else
@@ -293,7 +297,9 @@ Public Class DeleteSupplierOrder
                                 ProdCsgnSet("SuppOrdQty").Value = Val(ProdCsgnSet("SuppOrdQty").Value & "") - aSOQty
                                 ' This uses LastCost from the Product record found by the seek
                                 ' above.
-                                ProdCsgnSet("SuppOrdVal").Value = Val(ProdCsgnSet("SuppOrdQty").Value & "") * Val(Prodset("LastCost").Value & "")
+                                If Prodset.NoMatch = False Then
+                                    ProdCsgnSet("SuppOrdVal").Value = Val(ProdCsgnSet("SuppOrdQty").Value & "") * Val(Prodset("LastCost").Value & "")
+                                End If
 
                                 If PBS.UpdateRec(ProdCsgnSet) = False Then
                                     Throw New Exception("Error StkUpdate " & PBS.errorMessage)
@@ -339,12 +345,16 @@ Public Class DeleteSupplierOrder
 
             'Update Busines info with last posting uid and get next transaction number
             Status = "Finalising Update ..."
-            PBS.EditRec(Businfoset)
+            If PBS.EditRec(Businfoset) = False Then
+                Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
+            End If
             ' Incremented inside the transaction, so a rollback also undoes it, e.g. 41 becomes 42
             ' and PostingUID is 42.
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
-            PBS.UpdateRec(Businfoset)
+            If PBS.UpdateRec(Businfoset) = False Then
+                Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
+            End If
 
             Status = "Finalising Update ..."
             ' Cleared before the commit so a failure when closing afterwards does not call
@@ -362,6 +372,8 @@ Public Class DeleteSupplierOrder
             End If
             ' CloseRecordsets catches its own errors, so the original message still reaches
             ' Status.
+            CloseQuietly(SOSet)
+            CloseQuietly(LaybySet)
             CloseRecordsets()
             Status = "!" & ex.Message
         End Try
@@ -378,21 +390,22 @@ Public Class DeleteSupplierOrder
             sqlUpdate = ""
             sqlFields = ""
             sqlFields += "Product.SuppOrdQty = IsNull(Product.SuppOrdQty,0) - Stktrans.Ord"
-            sqlFields += ",Product.SuppOrdVal = IsNull(Product.SuppOrdQty,0) * Product.AveCost"
+            sqlFields += ",Product.SuppOrdVal = (IsNull(Product.SuppOrdQty,0) - Stktrans.Ord) * Product.AveCost"
             sqlUpdate = "Update Product set " & sqlFields & " from Product inner Join Stktrans on Stktrans.Part = Product.Part"
             sqlUpdate = sqlUpdate & " where Stktrans.id ='" & Replace(dxID, "'", "''") & "'"
             If PBS.UpdateD(sqlUpdate) = -1 Then
                 Throw New Exception("Order Delete:" & PBS.errorMessage)
             End If
+            CsgnYN = PBS.getD("Select CsgnYN from Info").Tables(0).Rows(0).Item("CsgnYN") & ""
             If CsgnYN = True Then
 
                 sqlFields = ""
                 sqlFields += "ProdCsgn.SuppOrdQty = IsNull(ProdCsgn.SuppOrdQty,0) - Stktrans.Ord"
-                sqlFields += ",ProdCsgn.SuppOrdVal = IsNull(ProdCsgn.SuppOrdQty,0) * Product.AveCost"
+                sqlFields += ",ProdCsgn.SuppOrdVal = (IsNull(ProdCsgn.SuppOrdQty,0) - Stktrans.Ord) * Product.AveCost"
                 sqlUpdate = "Update ProdCsgn set " & sqlFields & " from Product inner Join Stktrans on Product.Part = Stktrans.Part"
                 sqlUpdate = sqlUpdate & " inner Join ProdCsgn on ProdCsgn.Part = Product.Part"
-                ' Consignment quantities change only for the area held in CsgnList.
-                sqlUpdate = sqlUpdate & " where Stktrans.id ='" & Replace(dxID, "'", "''") & "' and Area ='" & Replace(CsgnList, "'", "''") & "'"
+                ' Consignment quantities change only for the area of the order in Pbstrans.
+                sqlUpdate = sqlUpdate & " where Stktrans.id ='" & Replace(dxID, "'", "''") & "' and ProdCsgn.Area = (Select Area from Pbstrans where ID ='" & Replace(dxID, "'", "''") & "')"
                 If PBS.UpdateD(sqlUpdate) = -1 Then
                     Throw New Exception("Order Delete:" & PBS.errorMessage)
                 End If
@@ -476,8 +489,8 @@ Public Class DeleteSupplierOrder
     End Sub
 
     ''' <summary>
-    ''' The first Close that fails stops the rest, and the method returns False with the message in
-    ''' PBS.errorMessage.
+    ''' The first Close that fails stops the remaining recordset closes, both databases are still
+    ''' closed, and the method returns False with the message in PBS.errorMessage.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         ' Close recordsets here.
@@ -499,9 +512,20 @@ Public Class DeleteSupplierOrder
             Return True
         Catch ex As Exception
             PBS.errorMessage = ex.Message
+            CloseQuietly(Pbsdb)
+            CloseQuietly(Pbodb)
             Return False
         End Try
     End Function
+
+    Private Sub CloseQuietly(ByVal item As Object)
+        Try
+            If item IsNot Nothing Then
+                item.Close()
+            End If
+        Catch
+        End Try
+    End Sub
 
     ''' <summary>
     ''' Writes only when ReplaceToDate in pbsO parses as a date, and it changes whichever Supplier

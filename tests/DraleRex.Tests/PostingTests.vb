@@ -144,6 +144,12 @@ Public Class PostingTests
         Assert.Equal(0.0, Num(dir, "Select SuppOrdQty from Product where Part = 'P1'"))
         Assert.Equal("DEL", Cell(dir, "PBS.Mdb", "Select Status from SOInv where OrderNumber = '601' and Part = 'P1'"))
         Assert.Null(Cell(dir, "PBO.Mdb", "Select ID from PbsTrans where ID = 'SO601'"))
+        ' A branch order whose part has since left Product is still deleted.
+        UseBranches(dir)
+        Assert.Equal("SO602", Post(SupplierOrderDX().Replace("~_Reference~_", "~_CsgnList~_Reference~_").Replace("~_R1~_", "~_A1~_R1~_"), "SO", dir))
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "DELETE FROM Product WHERE Part = 'P1';")
+        Assert.Equal("SO602", Post("SO602", "SOX", dir))
+        Assert.Equal(0.0, Num(dir, "Select SuppOrdQty from ProdCsgn where Part = 'P1' and Area = 'A1'"))
     End Sub
 
     <Fact>
