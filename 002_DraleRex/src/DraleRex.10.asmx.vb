@@ -20,15 +20,16 @@ Partial Public Class DraleRex
         End If
         Dim dbEngine As New DAO.DBEngine
         Dim db1 As DAO.Database
-        Dim db2, dbz, db3, db4, dbTrans, dbo As DAO.Recordset
+        Dim db2, dbz, db3, db4, dbTrans, dbo, pcsn, palt As DAO.Recordset
         Dim wnch As String = ""
         Dim trnsdata As String = ""
         Dim recs As Integer = 0
         Dim picPath As String = AppDomain.CurrentDomain.BaseDirectory & "pics\"
         Dim areaInfo As String = ""
         Dim smpart As String = ""
+        Dim crnt As String = ""
+        SyncLock dirLockDX
         Try
-            Dim crnt As String
             If Left(DBLocation, 2) = "./" Then
                 DBLocation = AppDomain.CurrentDomain.BaseDirectory & Mid(DBLocation, 3, Len(DBLocation) - 2)
                 DBLocation = DBLocation.Replace("/", "\")
@@ -52,9 +53,9 @@ Partial Public Class DraleRex
             db3 = db1.OpenRecordset("Select UseLowestPriceAS,FixedPriceUsePriceLvl,Activated999 from BusInfo")
             db4 = db1.OpenRecordset("Product")
             db4.Index = "Part"
-            Dim pcsn As DAO.Recordset = db1.OpenRecordset("ProdCsgn")
+            pcsn = db1.OpenRecordset("ProdCsgn")
             pcsn.Index = "Part"
-            Dim palt As DAO.Recordset = db1.OpenRecordset("ProdAlt")
+            palt = db1.OpenRecordset("ProdAlt")
             palt.Index = "ProdSupp"
             Dim activated999YN As Boolean
             activated999YN = db3.Fields("Activated999").Value
@@ -332,9 +333,41 @@ Partial Public Class DraleRex
             If Mid(crnt, 2, 1) = ":" Then ChDrive(Mid(crnt, 1, 1))
             Return areaInfo
         Catch ex As Exception
+            closeQuietly(dbo)
+            closeQuietly(dbTrans)
+            closeQuietly(palt)
+            closeQuietly(pcsn)
+            closeQuietly(db4)
+            closeQuietly(db3)
+            closeQuietly(dbz)
+            closeQuietly(db2)
+            closeQuietly(db1)
+            If crnt > "" Then
+                ChDir(crnt)
+                If Mid(crnt, 2, 1) = ":" Then ChDrive(Mid(crnt, 1, 1))
+            End If
             Return "!" & ex.Message
         End Try
+        End SyncLock
     End Function
+
+    Private Shared ReadOnly dirLockDX As New Object
+
+    Private Sub closeQuietly(ByVal rs As DAO.Recordset)
+        If rs Is Nothing Then Return
+        Try
+            rs.Close()
+        Catch
+        End Try
+    End Sub
+
+    Private Sub closeQuietly(ByVal db As DAO.Database)
+        If db Is Nothing Then Return
+        Try
+            db.Close()
+        Catch
+        End Try
+    End Sub
 
 #End Region
 End Class
