@@ -27,12 +27,15 @@ Partial Public Class DraleRex
             End If
 
             '** get each row
+            Dim firstRow As Boolean = True
             For Each xlRow As GemBox.Spreadsheet.ExcelRow In xlWksht.Rows
                 rowStr = ""
+                Dim firstCell As Boolean = True
                 For Each cell As GemBox.Spreadsheet.ExcelCell In xlRow.AllocatedCells
-                    If rowStr > "" Then
+                    If Not firstCell Then
                         rowStr &= "~_"
                     End If
+                    firstCell = False
 
                     If (cell.ValueType) <> GemBox.Spreadsheet.CellValueType.Null Then
                         rowStr &= cell.Value
@@ -42,9 +45,10 @@ Partial Public Class DraleRex
 
                 Next
 
-                If retStr > "" Then
+                If Not firstRow Then
                     retStr &= "~|"
                 End If
+                firstRow = False
                 retStr &= rowStr
             Next
 

@@ -15,7 +15,7 @@ Public Class FileMailTests
     Public Sub ExcelFile_SavedFromDx_ReadsBackTheSameRows()
         Dim web As New DraleRex.DraleRex
         Dim file = Path.Combine(MakeCompany(), "parts.xls")
-        Dim dx = "Part~_Descr~_Qty~|P1~_Brake pad~_3~|P2~_Brake disc~_1"
+        Dim dx = "Part~_Descr~_Qty~|P1~_Brake pad~_3~|P2~_Brake disc~_1~|~_Rotor~_2"
         Assert.Equal("Success", web.saveExcelFileDX(dx, file, "Parts"))
         Assert.Equal(dx, web.readExcelFileDX(file, "Parts"))
     End Sub
