@@ -167,10 +167,11 @@ Partial Public Class DraleRex
                 strLeft = strLeft & " cost, nett, profit, partslabour, orderno, stktrans.status, serialno, serialnumbers, suspended,"
                 strLeft = strLeft & " product.GrpCode, PrefSupp,Product.Location,"
                 strLeft = strLeft & " product.InStkQty as ProductInstkQty, product.CustOrdQty as ProductCustOrdQty,product.JCOrdQty as ProductJCOrdQty,"
+                strLeft = strLeft & " product.InStkQty, product.CustOrdQty, product.JCOrdQty,"
                 strLeft = strLeft & " product.MinLvlQty,product. MaxLvlQty, product.SuppOrdQty, product.BkOrdQty, "
                 strLeft = strLeft & " Weight, Volume, Product.PackSize, Price1, Price2, Price3, Price4, Price5, Price6, AveCost, LastCost, CurrCost, PriceLvl,"
                 strLeft = strLeft & " product.SalQtyMtd, product.SalQtyYtd, product.SalQtyLY, product.AveSale, UnitQty, LPurDate, BarCode, Product.SubGroup, Notes, Markup,product.deposit,"
-                strLeft = strLeft & " product.UseQtyMtd, product.UseQtyYtd, product.UseQtyLY, product.tag, zerostock "
+                strLeft = strLeft & " product.UseQtyMtd, product.UseQtyYtd, product.UseQtyLY, product.duty, product.tag, zerostock "
                 strLeft = strLeft & " from stktrans left join product on product.part=stktrans.part"
 
             End If
