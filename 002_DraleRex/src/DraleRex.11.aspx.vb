@@ -56,6 +56,8 @@ Partial Public Class DraleRex
 
 
         Dim PBSPwd As String = "DB_PASSWORD_PLACEHOLDER"
+        Dim db As DAO.Database = Nothing
+        Dim SaveDir As String = ""
 
         Try
 
@@ -70,11 +72,10 @@ Partial Public Class DraleRex
                 Next
             End If
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
-            Dim SaveDir As String = CurDir()
+            SaveDir = CurDir()
             ChDir(DBLocation)
             If Mid(DBLocation, 2, 1) = ":" Then ChDrive(Mid(DBLocation, 1, 1))
 
-            Dim db As DAO.Database
             db = dblp.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & PBSPwd)
             rs_prod = db.OpenRecordset("Product")
             rs_prod.Index = "Part"
@@ -88,12 +89,14 @@ Partial Public Class DraleRex
             If ServerIP = "" Then
                 CustDT = GetPBSData(SQL, "Customer", DBLocation).Tables(0)
             Else
-                url = "f=getpbsdatadx&sql=" & SQL & "&lcn=" & DBLocation & "&db=pbs.mdb&serverIP=&typData=true"
+                url = "f=getpbsdatadx&sql=" & formValue(SQL) & "&lcn=" & DBLocation & "&db=pbs.mdb&serverIP=&typData=true"
                 CustDT = getServerData(ServerIP, url).Tables(0)
             End If
             If CustDT.Rows.Count = 0 Then
                 rs_prod.Close()
                 db.Close()
+                ChDir(SaveDir)
+                If Mid(SaveDir, 2, 1) = ":" Then ChDrive(Mid(SaveDir, 1, 1))
 
                 dtProduct.TableName = "! Customer not found"
 
@@ -156,7 +159,7 @@ Partial Public Class DraleRex
             If ServerIP = "" Then
                 dvCustPrce = GetPBSData(SQL, "CustPrce", DBLocation).Tables(0).DefaultView
             Else
-                url = "f=getpbsdatadx&sql=" & SQL & "&lcn=" & DBLocation & "&db=pbs.mdb&serverIP=&typData=true"
+                url = "f=getpbsdatadx&sql=" & formValue(SQL) & "&lcn=" & DBLocation & "&db=pbs.mdb&serverIP=&typData=true"
                 dvCustPrce = getServerData(ServerIP, url).Tables(0).DefaultView
             End If
 
@@ -253,6 +256,8 @@ Partial Public Class DraleRex
 
                     Else
                         Price1 = 0
+                        F8Price = 0
+                        QtyPriceLevels = ""
                     End If
                     dtProduct.Rows(i)("CustomerPrice") = Price1
                     dtProduct.Rows(i)("PricingLevels") = QtyPriceLevels
@@ -268,6 +273,21 @@ Partial Public Class DraleRex
 
             Return dtProduct
         Catch ex As Exception
+            Try
+                If rs_prod IsNot Nothing Then rs_prod.Close()
+            Catch
+            End Try
+            Try
+                If db IsNot Nothing Then db.Close()
+            Catch
+            End Try
+            If SaveDir > "" Then
+                Try
+                    ChDir(SaveDir)
+                    If Mid(SaveDir, 2, 1) = ":" Then ChDrive(Mid(SaveDir, 1, 1))
+                Catch
+                End Try
+            End If
             Dim err As String = ex.Message
             dtProduct.TableName = "!" & Mid(err, 1, 200)
             Return dtProduct

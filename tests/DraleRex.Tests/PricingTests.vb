@@ -11,6 +11,8 @@ Public Class PricingTests
         Assert.Equal("25", Cell(dx, 1, "price"))
         Assert.Equal("B", Cell(dx, 1, "customerpricelevel"))
         Assert.Equal("BOB-PAD", Cell(dx, 1, "customerpart"))
+        Dim priced = Rpc("getcustomerpricingdx", "1~_Part~|1~_P1~|2~_NOPE", Loc(dir), "C1", "false", "false")
+        Assert.Equal({"25", "0"}, {Cell(priced, 1, "F8Price"), Cell(priced, 2, "F8Price")})
     End Sub
 
     <Fact>
