@@ -26,6 +26,7 @@ Partial Public Class DraleRex
         uPrice1 = 0 : uPrice2 = 0 : uPrice3 = 0 : uPrice4 = 0 : uPrice5 = 0 : uPrice6 = 0
         Dim unitQty As Double = 1, iCost As Double = 0, tPrice As Double
         Dim tkePC As Single = 1, margin As Single = 0
+        Dim cDB As DAO.Database = Nothing
 
         Try
 
@@ -45,7 +46,7 @@ Partial Public Class DraleRex
 
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
 
-            Dim cDB As DAO.Database = db1.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
+            cDB = db1.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
 
             infoRS = cDB.OpenRecordset("Info")
             pbsinfoRS = cDB.OpenRecordset("PBSInfo")
@@ -195,6 +196,16 @@ Partial Public Class DraleRex
             groupRS.Close()  ' Add on 18 Aug Ver 1.7.7.7
             cDB.Close()
         Catch ex As Exception
+            For Each openRS As DAO.Recordset In New DAO.Recordset() {infoRS, pbsinfoRS, busRS, custRS, prodRS, suppRS, custPriceRS, markupRS, groupRS}
+                Try
+                    If openRS IsNot Nothing Then openRS.Close()
+                Catch
+                End Try
+            Next
+            Try
+                If cDB IsNot Nothing Then cDB.Close()
+            Catch
+            End Try
             Return "!" & ex.Message
         End Try
 
