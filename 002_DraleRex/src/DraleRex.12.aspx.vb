@@ -80,7 +80,7 @@ Partial Public Class DraleRex
                     col = fields(j).Split(Uline)
                     cols = col.GetUpperBound(0) + 1
                     If col.Length < 2 Then ' Skip Invalid records.  so if wrong number of fields come through 
-                        Exit For           '  it is ok.
+                        Continue For       '  it is ok.
                     End If
                     sqlString = ""
                     sqlCmd.Parameters.Clear()
@@ -204,19 +204,24 @@ Partial Public Class DraleRex
 
             transaction.Commit()
             sqlConn2.Close()
+            Try
 
-            Dim dtBusInfo As DataTable = PBS.getD("Select LastPostingUID from BusInfo").Tables(0)
-            Dim PostingUID As Double = dtBusInfo.Rows(0).Item("LastPostingUID")
-            Dim sPostingUID As String = RSet(Str(PostingUID), 10)
-            Dim sDOCType As String = LSet("DX", 10)
+                Dim dtBusInfo As DataTable = PBS.getD("Select LastPostingUID from BusInfo").Tables(0)
+                Dim PostingUID As Double = dtBusInfo.Rows(0).Item("LastPostingUID")
+                Dim sPostingUID As String = RSet(Str(PostingUID), 10)
+                Dim sDOCType As String = LSet("DX", 10)
 
 
-            Using fs As FileStream = New FileStream(dbLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
-                Dim tw As StreamWriter = New StreamWriter(fs)
-                tw.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & sPostingUID & " " & sDOCType & " " & dxs.Replace(Chr(13), "").Replace(Chr(10), ""))
-                tw.Flush()
-                tw.Close()
-            End Using
+                Using fs As FileStream = New FileStream(dbLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
+                    Dim tw As StreamWriter = New StreamWriter(fs)
+                    tw.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & sPostingUID & " " & sDOCType & " " & dxs.Replace(Chr(13), "").Replace(Chr(10), ""))
+                    tw.Flush()
+                    tw.Close()
+                End Using
+
+            Catch exLog As Exception
+                PBS.logError("Function:UpdatePBSDataSQLDX", exLog.Message)
+            End Try
 
             UpdatePBSDataSQLDX = Trim("Success")
         Catch ex As Exception
@@ -227,6 +232,9 @@ Partial Public Class DraleRex
             End Try
 
             UpdatePBSDataSQLDX = "!" & ex.Message
+        Finally
+            sqlConn.Close()
+            sqlConn2.Close()
         End Try
     End Function
 
