@@ -29,6 +29,7 @@ Partial Public Class DraleRex
 
         Dim GSTRate1 As Single = 1
         Dim tmp As Single = 0
+        Dim db As DAO.Database = Nothing
 
         Try
 
@@ -37,7 +38,6 @@ Partial Public Class DraleRex
                 DBLocation = DBLocation.Replace("/", "\")
             End If
 
-            Dim db As DAO.Database
             Dim DXresult() As Object
             Dim vFields() As Object
 
@@ -149,6 +149,7 @@ Partial Public Class DraleRex
             If MarkupYN And Trim(MUCode) > "" Then 'and we have a markup factor
 
                 rstMarkup.Seek("=", MUCode)
+                If Not rstMarkup.NoMatch Then
 
                 rateperc = 1
                 BaseCost = newCost
@@ -157,7 +158,8 @@ Partial Public Class DraleRex
 
                 'get the tax rate here if prices include tax is selected
                 If BusInfo.Fields("GSTIncPrice").Value = True Then
-                    Dim vrtn As String = TaxPC(rstProduct.Fields("TaxCode").Value & "", BusInfo)
+                    rstProduct.Seek("=", srchPart)
+                    Dim vrtn As String = TaxPC(If(rstProduct.NoMatch, "", rstProduct.Fields("TaxCode").Value & ""), BusInfo)
                     GSTRate1 = (100 + CDbl(vrtn)) / 100
                 Else
                     GSTRate1 = 1
@@ -174,6 +176,7 @@ Partial Public Class DraleRex
                 If Val(rstMarkup.Fields("Pc4").Value & "") > 0 Then BasePrice3 = MURound(BaseCost * (100 + Val(rstMarkup.Fields("Pc4").Value & "")) / 100 * GSTRate1, roundTo)
                 If Val(rstMarkup.Fields("Pc5").Value & "") > 0 Then BasePrice4 = MURound(BaseCost * (100 + Val(rstMarkup.Fields("Pc5").Value & "")) / 100 * GSTRate1, roundTo)
                 If Val(rstMarkup.Fields("Pc6").Value & "") > 0 Then BasePrice5 = MURound(BaseCost * (100 + Val(rstMarkup.Fields("Pc6").Value & "")) / 100 * GSTRate1, roundTo)
+                End If
 
             End If
 
@@ -298,11 +301,26 @@ Partial Public Class DraleRex
 
         Catch ex As Exception
 
+            CloseRecordsets(rstInfo, BusInfo, rstBusInfo, rstCustomer, rstProduct, rstSupplier, rstCustPrce, rstMarkup, rstGroup, rstPriceLvl)
+            Try
+                If db IsNot Nothing Then db.Close()
+            Catch
+            End Try
+
             getCalculatedPricesDX = "!" & ex.Message
 
         End Try
 
     End Function
+
+    Private Sub CloseRecordsets(ByVal ParamArray rsts() As DAO.Recordset)
+        For Each rs As DAO.Recordset In rsts
+            Try
+                If rs IsNot Nothing Then rs.Close()
+            Catch
+            End Try
+        Next
+    End Sub
 
 #End Region
 

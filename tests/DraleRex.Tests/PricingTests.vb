@@ -93,6 +93,10 @@ Public Class PricingTests
         Assert.Equal("1", Cell(Rpc("getgipricesdx", "P1", "20", "", "false", "false", "true", "S1", "", Loc(dir)), 1, "uid"))
         Dim rp = {"getcalculatedpricesdx", "P1", "20", "", "false", "false", "false", "0", "", "", "", "S1", "", Loc(dir)}
         Assert.Equal("1", Cell(New DraleRex.DraleRex().getFunction(rp), 1, "uid"))
+        ' With prices including tax, the markup takes the tax of the part priced: P2 is tax free, P1 (first) is not.
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE PBSInfo SET GSTIncPrice = -1; UPDATE Product SET TaxCode = 'F' WHERE Part = 'P2';")
+        rp = {"getcalculatedpricesdx", "P2", "10", "MA", "true", "false", "false", "0", "", "", "", "S1", "", Loc(dir)}
+        Assert.Equal("20.95", Cell(New DraleRex.DraleRex().getFunction(rp), 1, "price1"))
     End Sub
 
     <Fact>
