@@ -162,6 +162,7 @@ Partial Public Class DraleRex
                     qdRef.Parameters("pCode").Value = HoldLMC
                     rsRef = qdRef.OpenRecordset()
                     If rsRef.RecordCount = 0 Then
+                        rsRef.Close()
                         qdRef.SQL = "PARAMETERS pCode Text (255); Select * from RefPart where Part = pCode and (Status<>'DTS')"
                         qdRef.Parameters("pCode").Value = HoldLMC
                         rsRef = qdRef.OpenRecordset()
@@ -228,14 +229,14 @@ Partial Public Class DraleRex
             'adjust lines
             Lines(0) = Lines(0).Replace(d, "~_")
             dx = String.Join("~|", Lines)
-            rsRefPart.Close()
-            rsRefStock.Close()
-            dbs.Close()
-            dbRef.Close()
-
             GetProductRefStatus = dx
         Catch ex As Exception
             GetProductRefStatus = "! " + ex.Message
+        Finally
+            If rsRefPart IsNot Nothing Then rsRefPart.Close()
+            If rsRefStock IsNot Nothing Then rsRefStock.Close()
+            If dbs IsNot Nothing Then dbs.Close()
+            If dbRef IsNot Nothing Then dbRef.Close()
         End Try
     End Function
 
