@@ -90,7 +90,7 @@ Partial Public Class DraleRex
                 MaxRec = Val(SearchRecords)
             End If
             sSql = "Select  top " & Str(MaxRec)
-            If srchCatalog > "" Then
+            If srchCatalog > "" And srchPart = "" And srchWord = "" Then
                 sSql = sSql & " Product.Part, OEM as RefPart, Descr, Price1,Price2,Price3,Price4,Price5,Price6, "
                 sSql = sSql & " PriceLvl, GrpCode, SubGroup,Promo1,Promo2,Promo3,Promo4,Promo5,Promo6, Prostdate,ProFinDate,Future1,Future2,"
                 sSql = sSql & " PQty1,PQty2,PQty3,PQty4,PQty5,PQty6, FixPrice, "
@@ -101,7 +101,7 @@ Partial Public Class DraleRex
                 If srchFromPart > "" Then sSql = sSql & " and Product.Part > '" & srchFromPart & "'"
                 sSql = sSql & " Order By Product.Part "
             End If
-            If srchPart > "" Then
+            If srchPart > "" And srchWord = "" Then
                 sSql = sSql & " Part, OEM as RefPart, Descr, Price1,Price2,Price3,Price4,Price5,Price6, "
                 sSql = sSql & " PriceLvl, GrpCode, SubGroup,Promo1,Promo2,Promo3,Promo4,Promo5,Promo6, Prostdate,ProFinDate,Future1,Future2,"
                 sSql = sSql & " PQty1,PQty2,PQty3,PQty4,PQty5,PQty6, FixPrice, "
@@ -146,6 +146,7 @@ Partial Public Class DraleRex
                 rs.Close()
                 rs4.Close()
                 rs5.Close()
+                db.Close()
                 Return "!Customer Not Found..."
             End If
             Dim RecCount As Integer
@@ -200,7 +201,7 @@ Partial Public Class DraleRex
                     If IncludeRec Then
                         RecCount = RecCount + 1
                         If RecCount > RetStrArray.Length() - 1 Then ReDim Preserve RetStrArray(RecCount)
-                        If RecCount > SearchRecords Then Exit While
+                        If SearchRecords > 0 And RecCount > SearchRecords Then Exit While
                         CatMyArray(1) = fnPad(rs.Fields("Part").Value & "") '"Part"
                         CatMyArray(2) = fnPad(rs.Fields("Descr").Value & "") '"desc"
                         CatMyArray(3) = fnPad(rs.Fields("GrpCode").Value & "") '"Grp"
@@ -381,6 +382,7 @@ Partial Public Class DraleRex
             db.Close()
             Return RetStr
         Catch ex As Exception
+            If db IsNot Nothing Then db.Close()
             Return "!" & ex.Message
         End Try
     End Function
