@@ -19,6 +19,9 @@ Partial Public Class DraleRex
         Dim Product, ProdCsgn, prodsupp, Info, PBSInfo, BusInfo As DAO.Recordset
         Dim results, PicturesFolder As String
         results = ""
+        Dim PBSdb As DAO.Database = Nothing
+        Dim rs2 As DAO.Recordset = Nothing
+        Dim PrevPath As String = Nothing
 
         Try
             'check for record lock on output file
@@ -27,8 +30,6 @@ Partial Public Class DraleRex
             If Mid(lockstatus, 1, 1) = "!" Then Return lockstatus
 
             PicturesFolder = System.AppDomain.CurrentDomain.BaseDirectory & "pics\"
-
-            Dim PBSdb As DAO.Database
 
             If (DBLocation = ".") Then DBLocation = System.AppDomain.CurrentDomain.BaseDirectory
             If Left(DBLocation, 2) = "./" Then
@@ -45,7 +46,6 @@ Partial Public Class DraleRex
 
             If (DBLocation = "") Then DBLocation = "c:\pbsvb"
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation & "\"
-            Dim PrevPath As String
             PrevPath = CurDir()
             ChDir(DBLocation)
 
@@ -124,7 +124,6 @@ Partial Public Class DraleRex
             col(0) = String.Join("~_", line)
 
             Dim rs As String
-            Dim rs2 As DAO.Recordset
             Dim ctr As Integer
             Dim SupAvailable As Double
             Dim SupplierID As String
@@ -255,6 +254,7 @@ Partial Public Class DraleRex
 
                             ctr = ctr + 1
                             If ctr > 999 Then
+                                ctr = ctr - 1
                                 Exit While
                             End If
                             line(0) = ctr
@@ -297,6 +297,13 @@ Partial Public Class DraleRex
                                     line(19) = 0
                                     line(20) = 0
                                     line(21) = 0
+                                    line(33) = 0
+                                    line(34) = 0
+                                    line(35) = 0
+                                    line(49) = 0
+                                    line(50) = 0
+                                    line(51) = 0
+                                    line(36) = 0
                                 End If
                             Else
                                 line(9) = formatN1(Val(Product.Fields("InStkQty").Value & ""))
@@ -405,6 +412,23 @@ Partial Public Class DraleRex
             GenerateReplaceSales = results
         Catch e As Exception
             GenerateReplaceSales = "!" & e.Message
+            For Each rsOpen As DAO.Recordset In New DAO.Recordset() {Info, PBSInfo, BusInfo, Product, ProdCsgn, prodsupp, rs2}
+                Try
+                    If rsOpen IsNot Nothing Then rsOpen.Close()
+                Catch
+                End Try
+            Next
+            Try
+                If PBSdb IsNot Nothing Then PBSdb.Close()
+            Catch
+            End Try
+            Try
+                If PrevPath > "" Then
+                    ChDir(PrevPath)
+                    If Mid(PrevPath, 2, 1) = ":" Then ChDrive(Mid(PrevPath, 1, 1))
+                End If
+            Catch
+            End Try
         End Try
 
     End Function
