@@ -19,9 +19,11 @@ Partial Public Class DraleRex
         If xPart.Length = 0 Then Return "!No Order UID's to delete..."
 
         Dim db As New DAO.DBEngine
+        Dim DB1 As DAO.Database = Nothing
+        Dim DB2 As DAO.Database = Nothing
         Try
-            Dim DB1 As DAO.Database = db.OpenDatabase(DBLocation & "\PBS.Mdb", False, False, ";pwd=" & dbPwd)
-            Dim DB2 As DAO.Database = db.OpenDatabase(DBLocation & "\PBO.Mdb", False, False, ";pwd=" & dbPwd)
+            DB1 = db.OpenDatabase(DBLocation & "\PBS.Mdb", False, False, ";pwd=" & dbPwd)
+            DB2 = db.OpenDatabase(DBLocation & "\PBO.Mdb", False, False, ";pwd=" & dbPwd)
 
             Dim InfoRs As DAO.Recordset
             Dim StkRs As DAO.Recordset
@@ -55,6 +57,7 @@ Partial Public Class DraleRex
                 If sUID > 0 Then
                     StkRs.Seek("=", sUID)
                     If StkRs.NoMatch = False Then
+                        Dim DeleteIt As Boolean = True
 
                         If CsgnYN = True Then CsgnArea = StkRs.Fields("FromArea").Value & ""
 
@@ -124,7 +127,6 @@ Partial Public Class DraleRex
                         End If
 
                         If StkRs.Fields("TrnType").Value = "CO" Then
-                            Dim DeleteIt As Boolean = True
 
                             StkTranRs.Seek("=", Trim(StkRs.Fields("ID").Value & ""))
                             If StkTranRs.NoMatch = False Then
@@ -189,7 +191,7 @@ Partial Public Class DraleRex
                             End If
                         End If
 
-                        DeleteRec(StkRs)
+                        If DeleteIt = True Then DeleteRec(StkRs)
 
                     End If
                 End If
@@ -210,7 +212,17 @@ Partial Public Class DraleRex
             Return "Success"
 
         Catch ex As Exception
+            CloseDbQuietly(DB1)
+            CloseDbQuietly(DB2)
             Return "!" & ex.Message
         End Try
     End Function
+
+    Private Sub CloseDbQuietly(ByVal dbx As DAO.Database)
+        If dbx Is Nothing Then Return
+        Try
+            dbx.Close()
+        Catch
+        End Try
+    End Sub
 End Class

@@ -269,4 +269,13 @@ Public Class PostingTests
         Assert.Equal("301", order("301", uid("P1"), uid("P2")))
         Assert.Equal(80.0, Num(dir, "Select CustOrdVal from ProdCsgn where Part = 'P1' and Area = 'A1'"))
     End Sub
+
+    <Fact>
+    Public Sub DeleteOrderLines_KeepsTheLineOfAPaidOrder()
+        Dim dir = MakePostingCompany()
+        RunSqlite(Path.Combine(dir, "PBO.Mdb"), "INSERT INTO PbsTrans (ID, Paid, Total) VALUES ('CO5', 10, 88);" &
+            "INSERT INTO StkTrans (UID, ID, TrnType, Part, Ord, Price) VALUES (7, 'CO5', 'CO', 'P1', 2, 40);")
+        Assert.Equal("Success", New DraleRex.DraleRex().getFunction({"deleteorderlinesdx", "7", dir}))
+        Assert.Equal(7.0, Num(dir, "Select UID from StkTrans where ID = 'CO5'", "PBO.Mdb"))
+    End Sub
 End Class
