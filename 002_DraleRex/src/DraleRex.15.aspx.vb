@@ -24,6 +24,7 @@ Partial Public Class DraleRex
         Dim prodTlocal As DAO.Database
         Dim SQL As String
         Dim outputString As String = ""
+        Dim oldPath As String = ""
         Try
             Dim picRoot As String = AppDomain.CurrentDomain.BaseDirectory & "pics\"
 
@@ -40,7 +41,7 @@ Partial Public Class DraleRex
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation & "\"
 
-            Dim oldPath As String = CurDir()
+            oldPath = CurDir()
             ChDir(DBLocation)
             If Mid(DBLocation, 2, 1) = ":" Then ChDrive(Mid(DBLocation, 1, 1))
             prodTlocal = PBSdb.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
@@ -180,8 +181,8 @@ Partial Public Class DraleRex
                         End If
 
                         If ExQty > 0 Then
+                            If tPart >= 999 Then Exit For
                             tPart = tPart + 1
-                            If tPart > 999 Then Exit For
                             fields(0) = tPart
                             fields(1) = Trim(prodT.Fields("Part").Value & "")
                             fields(2) = Trim(prodT.Fields("OEM").Value & "")
@@ -216,6 +217,13 @@ Partial Public Class DraleRex
                                     fields(19) = 0
                                     fields(20) = 0
                                     fields(21) = 0
+                                    fields(33) = 0
+                                    fields(34) = 0
+                                    fields(35) = 0
+                                    fields(36) = 0
+                                    fields(49) = 0
+                                    fields(50) = 0
+                                    fields(51) = 0
                                 End If
                             Else
                                 fields(9) = formatN1(Val(prodT.Fields("InStkQty").Value & ""))
@@ -303,6 +311,14 @@ Partial Public Class DraleRex
             fnR = outputString
         Catch ex As Exception
             fnR = "!" & ex.Message
+            Try
+                If prodTlocal IsNot Nothing Then prodTlocal.Close()
+            Catch
+            End Try
+            If oldPath > "" Then
+                ChDir(oldPath)
+                If Mid(oldPath, 2, 1) = ":" Then ChDrive(Mid(oldPath, 1, 1))
+            End If
         End Try
         Return fnR
     End Function
