@@ -93,7 +93,7 @@ Partial Public Class DraleRex
             ordlines = stk.Rows.Count
             Dim dueDate As Date = CDate(pbs.Rows(0).Item("DueDate"))
             Dim fdate As String = Now.ToString("ddMMyy")
-            Dim ftime As String = Now.ToString("hhmmss")
+            Dim ftime As String = Now.ToString("HHmmss")
             Dim CustomerCode As String = pbs.Rows(0).Item("CustCode")
             Dim OrderNumber As String = pbs.Rows(0).Item("OrderNo")
             Dim CourierName As String = pbs.Rows(0).Item("Courier")
@@ -136,7 +136,7 @@ Partial Public Class DraleRex
             If OrderNumber > "." Then
                 shortordno = tmp & "-" & OrderNumber
             End If
-            orderlocaleStream = New System.IO.FileStream(orderLocation & "\" & filepathh, IO.FileMode.OpenOrCreate, IO.FileAccess.Write, IO.FileShare.None)
+            orderlocaleStream = New System.IO.FileStream(orderLocation & "\" & filepathh, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None)
             orderpathstreamWriter = New System.IO.StreamWriter(orderlocaleStream)
             masterdoc = masterdoc & "0" & sep
             masterdoc = masterdoc & Trim(Str(x)) & sep
@@ -211,7 +211,7 @@ Partial Public Class DraleRex
             Dim OrderStreamWriter As System.IO.StreamWriter
             Dim y As Integer
 
-            OrderStream = New System.IO.FileStream(OrderPath & "\" & "CO_" & PackSlipNo & ".txt", IO.FileMode.OpenOrCreate, IO.FileAccess.Write, IO.FileShare.None)
+            OrderStream = New System.IO.FileStream(OrderPath & "\" & "CO_" & PackSlipNo & ".txt", IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None)
             OrderStreamWriter = New System.IO.StreamWriter(OrderStream)
 
 
