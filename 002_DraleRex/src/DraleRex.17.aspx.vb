@@ -36,6 +36,8 @@ Partial Public Class DraleRex
         Dim Count As Double
 
         Dim MonthUsage(25) As Double
+        Dim dbs As DAO.Database = Nothing
+        Dim newdir As String = ""
 
         Try
             Dim DBLockMessage As String = getLockStatus(DBLocation, "READ")
@@ -66,8 +68,6 @@ Partial Public Class DraleRex
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation & "\"
 
 
-            Dim dbs As DAO.Database
-            Dim newdir As String
             newdir = CurDir()
             ChDir(DBLocation)
             If Mid(DBLocation, 2, 1) = ":" Then ChDrive(Mid(DBLocation, 1, 1))
@@ -153,14 +153,15 @@ Partial Public Class DraleRex
                                 If Val(rsSupplier.Fields("MinStk").Value & "") > 0 Then MinWeeks = Val(rsSupplier.Fields("MinStk").Value & "")
                                 If Val(rsSupplier.Fields("MaxStk").Value & "") > 0 Then MaxWeeks = Val(rsSupplier.Fields("MaxStk").Value & "")
                                 If rsInfo.Fields("AirSea").Value = True And rsPh.Fields("Sea").Value = True Then
-                                    If Val(rsSupplier.Fields("MinStk").Value & "") > 0 Then MinWeeks = Val(rsSupplier.Fields("MinSea").Value & "")
-                                    If Val(rsSupplier.Fields("MaxStk").Value & "") > 0 Then MaxWeeks = Val(rsSupplier.Fields("MaxSea").Value & "")
+                                    If Val(rsSupplier.Fields("MinSea").Value & "") > 0 Then MinWeeks = Val(rsSupplier.Fields("MinSea").Value & "")
+                                    If Val(rsSupplier.Fields("MaxSea").Value & "") > 0 Then MaxWeeks = Val(rsSupplier.Fields("MaxSea").Value & "")
                                 End If
                                 If Val(rsSupplier.Fields("Averaging").Value & "") > 0 Then AvePeriod = Val(rsSupplier.Fields("Averaging").Value & "")
                             End If
                         End If
 
                         If AvePeriod = 0 Then AvePeriod = 24
+                        If AvePeriod > 24 Then AvePeriod = 24
                         If MinWeeks = 0 Then MinWeeks = 4
                         If MaxWeeks = 0 Then MaxWeeks = 8
 
@@ -275,6 +276,17 @@ Partial Public Class DraleRex
             GenerateMinMaxLevels = ErrMsg
         Catch ex As Exception
             GenerateMinMaxLevels = "!" & ex.Message
+            Try
+                If dbs IsNot Nothing Then dbs.Close()
+            Catch
+            End Try
+            Try
+                If newdir > "" Then
+                    ChDir(newdir)
+                    If Mid(newdir, 2, 1) = ":" Then ChDrive(Mid(newdir, 1, 1))
+                End If
+            Catch
+            End Try
         End Try
     End Function
 

@@ -138,6 +138,18 @@ Public Class PricingTests
         Assert.Equal(4.0, rs.Fields(0).Value)
     End Sub
 
+    <Fact>
+    Public Sub MinMaxLevels_SeaProductKeepsSupplierWeeks_AndAveragesAtMost24Months()
+        Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Info SET AirSea = -1; UPDATE Product SET Sea = -1 WHERE Part = 'P1';" &
+            "UPDATE ProdGrph SET salesqty = 48 WHERE Part = 'P1';" &
+            "INSERT INTO Supplier (SuppCode, BillTo, Name, MinStk, MaxStk, Averaging) VALUES ('S1', 'S1', 'One', 6, 10, 36);")
+        Assert.Equal("", Rpc("generateminmaxlevelsdx", "PrefSupp~_UsePrefSuppSettings~_SalesOnly~|S1~_true~_true", "", Loc(dir)))
+        ' 96 sold over the 24 months held is 4 a month: 6 and 10 weeks give 6 and 10.
+        Dim rs = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb").OpenRecordset("Select MinLvlQty, MaxLvlQty from Product where Part = 'P1'")
+        Assert.Equal({6.0, 10.0}, {rs.Fields(0).Value, rs.Fields(1).Value})
+    End Sub
+
     ''' <summary>Positional values as the page hands them to getFunction (13, the rest Nothing).</summary>
     Private Function Rpc(ParamArray a() As String) As String
         Dim rp(12) As String
