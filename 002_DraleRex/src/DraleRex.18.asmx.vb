@@ -157,7 +157,7 @@ Partial Public Class DraleRex
             Dim myColl As XmlNodeList = myDoc.GetElementsByTagName("CommandText") ' get all of the command texts from the user defined datasets
             Dim myNode As Object
             For Each myNode In myColl
-                strSQL = myNode.innerXML
+                strSQL = myNode.InnerText
                 Dim x = InStr(LCase(strSQL), " from ")
                 sFromTable = LCase(Trim(Mid(strSQL, x + 5, 20)))
                 Dim x2 = InStr(sFromTable, " ")
@@ -168,7 +168,7 @@ Partial Public Class DraleRex
                 sFromTable = sFromTable.Replace("pbs.", "")
                 sFromTable = sFromTable.Replace("(", "")
                 If (InStr(LCase(sFromTable), "info")) = 0 Then
-                    strSQL = myNode.innerXML & " " & whereClause
+                    strSQL = myNode.InnerText & " " & whereClause
                 End If
 
 
@@ -180,7 +180,7 @@ Partial Public Class DraleRex
             bytes = report1.Render("PDF", Nothing, mimeType, encoding, extension, streamids, warnings)
             Return bytes
         Catch ex As Exception
-            Return bytes
+            Throw
         End Try
 
     End Function
@@ -193,12 +193,13 @@ Partial Public Class DraleRex
             End If
 
 
-            Dim reader As New FileStream(fileName, FileMode.Open)
+            Using reader As New FileStream(fileName, FileMode.Open, FileAccess.Read)
 
-            Dim myStreamReader As New StreamReader(reader)
-            Dim output As String = myStreamReader.ReadToEnd()
-            myStreamReader.Close()
-            Return output
+                Dim myStreamReader As New StreamReader(reader)
+                Dim output As String = myStreamReader.ReadToEnd()
+                myStreamReader.Close()
+                Return output
+            End Using
 
 
         Catch ex As Exception
