@@ -12,6 +12,8 @@ Imports System.Xml.Serialization
 Partial Public Class DraleRex
     Inherits System.Web.UI.Page
 
+    Private Shared ReadOnly owsLogLock As New Object
+
     Public Function getOscarUser(ByVal paramUser) As Boolean
         getOscarUser = False
         Dim strPath As String
@@ -33,14 +35,17 @@ Partial Public Class DraleRex
         Else
             oscarFile = "OWS.ini"
         End If
-        Dim fs As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "ows.txt", FileMode.OpenOrCreate, FileAccess.Write, FileShare.None)
-        Dim strWriter As New StreamWriter(fs)
         Dim strLine As String
-        strWriter.WriteLine(strPath & "\" & oscarFile)
-        strWriter.Close()
+        SyncLock owsLogLock
+            Dim fs As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "ows.txt", FileMode.Create, FileAccess.Write, FileShare.None)
+            Dim strWriter As New StreamWriter(fs)
+            strWriter.WriteLine(strPath & "\" & oscarFile)
+            strWriter.Close()
+        End SyncLock
         If File.Exists(strPath & "\" & oscarFile) AndAlso isInsideFolder(strPath, strPath & "\" & oscarFile) Then
             Dim objStreamReader As StreamReader
             objStreamReader = File.OpenText(strPath & "\" & oscarFile)
+            Try
             Do Until objStreamReader.Peek() < 0
                 strLine = objStreamReader.ReadLine()
                 If InStr(LCase(strLine), "user", CompareMethod.Binary) > 0 And oscarUser = 0 Then
@@ -65,7 +70,9 @@ Partial Public Class DraleRex
             If oscarRefIP > "" And oscarRefDB = "" Then
                 oscarRefDB = "PbsRef.mdb"
             End If
-            objStreamReader.Close()
+            Finally
+                objStreamReader.Close()
+            End Try
             getOscarUser = True
         End If
     End Function
