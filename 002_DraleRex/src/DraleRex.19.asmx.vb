@@ -106,6 +106,10 @@ Public Function GetProductPriceDS(ByVal SrchSQL As String, ByVal SrchTbl As Stri
                 oRSCustomer.Close()
                 oRSProd.Close()
                 PBSdb.Close()
+                ChDir(currdir)
+                If Mid(currdir, 2, 1) = ":" Then
+                    ChDrive(Mid(currdir, 1, 1))
+                End If
                 logError("Function:getProductPriceDS CustCode=" + CustCode, "!Customer Not Found")
                 Return oDS
             End If
@@ -247,6 +251,19 @@ Public Function GetProductPriceDS(ByVal SrchSQL As String, ByVal SrchTbl As Stri
             Return oDS
         Catch e As Exception
             logError("Function=GetProductPriceDS SrchSQL=" + SrchSQL, e.Message)
+            Try
+                If PBSdb IsNot Nothing Then PBSdb.Close()
+            Catch
+            End Try
+            Try
+                If currdir IsNot Nothing Then
+                    ChDir(currdir)
+                    If Mid(currdir, 2, 1) = ":" Then
+                        ChDrive(Mid(currdir, 1, 1))
+                    End If
+                End If
+            Catch
+            End Try
             oDS.DataSetName = "!" + Mid(e.Message, 1, 200)
             Return oDS
         End Try
