@@ -63,6 +63,7 @@ Partial Public Class DraleRex
         Dim rstProdcsgn As DAO.Recordset
         Dim rstLogin As DAO.Recordset
 
+        Try
         ' Open DB tables
         rstInfoDB = dbsPBS.OpenRecordset("Select * From Info")
         rstPBSINFO = dbsPBS.OpenRecordset("Select * From PBSInfo")
@@ -534,7 +535,9 @@ Partial Public Class DraleRex
         rstProdalt.Close()
         rstProdcsgn.Close()
 
-        dbsPBS.Close()
+        Finally
+            dbsPBS.Close()
+        End Try
 
         Dim dxPrice As String = CreateDXFromDataTable(tblPA, 0)
 
