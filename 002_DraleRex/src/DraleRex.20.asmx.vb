@@ -19,7 +19,8 @@ Partial Public Class DraleRex
 #Region "DX"
     Public Function GetFieldsDX(ByVal SrchSQL As String, ByVal DBLocation As String, ByVal db As String) As String
         Dim engine As New DAO.DBEngine
-        Dim rs As DAO.Recordset
+        Dim rs As DAO.Recordset = Nothing
+        Dim dbPC As DAO.Database = Nothing
         Dim ReturnStr As String = ""
         Dim i As Integer
 
@@ -69,7 +70,7 @@ Partial Public Class DraleRex
                 If Mid(SrchSQL, i, 1) = "`" Then Mid(SrchSQL, i, 1) = "<"
             Next i
 
-            Dim dbPC As DAO.Database = engine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
+            dbPC = engine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
 
             'Parse SELECT statement to delete fields to simulate COUNT function and therefore determine total counts of
             'all fields matching criteria. In SELECT statement, COUNT(*) works on dynaset.recordcount but is buggy when used
@@ -142,6 +143,14 @@ Partial Public Class DraleRex
             dbPC.Close()
             GetFieldsDX = ReturnStr
         Catch ex As Exception
+            Try
+                If rs IsNot Nothing Then rs.Close()
+            Catch
+            End Try
+            Try
+                If dbPC IsNot Nothing Then dbPC.Close()
+            Catch
+            End Try
             Dim emsg As String = "!" & ex.Message
             GetFieldsDX = emsg
         End Try
@@ -150,6 +159,7 @@ Partial Public Class DraleRex
     Public Function GetTableFieldsDX(ByVal sqlCmd As String, ByVal DBLocation As String, ByVal db As String) As String
         Dim engine As New DAO.DBEngine
         Dim fld As DAO.Field
+        Dim db_path As DAO.Database = Nothing
         Dim i As Integer
         Dim colSep As String = Chr(149)
         Dim TableNames() As String
@@ -194,7 +204,7 @@ Partial Public Class DraleRex
                 DBLocation = DBLocation & "\"
             End If
 
-            Dim db_path As DAO.Database = engine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
+            db_path = engine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
             Dim tablen As String = ""
             For j As Integer = 0 To TableNames.Length - 1
                 tablen = TableNames(j)
@@ -228,6 +238,10 @@ Partial Public Class DraleRex
             db_path.Close()
             GetTableFieldsDX = CompleteReturnStr
         Catch ex As Exception
+            Try
+                If db_path IsNot Nothing Then db_path.Close()
+            Catch
+            End Try
             Dim emsg As String = "!" & ex.Message
             GetTableFieldsDX = emsg
         End Try
@@ -342,7 +356,7 @@ Partial Public Class DraleRex
         ' *****************************************************************
         If Right(dbLocation, 1) <> "\" Then dbLocation = dbLocation & "\"
         Dim db_path As DAO.Database
-        Dim rs As DAO.Recordset
+        Dim rs As DAO.Recordset = Nothing
         Dim BarCode As String = ""
         Dim savedDir As String = CurDir()
         ChDir(dbLocation)
@@ -422,6 +436,21 @@ Partial Public Class DraleRex
             End If
             assignNextBarcode = BarCode
         Catch ex As Exception
+            Try
+                If rs IsNot Nothing Then rs.Close()
+            Catch
+            End Try
+            Try
+                db_path.Close()
+            Catch
+            End Try
+            Try
+                ChDir(savedDir)
+                If Mid(savedDir, 2, 1) = ":" Then
+                    ChDrive(Mid(savedDir, 1, 1))
+                End If
+            Catch
+            End Try
             assignNextBarcode = "!" & ex.Message
         End Try
     End Function
