@@ -23,18 +23,18 @@ Partial Public Class DraleRex
         Dim daoDBEngine As New DAO.DBEngine
         Dim dbPosition As Integer = 0
 
+        Dim Rst As DAO.Recordset = Nothing
+        Dim Rst1 As DAO.Recordset = Nothing
+        Dim Rst2 As DAO.Recordset = Nothing
+
+        Dim DB As DAO.Database = Nothing
+        Dim DB1 As DAO.Database = Nothing
+
         Try
             Dim Status As Integer
 
             Dim ctr As Integer
             Dim I As Integer
-
-            Dim Rst As DAO.Recordset
-            Dim Rst1 As DAO.Recordset
-            Dim Rst2 As DAO.Recordset
-
-            Dim DB As DAO.Database
-            Dim DB1 As DAO.Database
 
             Dim Ln() As String
             Dim Part As String
@@ -196,6 +196,12 @@ Partial Public Class DraleRex
         Catch ex As Exception
             If dbPosition = -1 Then daoDBEngine.Rollback()
 
+            If Rst2 IsNot Nothing Then Rst2.Close()
+            If Rst IsNot Nothing Then Rst.Close()
+            If Rst1 IsNot Nothing Then Rst1.Close()
+            If DB IsNot Nothing Then DB.Close()
+            If DB1 IsNot Nothing Then DB1.Close()
+
             Return "!" & ex.Message
         End Try
 
@@ -305,6 +311,12 @@ Partial Public Class DraleRex
             Exit Function
         End If
 
+        Dim DB As DAO.Database = Nothing
+
+        Dim Rst As DAO.Recordset = Nothing
+        Dim Rst1 As DAO.Recordset = Nothing
+        Dim Rst2 As DAO.Recordset = Nothing
+
         Try
 
             dxInfo = dxInfo.Replace("^", "&").Replace("`", "<")
@@ -312,12 +324,6 @@ Partial Public Class DraleRex
             Dim daoDBEngine As New DAO.DBEngine
 
             Dim dt As New DataTable
-
-            Dim DB As DAO.Database
-
-            Dim Rst As DAO.Recordset
-            Dim Rst1 As DAO.Recordset
-            Dim Rst2 As DAO.Recordset
 
             Dim fld As DAO.Field
 
@@ -361,16 +367,18 @@ Partial Public Class DraleRex
                 End If
 
                 If tableName = "info" Then
-                    EditRec(Rst)
+                    If EditRec(Rst) = False Then
+                        Throw New Exception("Error-Edit " & Rst.Name & "-" & errorMessage)
+                    End If
 
                     If Rst.Fields(fieldName).Type = 1 Then 'yes/no
                         Rst.Fields(fieldName).Value = PBS.fnTrue(fieldValue)
                     End If
 
                     If Rst.Fields(fieldName).Type = 8 Then 'dates
-                        Dim x As Date = fieldValue
+                        Dim x As Object = fieldValue
                         If IsDate(x) Then
-                            Rst.Fields(fieldName).Value = x
+                            Rst.Fields(fieldName).Value = CDate(x)
                         Else
                             Rst.Fields(fieldName).Value = DBNull.Value
                         End If
@@ -383,21 +391,25 @@ Partial Public Class DraleRex
                             Rst.Fields(fieldName).Value = fieldValue
                         End If
                     End If
-                    UpdateRec(Rst)
+                    If UpdateRec(Rst) = False Then
+                        Throw New Exception("Error-Update " & Rst.Name & "-" & errorMessage)
+                    End If
                 End If
 
 
                 If tableName = "pbsinfo" Then
-                    EditRec(Rst1)
+                    If EditRec(Rst1) = False Then
+                        Throw New Exception("Error-Edit " & Rst1.Name & "-" & errorMessage)
+                    End If
 
                     If Rst1.Fields(fieldName).Type = 1 Then 'yes/no
                         Rst1.Fields(fieldName).Value = PBS.fnTrue(fieldValue)
                     End If
 
                     If Rst1.Fields(fieldName).Type = 8 Then 'dates
-                        Dim x As Date = fieldValue
+                        Dim x As Object = fieldValue
                         If IsDate(x) Then
-                            Rst1.Fields(fieldName).Value = x
+                            Rst1.Fields(fieldName).Value = CDate(x)
                         Else
                             Rst1.Fields(fieldName).Value = DBNull.Value
                         End If
@@ -410,20 +422,24 @@ Partial Public Class DraleRex
                             Rst1.Fields(fieldName).Value = fieldValue
                         End If
                     End If
-                    UpdateRec(Rst1)
+                    If UpdateRec(Rst1) = False Then
+                        Throw New Exception("Error-Update " & Rst1.Name & "-" & errorMessage)
+                    End If
                 End If
 
                 If tableName = "businfo" Then
-                    EditRec(Rst2)
+                    If EditRec(Rst2) = False Then
+                        Throw New Exception("Error-Edit " & Rst2.Name & "-" & errorMessage)
+                    End If
 
                     If Rst2.Fields(fieldName).Type = 1 Then 'yes/no
                         Rst2.Fields(fieldName).Value = PBS.fnTrue(fieldValue)
                     End If
 
                     If Rst2.Fields(fieldName).Type = 8 Then 'dates
-                        Dim x As Date = fieldValue
+                        Dim x As Object = fieldValue
                         If IsDate(x) Then
-                            Rst2.Fields(fieldName).Value = x
+                            Rst2.Fields(fieldName).Value = CDate(x)
                         Else
                             Rst2.Fields(fieldName).Value = DBNull.Value
                         End If
@@ -436,7 +452,9 @@ Partial Public Class DraleRex
                             Rst2.Fields(fieldName).Value = fieldValue
                         End If
                     End If
-                    UpdateRec(Rst2)
+                    If UpdateRec(Rst2) = False Then
+                        Throw New Exception("Error-Update " & Rst2.Name & "-" & errorMessage)
+                    End If
                 End If
 
             Next
@@ -449,6 +467,10 @@ Partial Public Class DraleRex
             Return "Success"
 
         Catch ex As Exception
+            If Rst IsNot Nothing Then Rst.Close()
+            If Rst1 IsNot Nothing Then Rst1.Close()
+            If Rst2 IsNot Nothing Then Rst2.Close()
+            If DB IsNot Nothing Then DB.Close()
             Return "!" & ex.Message
         End Try
 

@@ -92,6 +92,14 @@ Public Class DataFunctionTests
     End Sub
 
     <Fact>
+    Public Sub UpdateInfoFields_StoresTextAndClearsADate()
+        Dim dir = Company()
+        Assert.Equal("Success", Post("updateinfofields", dir, "2~_FieldName~_FieldValue~_TableName~|0~_Name~_New Name~_Info~|1~_LastDate~_~_Info", ""))
+        Assert.Equal("New Name", Scalar(dir, "Select Name from Info"))
+        Assert.True(IsDBNull(Scalar(dir, "Select LastDate from Info")))
+    End Sub
+
+    <Fact>
     Public Sub UnknownCode_RepliesFunctionNotFound()
         Assert.Equal("!DraleRex:( Version 14 March 2017.) - Function not found: nosuchcode", Post("nosuchcode"))
     End Sub
