@@ -29,6 +29,7 @@ Partial Public Class DraleRex
 
         Dim MyEng As DAO.DBEngine = New DAO.DBEngine
         Dim MyDBS, MyDBSAlt As DAO.Recordset
+        Dim MyDB As DAO.Database = Nothing
         Dim MyDate As Date
         Dim MyResults As String = ""
         Dim ProdCsgnWH, ProdDX, ProdAltDX, ProdCsgnDX, ProdGrphDX, ProdLcnDX As String
@@ -88,7 +89,7 @@ Partial Public Class DraleRex
             ChDir(DBLocation)
             If Mid(DBLocation, 2, 1) = ":" Then ChDrive(Mid(DBLocation, 1, 1))
 
-            Dim MyDB As DAO.Database = MyEng.OpenDatabase(db, False, True, ";pwd=" + dbPwd)
+            MyDB = MyEng.OpenDatabase(System.IO.Path.Combine(DBLocation, db), False, True, ";pwd=" + dbPwd)
 
             'System date
             MyDBS = MyDB.OpenRecordset("Info")
@@ -129,7 +130,7 @@ Partial Public Class DraleRex
                 x = 0
                 FirstPart = Trim(MyDBSProduct.Fields("Part").Value & "")
                 LastPart = Trim(MyDBSProduct.Fields("Part").Value & "")
-                Do While MyDBSProduct.BOF = False
+                Do While MyDBSProduct.EOF = False
                     If FirstPart > "" Then
                         x = x + 1
                         LastPart = Trim(MyDBSProduct.Fields("Part").Value & "")
@@ -202,7 +203,7 @@ Partial Public Class DraleRex
                 x = 0
                 LastPart = Trim(MyDBSProduct.Fields("Part").Value & "")
                 FirstPart = Trim(MyDBSProduct.Fields("Part").Value & "")
-                Do While MyDBSProduct.EOF = False
+                Do While MyDBSProduct.BOF = False
                     x = x + 1
                     FirstPart = Trim(MyDBSProduct.Fields("Part").Value & "")
                     If x >= bufferRecords Then Exit Do
@@ -328,6 +329,12 @@ Partial Public Class DraleRex
             MyDB.Close()
             Return (MyResults)
         Catch ex As Exception
+            If MyDB IsNot Nothing Then
+                Try
+                    MyDB.Close()
+                Catch
+                End Try
+            End If
             Dim result As String
             result = "!" & ex.Message
             Return result
