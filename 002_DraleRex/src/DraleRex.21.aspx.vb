@@ -95,9 +95,12 @@ Partial Public Class DraleRex
         Dim i, j, idxCount, tblCount, noidxCount, iNum, iNumTo As Integer
         Dim idxExists As Boolean
 
+        Dim db As DAO.Database = Nothing
+        Dim dbTo As DAO.Database = Nothing
+
         Try
-            Dim db As DAO.Database = adoDB.OpenDatabase(fromDB)
-            Dim dbTo As DAO.Database = adoDB.OpenDatabase(toDB)
+            db = adoDB.OpenDatabase(fromDB)
+            dbTo = adoDB.OpenDatabase(toDB)
 
             tblCount = db.TableDefs.Count - 1
             For tblNum As Integer = 0 To tblCount
@@ -141,6 +144,8 @@ Partial Public Class DraleRex
             db.Close()
             Return "Success"
         Catch ex As Exception
+            If Not IsNothing(dbTo) Then dbTo.Close()
+            If Not IsNothing(db) Then db.Close()
             Return "!" & ex.Message
         End Try
     End Function
@@ -209,11 +214,12 @@ Partial Public Class DraleRex
         Dim tblName, s As String
         Dim i, j, idxCount, noidxCount, iNumTo, iNum As Integer
         Dim idxExists As Boolean
+        Dim db As DAO.Database = Nothing
+        Dim dbTo As DAO.Database = Nothing
         Try
-            Dim db As DAO.Database
 
             db = adoDB.OpenDatabase(fromdb)
-            Dim dbTo As DAO.Database = adoDB.OpenDatabase(todb)
+            dbTo = adoDB.OpenDatabase(todb)
             idxCount = db.TableDefs.Count - 1
             noidxCount = dbTo.TableDefs.Count - 1
             For i = 0 To idxCount  'Tables exist in both old and new
@@ -237,6 +243,8 @@ Partial Public Class DraleRex
             db.Close()
             Return "Success"
         Catch ex As Exception
+            If Not IsNothing(dbTo) Then dbTo.Close()
+            If Not IsNothing(db) Then db.Close()
             Return "!" & ex.Message
         End Try
     End Function
@@ -252,9 +260,10 @@ Partial Public Class DraleRex
         ' Names are stored at positions 1 to 200, and position 0 is unused. A 201st table without
         ' UID throws, and the call returns "!".
         Dim noindexNames(200) As String
+        Dim dbPbz As DAO.Database = Nothing
         Try
 
-            Dim dbPbz As DAO.Database = adoDB.OpenDatabase(dbLocation & "\" & db)
+            dbPbz = adoDB.OpenDatabase(dbLocation & "\" & db)
             tblCount = dbPbz.TableDefs.Count - 1
             noidxCount = 0
             For idxCount = 0 To tblCount
@@ -325,6 +334,12 @@ Partial Public Class DraleRex
             dbPbz.Close()
             Return "Success"
         Catch ex As Exception
+            If Not IsNothing(dbPbz) Then
+                Try
+                    dbPbz.Close()
+                Catch
+                End Try
+            End If
             Return "!" & ex.Message
         End Try
     End Function
@@ -340,37 +355,44 @@ Partial Public Class DraleRex
         Dim i, j, idxCount, tblCount, noidxCount, iNum, iNumTo As Integer
         Dim idxExists As Boolean
 
-        Dim dbPbz As DAO.Database = adoDB.OpenDatabase("\pbsvb\Pbz.Mdb")
-        Dim dbPbzTo As DAO.Database = adoDB.OpenDatabase(dbLocation & "\pbo.mdb")
-        tblCount = dbPbz.TableDefs.Count - 1
-        For tblNum As Integer = 0 To tblCount
-            tblName = dbPbz.TableDefs(tblNum).Name
-            If UCase(Mid(tblName, 1, 2)) = "MS" Then
-            Else
-                'Detect new tables
-                idxCount = dbPbz.TableDefs(tblNum).Indexes.Count - 1
-                If UCase(tblName) = "PBSTRANS" Or UCase(tblName) = "STKTRANS" Then
-                    iNumTo = dbPbzTo.TableDefs(tblName).Indexes.Count
-                    iNum = dbPbz.TableDefs(tblName).Indexes.Count
-                    noidxCount = 0
-                    For i = 0 To iNum - 1  'Indexes exist in both old and new
-                        idxExists = False
-                        idxName = dbPbz.TableDefs(tblName).Indexes(i).Name
-                        For j = 0 To iNumTo - 1
-                            If UCase(dbPbzTo.TableDefs(tblName).Indexes(j).Name) = UCase(idxName) Then idxExists = True
+        Dim dbPbz As DAO.Database = Nothing
+        Dim dbPbzTo As DAO.Database = Nothing
+        Try
+            dbPbz = adoDB.OpenDatabase("\pbsvb\Pbz.Mdb")
+            dbPbzTo = adoDB.OpenDatabase(dbLocation & "\pbo.mdb")
+            tblCount = dbPbz.TableDefs.Count - 1
+            For tblNum As Integer = 0 To tblCount
+                tblName = dbPbz.TableDefs(tblNum).Name
+                If UCase(Mid(tblName, 1, 2)) = "MS" Then
+                Else
+                    'Detect new tables
+                    idxCount = dbPbz.TableDefs(tblNum).Indexes.Count - 1
+                    If UCase(tblName) = "PBSTRANS" Or UCase(tblName) = "STKTRANS" Then
+                        iNumTo = dbPbzTo.TableDefs(tblName).Indexes.Count
+                        iNum = dbPbz.TableDefs(tblName).Indexes.Count
+                        noidxCount = 0
+                        For i = 0 To iNum - 1  'Indexes exist in both old and new
+                            idxExists = False
+                            idxName = dbPbz.TableDefs(tblName).Indexes(i).Name
+                            For j = 0 To iNumTo - 1
+                                If UCase(dbPbzTo.TableDefs(tblName).Indexes(j).Name) = UCase(idxName) Then idxExists = True
+                            Next
+                            If idxExists = False Then
+                                noidxCount = noidxCount + 1
+                                Dim index As DAO.Index = New DAO.Index
+                                index.Name = dbPbz.TableDefs(tblName).Indexes(i).Name
+                                index.Fields = dbPbz.TableDefs(tblName).Indexes(i).Fields 'add indexed field names
+                                index.Unique = dbPbz.TableDefs(tblName).Indexes(i).Unique
+                                dbPbzTo.TableDefs(tblName).Indexes.Append(index)
+                            End If
                         Next
-                        If idxExists = False Then
-                            noidxCount = noidxCount + 1
-                            Dim index As DAO.Index = New DAO.Index
-                            index.Name = dbPbz.TableDefs(tblName).Indexes(i).Name
-                            index.Fields = dbPbz.TableDefs(tblName).Indexes(i).Fields 'add indexed field names
-                            index.Unique = dbPbz.TableDefs(tblName).Indexes(i).Unique
-                            dbPbzTo.TableDefs(tblName).Indexes.Append(index)
-                        End If
-                    Next
+                    End If
                 End If
-            End If
-        Next
+            Next
+        Finally
+            If Not IsNothing(dbPbzTo) Then dbPbzTo.Close()
+            If Not IsNothing(dbPbz) Then dbPbz.Close()
+        End Try
     End Sub
     ''' <summary>
     ''' Appends fields to tableName in toDB, taken from the same table in fromDB. Returns "Success"
@@ -427,8 +449,12 @@ Partial Public Class DraleRex
                     dbTo.TableDefs(tableName).Fields.Append(field)
                 Next
             End If
+            dbTo.Close()
+            db.Close()
             Return "Success"
         Catch ex As Exception
+            If Not IsNothing(dbTo) Then dbTo.Close()
+            If Not IsNothing(db) Then db.Close()
             Return "!" & ex.Message
         End Try
     End Function
