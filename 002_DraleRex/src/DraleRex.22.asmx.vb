@@ -137,7 +137,7 @@ Partial Public Class DraleRex
             End If
 
             If navigate = 1 Then
-                sqlst = "select top " & Str(bufferRecords) & " " & productcontrolfields & " from product where part> '.'"
+                sqlst = "select top " & Str(bufferRecords) & " " & productcontrolfields & " from product where part> '.' order by part ASC"
             End If
 
             If navigate = 2 Then
@@ -163,6 +163,9 @@ Partial Public Class DraleRex
                 FPart = CType(dsProd.Rows.Item(0)("Part"), String)
                 LPart = CType(dsProd.Rows.Item(dsProd.Rows.Count - 1)("Part"), String)
             End If
+            Dim fileItem As String = FPart
+            FPart = FPart.Replace("'", "''")
+            LPart = LPart.Replace("'", "''")
 
             If FPart > "" Then
                 fields = "uid, suppprod, suppcode, supppart, active, suppbcode, suppfob, suppcost, refprice, suppdate,suppinv,suppfutcost,suppfutdate"
@@ -263,7 +266,7 @@ Partial Public Class DraleRex
                 lcnstr = CreateDXFromDataTable(dsProdLcn, 0)
             End If
 
-            Dim fileList As String = GetFileListDX(Server.MapPath(".") & "\Product", FPart)
+            Dim fileList As String = GetFileListDX(Server.MapPath(".") & "\Product", fileItem)
             resultStr = prodstr & "~~" & altstr & "~~" & csgnstr & "~~" & grphstr & "~~" & lcnstr & "~~" & fileList
 
             SW1.Stop()
@@ -311,6 +314,7 @@ Partial Public Class DraleRex
         End If
 
         dbe = New DAO.DBEngine
+        Dim Database As DAO.Database = Nothing
 
         CustWH = ""
         titleDX = ""
@@ -351,7 +355,7 @@ Partial Public Class DraleRex
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation & "\"
             ChDir(DBLocation)
             If Mid(DBLocation, 2, 1) = ":" Then ChDrive(Mid(DBLocation, 1, 1))
-            Dim Database As DAO.Database = dbe.OpenDatabase(db, False, True, ";pwd=" & dbPwd)
+            Database = dbe.OpenDatabase(System.IO.Path.Combine(DBLocation, db), False, True, ";pwd=" & dbPwd)
             rs2 = Database.OpenRecordset("Info")
 
             PbsDate = CType(rs2.Fields("PbsDate").Value, Date)
@@ -391,6 +395,9 @@ Partial Public Class DraleRex
 
             custDX = CreateDXFromRecordset(rs, 0, "", 0, "")
             rs.Close()
+            Dim fileCust As String = firstCust
+            firstCust = firstCust.Replace("'", "''")
+            lastCust = lastCust.Replace("'", "''")
 
             If firstCust > "" Then
                 fields = "custcode, year, month, salesval, profitval, rcptval, balance,trans "
@@ -456,7 +463,7 @@ Partial Public Class DraleRex
             SW1.Stop()
             Database.Close()
 
-            Dim FileList As String = GetFileListDX(Server.MapPath(".") & "\Customer", firstCust)
+            Dim FileList As String = GetFileListDX(Server.MapPath(".") & "\Customer", fileCust)
 
             titleDX = custDX & "~~" & custGrphDX & "~~" & custPrceDX & "~~" & collection & "~~" & FileList
 
@@ -466,6 +473,18 @@ Partial Public Class DraleRex
 
         Catch ex As Exception
             Dim a As String = "!" & ex.Message
+            Try
+                If rs IsNot Nothing Then rs.Close()
+            Catch
+            End Try
+            Try
+                If rs2 IsNot Nothing Then rs2.Close()
+            Catch
+            End Try
+            Try
+                If Database IsNot Nothing Then Database.Close()
+            Catch
+            End Try
             Return a
 
         End Try
