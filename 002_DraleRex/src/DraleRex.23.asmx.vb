@@ -46,7 +46,7 @@ Partial Public Class DraleRex
         collDX = ""
         custcodeStart = ""
         custcodeEnd = ""
-        custcode = custcode.Replace("^", "&").Replace("&", "^").Replace("<", "`")
+        custcode = custcode.Replace("^", "&").Replace("`", "<")
         custcode = custcode.Replace("'", "''")
 
         'Create controlFields 
@@ -75,7 +75,7 @@ Partial Public Class DraleRex
                 sql = "select " & customercontrolfields & " from customer where custcode= '" & custcode & "'"
             End If
             If navigate = 1 Then
-                sql = "select top " & Str(bufferRecords) & " " & customercontrolfields & " from customer where custcode> '.'"
+                sql = "select top " & Str(bufferRecords) & " " & customercontrolfields & " from customer where custcode> '.' order by custcode ASC"
             End If
             If navigate = 2 Then
                 sql = "select top " & Str(bufferRecords) & " " & customercontrolfields & " from customer where custcode  < '" & custcode & "'  order by custcode DESC"
@@ -92,8 +92,8 @@ Partial Public Class DraleRex
             custcodeStart = ""
             custcodeEnd = ""
             If dtCust.Rows.Count > 0 Then
-                custcodeStart = dtCust.Rows(0)("CustCode")
-                custcodeEnd = dtCust.Rows(dtCust.Rows.Count - 1)("CustCode")
+                custcodeStart = Replace(dtCust.Rows(0)("CustCode"), "'", "''")
+                custcodeEnd = Replace(dtCust.Rows(dtCust.Rows.Count - 1)("CustCode"), "'", "''")
             End If
 
             If custcodeStart > "" Then
@@ -153,6 +153,7 @@ Partial Public Class DraleRex
         Dim sw As New Stopwatch
         sw.Start()
         Dim rst As Recordset, rstInfo As Recordset
+        Dim db1 As Database = Nothing
         Dim pbsDate As Date, csgnWH As String, csgnYN As Boolean
 
 
@@ -215,7 +216,7 @@ Partial Public Class DraleRex
                 ChDrive(Mid(DBLocation, 1, 1))
             End If
 
-            Dim db1 As Database = dbE.OpenDatabase(db, False, True, ";pwd=" & dbPwd)
+            db1 = dbE.OpenDatabase(System.IO.Path.Combine(DBLocation, db), False, True, ";pwd=" & dbPwd)
             rstInfo = db1.OpenRecordset("Info")
             pbsDate = rstInfo.Fields("PbsDate").Value
             csgnYN = rstInfo.Fields("CsgnYN").Value
@@ -246,6 +247,9 @@ Partial Public Class DraleRex
             End If
             suppdx = CreateTypedDXFromRecordset(rst, 0)
             rst.Close()
+            Dim fileSupp As String = suppcodeStart
+            suppcodeStart = suppcodeStart.Replace("'", "''")
+            suppcodeEnd = suppcodeEnd.Replace("'", "''")
 
             If suppcodeStart > "" Then
                 suppgrphFields = "suppcode, year, month, purchval, purchfob, paidval, balance "
@@ -279,10 +283,12 @@ Partial Public Class DraleRex
             sw.Stop()
             sw.Stop()
             db1.Close()
-            filedx = GetFileListDX(Server.MapPath(".") & "\Supplier", suppcodeStart)
+            db1 = Nothing
+            filedx = GetFileListDX(Server.MapPath(".") & "\Supplier", fileSupp)
             returnString = suppdx & "~~" & suppGrphDX & "~~" & prodAltDX & "~~" & filedx
             Return returnString
         Catch ex As Exception
+            If db1 IsNot Nothing Then db1.Close()
             Dim errMes As String = "!" & ex.Message
             Return errMes
         End Try
@@ -335,7 +341,7 @@ Partial Public Class DraleRex
                 sql = "select " & suppliercontrolfields & " from Supplier where suppcode= '" & suppcode & "'"
             End If
             If navigate = 1 Then
-                sql = "select top " & Str(bufferRecords) & " " & suppliercontrolfields & " from Supplier where suppcode> '.'"
+                sql = "select top " & Str(bufferRecords) & " " & suppliercontrolfields & " from Supplier where suppcode> '.' order by suppcode ASC"
             End If
             If navigate = 2 Then
                 sql = "select top " & Str(bufferRecords) & " " & suppliercontrolfields & " from Supplier where suppcode  < '" & suppcode & "'  order by suppcode DESC"
@@ -352,8 +358,8 @@ Partial Public Class DraleRex
             suppcodeStart = ""
             suppcodeEnd = ""
             If dtSupplier.Rows.Count > 0 Then
-                suppcodeStart = dtSupplier.Rows(0)("suppcode")
-                suppcodeEnd = dtSupplier.Rows(dtSupplier.Rows.Count - 1)("suppcode")
+                suppcodeStart = Replace(dtSupplier.Rows(0)("suppcode"), "'", "''")
+                suppcodeEnd = Replace(dtSupplier.Rows(dtSupplier.Rows.Count - 1)("suppcode"), "'", "''")
             End If
 
             If suppcodeStart > "" Then
