@@ -47,8 +47,8 @@ Partial Public Class DraleRex
 #Region "Update PBS Field Support Functions"
     Public Function getNextCustCode(ByVal dbLocation As String, ByVal updateCounter As Boolean) As String
         Dim dbE As New DAO.DBEngine
-        Dim rs As Recordset
-        Dim db As Database
+        Dim rs As Recordset = Nothing
+        Dim db As Database = Nothing
         Dim NextCust As String = ""
 
         If dbLocation = "." Then dbLocation = AppDomain.CurrentDomain.BaseDirectory()
@@ -62,8 +62,8 @@ Partial Public Class DraleRex
         End If
         If dbLocation = "" Then dbLocation = "c:\pbsvb" 'set to absolute path
         If Right(dbLocation, 1) <> "\" Then dbLocation = dbLocation & "\" 'make sure has backslash
+        Dim CurDir As String = FileSystem.CurDir()
         Try
-            Dim CurDir As String = FileSystem.CurDir()
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
             db = dbE.OpenDatabase(dbLocation & "pbs.mdb", False, False, ";pwd=" & dbPwd)
@@ -81,6 +81,7 @@ Partial Public Class DraleRex
             If Mid(CurDir, 2, 1) = ":" Then ChDrive(Mid(CurDir, 1, 1))
             Return NextCust
         Catch ex As Exception
+            CloseDaoQuietly(rs, db, CurDir)
             Return "!" & ex.Message
         End Try
     End Function
@@ -100,12 +101,14 @@ Partial Public Class DraleRex
         End If
         If dbLocation = "" Then dbLocation = "c:\pbsvb" 'set to absolute path
         If Right(dbLocation, 1) <> "\" Then dbLocation = dbLocation & "\" 'make sure has backslash
+        Dim CurDir As String = FileSystem.CurDir()
+        Dim dbs As Database = Nothing
+        Dim rs As Recordset = Nothing
         Try
-            Dim CurDir As String = FileSystem.CurDir()
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
-            Dim dbs As Database = dbE.OpenDatabase(dbLocation & db, False, False, ";pwd=" & dbPwd)
-            Dim rs As Recordset = dbs.OpenRecordset(dxTable)
+            dbs = dbE.OpenDatabase(dbLocation & db, False, False, ";pwd=" & dbPwd)
+            rs = dbs.OpenRecordset(dxTable)
             rs.Index = dxIndex
             rs.Seek("=", dxKey)
             If rs.NoMatch = False Then
@@ -133,6 +136,7 @@ Partial Public Class DraleRex
             If Mid(CurDir, 2, 1) = ":" Then ChDrive(Mid(CurDir, 1, 1))
             Return Trim("Success")
         Catch ex As Exception
+            CloseDaoQuietly(rs, dbs, CurDir)
             Return "!" & ex.Message
         End Try
     End Function
@@ -149,12 +153,14 @@ Partial Public Class DraleRex
         End If
         If dbLocation = "" Then dbLocation = "c:\pbsvb"
         If Right(dbLocation, 1) <> "\" Then dbLocation = dbLocation & "\"
+        Dim CurDir As String = FileSystem.CurDir()
+        Dim dbs As Database = Nothing
+        Dim rs As Recordset = Nothing
         Try
-            Dim CurDir As String = FileSystem.CurDir()
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
-            Dim dbs As Database = dbE.OpenDatabase(dbLocation & db, False, False, ";pwd=" & dbPwd)
-            Dim rs As Recordset = dbs.OpenRecordset(dxTable)
+            dbs = dbE.OpenDatabase(dbLocation & db, False, False, ";pwd=" & dbPwd)
+            rs = dbs.OpenRecordset(dxTable)
             rs.Index = dxIndex
             rs.Seek("=", dxKey)
             If rs.NoMatch = False Then
@@ -168,6 +174,7 @@ Partial Public Class DraleRex
             If Mid(CurDir, 2, 1) = ":" Then ChDrive(Mid(CurDir, 1, 1))
             Return Trim("Success")
         Catch ex As Exception
+            CloseDaoQuietly(rs, dbs, CurDir)
             Return "!" & ex.Message
         End Try
     End Function
@@ -175,8 +182,8 @@ Partial Public Class DraleRex
 #Region "Get MyRpt Support Functions"
     Function GetMyRpt(ByVal dbLocation As String, ByVal db As String, ByVal rptName As String, ByVal rptType As String) As String
         Dim dbE As New DAO.DBEngine
-        Dim rs As Recordset
-        Dim dbs As Database
+        Dim rs As Recordset = Nothing
+        Dim dbs As Database = Nothing
         Dim rptColumns As String = ""
 
         If dbLocation = "." Then dbLocation = AppDomain.CurrentDomain.BaseDirectory()
@@ -190,14 +197,14 @@ Partial Public Class DraleRex
         End If
         If dbLocation = "" Then dbLocation = "c:\pbsvb" 'set to absolute path
         If Right(dbLocation, 1) <> "\" Then dbLocation = dbLocation & "\" 'make sure has backslash
+        Dim CurDir As String = FileSystem.CurDir()
         Try
-            Dim CurDir As String = FileSystem.CurDir()
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
             dbs = dbE.OpenDatabase(dbLocation & db, False, False, ";pwd=" & dbPwd)
             Dim sql As String = "Select * from MyRpt where RptName ='" & Replace(rptName, "'", "''") & "' and rptType = '" & Replace(rptType, "'", "''") & "'"
             rs = dbs.OpenRecordset(sql)
-            If rs.NoMatch = False Then
+            If rs.EOF = False Then
                 rs.MoveFirst()
                 rptColumns = rs.Fields("RptColumns").Value
             Else
@@ -209,6 +216,7 @@ Partial Public Class DraleRex
             If Mid(CurDir, 2, 1) = ":" Then ChDrive(Mid(CurDir, 1, 1))
             Return rptColumns
         Catch ex As Exception
+            CloseDaoQuietly(rs, dbs, CurDir)
             Return "!" & ex.Message
         End Try
     End Function
@@ -232,13 +240,15 @@ Partial Public Class DraleRex
         End If
         If dbLocation = "" Then dbLocation = "c:\pbsvb" 'set to absolute path
         If Right(dbLocation, 1) <> "\" Then dbLocation = dbLocation & "\" 'make sure has backslash
+        Dim CurDir As String = FileSystem.CurDir()
+        Dim dbs As Database = Nothing
+        Dim rs As Recordset = Nothing
         Try
-            Dim CurDir As String = FileSystem.CurDir()
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
-            Dim dbs As Database = dbE.OpenDatabase(dbLocation & db, False, False, ";pwd=" & dbPwd)
+            dbs = dbE.OpenDatabase(dbLocation & db, False, False, ";pwd=" & dbPwd)
             Dim sql As String = "Select * from MyRpt where RptName ='" & Replace(rptName, "'", "''") & "' and rptType = '" & Replace(rptType, "'", "''") & "'"
-            Dim rs As Recordset = dbs.OpenRecordset(sql)
+            rs = dbs.OpenRecordset(sql)
             If rs.RecordCount > 0 Then
                 rs.MoveFirst()
                 If EditRec(rs) = False Then Throw New Exception("Error-Edit " & rs.Name & "-" & errorMessage)
@@ -257,11 +267,28 @@ Partial Public Class DraleRex
             If Mid(CurDir, 2, 1) = ":" Then ChDrive(Mid(CurDir, 1, 1))
             Return Trim("Success")
         Catch ex As Exception
+            CloseDaoQuietly(rs, dbs, CurDir)
             Return "!" & ex.Message
         End Try
     End Function
 
 #End Region
 
+
+    Private Sub CloseDaoQuietly(ByVal rs As Recordset, ByVal dbs As Database, ByVal oldDir As String)
+        Try
+            If rs IsNot Nothing Then rs.Close()
+        Catch
+        End Try
+        Try
+            If dbs IsNot Nothing Then dbs.Close()
+        Catch
+        End Try
+        Try
+            ChDir(oldDir)
+            If Mid(oldDir, 2, 1) = ":" Then ChDrive(Mid(oldDir, 1, 1))
+        Catch
+        End Try
+    End Sub
 
 End Class
