@@ -41,7 +41,7 @@ Partial Public Class DraleRex
             Dim xx As String
             xx = "Select * from MyRpt where RptName ='" & Replace(rptName, "'", "''") & "' and rptType = '" & Replace(rptType, "'", "''") & "'"
             rs1 = DB1.OpenRecordset(xx)
-            If Not rs1.NoMatch Then
+            If Not rs1.EOF Then
                 If DeleteRec(rs1) = False Then
                     Throw New Exception("Error-Deleting: Not Found:- " & rptName)
                 End If
@@ -57,6 +57,7 @@ Partial Public Class DraleRex
             Return Trim("Success")
 
         Catch ex As Exception
+            CloseDaoQuietly(rs1, DB1, oldDir)
             Return "!" & ex.Message
         End Try
 
@@ -111,6 +112,7 @@ Partial Public Class DraleRex
             Return answerDX
 
         Catch ex As Exception
+            CloseDaoQuietly(rs1, DB1, oldDir)
             Return "!" & ex.Message
         End Try
 
@@ -156,14 +158,16 @@ Partial Public Class DraleRex
         End If
         If dbLocation = "" Then dbLocation = "c:\pbsvb"
         If Right(dbLocation, 1) <> "\" Then dbLocation = dbLocation & "\"
+        Dim db1 As DAO.Database = Nothing
+        Dim rs1 As DAO.Recordset = Nothing
+        Dim oldDir As String = ""
         Try
             With dbe
 
-                Dim i As Integer, db1 As DAO.Database
-                Dim rs1 As DAO.Recordset
+                Dim i As Integer
                 Dim NFLD As Integer, NumVal As Integer
                 Dim aa As Integer, nm As String
-                Dim oldDir As String = CurDir()
+                oldDir = CurDir()
 
                 ChDir(dbLocation)
                 If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
@@ -265,10 +269,10 @@ Partial Public Class DraleRex
                 Next
 
                 rs1 = db1.OpenRecordset("Select LastPostingUID from Pbs.BusInfo")
-                EditRec(rs1)
+                If EditRec(rs1) = False Then Throw New Exception("Error-Edit " & rs1.Name & "-" & errorMessage)
                 rs1.Fields("LastPostingUID").Value = Val(rs1.Fields("LastPostingUID").Value & "") + 1
                 Dim lastUid As Double = rs1.Fields("LastPostingUID").Value
-                UpdateRec(rs1)
+                If UpdateRec(rs1) = False Then Throw New Exception("Error-Update " & rs1.Name & "-" & errorMessage)
                 rs1.Close()
                 .CommitTrans()
                 db1.Close()
@@ -278,7 +282,7 @@ Partial Public Class DraleRex
                 Dim dbType As String = LSet("DX", 10)
                 Using reader As New FileStream(dbLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                     Dim writer As StreamWriter = New StreamWriter(reader)
-                    writer.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & uid & " " & dbType & " " & xx.Replace(vbCr, "").Replace(vbLf, ""))
+                    writer.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & uid & " " & dbType & " " & xx.Replace(vbCr, "").Replace(vbLf, ""))
                     writer.Flush()
                     writer.Close()
                 End Using
@@ -289,6 +293,7 @@ Partial Public Class DraleRex
             Return Trim("Success")
         Catch ex As Exception
             If ferror = -1 Then dbe.Rollback()
+            CloseDaoQuietly(rs1, db1, oldDir)
             Return "!" & ex.Message
 
         End Try
