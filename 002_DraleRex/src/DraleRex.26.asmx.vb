@@ -388,114 +388,116 @@ Partial Public Class DraleRex
                     QtyPriceLevels = ""
                     If CustCode > "" Then
                         cust = db.OpenRecordset("Select CustCode, PriceLvl, PriceAs, PriceAs2, Rebate, GSTExempt, NoPromo, PriceLastInvoiced,OverRideF8 from Customer where Custcode = '" & Replace(CustCode, "'", "''") & "'")
-                        Dim CurPLvl As String
-                        If pInfo.Fields("PriceLvl").Value = True Then
-                            CurPLvl = Trim(prod.Fields("PriceLvl").Value & "")
-                        Else
-                            If pbsInfo.Fields("PriceBySupplier").Value = True Then
-                                CurPLvl = Trim(prod.Fields("PrefSupp").Value & "")
+                        If Not cust.EOF Then
+                            Dim CurPLvl As String
+                            If pInfo.Fields("PriceLvl").Value = True Then
+                                CurPLvl = Trim(prod.Fields("PriceLvl").Value & "")
                             Else
-                                CurPLvl = Trim(prod.Fields("GrpCode").Value & "")
-                            End If
-                        End If
-                        Sql = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate FROM CustPrce "
-                        Sql = Sql & "WHERE ((CustCode = '" & Replace(Trim(cust.Fields("Custcode").Value & ""), "'", "''") & "'"
-                        If Trim(cust.Fields("PriceAs").Value & "") > "" Then Sql = Sql & " or CustCode = '" & Replace(cust.Fields("PriceAs").Value & "", "'", "''") & "'"
-                        If Trim(cust.Fields("PriceAs2").Value & "") > "" Then Sql = Sql & " or CustCode = '" & Replace(cust.Fields("PriceAs2").Value & "", "'", "''") & "'"
-                        Sql = Sql & ")"
-                        Sql = Sql & " and (Part = '" & Replace(Trim(prod.Fields("Part").Value & ""), "'", "''") & "'"
-                        If CurPLvl > "" Then Sql = Sql & " or Group = '" & Replace(CurPLvl, "'", "''") & "'"
-                        Sql = Sql & "))"
-                        Sql = Sql & " ORDER BY  Part, [Group] ASC, SubGroup, QtyPrice ASC"
-                        pricer = db.OpenRecordset(Sql)
-                        If pricer.RecordCount > 0 Then
-                            pricer.MoveLast()
-                            pricer.MoveFirst()
-                        End If
-                        pCount = pricer.RecordCount
-                        Dim pRows As Object = New Object()
-                        If pCount > 0 Then
-                            pRows = pricer.GetRows(pCount)
-                        End If
-
-
-                        CRefPrice = Val(prod.Fields("Price1").Value & "")
-                        strnPrice = Val(prod.Fields("Price1").Value & "")
-                        CustomerDisc = ""
-                        CustomerPLvl = ""
-                        QtyPriceLevels = ""
-                        strnPrice = CalcPrice(cust.Fields("PriceLvl").Value & "", strnPrice, pInfo, prod, cust, pbsInfo, binfo, pQty)
-                        Dim nPrice As Double
-                        Dim pPLvl As String
-                        Dim PromoPrice As Double
-                        If cust.Fields("PriceLastInvoiced").Value = True Then
-                            Dim InvPriceRsdb As DAO.Recordset = db.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Replace(Trim(cust.Fields("CustCode").Value & ""), "'", "''") & "' and Part ='" & Replace(prod.Fields("Part").Value & "", "'", "''") & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, pInfo.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc ")
-                            If InvPriceRsdb.RecordCount > 0 Then
-                                CRefPrice = Val(InvPriceRsdb.Fields("RefPrice").Value & "")
-                                strnPrice = Val(InvPriceRsdb.Fields("Price").Value & "")
-                            End If
-                            InvPriceRsdb.Close()
-                        End If
-
-                        nPrice = SpecPriceArray(cust.Fields("PriceLvl").Value & "", CStr(strnPrice), pInfo, prod, cust, pbsInfo, binfo, pRows, CInt(pQty), pCount)
-                        If nPrice <> 0 Then strnPrice = nPrice
-
-                        pPLvl = UCase(Mid(CustomerPLvl, 1, 1))
-                        PromoPrice = 0
-                        If cust.Fields("NoPromo").Value = False And IsDate(prod.Fields("ProstDate").Value & "") = True And IsDate(prod.Fields("ProFinDate").Value & "") = True Then
-                            Dim PromoStartDate, PromoFInDate, ToDay As Date
-                            PromoStartDate = prod.Fields("ProstDate").Value
-                            PromoFInDate = prod.Fields("ProFinDate").Value
-                            ToDay = CDate(pInfo.Fields("PbsDate").Value & "")
-                            If ToDay >= PromoStartDate And ToDay <= PromoFInDate Then
-                                If pPLvl > "F" And pPLvl < "L" Then
-                                    pPLvl = "A"
+                                If pbsInfo.Fields("PriceBySupplier").Value = True Then
+                                    CurPLvl = Trim(prod.Fields("PrefSupp").Value & "")
+                                Else
+                                    CurPLvl = Trim(prod.Fields("GrpCode").Value & "")
                                 End If
-                                PromoPrice = Val(prod.Fields("Promo1").Value & "")
-                                If pPLvl = "A" Then PromoPrice = Val(prod.Fields("Promo1").Value & "")
-                                If pPLvl = "B" Then PromoPrice = Val(prod.Fields("Promo2").Value & "")
-                                If pPLvl = "C" Then PromoPrice = Val(prod.Fields("Promo3").Value & "")
-                                If pPLvl = "D" Then PromoPrice = Val(prod.Fields("Promo4").Value & "")
-                                If pPLvl = "E" Then PromoPrice = Val(prod.Fields("Promo5").Value & "")
-                                If pPLvl = "F" Then PromoPrice = Val(prod.Fields("Promo6").Value & "")
                             End If
-                            If PromoPrice > 0 And PromoPrice < strnPrice Then
-                                strnPrice = PromoPrice
-                                CustomerDisc = ""
+                            Sql = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate FROM CustPrce "
+                            Sql = Sql & "WHERE ((CustCode = '" & Replace(Trim(cust.Fields("Custcode").Value & ""), "'", "''") & "'"
+                            If Trim(cust.Fields("PriceAs").Value & "") > "" Then Sql = Sql & " or CustCode = '" & Replace(cust.Fields("PriceAs").Value & "", "'", "''") & "'"
+                            If Trim(cust.Fields("PriceAs2").Value & "") > "" Then Sql = Sql & " or CustCode = '" & Replace(cust.Fields("PriceAs2").Value & "", "'", "''") & "'"
+                            Sql = Sql & ")"
+                            Sql = Sql & " and (Part = '" & Replace(Trim(prod.Fields("Part").Value & ""), "'", "''") & "'"
+                            If CurPLvl > "" Then Sql = Sql & " or Group = '" & Replace(CurPLvl, "'", "''") & "'"
+                            Sql = Sql & "))"
+                            Sql = Sql & " ORDER BY  Part, [Group] ASC, SubGroup, QtyPrice ASC"
+                            pricer = db.OpenRecordset(Sql)
+                            If pricer.RecordCount > 0 Then
+                                pricer.MoveLast()
+                                pricer.MoveFirst()
+                            End If
+                            pCount = pricer.RecordCount
+                            Dim pRows As Object = New Object()
+                            If pCount > 0 Then
+                                pRows = pricer.GetRows(pCount)
                             End If
 
+
+                            CRefPrice = Val(prod.Fields("Price1").Value & "")
+                            strnPrice = Val(prod.Fields("Price1").Value & "")
+                            CustomerDisc = ""
+                            CustomerPLvl = ""
+                            QtyPriceLevels = ""
+                            strnPrice = CalcPrice(cust.Fields("PriceLvl").Value & "", strnPrice, pInfo, prod, cust, pbsInfo, binfo, pQty)
+                            Dim nPrice As Double
+                            Dim pPLvl As String
+                            Dim PromoPrice As Double
+                            If cust.Fields("PriceLastInvoiced").Value = True Then
+                                Dim InvPriceRsdb As DAO.Recordset = db.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Replace(Trim(cust.Fields("CustCode").Value & ""), "'", "''") & "' and Part ='" & Replace(prod.Fields("Part").Value & "", "'", "''") & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, pInfo.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc ")
+                                If InvPriceRsdb.RecordCount > 0 Then
+                                    CRefPrice = Val(InvPriceRsdb.Fields("RefPrice").Value & "")
+                                    strnPrice = Val(InvPriceRsdb.Fields("Price").Value & "")
+                                End If
+                                InvPriceRsdb.Close()
+                            End If
+
+                            nPrice = SpecPriceArray(cust.Fields("PriceLvl").Value & "", CStr(strnPrice), pInfo, prod, cust, pbsInfo, binfo, pRows, CInt(pQty), pCount)
+                            If nPrice <> 0 Then strnPrice = nPrice
+
+                            pPLvl = UCase(Mid(CustomerPLvl, 1, 1))
+                            PromoPrice = 0
+                            If cust.Fields("NoPromo").Value = False And IsDate(prod.Fields("ProstDate").Value & "") = True And IsDate(prod.Fields("ProFinDate").Value & "") = True Then
+                                Dim PromoStartDate, PromoFInDate, ToDay As Date
+                                PromoStartDate = prod.Fields("ProstDate").Value
+                                PromoFInDate = prod.Fields("ProFinDate").Value
+                                ToDay = CDate(pInfo.Fields("PbsDate").Value & "")
+                                If ToDay >= PromoStartDate And ToDay <= PromoFInDate Then
+                                    If pPLvl > "F" And pPLvl < "L" Then
+                                        pPLvl = "A"
+                                    End If
+                                    PromoPrice = Val(prod.Fields("Promo1").Value & "")
+                                    If pPLvl = "A" Then PromoPrice = Val(prod.Fields("Promo1").Value & "")
+                                    If pPLvl = "B" Then PromoPrice = Val(prod.Fields("Promo2").Value & "")
+                                    If pPLvl = "C" Then PromoPrice = Val(prod.Fields("Promo3").Value & "")
+                                    If pPLvl = "D" Then PromoPrice = Val(prod.Fields("Promo4").Value & "")
+                                    If pPLvl = "E" Then PromoPrice = Val(prod.Fields("Promo5").Value & "")
+                                    If pPLvl = "F" Then PromoPrice = Val(prod.Fields("Promo6").Value & "")
+                                End If
+                                If PromoPrice > 0 And PromoPrice < strnPrice Then
+                                    strnPrice = PromoPrice
+                                    CustomerDisc = ""
+                                End If
+
+                            End If
+
+                            If RebateYN = True Then
+                                If Val(CStr(cust.Fields("Rebate").Value & "")) <> 0 And Trim(CStr(prod.Fields("PriceLvl").Value & "")) <> "N" Then
+                                    strnPrice = strnPrice * (100 - Val(CStr(cust.Fields("Rebate").Value & ""))) / 100
+                                    strnPrice = Rounding(strnPrice, 0.01)
+                                    CRefPrice = (CRefPrice * (100 - Val(CStr(cust.Fields("Rebate").Value & "")))) / 100
+                                    CRefPrice = Rounding(CRefPrice, 0.01)
+                                End If
+                            End If
+                            If Val(CStr(prod.Fields("Markup").Value & "")) <> 0 And (Trim(CStr(prod.Fields("PriceLvl").Value & "")) = "N" Or Trim(CStr(prod.Fields("PriceLvl").Value & "")) = "Y") Then
+                                Dim d As New System.IO.DirectoryInfo(DBLocation & "\POLData")
+                                If d.Exists Then
+                                    strnPrice = strnPrice * (100 + Val(CStr(prod.Fields("Markup").Value & ""))) / 100
+                                    strnPrice = Rounding(strnPrice, 0.01)
+                                End If
+                            End If
+
+
+                            If CRefPrice < strnPrice Then CRefPrice = strnPrice
+                            uidFldsArr(43) = Format(CRefPrice, "#####0.00")
+                            uidFldsArr(44) = Format(strnPrice, "#####0.00")
+                            uidFldsArr(45) = CustomerDisc
+                            uidFldsArr(46) = QtyPriceLevels
+                            uidFldsArr(54) = CustomerPLvl
+
+                            pricer.Close()
                         End If
-
-                        If RebateYN = True Then
-                            If Val(CStr(cust.Fields("Rebate").Value & "")) <> 0 And Trim(CStr(prod.Fields("PriceLvl").Value & "")) <> "N" Then
-                                strnPrice = strnPrice * (100 - Val(CStr(cust.Fields("Rebate").Value & ""))) / 100
-                                strnPrice = Rounding(strnPrice, 0.01)
-                                CRefPrice = (CRefPrice * (100 - Val(CStr(cust.Fields("Rebate").Value & "")))) / 100
-                                CRefPrice = Rounding(CRefPrice, 0.01)
-                            End If
-                        End If
-                        If Val(CStr(prod.Fields("Markup").Value & "")) <> 0 And (Trim(CStr(prod.Fields("PriceLvl").Value & "")) = "N" Or Trim(CStr(prod.Fields("PriceLvl").Value & "")) = "Y") Then
-                            Dim d As New System.IO.DirectoryInfo(DBLocation & "\POLData")
-                            If d.Exists Then
-                                strnPrice = strnPrice * (100 + Val(CStr(prod.Fields("Markup").Value & ""))) / 100
-                                strnPrice = Rounding(strnPrice, 0.01)
-                            End If
-                        End If
-
-
-                        If CRefPrice < strnPrice Then CRefPrice = strnPrice
-                        uidFldsArr(43) = Format(CRefPrice, "#####0.00")
-                        uidFldsArr(44) = Format(strnPrice, "#####0.00")
-                        uidFldsArr(45) = CustomerDisc
-                        uidFldsArr(46) = QtyPriceLevels
-                        uidFldsArr(54) = CustomerPLvl
-
                         cust.Close()
-                        pricer.Close()
                     End If
                 End If
 
-                If UIDCount > 0 Then
+                If UIDCount > 0 AndAlso Not prod.NoMatch Then
                     For i = 0 To UIDCount - 1
                         If prod.Fields(UIDFlds(i)).Type < 8 Then
                             uidFldsArr(uidFldsMaxInd + i + 1) = Val(prod.Fields(UIDFlds(i)).Value & "")
@@ -521,6 +523,14 @@ Partial Public Class DraleRex
             GetProductDetailsDX = dx
         Catch ex As Exception
             GetProductDetailsDX = "! " & ex.Message
+            Try
+                If pbo IsNot Nothing Then pbo.Close()
+            Catch
+            End Try
+            Try
+                If db IsNot Nothing Then db.Close()
+            Catch
+            End Try
         End Try
 
     End Function

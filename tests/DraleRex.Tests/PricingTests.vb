@@ -105,6 +105,8 @@ Public Class PricingTests
         Dim dx = Rpc("getproductdetailsdx", "h~|S2-OF5~_~_1", "", "C1", "", Loc(dir), "false")
         Assert.Equal("P2", Cell(dx, 1, "part"))
         Assert.Equal("Oil filter", Cell(dx, 1, "descr"))
+        Assert.Equal("Brake pad set", Cell(Rpc("getproductdetailsdx", "h~|P1~_~_1", "", "C9", "", Loc(dir), "false"), 1, "descr"))
+        Assert.Equal("Not Found", Cell(Rpc("getproductdetailsdx", "h~|P9~_~_1", "", "C1", "", Loc(dir), "false", "InStkQty"), 1, "descr"))
     End Sub
 
     <Fact>
