@@ -55,17 +55,18 @@ Partial Public Class DraleRex
         rsProd = pdb.OpenRecordset("Product")
         rsProd.Index = "Part"
 
-        Dim dxdat As Date = CDate(dxDate)
+        Dim dxdat As Date
 
         ' get Stktrans records due after dxdat
         Try
+            dxdat = CDate(dxDate)
 
-            strSQL = "Select * from Stktrans in " & stkdb
+            strSQL = "Select * from Stktrans in '" & dbLocation & stkdb & "'"
             strSQL = strSQL & " where DueDate >#" & Format(dxdat, "dd/MMM/yyyy") & "#"  'for Access MDB "#" around the date part
             ' if trntype = "IE" then part = of ProdPart and actual qty will go into FwdIEQty
             strSQL = strSQL & " order by DueDate"
             rsStktrAll = pdb.OpenRecordset(strSQL)
-            If rsProd.RecordCount And rsStktrAll.RecordCount > 0 Then
+            If rsProd.RecordCount > 0 Then
                 rsProd.MoveFirst()
                 Do While Not rsProd.EOF
                     EditRec(rsProd)
@@ -110,6 +111,9 @@ Partial Public Class DraleRex
             Return Trim("Success")
         Catch ex As Exception
             If errCode = -1 Then db.Rollback()
+            If rsStktrAll IsNot Nothing Then rsStktrAll.Close()
+            rsProd.Close()
+            pdb.Close()
             Return "!" & ex.Message
         End Try
 

@@ -141,6 +141,14 @@ Public Class PricingTests
     End Sub
 
     <Fact>
+    Public Sub RebalanceProducts_ClearsStaleForwardFigures_WhenNothingIsDue()
+        Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET FwdIEQty = 5, FwdIEVal = 50 WHERE Part = 'P1';")
+        Assert.Equal("Success", Rpc("rebalanceproducts", "31/12/2026", Loc(dir)))
+        Assert.Equal(0.0, New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb").OpenRecordset("Select FwdIEQty from Product where Part = 'P1'").Fields(0).Value)
+    End Sub
+
+    <Fact>
     Public Sub MinMaxLevels_SeaProductKeepsSupplierWeeks_AndAveragesAtMost24Months()
         Dim dir = MakePricingCompany()
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Info SET AirSea = -1; UPDATE Product SET Sea = -1 WHERE Part = 'P1';" &
