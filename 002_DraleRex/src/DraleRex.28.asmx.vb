@@ -6,6 +6,7 @@ Imports System.Web.HttpServerUtility
 
 Partial Public Class DraleRex
     Inherits System.Web.UI.Page
+    Private Shared ReadOnly dirLock As New Object
 
 
     <WebMethod()> _
@@ -50,6 +51,7 @@ Partial Public Class DraleRex
         If Right(dbLocation, 1) <> "\" Then
             dbLocation = dbLocation & "\"
         End If
+        SyncLock dirLock
         '1st change folder (must be before changedrive)
         Dim s As String = CurDir()
         ChDir(dbLocation)
@@ -59,6 +61,7 @@ Partial Public Class DraleRex
         End If
 
         Dim daoDBLocation As DAO.Database
+        Try
         daoDBLocation = db.OpenDatabase(dbLocation & "pbs.mdb", False, False, ";pwd=" & dbPwd)
 
         'get pbsdate
@@ -74,12 +77,12 @@ Partial Public Class DraleRex
         daoInfo.Close()
 
         If Month(LastStkTakeDate) <> Month(lastDayOfStkTake) Or Year(LastStkTakeDate) <> Year(lastDayOfStkTake) Then
+            daoDBLocation.Close()
             Return "!The date should be in the month of " & LastStkTakeDate.ToString
         End If
 
         daoProduct = daoDBLocation.OpenRecordset("Product")
         daoProduct.Index = "Part"
-        Try
 
             Dim InvDate As Double = 0
             Dim currentDate As Date = CDate(Format(lastDayOfStkTake, "01/MMM/yyyy"))
@@ -114,7 +117,7 @@ Partial Public Class DraleRex
             End If
 
             If daoInvDate.RecordCount > 0 Then
-                If daoInvDate.Fields("stktransuid").Value < InvDate Then
+                If daoInvDate.Fields("stktransuid").Value < InvDate Or InvDate = 0 Then
                     InvDate = daoInvDate.Fields("stktransuid").Value
                 End If
             End If
@@ -164,8 +167,8 @@ Partial Public Class DraleRex
                         UpdateRec(daoTempStkTrans)
                         daoTempStkTrans.MoveNext()
                     End While
-                    daoTempStkTrans.Close()
                 End If
+                daoTempStkTrans.Close()
 
                 'Calc the In Stk Level in Stktrans and Product tables
                 Dim inSelect As String
@@ -309,14 +312,32 @@ Partial Public Class DraleRex
             End If
             statusMessage = Trim("Success")
         Catch ex As Exception
+            CloseRecordset(daoInfo)
+            CloseRecordset(daoBusInfo)
+            CloseRecordset(daoTempStkTrans)
+            CloseRecordset(daoStkTrans)
+            CloseRecordset(daoProduct)
             Try
-                daoProduct.Close()
                 daoDBLocation.Close()
             Catch ex2 As Exception
             End Try
 
             statusMessage = "!" & ex.Message
+        Finally
+            ChDir(s)
+            'change the drive
+            If Mid(s, 2, 1) = ":" Then
+                ChDrive(Mid(s, 1, 1))
+            End If
         End Try
+        End SyncLock
         Return statusMessage
     End Function
+
+    Private Sub CloseRecordset(ByVal rs As DAO.Recordset)
+        Try
+            If rs IsNot Nothing Then rs.Close()
+        Catch ex As Exception
+        End Try
+    End Sub
 End Class

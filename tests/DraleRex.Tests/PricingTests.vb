@@ -149,6 +149,14 @@ Public Class PricingTests
     End Sub
 
     <Fact>
+    Public Sub ProductReconciliation_StartsAtAStocktakeWithNoOtherTransaction()
+        Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "INSERT INTO StkTrans (ID, Part, TrnType, Supp, Nett, DueDate) VALUES ('ST1', 'P1', 'ST', 3, 30, '2026-12-10 00:00:00');")
+        Assert.Equal("Success", Rpc("calcproductreconciliation", "31/12/2026", Loc(dir)))
+        Assert.Equal(3.0, New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb").OpenRecordset("Select STQty from Product where Part = 'P1'").Fields(0).Value)
+    End Sub
+
+    <Fact>
     Public Sub MinMaxLevels_SeaProductKeepsSupplierWeeks_AndAveragesAtMost24Months()
         Dim dir = MakePricingCompany()
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Info SET AirSea = -1; UPDATE Product SET Sea = -1 WHERE Part = 'P1';" &
