@@ -133,6 +133,8 @@ Partial Public Class DraleRex
         Dim strPicsPath As String
 
         Dim sResult As String = ""
+        Dim sCurPath As String = CurDir()
+        Dim objDB As DAO.Database = Nothing
         Try
             strPicsPath = AppDomain.CurrentDomain.BaseDirectory & "pics\"
 
@@ -148,10 +150,8 @@ Partial Public Class DraleRex
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation & "\"
 
-            Dim sCurPath As String = CurDir()
             ChDir(DBLocation)
             If Mid(DBLocation, 2, 1) = ":" Then ChDrive(Mid(DBLocation, 1, 1))
-            Dim objDB As DAO.Database
             Dim objRSPBSInfo As DAO.Recordset
             Dim objRSBusInfo As DAO.Recordset
             objDB = objDBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
@@ -224,6 +224,8 @@ Partial Public Class DraleRex
             sToDataset(0) = String.Join("~_", sResultRow)
             If objRS.RecordCount > 0 Then
                 objRS.MoveLast()
+                sResultRow(0) = objRS.RecordCount
+                sToDataset(0) = String.Join("~_", sResultRow)
                 objRS.MoveFirst()
                 Dim bInclude As Boolean = False
                 Do Until objRS.EOF
@@ -285,8 +287,8 @@ Partial Public Class DraleRex
                         If iQty > 0 Then
 
 
+                            If iCount >= 999 Then Exit Do
                             iCount = iCount + 1
-                            If iCount > 999 Then Exit Do
                             sResultRow(0) = iCount
                             sResultRow(1) = Trim(objRS.Fields("Part").Value & "")
                             sResultRow(2) = Trim(objRS.Fields("Descr").Value & "")
@@ -315,12 +317,19 @@ Partial Public Class DraleRex
             objRSProdCsgn.Close()
             objRS.Close()
             objDB.Close()
+            objDB = Nothing
 
             ChDir(sCurPath)
             If Mid(sCurPath, 2, 1) = ":" Then ChDrive(Mid(sCurPath, 1, 1))
             GenerateBranchTransfer = sResult
         Catch ex As Exception
             GenerateBranchTransfer = "!" & ex.Message
+            Try
+                If objDB IsNot Nothing Then objDB.Close()
+                ChDir(sCurPath)
+                If Mid(sCurPath, 2, 1) = ":" Then ChDrive(Mid(sCurPath, 1, 1))
+            Catch
+            End Try
             Exit Function
         End Try
     End Function
