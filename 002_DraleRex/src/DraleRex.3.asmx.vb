@@ -69,6 +69,7 @@ Partial Public Class DraleRex
         SrchSQL = SrchSQL.Replace("&gt;", ">")
         Dim searchWatch As Stopwatch = New Stopwatch
         searchWatch.Start()
+        Dim accessCon As OleDbConnection = Nothing
 
         Try
             BaseDB = iDBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
@@ -119,7 +120,7 @@ Partial Public Class DraleRex
             Dim selectQuery As String
 
             Dim myConnectionString As String = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & "Catalog\" & db & ";Jet OLEDB:Database Password=<catalog-db-password>;Mode = Read;"
-            Dim accessCon As OleDbConnection = New OleDbConnection(myConnectionString)
+            accessCon = New OleDbConnection(myConnectionString)
 
             Dim cntinstr As Integer = InStr(LCase(SrchSQL), "from ", CompareMethod.Binary)
             Dim ordinstr As Integer = InStr(LCase(SrchSQL), "order by", CompareMethod.Binary)
@@ -146,6 +147,9 @@ Partial Public Class DraleRex
             da.Fill(ds, "tbl")
 
             ds.Tables(0).DefaultView.Sort = "PartDesc"	' HardCode  Sort by description
+            Dim sortedTbl As DataTable = ds.Tables(0).DefaultView.ToTable()
+            ds.Tables.Clear()
+            ds.Tables.Add(sortedTbl)
 
             da.Dispose()
             accessCon.Dispose()
@@ -529,6 +533,8 @@ Partial Public Class DraleRex
 
             GetCatalogCDX = retString
         Catch ex As Exception
+            If accessCon IsNot Nothing Then accessCon.Dispose()
+            If BaseDB IsNot Nothing Then BaseDB.Close()
             GetCatalogCDX = "!" & ex.Message
         End Try
 
