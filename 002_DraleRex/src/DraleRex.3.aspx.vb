@@ -152,7 +152,7 @@ Partial Public Class DraleRex
             Dim TID As String = LSet(updatePBSData.TransactionID, 10)
             Using fs As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 Dim logFile As New StreamWriter(fs)
-                logFile.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & UPID & " " & TID & " " & updatePBSData.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
+                logFile.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & UPID & " " & TID & " " & updatePBSData.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
                 Call logFile.Flush()
                 logFile.Close()
             End Using
@@ -181,7 +181,7 @@ Partial Public Class DraleRex
             Dim TID As String = LSet(UpdateGoodsin.TransactionID, 10)
             Using fs As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 Dim logFile As New StreamWriter(fs)
-                logFile.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & UPID & " " & TID & " " & UpdateGoodsin.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
+                logFile.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & UPID & " " & TID & " " & UpdateGoodsin.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
                 Call logFile.Flush()
                 logFile.Close()
             End Using
@@ -208,7 +208,7 @@ Partial Public Class DraleRex
             Dim TID As String = LSet(UpdateRFC.TransactionID, 10)
             Dim fs As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
             Using logFile As New StreamWriter(fs)
-                logFile.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & UPID & " " & TID & " " & UpdateRFC.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
+                logFile.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & UPID & " " & TID & " " & UpdateRFC.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
                 Call logFile.Flush()
                 logFile.Close()
             End Using
@@ -235,7 +235,7 @@ Partial Public Class DraleRex
             Dim TID As String = LSet(UpdateInvoice.TransactionID, 10)
             Using fs As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 Dim logFile As New StreamWriter(fs)
-                logFile.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & UPID & " " & TID & " " & UpdateInvoice.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
+                logFile.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & UPID & " " & TID & " " & UpdateInvoice.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
                 Call logFile.Flush()
                 logFile.Close()
             End Using
@@ -263,7 +263,7 @@ Partial Public Class DraleRex
             Dim TID As String = LSet(UpdateCO.TransactionID, 10)
             Using fs As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 Dim logFile As New StreamWriter(fs)
-                logFile.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & UPID & " " & TID & " " & UpdateCO.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
+                logFile.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & UPID & " " & TID & " " & UpdateCO.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
                 Call logFile.Flush()
                 logFile.Close()
             End Using
@@ -290,7 +290,7 @@ Partial Public Class DraleRex
             Dim TID As String = LSet(UpdateBT.TransactionID, 10)
             Using fs As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 Dim logFile As New StreamWriter(fs)
-                logFile.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & UPID & " " & TID & " " & UpdateBT.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
+                logFile.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & UPID & " " & TID & " " & UpdateBT.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
                 Call logFile.Flush()
                 logFile.Close()
             End Using
@@ -316,7 +316,7 @@ Partial Public Class DraleRex
             Dim TID As String = LSet(DeleteCustomerOrder.TransactionID, 10)
             Dim fs As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
             Using logFile As New StreamWriter(fs)
-                logFile.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & UPID & " " & TID & " " & DeleteCustomerOrder.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
+                logFile.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & UPID & " " & TID & " " & DeleteCustomerOrder.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
             End Using
             Return DeleteCustomerOrder.TransactionID
 
@@ -342,7 +342,7 @@ Partial Public Class DraleRex
             Dim TID As String = LSet(DeleteBranchTransfer.TransactionID, 10)
             Dim fs As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
             Using logFile As New StreamWriter(fs)
-                logFile.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & UPID & " " & TID & " " & DeleteBranchTransfer.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
+                logFile.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & UPID & " " & TID & " " & DeleteBranchTransfer.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
             End Using
             Return DeleteBranchTransfer.TransactionID
 
@@ -368,7 +368,7 @@ Partial Public Class DraleRex
             Dim TID As String = LSet(UpdateSO.TransactionID, 10)
             Using fs As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 Dim logFile As New StreamWriter(fs)
-                logFile.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & UPID & " " & TID & " " & UpdateSO.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
+                logFile.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & UPID & " " & TID & " " & UpdateSO.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
                 Call logFile.Flush()
                 logFile.Close()
             End Using
@@ -395,7 +395,7 @@ Partial Public Class DraleRex
             Dim TID As String = LSet(DeleteSO.TransactionID, 10)
             Using fs As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 Dim logFile As New StreamWriter(fs)
-                logFile.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & UPID & " " & TID & " " & DeleteSO.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
+                logFile.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & UPID & " " & TID & " " & DeleteSO.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
                 Call logFile.Flush()
                 logFile.Close()
             End Using
@@ -423,7 +423,7 @@ Partial Public Class DraleRex
             Dim TID As String = LSet(UpdatePOS.TransactionID, 10)
             Using fs As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 Dim logFile As New StreamWriter(fs)
-                logFile.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & UPID & " " & TID & " " & UpdatePOS.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
+                logFile.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & UPID & " " & TID & " " & UpdatePOS.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
                 Call logFile.Flush()
                 logFile.Close()
             End Using
@@ -449,7 +449,7 @@ Partial Public Class DraleRex
             Dim TID As String = LSet(UpdateCR.TransactionID, 10)
             Using fs As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 Dim logFile As New StreamWriter(fs)
-                logFile.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & UPID & " " & TID & " " & UpdateCR.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
+                logFile.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & UPID & " " & TID & " " & UpdateCR.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
                 Call logFile.Flush()
                 logFile.Close()
             End Using
@@ -476,7 +476,7 @@ Partial Public Class DraleRex
             Dim TID As String = LSet(UpdatePmtOpen.TransactionID, 10)
             Using fs As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 Dim logFile As New StreamWriter(fs)
-                logFile.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & UPID & " " & TID & " " & UpdatePmtOpen.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
+                logFile.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & UPID & " " & TID & " " & UpdatePmtOpen.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""))
                 Call logFile.Flush()
                 logFile.Close()
             End Using
