@@ -16,6 +16,7 @@ Partial Public Class DraleRex
     Private Function GenerateMinMaxOrder(ByVal orderO() As String, ByVal WHArea As String, ByVal DBLocation As String) As String
         Dim dbe = New DAO.DBEngine : Dim rsProduct, rsProdCsgn, rsProdAlt, rsInfo, rsPBSInfo, rsBusInfo As DAO.Recordset
         Dim prxPath As String, retS As String = ""
+        Dim db As DAO.Database = Nothing, oldDir As String = ""
         Try
             Dim s0 As String = getLockStatus(DBLocation, "READ")
             If Mid(s0, 1, 1) = "!" Then Return s0
@@ -32,8 +33,7 @@ Partial Public Class DraleRex
             End If
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation & "\"
-            Dim db As DAO.Database
-            Dim oldDir As String = CurDir()
+            oldDir = CurDir()
             ChDir(DBLocation)
             If Mid(DBLocation, 2, 1) = ":" Then ChDrive(Mid(DBLocation, 1, 1))
             db = dbe.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
@@ -81,10 +81,10 @@ Partial Public Class DraleRex
             Dim inStkQty, minQty, maxQty, bkQty, ordQty, suppOrdQty, legOrdQty As Double
             Dim recordcount As Integer = 0
             Dim sw As New Stopwatch : sw.Start()
+            If rsProduct.RecordCount > 0 Then rsProduct.MoveLast(0) : rsProduct.MoveFirst()
             rowO(0) = rsProduct.RecordCount
             retO(0) = String.Join("~_", rowO)
             If rsProduct.RecordCount > 0 Then
-                rsProduct.MoveLast(0) : rsProduct.MoveFirst()
                 Do While Not rsProduct.EOF
                     If WHArea = "" Or Trim(UCase(WHArea)) = "CONSOLIDATED" Or Trim(UCase(WHArea)) = "ALL" Then
                         inStkQty = Val(rsProduct!InStkQty & "")
@@ -119,7 +119,7 @@ Partial Public Class DraleRex
                     If rsBusInfo!ROMinLvlRequired = True And Val(rsProduct!MinLvlQty & "") = 0 Then legOrdQty = 0
                     If legOrdQty > 0 Then
                         recordcount = recordcount + 1
-                        If recordcount > 999 Then Exit Do
+                        If recordcount > 999 Then recordcount = recordcount - 1 : Exit Do
                         rowO(0) = recordcount
                         rowO(1) = Trim(rsProduct!Part & "")
                         rowO(2) = Trim(rsProduct!OEM & "")
@@ -154,6 +154,13 @@ Partial Public Class DraleRex
                                 rowO(19) = 0
                                 rowO(20) = 0
                                 rowO(21) = 0
+                                rowO(33) = 0
+                                rowO(34) = 0
+                                rowO(35) = 0
+                                rowO(49) = 0
+                                rowO(50) = 0
+                                rowO(51) = 0
+                                rowO(36) = 0
                             End If
                         Else
                             rowO(9) = Format(Val(rsProduct!InStkQty & ""), "#####0")
@@ -219,8 +226,27 @@ Partial Public Class DraleRex
             rsProduct.Close() : db.Close() : ChDir(oldDir) : If Mid(oldDir, 2, 1) = ":" Then ChDrive(Mid(oldDir, 1, 1))
             Return retS
         Catch e As Exception
+            closeDaoQuiet(rsInfo) : closeDaoQuiet(rsPBSInfo) : closeDaoQuiet(rsBusInfo) : closeDaoQuiet(rsProdCsgn) : closeDaoQuiet(rsProdAlt) : closeDaoQuiet(rsProduct) : closeDaoQuiet(db)
+            Try
+                If oldDir > "" Then ChDir(oldDir) : If Mid(oldDir, 2, 1) = ":" Then ChDrive(Mid(oldDir, 1, 1))
+            Catch
+            End Try
             Return "!" & e.Message
         End Try
     End Function
+
+    Private Sub closeDaoQuiet(ByVal rs As DAO.Recordset)
+        Try
+            If rs IsNot Nothing Then rs.Close()
+        Catch
+        End Try
+    End Sub
+
+    Private Sub closeDaoQuiet(ByVal d As DAO.Database)
+        Try
+            If d IsNot Nothing Then d.Close()
+        Catch
+        End Try
+    End Sub
 
 End Class
