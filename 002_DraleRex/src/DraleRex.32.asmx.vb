@@ -17,7 +17,8 @@ Partial Public Class DraleRex
 
     Public Function GetXDS(ByVal ds As DataSet, ByVal db As String, ByVal TableName As String, ByVal Index1 As String, ByVal Index2 As String) As DataSet
         Dim de As New DBEngine
-        Dim rs As Recordset
+        Dim rs As Recordset = Nothing
+        Dim wdb As Database = Nothing
         Dim i, j As Integer
         Dim fld As String
 
@@ -30,7 +31,7 @@ Partial Public Class DraleRex
         Dim dtb As DataTable = ds.Tables(TableName)
 
         Try
-            Dim wdb As Database = de.OpenDatabase(db, , True, "")
+            wdb = de.OpenDatabase(db, , True, "")
             rs = wdb.OpenRecordset(TableName)
 
             Dim idf1, idx2 As Index
@@ -59,7 +60,7 @@ Partial Public Class DraleRex
                         If cnt1 = 3 Then
                             rs.Seek("=", dtb.Rows(i).Item(idf1.Fields(0).name), dtb.Rows(i).Item(idf1.Fields(1).name), dtb.Rows(i).Item(idf1.Fields(2).name))
                         End If
-                        If Not rs.NoMatch Then Matched = -1
+                        If cnt1 <= 3 AndAlso Not rs.NoMatch Then Matched = -1
                     End If
                 End If
 
@@ -77,7 +78,7 @@ Partial Public Class DraleRex
                                 If cnt2 = 3 Then
                                     rs.Seek("=", dtb.Rows(i).Item(idx2.Fields(0).name), dtb.Rows(i).Item(idx2.Fields(1).name), dtb.Rows(i).Item(idx2.Fields(2).name))
                                 End If
-                                If Not rs.NoMatch Then Matched = -1
+                                If cnt2 <= 3 AndAlso Not rs.NoMatch Then Matched = -1
                             End If
                         End If
                     End If
@@ -97,6 +98,8 @@ Partial Public Class DraleRex
             Return ds
 
         Catch ex As Exception
+            If Not IsNothing(rs) Then rs.Close()
+            If Not IsNothing(wdb) Then wdb.Close()
             Dim msg As String = ex.Message
             ds.DataSetName = "!" & Mid(msg, 1, 99)
             Return ds
