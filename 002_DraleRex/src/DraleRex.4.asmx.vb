@@ -58,6 +58,7 @@ Partial Public Class DraleRex
 
 
         Dim dt As DataTable
+        Dim accessConn As OleDbConnection = Nothing
 
         sw = New Stopwatch
         sw.Start()
@@ -71,7 +72,7 @@ Partial Public Class DraleRex
 
             Dim conn As New OleDb.OleDbCommand
             Dim connString As String = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & "Catalog\" & db & ";Jet OLEDB:Database Password=<CATALOG_DB_PASSWORD>;Mode = Read;"
-            Dim accessConn As New OleDbConnection(connString)
+            accessConn = New OleDbConnection(connString)
             Dim sqlCountString As String
 
 
@@ -232,13 +233,18 @@ Partial Public Class DraleRex
 
             ds.Clear()
             baseRS.Close()
+            baseRS = Nothing
             ref.Close()
+            ref = Nothing
             sw.Stop()
             GetCatalogRefCDX = errs
 
         Catch ex As Exception
             errstr = "!" & ex.Message
             GetCatalogRefCDX = errstr
+            If accessConn IsNot Nothing Then accessConn.Dispose()
+            If baseRS IsNot Nothing Then baseRS.Close()
+            If ref IsNot Nothing Then ref.Close()
         End Try
 
 
@@ -337,7 +343,9 @@ Partial Public Class DraleRex
 
 
                 RS.Close()
+                RS = Nothing
                 db1.Close()
+                db1 = Nothing
                 GetDX = ds
 
             End With
@@ -345,6 +353,8 @@ Partial Public Class DraleRex
             Dim errs As String
             errs = "!" & ex.Message
             GetDX = errs
+            If RS IsNot Nothing Then RS.Close()
+            If db1 IsNot Nothing Then db1.Close()
         End Try
 
     End Function
