@@ -117,7 +117,7 @@ Partial Public Class DraleRex
                             If Trim(dtCustPrce.Rows(lCnt)(colSalesLvl) & "") > "" Then
                                 Elidgable = True
                             End If
-                            If Val(dtCustPrce.Rows(lCnt)(colDiscGroup) & "") > 0 Then
+                            If Val(dtCustPrce.Rows(lCnt)(coldiscount) & "") > 0 Then
                                 Elidgable = True
                             End If
                         End If
