@@ -24,7 +24,7 @@ Partial Public Class DraleRex
 
         Dim DBCon As New DAO.DBEngine
 
-        Dim db As DAO.Database
+        Dim db As DAO.Database = Nothing
         Dim rsProduct As DAO.Recordset = Nothing
         Dim rsProdAlt As DAO.Recordset
         Dim rsProdCsgn As DAO.Recordset
@@ -95,12 +95,14 @@ Partial Public Class DraleRex
                             strSelectEndCmd += " OEM, FixPrice,InStkQty, CustOrdQty,BkOrdQty,JCOrdQty,BarCode, Notes,  CurrCost,LastCost,AveCost,TaxCode, "
                             strSelectEndCmd += " markup,pricelvl,PackSize, PictureFile,Category,SuppOrdDate,Deposit "
                             strSelectCmd = strSelectCmd & strSelectEndCmd & " from Product "
-                            strSelectCmd = strSelectCmd & "Where Product.Part = '" & strRef & "'"
+                            strSelectCmd = strSelectCmd & "Where Product.Part = '" & strRef.Replace("'", "''") & "'"
                             rsProduct = db.OpenRecordset(strSelectCmd)
                             If rsProduct.RecordCount > 0 Then
                                 rsProduct.MoveFirst()
                                 iNoOfRecords = 1
                                 SwPartExact = True
+                            Else
+                                rsProduct.Close()
                             End If
                         End If
                     End If
@@ -122,6 +124,7 @@ Partial Public Class DraleRex
                 rsProduct.Close()
 
                 strSelectCmd = "Select  top " & Str(iTopRecords)
+                strSelectEndCmd = ""
                 strSelectEndCmd += " Part, OEM as RefPart, Descr, Price1,Price2,Price3,Price4,Price5,Price6, "
                 strSelectEndCmd += " PriceLvl, GrpCode, SubGroup, PrefSupp, PrefSupp2, Promo1,Promo2,Promo3,Promo4,Promo5,Promo6, Prostdate,ProFinDate,Future1,Future2,"
                 strSelectEndCmd += " PQty1,PQty2,PQty3,PQty4,PQty5,PQty6, FixPrice, "
@@ -251,8 +254,8 @@ Partial Public Class DraleRex
                 dvProduct.Item(0).Item("OEM") = strRef
             End If
             Dim iNoOfDVRows As Integer = dvProduct.Count
-            If iNoOfDVRows > SearchRecords Then
-                iNoOfDVRows = SearchRecords
+            If iNoOfDVRows > iTopRecords Then
+                iNoOfDVRows = iTopRecords
             End If
 
             rsProdSpec = db.OpenRecordset("ProdSpec")
@@ -285,6 +288,7 @@ Partial Public Class DraleRex
                 rsProdSpec.Close()
                 rsProdAlt.Close()
                 rsProduct.Close()
+                db.Close()
                 Return "!Customer Not Found..."
             End If
 
@@ -343,7 +347,7 @@ Partial Public Class DraleRex
                     If iFound Then
                         arrayFinCnt += 1
                         ReDim Preserve arrayFin(arrayFinCnt)
-                        If arrayFinCnt > SearchRecords Then
+                        If arrayFinCnt > iTopRecords Then
                             Exit For
                         End If
                         dvRow = dvProduct(rowIndex)
@@ -374,11 +378,11 @@ Partial Public Class DraleRex
                         End If
 
                         strSelectCmd = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate FROM CustPrce "
-                        strSelectCmd = strSelectCmd & "WHERE ((CustCode = '" & Trim(dtCustomer.Rows(0).Item("Custcode") & "") & "'"
-                        If Trim(dtCustomer.Rows(0).Item("PriceAs") & "") > "" Then strSelectCmd = strSelectCmd & " or CustCode = '" & dtCustomer.Rows(0).Item("PriceAs") & "'"
-                        If Trim(dtCustomer.Rows(0).Item("PriceAs2") & "") > "" Then strSelectCmd = strSelectCmd & " or CustCode = '" & dtCustomer.Rows(0).Item("PriceAs2") & "'"
+                        strSelectCmd = strSelectCmd & "WHERE ((CustCode = '" & Trim(dtCustomer.Rows(0).Item("Custcode") & "").Replace("'", "''") & "'"
+                        If Trim(dtCustomer.Rows(0).Item("PriceAs") & "") > "" Then strSelectCmd = strSelectCmd & " or CustCode = '" & (dtCustomer.Rows(0).Item("PriceAs") & "").Replace("'", "''") & "'"
+                        If Trim(dtCustomer.Rows(0).Item("PriceAs2") & "") > "" Then strSelectCmd = strSelectCmd & " or CustCode = '" & (dtCustomer.Rows(0).Item("PriceAs2") & "").Replace("'", "''") & "'"
                         strSelectCmd += ")"
-                        strSelectCmd = strSelectCmd & " and (Part = '" & Trim(dvRow("Part") & "'")
+                        strSelectCmd = strSelectCmd & " and (Part = '" & Trim(dvRow("Part") & "").Replace("'", "''") & "'"
                         If strPriceGroup > "" Then strSelectCmd = strSelectCmd & " or Group = '" & strPriceGroup & "'"
                         strSelectCmd += "))"
                         strSelectCmd += " ORDER BY  Part, [Group] ASC, SubGroup, QtyPrice ASC"
@@ -480,7 +484,7 @@ Partial Public Class DraleRex
                         If bSwcsgn Then
                             Dim dblConsolidated As Double = 0
                             Dim rsCsgnArea As DAO.Recordset
-                            Dim strCsgnSQL As String = "Select Part, InstkQty from ProdCsgn inner join CsgnArea on CsgnArea.Area = ProdCsgn.Area where ProdCsgn.Part ='" & Trim(dvRow("Part") & "") & "' and DisableArea = false"
+                            Dim strCsgnSQL As String = "Select Part, InstkQty from ProdCsgn inner join CsgnArea on CsgnArea.Area = ProdCsgn.Area where ProdCsgn.Part ='" & Trim(dvRow("Part") & "").Replace("'", "''") & "' and DisableArea = false"
                             rsCsgnArea = db.OpenRecordset(strCsgnSQL)
                             If rsCsgnArea.RecordCount > 0 Then
                                 rsCsgnArea.MoveFirst()
@@ -511,7 +515,7 @@ Partial Public Class DraleRex
                             Dim dblMinInStk As Double = -1
                             Dim dblMinAvail As Double = -1
                             Dim dblKitQty As Double = 0
-                            rsKit = db.OpenRecordset("Select * from Kit where KitCode ='" & fnPad(dvRow("Part") & "") & "' and KitQty >=.001")
+                            rsKit = db.OpenRecordset("Select * from Kit where KitCode ='" & fnPad(dvRow("Part") & "").Replace("'", "''") & "' and KitQty >=.001")
                             If rsKit.RecordCount > 0 Then
                                 rsKit.MoveFirst()
                                 Do While Not rsKit.EOF
@@ -596,6 +600,7 @@ Partial Public Class DraleRex
             Return strResults
 
         Catch ex As Exception
+            If db IsNot Nothing Then db.Close()
             Return "!" & ex.Message
         End Try
     End Function
