@@ -17,21 +17,25 @@ Imports GemBox.Spreadsheet
 Imports System.Runtime.InteropServices
 Partial Public Class DraleRex
     Inherits System.Web.UI.Page
+    Private Shared ReadOnly logFileLock As New Object
 
     Public Function GetRefProductPADX(ByVal dxPA As String, ByVal DBLocation As String, ByVal db As String) As String
+        Dim db_ReadOnly As DAO.Database = Nothing
         Try
             Dim sLogMsg As String
             sLogMsg = getLockStatus(DBLocation, "READ")
             If Mid(sLogMsg, 1, 1) = "!" Then
                 Return sLogMsg
             End If
-            Dim fs As New FileStream(System.AppDomain.CurrentDomain.BaseDirectory & "Log.Txt", FileMode.OpenOrCreate, FileAccess.Write, FileShare.None)
-            Dim sw As New StreamWriter(fs)
-            sw.WriteLine("Location = " & DBLocation)
-            sw.WriteLine("db=" & db)
-            sw.Flush()
-            sw.Close()
-            fs.Close()
+            SyncLock logFileLock
+                Dim fs As New FileStream(System.AppDomain.CurrentDomain.BaseDirectory & "Log.Txt", FileMode.Create, FileAccess.Write, FileShare.None)
+                Dim sw As New StreamWriter(fs)
+                sw.WriteLine("Location = " & DBLocation)
+                sw.WriteLine("db=" & db)
+                sw.Flush()
+                sw.Close()
+                fs.Close()
+            End SyncLock
             dxPA = dxPA.Replace("^", "&")
             dxPA = dxPA.Replace("`", "<")
             DBLocation = DBLocation.Replace("^", "&")
@@ -62,7 +66,6 @@ Partial Public Class DraleRex
             End If
 
             Dim engx As New DAO.DBEngine
-            Dim db_ReadOnly As DAO.Database
             db_ReadOnly = engx.OpenDatabase(DBLocation & "\" & db, False, True, ";pwd=" & dbPwd)
 
             Dim RecordsetRefPart As DAO.Recordset
@@ -187,6 +190,12 @@ Partial Public Class DraleRex
             sRefProduct = CreateDXFromDataTable(dtPA, 0)
             GetRefProductPADX = sRefProduct
         Catch ex As Exception
+            If db_ReadOnly IsNot Nothing Then
+                Try
+                    db_ReadOnly.Close()
+                Catch
+                End Try
+            End If
             Return "!" + Mid(ex.Message, 1, 100)
         End Try
 
@@ -324,8 +333,6 @@ Partial Public Class DraleRex
         Dim sLogMsg As String
         Try
             Dim sDelim As String = ","
-            Dim logFs As New FileStream(System.AppDomain.CurrentDomain.BaseDirectory & "UserLog.txt", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
-            Dim logSw As New StreamWriter(logFs)
             Dim sLogText As String = ""
 
             sLogText = sLogText & dr("Name") & sDelim
@@ -333,7 +340,9 @@ Partial Public Class DraleRex
             sLogText = sLogText & "********" & sDelim
             sLogText = sLogText & dr("CustomerName") & sDelim
             sLogText = sLogText & Now().ToString("dd/MMM/yyyy") & sDelim
-            sLogText = sLogText & Now().ToString("hh:mm")
+            sLogText = sLogText & Now().ToString("HH:mm")
+            Dim logFs As New FileStream(System.AppDomain.CurrentDomain.BaseDirectory & "UserLog.txt", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
+            Dim logSw As New StreamWriter(logFs)
             logSw.WriteLine(sLogText)
 
             logSw.Flush()
