@@ -20,9 +20,9 @@ Partial Public Class DraleRex
         If Mid(sTmp, 1, 1) = "!" Then Return sTmp
         Dim ds As New DataSet
         Dim dbWS As DAO.DBEngine = New DAO.DBEngine
-        Dim db As DAO.Database
-        Dim rs As DAO.Recordset
-        Dim rs2 As DAO.Recordset
+        Dim db As DAO.Database = Nothing
+        Dim rs As DAO.Recordset = Nothing
+        Dim rs2 As DAO.Recordset = Nothing
         Dim SQLStr As String
         Dim ID As Integer
         Dim sSql As String
@@ -132,8 +132,9 @@ Partial Public Class DraleRex
                     If (j > FieldArr.Length - 1) Then
                         ReDim Preserve FieldArr(j)
                     End If
-                    If (j > SearchRecords) Then
+                    If (j > MaxRecs) Then
                         'exit this record loop and fill dataset with what s been found securing performance
+                        j = j - 1
                         Exit While
                     End If
                     RetArr(1) = (fnPad(rs.Fields("Part").Value & ""))
@@ -230,6 +231,18 @@ Partial Public Class DraleRex
             Return retStr
 
         Catch ex As Exception
+            Try
+                If rs2 IsNot Nothing Then rs2.Close()
+            Catch
+            End Try
+            Try
+                If rs IsNot Nothing Then rs.Close()
+            Catch
+            End Try
+            Try
+                If db IsNot Nothing Then db.Close()
+            Catch
+            End Try
             Return "!" + ex.Message
 
         End Try

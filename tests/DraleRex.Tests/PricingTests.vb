@@ -168,6 +168,15 @@ Public Class PricingTests
         Assert.Equal({6.0, 10.0}, {rs.Fields(0).Value, rs.Fields(1).Value})
     End Sub
 
+    <Fact>
+    Public Sub ProductSearches_WithNoRecordLimit_ReturnUpToTen()
+        Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "PBSRef.Mdb"), File.ReadAllText(Path.Combine(RepoRoot(), "data", "PBSRef.sql")) & "INSERT INTO RefPart (Part, [Desc], PriceA) VALUES ('R100', 'Wiper', 9.5);")
+        Assert.Equal("P1", Cell(Rpc("getproductpricealtdx", "Part Like 'P*'", "ProdAlt.SuppPart Like 'S9*'", "MAIN", Loc(dir), "0", "C2", "false", "1"), 1, "Part"))
+        Assert.Equal("R100", Cell(Rpc("getproductpricerefdx", "Part Like 'R*'", "", Loc(dir), "0", "C2", "false", "1"), 1, "Part"))
+        Assert.Equal("P1", Cell(Rpc("getcatproductpricedx", "P", "", "", "", "", "MAIN", Loc(dir), "0", "C2", "false", "1"), 1, "Part"))
+    End Sub
+
     ''' <summary>Positional values as the page hands them to getFunction (13, the rest Nothing).</summary>
     Private Function Rpc(ParamArray a() As String) As String
         Dim rp(12) As String
