@@ -25,6 +25,7 @@ Partial Public Class DraleRex
         Dim PriceBySupp As String = ""
         Dim PicLocation As String = System.AppDomain.CurrentDomain.BaseDirectory & "pics\"
         Dim xmlData As String = ""
+        Dim wsdb As DAO.Database = Nothing
         CustCode = CustCode.Replace("^", "&").Replace("`", "<").Replace("~", "=")
         Try
             If Left(DBLocation, 2) = "./" Then
@@ -40,7 +41,7 @@ Partial Public Class DraleRex
                 Next
             End If
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
-            Dim wsdb As DAO.Database = objWs.OpenDatabase(DBLocation & "\" & "PBS.Mdb", False, True, ";pwd=" & dbPwd)
+            wsdb = objWs.OpenDatabase(DBLocation & "\" & "PBS.Mdb", False, True, ";pwd=" & dbPwd)
             wsInfo = wsdb.OpenRecordset("Select PbsDate, PriceLvl, PrntRetail, BaseCost, QtyPrice, PriceLvl2 from Info")
             wsPBSI = wsdb.OpenRecordset("Select TaxRateG, Pos, RefPriceB, GSTIncPrice, CurrentCostAsBase, PriceBySupplier, PriceDecimal,CustomerPart from PBSInfo")
             wsBI = wsdb.OpenRecordset("Select UseLowestPriceAS,FixedPriceUsePriceLvl from BusInfo")
@@ -187,6 +188,12 @@ Partial Public Class DraleRex
             GetSpecificProductPriceDX = xmlData
         Catch ex As Exception
             GetSpecificProductPriceDX = "!" & ex.Message
+            If wsdb IsNot Nothing Then
+                Try
+                    wsdb.Close()
+                Catch
+                End Try
+            End If
         End Try
     End Function
 End Class
