@@ -405,7 +405,8 @@ Partial Public Class DraleRex
     Public Function GetDS(ByVal SrchSQL As String, ByVal db As String, ByVal SrchTbl As String) As DataSet
         Dim DS As New DataSet
         Dim dao_db As DAO.DBEngine
-        Dim rs As DAO.Recordset
+        Dim rs As DAO.Recordset = Nothing
+        Dim tDB As DAO.Database = Nothing
         Dim j As Integer
         dao_db = New DAO.DBEngine
         Dim MsgTbl As New DataTable("ServerMessage")
@@ -420,7 +421,7 @@ Partial Public Class DraleRex
 
             ' The optional DAO arguments are omitted or empty and the read-only flag is set. This
             ' call only reads from the file.
-            Dim tDB As DAO.Database = dao_db.OpenDatabase(db, , True, "")
+            tDB = dao_db.OpenDatabase(db, , True, "")
             rs = tDB.OpenRecordset(SrchSQL)
 
             ' A DAO record count covers only the records visited so far. Moving to the last record
@@ -496,6 +497,15 @@ Partial Public Class DraleRex
             ' The log entry holds the SQL text and the error message. Together they identify which
             ' query failed, since the caller only receives a data set.
             PBS.logError("Function:getDS sql=" & SrchSQL, ex.Message)
+
+            Try
+                If rs IsNot Nothing Then rs.Close()
+            Catch
+            End Try
+            Try
+                If tDB IsNot Nothing Then tDB.Close()
+            Catch
+            End Try
 
             ' On failure the caller gets whatever was built so far. A check of Tables.Count is the
             ' only way to tell an early failure from a result.
