@@ -60,6 +60,7 @@ Partial Public Class DraleRex
         Dim myThreadTimer As New Stopwatch
         myThreadTimer.Start()
 
+        Dim PrevDir1 As String = ""
         Try
 
             If Left(DBLocation, 2) = "./" Then
@@ -67,7 +68,6 @@ Partial Public Class DraleRex
                 DBLocation = DBLocation.Replace("/", "\")
             End If
 
-            Dim PrevDir1 As String
             If DBLocation > "" And InStr(DBLocation, "\") = 0 Then
                 If InStr(DBLocation, ".") = 0 Then
                     DBLocation = "\" & DBLocation
@@ -377,6 +377,7 @@ Partial Public Class DraleRex
                             Ffields(1) = fnPad(rsProduct.Fields("Part").Value & "")
                             Ffields(2) = fnPad(rsProduct.Fields("RefPart").Value & "")
                             'if barcode search use the barcode in the details screen
+                            Ffields(20) = ""
                             If Trim(rsProduct.Fields("SuppBCode").Value & "") = Trim(Srch) And isBarcode(Srch) Then
                                 Ffields(2) = fnPad(rsProduct.Fields("SuppBCode").Value & "")
                             End If
@@ -433,7 +434,7 @@ Partial Public Class DraleRex
             '*** References ***
             If referenceYN And IO.File.Exists(DBLocation & "\PBSRef.Mdb") Then
                 sql = "Select count(*)"
-                sql = sql & " from pbsref.refpart  "
+                sql = sql & " from refpart in '" & DBLocation & "\PBSRef.Mdb'  "
                 '-------------------------------------------------------
                 ' Normal product or bar code search
                 '-------------------------------------------------------
@@ -466,7 +467,7 @@ Partial Public Class DraleRex
                     sqlRef = ""
                     sqlRef &= " part, [desc] as descr, mfgcode as suppcode, oem as refpart, [group] as grpcode, barcode, pricea as price1, cost as currcost, uid, superseded, packsize, subgroup "
 
-                    sql = sql & sqlRef & " from pbsref.refpart  "
+                    sql = sql & sqlRef & " from refpart in '" & DBLocation & "\PBSRef.Mdb'  "
                     'barcode search
                     If isBarcode(Srch) Then
                         sql = sql & " Where (Part Like '" & Srch & "*' or Barcode='" & Srch & "')"
@@ -483,8 +484,6 @@ Partial Public Class DraleRex
                     sql = LCase(sql).Replace("descr like", "desc like")
 
                     'do references search
-                    rsProduct = dbtmp.OpenRecordset(sql)
-
                     If refRecords > 1 Then
                         sql = sql + " Order By Part "
                     End If
@@ -506,6 +505,7 @@ Partial Public Class DraleRex
                             ' *** Now for all the records in the file ***
                             '1 = Record number from rec
                             Ffields(0) = RecNo
+                            Ffields(20) = ""
                             Ffields(1) = fnPad(rsProduct.Fields("Part").Value & "")
                             'if a barcode search display the barcode
                             Ffields(2) = fnPad(rsProduct.Fields("RefPart").Value & "")
@@ -643,7 +643,8 @@ Partial Public Class DraleRex
                             Ffields(1) = fnPad(rsProduct.Fields("Part").Value & "")
                             Ffields(2) = fnPad(rsProduct.Fields("RefPart").Value & "")
                             'if barcode search use the barcode in the details screen
-                            If Trim(rsProduct.Fields("Barcode").Value) = Trim(Srch) And isBarcode(Srch) Then
+                            Ffields(20) = ""
+                            If Trim(rsProduct.Fields("Barcode").Value & "") = Trim(Srch) And isBarcode(Srch) Then
                                 Ffields(2) = fnPad(rsProduct.Fields("Barcode").Value & "")
                             End If
                             Ffields(3) = fnPad(rsProduct.Fields("Descr").Value & "")
@@ -712,6 +713,16 @@ Partial Public Class DraleRex
             threadResult = ProductResult & "~~" & ProdAltResult & "~~" & RefPartResult & "~~" & RebateResult
             Return ProductResult & "~~" & ProdAltResult & "~~" & RefPartResult & "~~" & RebateResult
         Catch e As Exception
+            Try
+                If dbtmp IsNot Nothing Then dbtmp.Close()
+                If PrevDir1 > "" Then
+                    ChDir(PrevDir1)
+                    If Mid(PrevDir1, 2, 1) = ":" Then
+                        ChDrive(Mid(PrevDir1, 1, 1))
+                    End If
+                End If
+            Catch
+            End Try
             Return "!" + e.Message
         End Try
 

@@ -227,6 +227,6 @@ Public Class PricingTests
     <Fact>
     Public Sub MultiSearch_FindsAProductByItsSupplierAlternate()
         Dim dx = Rpc("getproductmultisearchdx", "S2-OF", "", "false", "true", "false", "MAIN", Loc(MakePricingCompany()), "10", "", "", "false", "1")
-        Assert.Equal({"P2", "S2-OF5", "S2"}, {Cell(dx, 2, "part"), Cell(dx, 2, "refpart"), Cell(dx, 2, "suppcode")})
+        Assert.Equal({"P2", "S2-OF5", "S2", ""}, {Cell(dx, 2, "part"), Cell(dx, 2, "refpart"), Cell(dx, 2, "suppcode"), Cell(dx, 2, "areadetails")})
     End Sub
 End Class
