@@ -55,7 +55,7 @@ Partial Public Class DraleRex
     Private Function fnPad(ByVal fld As String) As String
         If IsDBNull(fld) Then fld = ""
         fnPad = Trim(fld)
-        If fld = "" Then fnPad = " "
+        If fnPad = "" Then fnPad = " "
     End Function
 
     ' ********************************************************************************
@@ -280,6 +280,8 @@ Partial Public Class DraleRex
     Private Sub Page_LoadComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.LoadComplete
     End Sub
 
+    Private Shared ReadOnly NextNumberLock As New Object
+
     ' ********************************************************************************
     ' Name:    NextNumberSeriesDAO
     ' Purpose: Get next number in a series (can use Area or WH Next Number)
@@ -337,73 +339,77 @@ Partial Public Class DraleRex
 
         ' ****************************************************
 
-        Dim dir As String = CurDir
-        ' The current directory and drive are process-wide; they are put back after the database
-        ' is closed.
-        ChDir(DBLocation)
-        If Mid(DBLocation, 2, 1) = ":" Then ChDrive(Mid(DBLocation, 1, 1))
-        ' Opened shared and read-only, so this only reads the stored last number and adds one;
-        ' nothing here stores the new value.
-        db = dbe.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
-        Info = db.OpenRecordset("Info")
-        PBSInfo = db.OpenRecordset("PBSInfo")
-        BusInfo = db.OpenRecordset("BusInfo")
-        CsgnArea = db.OpenRecordset("CsgnArea")
-        ' Seek only works on a table recordset with an index set, so the index is chosen before
-        ' seeking by area.
-        CsgnArea.Index = "Area"
-        '
-        ' Get the Business Header
-        Dim BusinessHeader = Trim(BusInfo.Fields("Prefix").Value & "")
-        '                                          HEADER (Eg: SB)  + Next Number(Eg 5244)                    
-        '
-        ' Is next number in warehouse or area?
-        If (WHArea > "" And BusInfo.Fields("CsgnInvoiceNumbers").Value = True) Then
-            ' Number is in AREA 
-            CsgnArea.Seek("=", WHArea)
-            If Not CsgnArea.NoMatch Then
-                If QOI = "IE" Then N = Val(CsgnArea.Fields("InvoiceNo").Value & "") + 1
-                If QOI = "CN" Then N = Val(CsgnArea.Fields("CreditNo").Value & "") + 1
-                If QOI = "TI" Then N = Val(CsgnArea.Fields("TransferNo").Value & "") + 1
-                If QOI = "CO" Then N = Val(CsgnArea.Fields("PackSlipNo").Value & "") + 1
-                If QOI = "QT" Then N = Val(CsgnArea.Fields("QuoteNo").Value & "") + 1
-                If QOI = "SO" Then N = Val(CsgnArea.Fields("SuppOrdNo").Value & "") + 1
-                If QOI = "RC" Then N = Val(CsgnArea.Fields("RFCNo").Value & "") + 1
-                If QOI = "JC" Then N = Val(CsgnArea.Fields("JobNo").Value & "") + 1
-                ' Journal numbers come from Info even when numbering is by area.
-                If QOI = "JN" Then N = Val(Info.Fields("JrnlNo").Value & "") + 1
-            Else
-                ' An unknown area gives 0, so the result is the prefix followed by "0". The same
-                ' holds for any QOI code not listed below, including "IP".
-                N = 0
-            End If
-        Else
-            ' Number is in Warehouse
-            If QOI = "IE" Then N = Val(Info.Fields("InvoiceNo").Value & "") + 1
-            If QOI = "CN" Then N = Val(Info.Fields("CreditNo").Value & "") + 1
-            If QOI = "TI" Then N = Val(Info.Fields("TransferNo").Value & "") + 1
-            If QOI = "CO" Then N = Val(Info.Fields("PackSlipNo").Value & "") + 1
-            If QOI = "QT" Then N = Val(Info.Fields("QuoteNo").Value & "") + 1
-            If QOI = "SO" Then N = Val(Info.Fields("SuppOrdNo").Value & "") + 1
-            ' RFQ numbers are kept in PBSInfo, not Info.
-            If QOI = "RC" Then N = Val(PBSInfo.Fields("RFCNo").Value & "") + 1
-            If QOI = "JC" Then N = Val(Info.Fields("JobNo").Value & "") + 1
-            If QOI = "JN" Then N = Val(Info.Fields("JrnlNo").Value & "") + 1
-        End If
-        '
-        ' Close the files that were opened    
-        '
-        Info.Close()
-        PBSInfo.Close()
-        BusInfo.Close()
-        CsgnArea.Close()
-        db.Close()
-        ChDir(dir)
-        If Mid(dir, 2, 1) = ":" Then ChDrive(Mid(dir, 1, 1))
-        ' 
-        ' NextNumberSeriesDAO - return the calculated next number.
-        '
-        Return BusinessHeader + Trim(Str(N))
+        SyncLock NextNumberLock
+            Dim dir As String = CurDir
+            ' The current directory and drive are process-wide; they are put back after the database
+            ' is closed.
+            Try
+                ChDir(DBLocation)
+                If Mid(DBLocation, 2, 1) = ":" Then ChDrive(Mid(DBLocation, 1, 1))
+                ' Opened shared and read-only, so this only reads the stored last number and adds one;
+                ' nothing here stores the new value.
+                db = dbe.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
+                Info = db.OpenRecordset("Info")
+                PBSInfo = db.OpenRecordset("PBSInfo")
+                BusInfo = db.OpenRecordset("BusInfo")
+                CsgnArea = db.OpenRecordset("CsgnArea")
+                ' Seek only works on a table recordset with an index set, so the index is chosen before
+                ' seeking by area.
+                CsgnArea.Index = "Area"
+                '
+                ' Get the Business Header
+                Dim BusinessHeader = Trim(BusInfo.Fields("Prefix").Value & "")
+                '                                          HEADER (Eg: SB)  + Next Number(Eg 5244)                    
+                '
+                ' Is next number in warehouse or area?
+                If (WHArea > "" And BusInfo.Fields("CsgnInvoiceNumbers").Value = True) Then
+                    ' Number is in AREA 
+                    CsgnArea.Seek("=", WHArea)
+                    If Not CsgnArea.NoMatch Then
+                        If QOI = "IE" Then N = Val(CsgnArea.Fields("InvoiceNo").Value & "") + 1
+                        If QOI = "CN" Then N = Val(CsgnArea.Fields("CreditNo").Value & "") + 1
+                        If QOI = "TI" Then N = Val(CsgnArea.Fields("TransferNo").Value & "") + 1
+                        If QOI = "CO" Then N = Val(CsgnArea.Fields("PackSlipNo").Value & "") + 1
+                        If QOI = "QT" Then N = Val(CsgnArea.Fields("QuoteNo").Value & "") + 1
+                        If QOI = "SO" Then N = Val(CsgnArea.Fields("SuppOrdNo").Value & "") + 1
+                        If QOI = "RC" Then N = Val(CsgnArea.Fields("RFCNo").Value & "") + 1
+                        If QOI = "JC" Then N = Val(CsgnArea.Fields("JobNo").Value & "") + 1
+                        ' Journal numbers come from Info even when numbering is by area.
+                        If QOI = "JN" Then N = Val(Info.Fields("JrnlNo").Value & "") + 1
+                    Else
+                        ' An unknown area gives 0, so the result is the prefix followed by "0". The same
+                        ' holds for any QOI code not listed below, including "IP".
+                        N = 0
+                    End If
+                Else
+                    ' Number is in Warehouse
+                    If QOI = "IE" Then N = Val(Info.Fields("InvoiceNo").Value & "") + 1
+                    If QOI = "CN" Then N = Val(Info.Fields("CreditNo").Value & "") + 1
+                    If QOI = "TI" Then N = Val(Info.Fields("TransferNo").Value & "") + 1
+                    If QOI = "CO" Then N = Val(Info.Fields("PackSlipNo").Value & "") + 1
+                    If QOI = "QT" Then N = Val(Info.Fields("QuoteNo").Value & "") + 1
+                    If QOI = "SO" Then N = Val(Info.Fields("SuppOrdNo").Value & "") + 1
+                    ' RFQ numbers are kept in PBSInfo, not Info.
+                    If QOI = "RC" Then N = Val(PBSInfo.Fields("RFCNo").Value & "") + 1
+                    If QOI = "JC" Then N = Val(Info.Fields("JobNo").Value & "") + 1
+                    If QOI = "JN" Then N = Val(Info.Fields("JrnlNo").Value & "") + 1
+                End If
+                '
+                ' NextNumberSeriesDAO - return the calculated next number.
+                '
+                Return BusinessHeader + Trim(Str(N))
+            Finally
+                ' Close the files that were opened    
+                '
+                If Info IsNot Nothing Then Info.Close()
+                If PBSInfo IsNot Nothing Then PBSInfo.Close()
+                If BusInfo IsNot Nothing Then BusInfo.Close()
+                If CsgnArea IsNot Nothing Then CsgnArea.Close()
+                If db IsNot Nothing Then db.Close()
+                ChDir(dir)
+                If Mid(dir, 2, 1) = ":" Then ChDrive(Mid(dir, 1, 1))
+            End Try
+        End SyncLock
     End Function
 
 End Class
