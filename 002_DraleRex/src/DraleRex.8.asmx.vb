@@ -263,7 +263,7 @@ Partial Public Class DraleRex
                 ProdExtractArray(51) = "" 'Set to blank in case not customer specific
 
                 If PBSInfo2.Fields("CustomerPart").Value = True Then
-                    Dim CustPartRec As DAO.Recordset = DBase.OpenRecordset("Select custpart from custprce where custcode ='" & CustCode & "' and part ='" & Trim(ProductMast.Fields("Part").Value & "") & "'")
+                    Dim CustPartRec As DAO.Recordset = DBase.OpenRecordset("Select custpart from custprce where custcode ='" & CustCode & "' and part ='" & Trim(ProductMast.Fields("Part").Value & "").Replace("'", "''") & "'")
                     If CustPartRec.RecordCount > 0 Then
                         CustPartRec.MoveFirst()
                         ProdExtractArray(51) = Trim(CustPartRec.Fields("CustPart").Value & "")
@@ -305,7 +305,7 @@ Partial Public Class DraleRex
                     QtyPriceLevels = ""
                     PPrice = CalcPrice(CustMastTemp.Fields("PriceLvl").Value & "", PPrice, PbsInfo, ProductMast, CustMastTemp, PBSInfo2, BusInfo, PricingQty)
                     If CustMastTemp.Fields("PriceLastInvoiced").Value = True Then
-                        Dim PriceLastInvoiced As DAO.Recordset = DBase.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Trim(CustMastTemp.Fields("CustCode").Value & "") & "' and Part ='" & ProductMast.Fields("Part").Value & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, PbsInfo.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc ")
+                        Dim PriceLastInvoiced As DAO.Recordset = DBase.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Trim(CustMastTemp.Fields("CustCode").Value & "").Replace("'", "''") & "' and Part ='" & (ProductMast.Fields("Part").Value & "").Replace("'", "''") & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, PbsInfo.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc ")
                         If PriceLastInvoiced.RecordCount > 0 Then
                             CRefPrice = Val(PriceLastInvoiced.Fields("RefPrice").Value & "")
                             PPrice = Val(PriceLastInvoiced.Fields("Price").Value & "")
@@ -323,15 +323,15 @@ Partial Public Class DraleRex
                     End If
 
                     tempSQLPrice = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate FROM CustPrce "
-                    tempSQLPrice = tempSQLPrice & "WHERE ((CustCode = '" & Trim(CustMastTemp.Fields("Custcode").Value & "") & "'"
+                    tempSQLPrice = tempSQLPrice & "WHERE ((CustCode = '" & Trim(CustMastTemp.Fields("Custcode").Value & "").Replace("'", "''") & "'"
                     If Trim(CustMastTemp.Fields("PriceAs").Value & "") > "" Then
-                        tempSQLPrice &= " or CustCode = '" & CustMastTemp.Fields("PriceAs").Value & "'"
+                        tempSQLPrice &= " or CustCode = '" & (CustMastTemp.Fields("PriceAs").Value & "").Replace("'", "''") & "'"
                     End If
                     If Trim(CustMastTemp.Fields("PriceAs2").Value & "") > "" Then
-                        tempSQLPrice &= " or CustCode = '" & CustMastTemp.Fields("PriceAs2").Value & "'"
+                        tempSQLPrice &= " or CustCode = '" & (CustMastTemp.Fields("PriceAs2").Value & "").Replace("'", "''") & "'"
                     End If
                     tempSQLPrice = tempSQLPrice & ")"
-                    tempSQLPrice = tempSQLPrice & " and (Part = '" & Trim(ProductMast.Fields("Part").Value & "") & "'"
+                    tempSQLPrice = tempSQLPrice & " and (Part = '" & Trim(ProductMast.Fields("Part").Value & "").Replace("'", "''") & "'"
                     If lvl > "" Then
                         tempSQLPrice = tempSQLPrice & " or Group = '" & lvl & "'"
                     End If
@@ -444,6 +444,12 @@ Partial Public Class DraleRex
             GetSpecificProductDX = ProductResult
         Catch ex As Exception
             GetSpecificProductDX = "!" & ex.Message
+            If DBase IsNot Nothing Then
+                Try
+                    DBase.Close()
+                Catch
+                End Try
+            End If
         End Try
 
     End Function

@@ -177,6 +177,14 @@ Public Class PricingTests
         Assert.Equal("P1", Cell(Rpc("getcatproductpricedx", "P", "", "", "", "", "MAIN", Loc(dir), "0", "C2", "false", "1"), 1, "Part"))
     End Sub
 
+    <Fact>
+    Public Sub PartWithAnApostrophe_IsFoundAndPriced()
+        Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET Part = 'O''RING' WHERE Part = 'P3';")
+        Assert.Equal("O'RING", Cell(Rpc("getspecificproductdx", "O'RING", "MAIN", Loc(dir), "C2", "", "false", "1"), 1, "part"))
+        Assert.Equal("O'RING", Cell(Rpc("getproductpricealtdx", "Part = 'O''RING'", "ProdAlt.SuppPart Like 'S9*'", "MAIN", Loc(dir), "10", "C2", "false", "1"), 1, "Part"))
+    End Sub
+
     ''' <summary>Positional values as the page hands them to getFunction (13, the rest Nothing).</summary>
     Private Function Rpc(ParamArray a() As String) As String
         Dim rp(12) As String
