@@ -17,8 +17,9 @@ Partial Public Class DraleRex
     Private Function GenerateBTMinMaxLevels(ByVal strOptions As String, ByVal WHArea As String, ByVal DBLocation As String) As String
         Dim db As New DAO.DBEngine
         Dim MyTbl As DAO.Recordset, PrefSuppTbl As DAO.Recordset, RefTbl As DAO.Recordset, mystkTbl As DAO.Recordset
+        Dim InfoTbl As DAO.Recordset = Nothing, CurrDB As DAO.Database = Nothing
+        Dim savDir As String = ""
         Try
-            Dim InfoTbl As DAO.Recordset
             Dim ReturnString As String = ""
             Dim lngCount As Double
 
@@ -43,10 +44,9 @@ Partial Public Class DraleRex
             End If
             If dbLoc = "" Then dbLoc = "c:\pbsvb"
             If Right$(dbLoc, 1) <> "\" Then dbLoc = dbLoc & "\"
-            Dim savDir As String = CurDir()
+            savDir = CurDir()
             ChDir(dbLoc)
             If Mid$(dbLoc, 2, 1) = ":" Then ChDrive(Mid$(dbLoc, 1, 1))
-            Dim CurrDB As DAO.Database
             CurrDB = db.OpenDatabase(dbLoc & "\PBS.Mdb", False, False, ";pwd=" & dbPwd)
             InfoTbl = CurrDB.OpenRecordset("Info")
             mystkTbl = CurrDB.OpenRecordset("ProdCsgn")
@@ -107,13 +107,14 @@ Partial Public Class DraleRex
                                 If Val(PrefSuppTbl.Fields("MinStk").Value & "") > 0 Then myMinWeeks = Val(PrefSuppTbl.Fields("MinStk").Value & "")
                                 If Val(PrefSuppTbl.Fields("MaxStk").Value & "") > 0 Then myMaxWeeks = Val(PrefSuppTbl.Fields("MaxStk").Value & "")
                                 If InfoTbl.Fields("AirSea").Value = True And MyTbl.Fields("Sea").Value = True Then
-                                    If Val(PrefSuppTbl.Fields("MinStk").Value & "") > 0 Then myMinWeeks = Val(PrefSuppTbl.Fields("MinSea").Value & "")
-                                    If Val(PrefSuppTbl.Fields("MaxStk").Value & "") > 0 Then myMaxWeeks = Val(PrefSuppTbl.Fields("MaxSea").Value & "")
+                                    If Val(PrefSuppTbl.Fields("MinSea").Value & "") > 0 Then myMinWeeks = Val(PrefSuppTbl.Fields("MinSea").Value & "")
+                                    If Val(PrefSuppTbl.Fields("MaxSea").Value & "") > 0 Then myMaxWeeks = Val(PrefSuppTbl.Fields("MaxSea").Value & "")
                                 End If
                                 If Val(PrefSuppTbl.Fields("Averaging").Value & "") > 0 Then Period = Val(PrefSuppTbl.Fields("Averaging").Value & "")
                             End If
                         End If
                         If Period = 0 Then Period = 24
+                        If Period > 24 Then Period = 24
                         If myMinWeeks = 0 Then myMinWeeks = 4
                         If myMaxWeeks = 0 Then myMaxWeeks = 8
 
@@ -224,7 +225,30 @@ Partial Public Class DraleRex
 
             Return ReturnString
         Catch ex As Exception
+            CloseDaoQuietly(InfoTbl)
+            CloseDaoQuietly(mystkTbl)
+            CloseDaoQuietly(PrefSuppTbl)
+            CloseDaoQuietly(RefTbl)
+            CloseDaoQuietly(MyTbl)
+            Try
+                If CurrDB IsNot Nothing Then CurrDB.Close()
+            Catch
+            End Try
+            Try
+                If savDir <> "" Then
+                    ChDir(savDir)
+                    If Mid$(savDir, 2, 1) = ":" Then ChDrive(Mid$(savDir, 1, 1))
+                End If
+            Catch
+            End Try
             Return "!" & ex.Message
         End Try
     End Function
+
+    Private Sub CloseDaoQuietly(ByVal rs As DAO.Recordset)
+        Try
+            If rs IsNot Nothing Then rs.Close()
+        Catch
+        End Try
+    End Sub
 End Class
