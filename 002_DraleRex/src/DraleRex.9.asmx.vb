@@ -321,7 +321,7 @@ Partial Public Class DraleRex
                     QtyPriceLevels = ""
 
 
-                    QtyPrice = CalcPriceDR(dtCust.Rows(0).Item("PriceLvl").Value & "", QtyPrice, dtH, drv, dtCust, dtP, dtPan, PricingQty)
+                    QtyPrice = CalcPriceDR(dtCust.Rows(0).Item("PriceLvl") & "", QtyPrice, dtH, drv, dtCust, dtP, dtPan, PricingQty)
 
                     'Check if Price By Last Invoiced (CSP)
                     If dtCust.Rows(0).Item("PriceLastInvoiced") = True Then
