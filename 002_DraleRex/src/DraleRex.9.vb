@@ -69,7 +69,7 @@ Partial Public Class DraleRex
                     End If
                     If Not dt.Columns.Contains(dsFormula.Tables(0).Columns(0).ColumnName.Replace(fldTable, dt.TableName)) Then
                         dt.Columns.Add(dsFormula.Tables(0).Columns(0).ColumnName.Replace(fldTable, dt.TableName), dsFormula.Tables(0).Columns(0).DataType)
-                        saveValue = saveValue.Replace(fldTable, dt.TableName).Replace(".", "").Replace("[", "").Replace("]", "")
+                        saveValue = saveValue.Replace("{" + fldName + "}", "{" + dsFormula.Tables(0).Columns(0).ColumnName.Replace(fldTable, dt.TableName) + "}")
                     End If
                 Next
                 Dim drNew As DataRow = dt.NewRow
@@ -347,12 +347,13 @@ Partial Public Class DraleRex
             Else
                 sw1.Start()
                 sw1.Stop()
+                ra = Double.NaN
             End If
 
             doubleThreadResult = ra
             generateFormula = doubleThreadResult
         Catch ex As Exception
-            doubleThreadResult = 0
+            doubleThreadResult = Double.NaN
             generateFormula = doubleThreadResult
         End Try
     End Function
@@ -469,29 +470,33 @@ Partial Public Class DraleRex
         Dim splType() As String
         Dim strFormula As String = sValue
 
-        If InStr(LCase(sValue), "if ") > 0 Then
-            fxText = ""
-            fxText = fxText & "Function Main()" + vbCrLf
-            Dim fType As String = strFormula
-            fType = fType.Replace(vbCrLf, " ")
-            Do While InStr(fType, "  ") > 0
-                fType = fType.Replace("  ", " ")
-            Loop
-            If InStr(LCase(sValue), "then") > 0 Then
-                fType = fType.Replace("then", "then " + "main" + " =").Replace("else", "else " + "main" + " =")
-                fType = fType.Replace("  ", " ")
-                fType = fType.Replace("main = if ", " if ")
+        Try
+            If InStr(LCase(sValue), "if ") > 0 Then
+                fxText = ""
+                fxText = fxText & "Function Main()" + vbCrLf
+                Dim fType As String = strFormula
+                fType = fType.Replace(vbCrLf, " ")
+                Do While InStr(fType, "  ") > 0
+                    fType = fType.Replace("  ", " ")
+                Loop
+                If InStr(LCase(sValue), "then") > 0 Then
+                    fType = fType.Replace("then", "then " + "main" + " =").Replace("else", "else " + "main" + " =")
+                    fType = fType.Replace("  ", " ")
+                    fType = fType.Replace("main = if ", " if ")
+                Else
+                    fType = "main = " + fType
+                End If
+                fxText = fxText & fType + vbCrLf
+                fxText = fxText & "End Function" + vbCrLf
+                msc.Reset()
+                msc.AddCode(fxText)
+                resultString = msc.Eval("Main")
             Else
-                fType = "main = " + fType
+                resultString = msc.Eval(strFormula)
             End If
-            fxText = fxText & fType + vbCrLf
-            fxText = fxText & "End Function" + vbCrLf
-            msc.Reset()
-            msc.AddCode(fxText)
-            resultString = msc.Eval("Main")
-        Else
-            resultString = msc.Eval(strFormula)
-        End If
+        Catch ex As Exception
+            resultString = "!" + Mid(ex.Message, 1, 250)
+        End Try
         sw1.Stop()
         threadResult = resultString
         evalStringFormula = threadResult
