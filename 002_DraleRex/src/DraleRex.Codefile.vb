@@ -4,10 +4,11 @@ Partial Public Class DraleRex : Inherits System.Web.UI.Page
 
    Public Function deleteProduct(ByVal dbLocation As String, ByVal part As String) As String
       ' /// delete product method ///
+      Dim db As DAO.Database = Nothing
       Try
          '   CREATE DBENGINE ...
          Dim dbEngine As New DAO.DBEngine
-         Dim db As DAO.Database, rsProd As DAO.Recordset, rsInfo As DAO.Recordset
+         Dim rsProd As DAO.Recordset, rsInfo As DAO.Recordset
          Dim sResults As String = ""
          '   AUTOPOSITION DB LOCATION ...
          If dbLocation = Chr(46) Then
@@ -56,7 +57,7 @@ Partial Public Class DraleRex : Inherits System.Web.UI.Page
             Throw New System.Exception("Cannot delete a product with stock on hand or active orders...")
          End If
          Dim rsSo As DAO.Recordset
-         rsSo = db.OpenRecordset("Select * from stktrans in pbo.mdb where Part ='" & Replace(part, "'", "''") & "' and ord <>0 and (trntype = 'CO' or trntype = 'BO' or trntype ='SO')")
+         rsSo = db.OpenRecordset("Select * from stktrans in '" & dbLocation & "pbo.mdb' where Part ='" & Replace(part, "'", "''") & "' and ord <>0 and (trntype = 'CO' or trntype = 'BO' or trntype ='SO')")
          If rsSo.RecordCount > 0 Then
             rsSo.Close()
             rsProd.Close()
@@ -66,7 +67,7 @@ Partial Public Class DraleRex : Inherits System.Web.UI.Page
          rsSo.Close()
          Dim pdate As String = Format(DateAdd("m", -24, PbsDate), "dd/MMM/yyyy")
          Mid(pdate, 1, 2) = "01"
-         Dim rs As DAO.Recordset = db.OpenRecordset("Select * from stktrans in " & sDat & " where Part ='" & Replace(part, "'", "''") & "' and duedate >= #" & pdate & "# and ord > 0")
+         Dim rs As DAO.Recordset = db.OpenRecordset("Select * from stktrans in '" & dbLocation & sDat & "' where Part ='" & Replace(part, "'", "''") & "' and duedate >= #" & pdate & "# and ord > 0")
          If rs.RecordCount > 0 Then
             rs.Close()
             rsProd.Close()
@@ -84,12 +85,17 @@ Partial Public Class DraleRex : Inherits System.Web.UI.Page
          db.Close()
          Return "Success"
       Catch EX As Exception
+         Try
+            If db IsNot Nothing Then db.Close()
+         Catch
+         End Try
          Return "!" & EX.Message
       End Try
    End Function
 
    Public Function deleteCustomer(ByVal dbLocation As String, ByVal custcode As String) As String
       ' /// delete customer method ///
+      Dim db As DAO.Database = Nothing
       Try
          '   CREATE DBENGINE ...
          Dim dbEngine As New DAO.DBEngine
@@ -114,7 +120,7 @@ Partial Public Class DraleRex : Inherits System.Web.UI.Page
             dbLocation += "\"
          End If
          '   OPEN DATABASE/TABLE ...
-         Dim db As DAO.Database, rsCust As DAO.Recordset, rsInfo As DAO.Recordset
+         Dim rsCust As DAO.Recordset, rsInfo As DAO.Recordset
          Dim CurPath As String = CurDir()
          ChDir(dbLocation)
          If Mid(dbLocation, 2, 1) = ":" Then
@@ -140,7 +146,7 @@ Partial Public Class DraleRex : Inherits System.Web.UI.Page
             Throw New System.Exception("Cannot delete a customer with a balance or active statistics ...")
          End If
          Dim rsSo As DAO.Recordset
-         rsSo = db.OpenRecordset("Select * from stktrans in pbo.mdb where reference ='" & Replace(custcode, "'", "''") & "' and ord <>0 and (trntype = 'CO' or trntype = 'BO' or trntype ='QT')")
+         rsSo = db.OpenRecordset("Select * from stktrans in '" & dbLocation & "pbo.mdb' where reference ='" & Replace(custcode, "'", "''") & "' and ord <>0 and (trntype = 'CO' or trntype = 'BO' or trntype ='QT')")
          If rsSo.RecordCount > 0 Then
             rsSo.Close()
             rsCust.Close()
@@ -150,7 +156,7 @@ Partial Public Class DraleRex : Inherits System.Web.UI.Page
          rsSo.Close()
          Dim pdate As String = Format(DateAdd("m", -24, PbsDate), "dd/MMM/yyyy")
          Mid(pdate, 1, 2) = "01"
-         Dim rs As DAO.Recordset = db.OpenRecordset("Select * from pbstrans in " & sDat & " where Custcode ='" & Replace(custcode, "'", "''") & "' and duedate >= #" & pdate & "# and (trntype = 'IE' or trntype ='CR' or trntype = 'TI')")
+         Dim rs As DAO.Recordset = db.OpenRecordset("Select * from pbstrans in '" & dbLocation & sDat & "' where Custcode ='" & Replace(custcode, "'", "''") & "' and duedate >= #" & pdate & "# and (trntype = 'IE' or trntype ='CR' or trntype = 'TI')")
          If rs.RecordCount > 0 Then
             rs.Close()
             rsCust.Close()
@@ -163,12 +169,17 @@ Partial Public Class DraleRex : Inherits System.Web.UI.Page
          db.Close()
          Return "Success"
       Catch EX As Exception
+         Try
+            If db IsNot Nothing Then db.Close()
+         Catch
+         End Try
          Return "!" & EX.Message
       End Try
    End Function
 
    Public Function deleteSupplier(ByVal dbLocation As String, ByVal suppcode As String) As String
       ' /// delete supplier method ///
+      Dim db As DAO.Database = Nothing
       Try
          '   CREATE DBENGINE ...
          Dim dbEngine As New DAO.DBEngine
@@ -193,7 +204,7 @@ Partial Public Class DraleRex : Inherits System.Web.UI.Page
             dbLocation += "\"
          End If
          '   OPEN DATABASE/TABLE ...
-         Dim db As DAO.Database, rsSupp As DAO.Recordset, rsInfo As DAO.Recordset
+         Dim rsSupp As DAO.Recordset, rsInfo As DAO.Recordset
          Dim CurPath As String = CurDir()
          ChDir(dbLocation)
          If Mid(dbLocation, 2, 1) = ":" Then
@@ -219,7 +230,7 @@ Partial Public Class DraleRex : Inherits System.Web.UI.Page
             Throw New System.Exception("Cannot delete a supplier with a balance or active statistics ...")
          End If
          Dim rsSo As DAO.Recordset
-         rsSo = db.OpenRecordset("Select * from stktrans in pbo.mdb where reference ='" & Replace(suppcode, "'", "''") & "' and ord <>0 and (trntype = 'SO')")
+         rsSo = db.OpenRecordset("Select * from stktrans in '" & dbLocation & "pbo.mdb' where reference ='" & Replace(suppcode, "'", "''") & "' and ord <>0 and (trntype = 'SO')")
          If rsSo.RecordCount > 0 Then
             rsSo.Close()
             rsSupp.Close()
@@ -229,7 +240,7 @@ Partial Public Class DraleRex : Inherits System.Web.UI.Page
          rsSo.Close()
          Dim pdate As String = Format(DateAdd("m", -24, PbsDate), "dd/MMM/yyyy")
          Mid(pdate, 1, 2) = "01"
-         Dim rs As DAO.Recordset = db.OpenRecordset("Select * from pbstrans in " & sDat & " where SuppCode ='" & Replace(suppcode, "'", "''") & "' and duedate >= #" & pdate & "# and (trntype = 'GI' or trntype ='SP')")
+         Dim rs As DAO.Recordset = db.OpenRecordset("Select * from pbstrans in '" & dbLocation & sDat & "' where SuppCode ='" & Replace(suppcode, "'", "''") & "' and duedate >= #" & pdate & "# and (trntype = 'GI' or trntype ='SP')")
          If rs.RecordCount > 0 Then
             rs.Close()
             rsSupp.Close()
@@ -242,6 +253,10 @@ Partial Public Class DraleRex : Inherits System.Web.UI.Page
          db.Close()
          Return "Success"
       Catch EX As Exception
+         Try
+            If db IsNot Nothing Then db.Close()
+         Catch
+         End Try
          Return "!" & EX.Message
       End Try
    End Function
