@@ -30,7 +30,7 @@ Partial Public Class DraleRex
 
             Using FileToAppend As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 Dim Writer As New StreamWriter(FileToAppend)
-                Writer.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & postingID & " " & transactionID & " " & sut.dxTransaction.Replace(ControlChars.Lf, "").Replace(ControlChars.Cr, ""))
+                Writer.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & postingID & " " & transactionID & " " & sut.dxTransaction.Replace(ControlChars.Lf, "").Replace(ControlChars.Cr, ""))
                 Writer.Flush()
                 Writer.Close()
             End Using
@@ -58,7 +58,7 @@ Partial Public Class DraleRex
 
             Using FileToAppend As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 Dim Writer As New StreamWriter(FileToAppend)
-                Writer.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & postingID & " " & transactionID & " " & cit.dxTransaction.Replace(ControlChars.Lf, "").Replace(ControlChars.Cr, ""))
+                Writer.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & postingID & " " & transactionID & " " & cit.dxTransaction.Replace(ControlChars.Lf, "").Replace(ControlChars.Cr, ""))
                 Writer.Flush()
                 Writer.Close()
             End Using
@@ -86,7 +86,7 @@ Partial Public Class DraleRex
 
             Using FileToAppend As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 Dim Writer As New StreamWriter(FileToAppend)
-                Writer.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & postingID & " " & transactionID & " " & sut.dxTransaction.Replace(ControlChars.Lf, "").Replace(ControlChars.Cr, ""))
+                Writer.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & postingID & " " & transactionID & " " & sut.dxTransaction.Replace(ControlChars.Lf, "").Replace(ControlChars.Cr, ""))
                 Writer.Flush()
                 Writer.Close()
             End Using
@@ -114,7 +114,7 @@ Partial Public Class DraleRex
 
             Using FileToAppend As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 Dim Writer As New StreamWriter(FileToAppend)
-                Writer.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & postingID & " " & transactionID & " " & sut.dxTransaction.Replace(ControlChars.Lf, "").Replace(ControlChars.Cr, ""))
+                Writer.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & postingID & " " & transactionID & " " & sut.dxTransaction.Replace(ControlChars.Lf, "").Replace(ControlChars.Cr, ""))
                 Writer.Flush()
                 Writer.Close()
             End Using
@@ -142,7 +142,7 @@ Partial Public Class DraleRex
 
             Using FileToAppend As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 Dim Writer As New StreamWriter(FileToAppend)
-                Writer.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & postingID & " " & transactionID & " " & gim.dxTransaction.Replace(ControlChars.Lf, "").Replace(ControlChars.Cr, ""))
+                Writer.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & postingID & " " & transactionID & " " & gim.dxTransaction.Replace(ControlChars.Lf, "").Replace(ControlChars.Cr, ""))
                 Writer.Flush()
                 Writer.Close()
             End Using
@@ -170,7 +170,7 @@ Partial Public Class DraleRex
 
             Using FileToAppend As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 Dim Writer As New StreamWriter(FileToAppend)
-                Writer.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & postingID & " " & transactionID & " " & dis.dxTransaction.Replace(ControlChars.Lf, "").Replace(ControlChars.Cr, ""))
+                Writer.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & postingID & " " & transactionID & " " & dis.dxTransaction.Replace(ControlChars.Lf, "").Replace(ControlChars.Cr, ""))
                 Writer.Flush()
                 Writer.Close()
             End Using
@@ -341,6 +341,8 @@ Partial Public Class DraleRex
             Dim zdate As Date = CType(rz.Fields("LastDate").Value, Date)
             rz.Close()
             rs.Close()
+            osdb.Close()
+            ozdb.Close()
 
             If sdate <> zdate Then
                 Return ("RefreshDB Required")
@@ -375,6 +377,8 @@ Partial Public Class DraleRex
             EditRec(rs)
             rs.Fields(fieldName).Value = value
             UpdateRec(rs)
+            rs.Close()
+            odb.Close()
 
             Return ("Success")
         Catch ex As Exception
