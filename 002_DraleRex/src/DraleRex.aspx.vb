@@ -77,20 +77,20 @@ Partial Class DraleRex
                     Dim reader As New StreamReader(Request.InputStream)
                     Dim reqFromPost As String = reader.ReadToEnd
                     ' UrlDecode would turn a literal "+" into a space. Escaping it first keeps it,
-                    ' so "a+b" becomes "a%2Bb" and decodes back to "a+b".
+                    ' so "a+b" becomes "a%2Bb" and decodes back to "a+b". Each value is decoded
+                    ' after the split, so an encoded "&" stays inside its value.
                     reqFromPost = reqFromPost.Replace("+", "%2B")
-                    Dim urlDecoded As String = HttpUtility.UrlDecode(reqFromPost)
 
-                    sString = urlDecoded.Split("&")
+                    sString = reqFromPost.Split("&")
                     ' This replaces the 13-slot array with one slot per posted pair.
-                    Params = urlDecoded.Split("&")
+                    Params = reqFromPost.Split("&")
 
                     For i As Integer = 0 To sString.Length - 1
                         EqlPosn = InStr(sString(i), "=")
                         ' Only the text after the first "=" is kept and the names are dropped, so
                         ' values go on in posted order. "fn=list" gives EqlPosn 3 and "list". A
                         ' piece with no "=" is kept whole.
-                        Params(i) = Mid(sString(i), EqlPosn + 1, Len(sString(i)) - EqlPosn)
+                        Params(i) = HttpUtility.UrlDecode(Mid(sString(i), EqlPosn + 1, Len(sString(i)) - EqlPosn))
 
                     Next
                 Else
