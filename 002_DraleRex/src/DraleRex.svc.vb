@@ -249,6 +249,7 @@ Partial Public Class DraleRex
                   For I1 = 0 To ds.Tables(0).Rows.Count - 1
                       With ds.Tables(0).Rows(I1)
                           If .Item("Part") <> PartO Then
+                              PartO = .Item("Part") & ""
                               If WHArea = "" Or Trim(UCase(WHArea)) = "CONSOLIDATED" Or Trim(UCase(WHArea)) = "ALL" Then
                                   ' In both branches minO holds stock on hand, maxO the minimum
                                   ' level and volO the maximum level.
@@ -319,6 +320,7 @@ Partial Public Class DraleRex
                               If suggOrderQty > 0 Then
                                   C += 1
                                   If C > 1000 Then
+                                      C = 1000
                                       Exit For
                                   End If      ' up to 1000
 
