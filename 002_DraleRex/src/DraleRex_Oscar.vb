@@ -38,7 +38,12 @@ Partial Public Class DraleRex
 
         Dim vehid As Integer = Val(vehicleID)
         Dim grpid As Integer = Val(groupID)
-        Dim subgrpid As Integer = CInt(subgroupID)
+        Dim subgrpid As Integer
+        Try
+            subgrpid = CInt(subgroupID)
+        Catch ex As Exception
+            getOscarVehiclePartsDX = "!" & ex.Message : Exit Function
+        End Try
 
         Dim partsDT As New DataTable
         Dim pblDT As New DataTable
@@ -190,13 +195,13 @@ Partial Public Class DraleRex
                     dxdt1 = CreateDXFromDataTable(cldt1, 0.0)
                     Dim url As String = "http://" & POLServerIP & "/peltalia/dralerex.aspx"
                     Dim responsereader As String = ""
-                    Dim postData As String = "f=getproductpadx&dxpa=" & dxdt1.Replace("&", "^") & " &wh=" & "&custcode=" & custCode & "&suppcode=" & "&lcn=" & dbLocation & "&rebate=" & rebateYN
+                    Dim postData As String = "f=getproductpadx&dxpa=" & formValue(dxdt1.Replace("&", "^")) & " &wh=" & "&custcode=" & formValue(custCode) & "&suppcode=" & "&lcn=" & formValue(dbLocation) & "&rebate=" & rebateYN
                     Using client As New WebClient
                         client.Proxy = Nothing
                         client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                        Dim bytes As Byte() = System.Text.Encoding.ASCII.GetBytes(postData)
+                        Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(postData)
                         Dim response As Byte() = client.UploadData(New Uri(url), "POST", bytes)
-                        responsereader = System.Text.Encoding.ASCII.GetString(response)
+                        responsereader = System.Text.Encoding.UTF8.GetString(response)
                         dxdt1 = responsereader
                     End Using
                     cldt1 = CreateDataTableFromDX(dxdt1)
@@ -243,13 +248,13 @@ Partial Public Class DraleRex
                 Else
                     Dim url As String = "http://" & oscarRefIP & "/peltalia/dralerex.aspx"
                     Dim responsereader As String = ""
-                    Dim postData As String = "f=getrefproductpadx&dxpa=" & dxdt1.Replace("&", "^") & "&lcn=" & oscarRefLocation & "&db=" & oscarRefDB
+                    Dim postData As String = "f=getrefproductpadx&dxpa=" & formValue(dxdt1.Replace("&", "^")) & "&lcn=" & formValue(oscarRefLocation) & "&db=" & formValue(oscarRefDB)
                     Using client As New WebClient
                         client.Proxy = Nothing
                         client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                        Dim bytes As Byte() = System.Text.Encoding.ASCII.GetBytes(postData)
+                        Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(postData)
                         Dim response As Byte() = client.UploadData(New Uri(url), "POST", bytes)
-                        responsereader = System.Text.Encoding.ASCII.GetString(response)
+                        responsereader = System.Text.Encoding.UTF8.GetString(response)
                         dxdt1 = responsereader
                     End Using
                 End If
@@ -299,7 +304,7 @@ Partial Public Class DraleRex
                                         If orw > -1 Then
                                             Dim pCode As String = Trim(dv.Item(orw).Item("PriceLvl01") & "")
                                             If cdt2.Rows(0).Item("CustomerType") = "T" Then
-                                                pCode = Trim(dt.Rows(orw).Item("PriceLvl02") & "")
+                                                pCode = Trim(dv.Item(orw).Item("PriceLvl02") & "")
                                             End If
                                             If cdt2.Rows(0).Item("CustomerType") = "D" Then
                                                 pCode = Trim(dv.Item(orw).Item("PriceLvl03") & "")
