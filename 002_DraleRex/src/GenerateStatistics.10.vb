@@ -135,17 +135,30 @@ Partial Public Class GenerateStatistics
             End If
             Return "Success"
         Catch ex As Exception
+            If pw IsNot Nothing Then
+                Try
+                    pw.Close()
+                Catch
+                End Try
+            End If
+            If sStart <> "" Then
+                ChDir(sStart)
+                If Mid$(sStart, 2, 1) = ":" Then
+                    ChDrive(Mid$(sStart, 1, 1))
+                End If
+            End If
             Return "!" & ex.Message
         End Try
     End Function
 
 
     Public Function SetNewPeriod(ByVal dblocation As String)
+        Dim pw As DAO.Database
+        Dim sStart As String = CurDir$()
         Try
             Dim db As New DAO.DBEngine
-            Dim pw As DAO.Database
             Dim trInfo As DAO.Recordset
-            Dim sStart, sdbFile As String
+            Dim sdbFile As String
             Dim stkAdr As Integer
             Dim oldPeriod As Date
             ChDir(dblocation)
@@ -161,16 +174,31 @@ Partial Public Class GenerateStatistics
             ' of month 1 of Y+1, so PeriodNo is 1 and YearNo is Y+1. The date is formatted and
             ' parsed with the same culture's month names.
             Dim newPeriod As Date = CDate(DateAdd(DateInterval.Month, 1, oldPeriod).ToString("01/MMM/yyyy"))
-            PBS.EditRec(trInfo)
+            If PBS.EditRec(trInfo) = False Then
+                Throw New Exception("Error SetNewPeriod " & PBS.errorMessage)
+            End If
             trInfo.Fields("PbsDate").Value = newPeriod
             trInfo.Fields("PeriodNo").Value = Month(newPeriod)
             trInfo.Fields("YearNo").Value = Year(newPeriod)
-            PBS.UpdateRec(trInfo)
+            If PBS.UpdateRec(trInfo) = False Then
+                Throw New Exception("Error SetNewPeriod " & PBS.errorMessage)
+            End If
             trInfo.Close()
             pw.Close()
             Return "Success"
         Catch ex As Exception
+            If pw IsNot Nothing Then
+                Try
+                    pw.Close()
+                Catch
+                End Try
+            End If
             Return "!" & ex.Message
+        Finally
+            ChDir(sStart)
+            If Mid$(sStart, 2, 1) = ":" Then
+                ChDrive(Mid$(sStart, 1, 1))
+            End If
         End Try
     End Function
 
@@ -264,7 +292,7 @@ Partial Public Class GenerateStatistics
                 If DataAccess.UpdateSQL(sql, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return PBS.errorMessage
                 End If
-                sql = "Delete * from stktrans where stktrans.reference ='DELETE' and stktrans.id like 'CO*'"
+                sql = "Delete * from pbo.stktrans where stktrans.reference ='DELETE' and stktrans.id like 'CO*'"
                 If DataAccess.UpdateSQL(sql, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return PBS.errorMessage
                 End If
@@ -272,7 +300,7 @@ Partial Public Class GenerateStatistics
                 If DataAccess.UpdateSQL(sql, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return PBS.errorMessage
                 End If
-                sql = "Delete * from stktrans where stktrans.reference ='DELETE' and stktrans.id like 'SO*'"
+                sql = "Delete * from pbo.stktrans where stktrans.reference ='DELETE' and stktrans.id like 'SO*'"
                 If DataAccess.UpdateSQL(sql, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return PBS.errorMessage
                 End If
@@ -282,7 +310,7 @@ Partial Public Class GenerateStatistics
                 If DataAccess.UpdateSQL(sql, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return PBS.errorMessage
                 End If
-                sql = "Delete * from pbstrans where pbstrans.custcode ='DELETE' and pbstrans.id like 'CO*'"
+                sql = "Delete * from pbo.pbstrans where pbstrans.custcode ='DELETE' and pbstrans.id like 'CO*'"
                 If DataAccess.UpdateSQL(sql, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return PBS.errorMessage
                 End If
@@ -290,7 +318,7 @@ Partial Public Class GenerateStatistics
                 If DataAccess.UpdateSQL(sql, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return PBS.errorMessage
                 End If
-                sql = "Delete * from pbstrans where pbstrans.suppcode ='DELETE' and pbstrans.id like 'SO*'"
+                sql = "Delete * from pbo.pbstrans where pbstrans.suppcode ='DELETE' and pbstrans.id like 'SO*'"
                 If DataAccess.UpdateSQL(sql, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return PBS.errorMessage
                 End If
