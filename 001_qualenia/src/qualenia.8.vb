@@ -2,12 +2,13 @@ Partial Public Class qualenia
     Inherits System.Windows.Forms.Form
 
     Public Sub importFSWebOrder(ByVal OrderFilename)
+        Dim sr As System.IO.StreamReader = Nothing
         Try
             ' FileShare.ReadWrite lets the export be opened while another process still holds it
             ' open.
             Dim stream As New System.IO.FileStream(OrderFilename,
-                                        IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
-            Dim sr As New System.IO.StreamReader(stream)
+                                        IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
+            sr = New System.IO.StreamReader(stream)
             Dim ALine As String = ""
             Dim CustCode As String = ""
             Dim Customer() As String
@@ -187,10 +188,9 @@ Partial Public Class qualenia
                         StktransRow("RefPrice") = Val(Customer(15) & "")
                         StktransRow("Disc") = "0"
                         StktransRow("Price") = Val(Customer(15) & "")
-                        ' The string fields are multiplied as numbers, so price 12.50 and quantity
-                        ' 2 give Nett 25. Non-numeric text throws and ends in the catch, unlike
-                        ' Val, which returns 0.
-                        StktransRow("Nett") = Val(CStr(Customer(15) * Customer(14) & ""))
+                        ' Price 12.50 and quantity 2 give Nett 25. Blank or non-numeric text
+                        ' counts as 0, as it does for the price and quantity above.
+                        StktransRow("Nett") = Val(Customer(15) & "") * Val(Customer(14) & "")
                         StktransRow("StoreID") = Trim(Mid(Customer(10), 1, 10) & "")
 
                         StktransDT.Rows.Add(StktransRow)
@@ -206,6 +206,8 @@ Partial Public Class qualenia
             ' "!Format Incorrect".
             MsgBox(ex.Message, MsgBoxStyle.Critical)
             PbstransDT.TableName = "!Format Incorrect"
+        Finally
+            If sr IsNot Nothing Then sr.Close()
         End Try
     End Sub
     ''' <summary>
@@ -213,10 +215,11 @@ Partial Public Class qualenia
     ''' error aborts.
     ''' </summary>
     Public Sub importFoxWebOrder(ByVal OrderFilename)
+        Dim sr As System.IO.StreamReader = Nothing
         Try
             Dim stream As New System.IO.FileStream(OrderFilename,
-                                    IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
-            Dim sr As New System.IO.StreamReader(stream)
+                                    IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
+            sr = New System.IO.StreamReader(stream)
             Dim ALine As String = ""
             Dim CustCode As String = ""
             Dim Customer() As String
@@ -357,7 +360,7 @@ Partial Public Class qualenia
                         StktransRow("RefPrice") = Val(Customer(15) & "")
                         StktransRow("Disc") = "0"
                         StktransRow("Price") = Val(Customer(15) & "")
-                        StktransRow("Nett") = Val(CStr(Customer(15) * Customer(13) & ""))
+                        StktransRow("Nett") = Val(Customer(15) & "") * Val(Customer(13) & "")
                         ' StoreID is "p2w" plus up to 10 characters of the buyer ID field.
                         StktransRow("StoreID") = "p2w" & Trim(Mid(Customer(7), 1, 10) & "")
 
@@ -374,6 +377,8 @@ Partial Public Class qualenia
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)
             PbstransDT.TableName = "!Format Incorrect"
+        Finally
+            If sr IsNot Nothing Then sr.Close()
         End Try
     End Sub
 
