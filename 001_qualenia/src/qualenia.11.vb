@@ -51,7 +51,7 @@ Partial Public Class qualenia
                     Dim ordStatusFileName As String = xtrim(ordSFNTemp(2).Replace(".csv", ""))
 
                     ' open it 
-                    Dim ordOrigOrderFile As New FileStream(ordFullFilePath, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                    Dim ordOrigOrderFile As New FileStream(ordFullFilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                     Dim ordImportOrderFile As New StreamReader(ordOrigOrderFile)
                     '------------------------------------------------------------
                     Dim ordAllDataLines As New List(Of String)
