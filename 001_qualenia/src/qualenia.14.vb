@@ -14,8 +14,8 @@ Partial Public Class qualenia
 
     ''' <summary>
     ''' Creates any missing parts, then sends one invoice with its item lines as a single
-    ''' transaction string. Returns the transaction id, a status starting with "!", or an exception
-    ''' message.
+    ''' transaction string. Returns the transaction id, or a status or exception message starting
+    ''' with "!".
     ''' </summary>
     Function importNetoInvoice() As String
         Try
@@ -335,7 +335,7 @@ Partial Public Class qualenia
 
             Return IE.TransactionID
         Catch ex As Exception
-            Return ex.Message
+            Return "!" & ex.Message
         End Try
     End Function
 
