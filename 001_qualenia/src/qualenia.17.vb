@@ -6,8 +6,8 @@ Partial Public Class qualenia
 
     ''' <summary>
     ''' Posts the loaded invoice through IE. Returns IE.TransactionID on success. On failure it
-    ''' returns either IE.Status, which starts with "!", or the message of any exception raised on
-    ''' the way.
+    ''' returns either IE.Status or the message of any exception raised on the way, both starting
+    ''' with "!".
     ''' </summary>
     Function importMagnetoInvoice() As String
         Try
@@ -335,7 +335,7 @@ Partial Public Class qualenia
                 Return IE.TransactionID
             End If
         Catch ex As Exception
-            Return ex.Message
+            Return "!" & ex.Message
         End Try
 
     End Function
@@ -377,7 +377,7 @@ Partial Public Class qualenia
                     Dim sr As StreamReader
                     Dim fs As FileStream
 
-                    fs = New FileStream(fname, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)    'Opens file allowing other programs to read it at the same time
+                    fs = New FileStream(fname, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)    'Opens file allowing other programs to read it at the same time
                     sr = New StreamReader(fs)   'Open the text file for reading
 
                     'Read each line from the file and add to the list for storage
