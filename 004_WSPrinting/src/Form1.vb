@@ -125,7 +125,7 @@ Public Class Form1
 
         If System.IO.File.Exists(fle) Then
             ' Read Files durectly from text file ( path "C:\Pbs\AutoPrint\prodlbl.txt" ) 
-            Dim printfile As New IO.FileStream(fle, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
+            Dim printfile As New IO.FileStream(fle, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
             Dim printReader As New IO.StreamReader(printfile)
             Dim line As String = ""
             ' Ten slots, holding fields 0 to 9 of one "^"-separated line.
