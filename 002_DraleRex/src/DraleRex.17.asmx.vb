@@ -642,15 +642,15 @@ Partial Public Class DraleRex
             If UpdateRec(rsPbsTrn) = False Then Throw New Exception("Error-Update " & rsPbsTrn.Name & "-" & errorMessage)
 
             If dxTrn > "" Then
-                EditRec(rsBus)
+                If EditRec(rsBus) = False Then Throw New Exception("Error-Edit " & rsBus.Name & "-" & errorMessage)
                 rsBus.Fields("LastPostingUID").Value = Val(rsBus.Fields("LastPostingUID").Value & "") + 1
                 pNo = rsBus.Fields("LastPostingUID").Value
-                UpdateRec(rsBus)
+                If UpdateRec(rsBus) = False Then Throw New Exception("Error-Update " & rsBus.Name & "-" & errorMessage)
                 Dim PostRef As String = RSet(pNo, 10)
                 DXORef = LSet("CO" & NewPackSlipNo, 10)
                 Using uwriter As New System.IO.FileStream(DBLocation & "\PBSPost.LOG", IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.ReadWrite)
                     Dim uswriter As New StreamWriter(uwriter)
-                    uswriter.WriteLine(Now.ToString("dd/MMM/yyyy hh:mm:ss") & " " & PostRef & " " & DXORef & " " & dxTrn.Replace(vbCr, "").Replace(vbLf, ""))
+                    uswriter.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & PostRef & " " & DXORef & " " & dxTrn.Replace(vbCr, "").Replace(vbLf, ""))
                     uswriter.Flush()
                     uswriter.Close()
                 End Using
