@@ -157,6 +157,15 @@ Partial Module DataAccess
                 PBSDb.Close()
 
             Else  '-----------------------------MergeYn = True ----------------------------------------------
+                If String.Compare(custFrom, custTo, True) = 0 Then
+                    CustRs.Close() : PBSDb.Close()
+                    Return "!CustCode: " + custTo + " cannot be merged into itself..."
+                End If
+                CustRs.Seek("=", custTo)
+                If CustRs.NoMatch Then
+                    CustRs.Close() : PBSDb.Close()
+                    Return "!CustCode: " + custTo + " not found..."
+                End If
 
                 ' Monthly history of the source is added into the target row for the same year and
                 ' month; missing target months are created first.

@@ -113,6 +113,8 @@ Public Class DataFunctionTests
         Assert.Equal("C20", Scalar(dir, "Select PriceAs from Customer where CustCode = 'C1'"))
         Assert.Equal("Success", Post("changecustcode", "C20", "C3", "true", dir))
         Assert.Equal("C3", Scalar(dir, "Select PriceAs from Customer where CustCode = 'C1'"))
+        Assert.StartsWith("!CustCode: C3 cannot be merged into itself", Post("changecustcode", "C3", "C3", "true", dir))
+        Assert.Equal("Third Customer", Scalar(dir, "Select Name from Customer where CustCode = 'C3'"))
     End Sub
 
     <Fact>
