@@ -126,7 +126,7 @@ Partial Public Class GenerateStatistics
                 If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
-                SQL = "Delete * from stktrans where stktrans.reference ='DELETE' and stktrans.id like 'CO*'"
+                SQL = "Delete * from pbo.stktrans where stktrans.reference ='DELETE' and stktrans.id like 'CO*'"
                 If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
@@ -134,7 +134,7 @@ Partial Public Class GenerateStatistics
                 If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
-                SQL = "Delete * from stktrans where stktrans.reference ='DELETE' and stktrans.id like 'SO*'"
+                SQL = "Delete * from pbo.stktrans where stktrans.reference ='DELETE' and stktrans.id like 'SO*'"
                 If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
@@ -143,7 +143,7 @@ Partial Public Class GenerateStatistics
                 If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
-                SQL = "Delete * from pbstrans where pbstrans.custcode ='DELETE' and pbstrans.id like 'CO*'"
+                SQL = "Delete * from pbo.pbstrans where pbstrans.custcode ='DELETE' and pbstrans.id like 'CO*'"
                 If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
@@ -151,7 +151,7 @@ Partial Public Class GenerateStatistics
                 If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
-                SQL = "Delete * from pbstrans where pbstrans.suppcode ='DELETE' and pbstrans.id like 'SO*'"
+                SQL = "Delete * from pbo.pbstrans where pbstrans.suppcode ='DELETE' and pbstrans.id like 'SO*'"
                 If UpdateSQL(SQL, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                     Return ErrorMessage
                 End If
