@@ -183,7 +183,7 @@ Partial Public Class UpdateGoodsin
                 Status = "Empty dxTransaction ..."
             End If
 
-            If Mid(vCurrPath, 1, 2) = ":" Then ChDrive(Mid(vCurrPath, 1, 1))
+            If Mid(vCurrPath, 2, 1) = ":" Then ChDrive(Mid(vCurrPath, 1, 1))
             ChDir(vCurrPath)
 
         Catch ex As Exception
@@ -288,10 +288,10 @@ Partial Public Class UpdateGoodsin
             Status = "Finalising Update ..."
             'Updating this LastPostingUID here instead of inside the InfoUpdate function
             'as was causing an Incorrect Sequence Number error in the Web service.
-            PBS.EditRec(Businfoset)
+            If PBS.EditRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
-            PBS.UpdateRec(Businfoset)
+            If PBS.UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
 
             Status = "Finalising Update ..."
 
