@@ -243,12 +243,16 @@ Public Class UpdatePmtOpen
             End If
 
             ' Increment Last Posting UID
-            PBS.EditRec(Businfoset)
+            If PBS.EditRec(Businfoset) = False Then
+                Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
+            End If
             ' The increment happens inside the transaction, so a failed posting does not use
             ' up a posting UID. A blank value counts as 0, so the first posting gets 1.
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
-            PBS.UpdateRec(Businfoset)
+            If PBS.UpdateRec(Businfoset) = False Then
+                Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
+            End If
 
             Status = "Finalising Update ..."
 
