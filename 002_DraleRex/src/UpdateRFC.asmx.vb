@@ -115,7 +115,9 @@ Public Class UpdateRFC
             Dim oTrans() As String
             Dim stp As String = CurDir()
 
-            ChDir(dbLocation)
+            If LCase(dbLocation) <> "sqlserver" Then
+                ChDir(dbLocation)
+            End If
             ' ChDir does not switch drives, so a path with a drive letter also needs ChDrive.
             ' Example: "D:\Data" selects drive "D".
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
@@ -225,10 +227,10 @@ Public Class UpdateRFC
             Status = "Finalising Update ..."
             ' Posting UIDs come from one counter in BusInfo, raised inside the transaction so it
             ' rolls back with the rest. A null counter counts as 0, so the first posting gets 1.
-            PBS.EditRec(Businfoset)
+            If PBS.EditRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
-            PBS.UpdateRec(Businfoset)
+            If PBS.UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
 
             Status = "Finalising Update ..."
             DBBeginTrans = 0
