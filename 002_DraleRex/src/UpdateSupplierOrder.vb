@@ -132,7 +132,7 @@ Partial Public Class UpdateSupplierOrder
             Else
                 Status = "Empty dxTransaction ..."
             End If
-            If Mid(currentDir, 1, 2) = ":" Then ChDrive(Mid(currentDir, 1, 1))
+            If Mid(currentDir, 2, 1) = ":" Then ChDrive(Mid(currentDir, 1, 1))
             ChDir(currentDir)
         Catch ex As Exception
             Status = "!" & ex.Message
@@ -206,10 +206,10 @@ Partial Public Class UpdateSupplierOrder
             Status = "Updating Supplier..."
             If Not SupplierUpdateDAO() Then Throw New Exception("ErrorSupplierUpdate " & PBS.errorMessage)
             Status = "Finalising Update ..."
-            PBS.EditRec(Businfoset)
+            If PBS.EditRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = CDbl(Businfoset.Fields("LastPostingUID").Value)
-            PBS.UpdateRec(Businfoset)
+            If PBS.UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
             Status = "Finalising Update ..."
             DBBeginTrans = 0
             DBEngine.CommitTrans()
