@@ -247,12 +247,12 @@ Public Class UpdateGoodsImport
             '*******************Set Last Posting UID For GL Check ******************************************
             '3.Set Finalising  Control Numbers  Last Posting.....
             Status = "Finalising Update ..."
-            PBS.EditRec(Businfoset)
+            If PBS.EditRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
             ' A blank or Null LastPostingUID counts as 0, so the first posting gets 1. The
             ' increment is inside the transaction and is undone by Rollback.
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
-            PBS.UpdateRec(Businfoset)
+            If PBS.UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
 
 
             ' The text is the same as the previous Status, so no StatusChanged event is raised for
