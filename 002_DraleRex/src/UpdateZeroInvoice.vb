@@ -157,12 +157,16 @@ Public Class UpdateZeroInvoice
             If Not ZeroInvoiceUpdate() Then Throw New Exception("Error-ZeroInvoiceUpdate " + PBS.errorMessage)
             Status = "Finalising Update ..."
 
-            PBS.EditRec(Businfoset)
+            If PBS.EditRec(Businfoset) = False Then
+                Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
+            End If
             ' The posting counter is advanced only after the journal row is written. It stays
             ' inside the transaction, so a rollback also undoes the increment.
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
-            PBS.UpdateRec(Businfoset)
+            If PBS.UpdateRec(Businfoset) = False Then
+                Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
+            End If
 
             Status = "Finalising Update ..."
 
