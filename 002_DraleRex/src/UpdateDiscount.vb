@@ -109,13 +109,17 @@ Public Class UpdateDiscount
 
             End If
             Status = "Finalising Update ..."
-            PBS.EditRec(Businfoset)
+            If PBS.EditRec(Businfoset) = False Then
+                Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
+            End If
             ' A missing or null counter reads as 0 through Val, so the first posting gets 1. The
             ' increment happens inside the transaction and is undone on rollback.
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
 
-            PBS.UpdateRec(Businfoset)
+            If PBS.UpdateRec(Businfoset) = False Then
+                Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
+            End If
 
             Status = "Finalising Update ..."
             ' The flag is cleared before the commit, so a later failure in closing does not roll
