@@ -235,10 +235,14 @@ Public Class UpdateCustomerCI
 
             ' The posting counter is raised by one inside the transaction. The new value is
             ' exposed through PostingUID, e.g. a stored 57 becomes 58.
-            PBS.EditRec(Businfoset)
+            If PBS.EditRec(Businfoset) = False Then
+                Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
+            End If
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
-            PBS.UpdateRec(Businfoset)
+            If PBS.UpdateRec(Businfoset) = False Then
+                Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
+            End If
 
             ' This repeats the previous status, so the setter raises no second StatusChanged.
             Status = "Finalising Update ..."
