@@ -144,12 +144,12 @@ Public Class UpdateStocktake
             DBBeginTrans = -1
             Status = "Updating Stocktake..."
             If Not StocktakeUpdate() Then Throw New Exception("Error-Supplier Batch Invoice Update " & PBS.errorMessage)
-            PBS.EditRec(Businfoset)
+            If PBS.EditRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
             ' The posting counter advances only after every row has been applied, and it is part
             ' of the same transaction.
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
-            PBS.UpdateRec(Businfoset)
+            If PBS.UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
             Status = "Finalising Update ..."
             ' The flag is cleared before CommitTrans, so a failure during or after the commit
             ' reaches the Catch without a Rollback being attempted.
