@@ -106,12 +106,12 @@ Public Class UpdateSupplierBI
             Status = "Updating Payment..."
             If Not SupplierBIUpdate() Then Throw New Exception("Error-Supplier Batch Invoice Update " & PBS.errorMessage)
 
-            PBS.EditRec(Businfoset)
+            If PBS.EditRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
             ' The posting counter is raised inside the transaction, so a failure in the Catch
             ' undoes it along with the postings.
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
-            PBS.UpdateRec(Businfoset)
+            If PBS.UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
 
             Status = "Finalising Update ..."
             DBBeginTrans = 0 : DBEngine.CommitTrans(0)
