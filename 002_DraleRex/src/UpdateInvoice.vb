@@ -323,13 +323,13 @@ Partial Public Class UpdateInvoice
                 End If
             End If
             Status = "Finalising Update ..."
-            PBS.EditRec(Businfoset)
+            If PBS.EditRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
             ' The posting counter is raised inside the transaction, so a rollback leaves it
             ' unchanged. For example, 41 becomes 42, and 42 is returned through PostingUID.
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
 
-            PBS.UpdateRec(Businfoset)
+            If PBS.UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
             ' The flag is cleared before the commit, so a later failure does not call Rollback.
             DBBeginTrans = 0
             DBEngine.CommitTrans(0)
