@@ -294,10 +294,10 @@ Partial Public Class UpdatePOS
             Status = "Finalising Update ..."
             ' LastPostingUID is bumped inside the open transaction, so a rollback leaves the
             ' counter unchanged.
-            PBS.EditRec(Businfoset)
+            If PBS.EditRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
-            PBS.UpdateRec(Businfoset)
+            If PBS.UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
 
             Status = "Finalising Update ..."
             ' The flag is cleared before the commit, so a failure in CloseRecordsets after the
