@@ -58,7 +58,7 @@ Partial Public Class UpdateKitMfg
             End If
             ' This is skipped when an exception is thrown, so the working directory then stays at
             ' dbLocation.
-            If Mid(currDir, 1, 2) = ":" Then ChDrive(Mid(currDir, 1, 1))
+            If Mid(currDir, 2, 1) = ":" Then ChDrive(Mid(currDir, 1, 1))
             ChDir(currDir)
         Catch ex As Exception
             Status = "!" + ex.Message
@@ -144,12 +144,12 @@ Partial Public Class UpdateKitMfg
             End If
             '----------------------------------------------------------------------------------------
             Status = "Finalising Update ..."
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & errorMessage)
             ' Val turns a null counter into 0, so the first posting gets 1. The increment is
             ' inside the transaction, so a failure rolls it back with the kit updates.
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & errorMessage)
 
             '----------------------------------------------------------------------------------------
             Status = "Finalising Update ..."
