@@ -263,14 +263,14 @@ Public Class UpdateCashOpen
             Status = "Finalising Update ..."
 
             'Update PBS Info KEY file 
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & errorMessage)
 
             ' Because the counter is bumped inside the transaction, a rollback also returns the
             ' number. Example: LastPostingUID 41 becomes 42 and PostingUID = 42.
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
 
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & errorMessage)
 
 
             Status = "Finalising Update ..."
