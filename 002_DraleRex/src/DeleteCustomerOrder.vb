@@ -88,7 +88,7 @@ Public Class DeleteCustomerOrder
             Else
                 Status = "Empty dxTransaction ..."
             End If
-            If (Mid(OrigFileName, 1, 2) = ":") Then
+            If (Mid(OrigFileName, 2, 1) = ":") Then
                 ChDrive(Mid(OrigFileName, 1, 1))
             End If
             ChDir(OrigFileName)
@@ -212,12 +212,16 @@ Public Class DeleteCustomerOrder
 
             'Update Businfo
             Status = "Finalising Update ..."
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then
+                Throw New Exception("Error BusInfo Update " & errorMessage)
+            End If
             ' Raised inside the transaction, so a rollback also undoes the counter. For example,
             ' 41 becomes 42 and PostingUID reads 42.
             Businfoset.Fields.Item("LastPostingUID").Value = Val(Businfoset.Fields.Item("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields.Item("LastPostingUID").Value
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then
+                Throw New Exception("Error BusInfo Update " & errorMessage)
+            End If
 
             Status = "Finalising Update ..."
             ' Cleared before the commit so a later failure in CloseRecordsets does not call
