@@ -207,13 +207,13 @@ Public Class UpdateBranchTransfer
             If Not StkDeleteRowsDAO() Then Throw New Exception("Error-StkDeleteRows " & errorMessage)
             Status = "Finalising Update ..."
             'End of Transaction Code -------------------------------------------------------------------------------------
-            DBBeginTrans = 0
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & errorMessage)
             ' The posting counter advances inside the same transaction. Example: 41 becomes 42,
             ' which PostingUID then returns.
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & errorMessage)
+            DBBeginTrans = 0
             DBEngine.CommitTrans()
             ' The data is already committed here, so a close failure reports an error status for a
             ' posting that was saved.
