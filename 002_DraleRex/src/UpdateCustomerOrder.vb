@@ -332,14 +332,12 @@ Partial Public Class UpdateCustomerOrder
             End If
 
             Status = "Finalising Update ..."
-            ' From this point a failure is no longer rolled back by the handler, so the posting
-            ' number update and the commit run without that safety net.
-            DBBeginTrans = 0
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & errorMessage)
             ' increment last posting UID by 1
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & errorMessage)
+            DBBeginTrans = 0
             DBEngine.CommitTrans()
             Try
                 ' This cleanup runs after the commit, and its errors are swallowed so they cannot
