@@ -158,7 +158,7 @@ Public Class UpdatePbsData
                 For num = 1 To maxNum
                     fldData = rcdData(num).Split(VDELIM)
                     addUID = fldData.GetUpperBound(0) + 1
-                    If fldData.Length < 2 Then Exit For
+                    If fldData.Length < 2 Then Continue For
                     '-----------------------------
                     'if first field is numeric and negative, delete record with that uid.
                     '-----------------------------
@@ -219,10 +219,10 @@ Public Class UpdatePbsData
                 rcdSet1.Close()
             Next
             rcdSet2 = db1.OpenRecordset("BusInfo") ' get last uid
-            PBS.EditRec(rcdSet2)
+            If PBS.EditRec(rcdSet2) = False Then Throw New System.Exception("Error-Edit " & rcdSet2.Name & "-" & PBS.errorMessage)
             rcdSet2.Fields("LastPostingUID").Value = Val(rcdSet2.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = rcdSet2.Fields("LastPostingUID").Value
-            PBS.UpdateRec(rcdSet2)
+            If PBS.UpdateRec(rcdSet2) = False Then Throw New System.Exception("Error-Update " & rcdSet2.Name & "-" & PBS.errorMessage)
             rcdSet2.Close()
             DBEngine.CommitTrans()
             db1.Close()
