@@ -163,7 +163,7 @@ Partial Public Class UpdateSupplierOrder
             sqlFields = sqlFields & "Product.SuppOrdQty = IsNull(Product.SuppOrdQty,0) - Stktrans.Ord"
             sqlFields = sqlFields & ", Product.SOTrnMtd = IsNull(Product.SOTrnMtd,0) - Stktrans.Ord"
             sqlFields = sqlFields & ", Product.SOTrnYtd = IsNull(Product.SOTrnYtd,0) - Stktrans.Ord"
-            sqlFields = sqlFields & ", Product.SuppOrdVal = IsNull(Product.SuppOrdQty,0)*IsNull(Product.LastCost,0)"
+            sqlFields = sqlFields & ", Product.SuppOrdVal = (IsNull(Product.SuppOrdQty,0) - Stktrans.Ord)*IsNull(Product.LastCost,0)"
             sqlUpdate = "Update Product set " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner join Product on Product.Part = TrnList.Part"
             sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.StktransUID >0 and Stktrans.TrnType='SO'"
             If PBS.UpdateD(sqlUpdate) = -1 Then Throw New Exception("Order Update:" & PBS.errorMessage)
@@ -171,7 +171,7 @@ Partial Public Class UpdateSupplierOrder
             If CsgnYN = True Then
                 sqlFields = ""
                 sqlFields = sqlFields & "ProdCsgn.SuppOrdQty = IsNull(ProdCsgn.SuppOrdQty,0) - Stktrans.Ord"
-                sqlFields = sqlFields & ",ProdCsgn.SuppOrdVal = IsNull(ProdCsgn.SuppOrdQty,0) * IsNull(Product.LastCost,0)"
+                sqlFields = sqlFields & ",ProdCsgn.SuppOrdVal = (IsNull(ProdCsgn.SuppOrdQty,0) - Stktrans.Ord) * IsNull(Product.LastCost,0)"
                 sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner join Product on Product.Part = Stktrans.Part inner join ProdCsgn on ProdCsgn.Part = Product.Part"
                 sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.StktransUID >0 and Stktrans.TrnType='SO' and Area ='" & SqlQuote(CsgnList) & "'"
                 If PBS.UpdateD(sqlUpdate) = -1 Then Throw New Exception("Order Csgn Update:" & PBS.errorMessage)
@@ -182,14 +182,14 @@ Partial Public Class UpdateSupplierOrder
             sqlFields = sqlFields & "  Product.SuppOrdQty = IsNull(Product.SuppOrdQty,0) + TrnList.Ord "
             sqlFields = sqlFields & ", Product.SOTrnMtd = IsNull(Product.SOTrnMtd,0) + TrnList.Ord"
             sqlFields = sqlFields & ", Product.SOTrnYtd = IsNull(Product.SOTrnYtd,0) + TrnList.Ord"
-            sqlFields = sqlFields & ", Product.SuppOrdVal = IsNull(Product.SuppOrdQty,0)*IsNull(Product.LastCost,0)"
+            sqlFields = sqlFields & ", Product.SuppOrdVal = (IsNull(Product.SuppOrdQty,0) + TrnList.Ord)*IsNull(Product.LastCost,0)"
             sqlUpdate = "Update Product set " & sqlFields & " from TrnList inner join Product on Product.Part = TrnList.Part"
             sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "'"
             If PBS.UpdateD(sqlUpdate) = -1 Then Throw New Exception("Order Update:" & PBS.errorMessage)
             If CsgnYN = True Then
                 sqlFields = ""
                 sqlFields = sqlFields & "  ProdCsgn.SuppOrdQty = IsNull(ProdCsgn.SuppOrdQty,0) + TrnList.Ord "
-                sqlFields = sqlFields & ", ProdCsgn.SuppOrdVal = IsNull(ProdCsgn.SuppOrdQty,0)*IsNull(Product.LastCost,0)"
+                sqlFields = sqlFields & ", ProdCsgn.SuppOrdVal = (IsNull(ProdCsgn.SuppOrdQty,0) + TrnList.Ord)*IsNull(Product.LastCost,0)"
                 sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner join Product on Product.Part = trnList.Part inner join ProdCsgn on ProdCsgn.Part = Product.Part"
                 sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "' and Area ='" & SqlQuote(CsgnList) & "'"
                 If PBS.UpdateD(sqlUpdate) = -1 Then Throw New Exception("Order Update:" & PBS.errorMessage)
@@ -324,7 +324,7 @@ Partial Public Class UpdateSupplierOrder
                             sqlUpdate = ""
                             sqlFields = ""
                             sqlFields = sqlFields & "Product.SuppOrdQty = IsNull(Product.SuppOrdQty,0) - Stktrans.Ord"
-                            sqlFields = sqlFields & ",Product.SuppOrdVal = IsNull(Product.SuppOrdQty,0) * IsNull(Product.LastCost,0)"
+                            sqlFields = sqlFields & ",Product.SuppOrdVal = (IsNull(Product.SuppOrdQty,0) - Stktrans.Ord) * IsNull(Product.LastCost,0)"
                             sqlUpdate = "Update Product set " & sqlFields & " from Product inner Join Stktrans on Stktrans.Part = Product.Part"
                             sqlUpdate = sqlUpdate & " where Stktrans.UID =" & rowNo
                             If PBS.UpdateD(sqlUpdate) = -1 Then Throw New Exception("Order Line Delete:" & PBS.errorMessage)
@@ -332,7 +332,7 @@ Partial Public Class UpdateSupplierOrder
                             If CsgnYN = True Then
                                 sqlFields = ""
                                 sqlFields = sqlFields & "ProdCsgn.SuppOrdQty = IsNull(ProdCsgn.SuppOrdQty,0) - Stktrans.Ord"
-                                sqlFields = sqlFields & ",ProdCsgn.SuppOrdVal = IsNull(ProdCsgn.SuppOrdQty,0) * IsNull(Product.LastCost,0)"
+                                sqlFields = sqlFields & ",ProdCsgn.SuppOrdVal = (IsNull(ProdCsgn.SuppOrdQty,0) - Stktrans.Ord) * IsNull(Product.LastCost,0)"
                                 sqlUpdate = "Update ProdCsgn set " & sqlFields & " from Product inner Join Stktrans on Stktrans.Part = Product.Part inner join ProdCsgn on ProdCsgn.Part = Product.Part"
                                 sqlUpdate = sqlUpdate & " where Stktrans.UID =" & rowNo & " and Area ='" & SqlQuote(CsgnList) & "'"
                                 If PBS.UpdateD(sqlUpdate) = -1 Then Throw New Exception("Order Line Delete:" & PBS.errorMessage)
