@@ -151,7 +151,7 @@ Public Class Reports
                 Dim txt As String
                 Dim arr As DataSet
                 For Each node As Object In nodeList
-                    Sqlstr = node.innerXML
+                    Sqlstr = node.InnerText
                     subS = InStr(LCase(Sqlstr), " from ")
                     txt = LCase(Trim(Mid(Sqlstr, subS + 5, 20)))
                     seperator = InStr(txt, " ")
@@ -161,9 +161,8 @@ Public Class Reports
                     txt = txt.Replace("pbo.", "")
                     txt = txt.Replace("pbs.", "")
                     txt = txt.Replace("(", "")
-                    If InStr(LCase(txt), "info") = 0 Then Sqlstr = node.innerXML & " " & SrchSQL
+                    If InStr(LCase(txt), "info") = 0 Then Sqlstr = node.InnerText & " " & SrchSQL
                     ' this is the table we are getting the list of fields for 
-                    Sqlstr = Sqlstr.Replace("&gt;", ">")
                     arr = GetPBSData(Sqlstr, txt, DBLoc)
                     LocReport.DataSources.Add(New ReportDataSource(txt, arr.Tables(0)))
                 Next
@@ -309,7 +308,7 @@ Public Class Reports
             Dim txt As String
             Dim arr As DataSet
             For Each node As Object In nodeList
-                Sqlstr = node.innerXML
+                Sqlstr = node.InnerText
                 subS = InStr(LCase(Sqlstr), " from ")
                 txt = LCase(Trim(Mid(Sqlstr, subS + 5, 20)))
                 seperator = InStr(txt, " ")
@@ -318,7 +317,7 @@ Public Class Reports
                 txt = txt.Replace("(pbs.", "")
                 txt = txt.Replace("pbo.", "")
                 txt = txt.Replace("pbs.", "")
-                If InStr(LCase(txt), "info") = 0 Then Sqlstr = node.innerXML & " " & SrchSQL
+                If InStr(LCase(txt), "info") = 0 Then Sqlstr = node.InnerText & " " & SrchSQL
                 ' this is the table we are getting the list of fields for 
 
                 arr = GetPBSData(Sqlstr, txt, DBLoc)
