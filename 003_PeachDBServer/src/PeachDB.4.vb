@@ -26,12 +26,12 @@ Partial Public Class PeachDB
         v = Chr(34) & s & Chr(34)
     End Function
     ''' <summary>
-    ''' Empty input yields a single space; other input comes back trimmed.
+    ''' Empty or blank input yields a single space; other input comes back trimmed.
     ''' </summary>
     Private Function fnPad(ByVal fld As String) As String
         If IsDBNull(fld) Then fld = ""
         fnPad = Trim(fld)
-        If fld = "" Then fnPad = " "
+        If fnPad = "" Then fnPad = " "
     End Function
 
     Public Function UpdateCustomerOrderDS(ByVal ds As DataSet, ByVal DBLocation As String) As String
