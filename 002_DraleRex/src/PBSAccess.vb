@@ -92,7 +92,7 @@ Module PBS
     Public Function logError(ByVal callerFunction As String, ByVal errMsg As String)
         Dim FS As IO.FileStream = New IO.FileStream(AppDomain.CurrentDomain.BaseDirectory & "POLError.log", IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.ReadWrite)
         Dim SW As IO.StreamWriter = New IO.StreamWriter(FS)
-        SW.WriteLine(Now.ToString("dd/MMM/yyyy:hh:mm") & " : " & errMsg & " : " & callerFunction)
+        SW.WriteLine(Now.ToString("dd/MMM/yyyy:HH:mm") & " : " & errMsg & " : " & callerFunction)
         SW.Close()
         FS.Close()
         Return True
@@ -100,7 +100,7 @@ Module PBS
     Public Function logTrack(ByVal callerFunction As String, ByVal errMsg As String)
         Dim FS As IO.FileStream = New IO.FileStream(AppDomain.CurrentDomain.BaseDirectory & "POLTrack.log", IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.ReadWrite)
         Dim SW As IO.StreamWriter = New IO.StreamWriter(FS)
-        SW.WriteLine(Now.ToString("dd/MMM/yyyy:hh:mm") & " : " & errMsg & " : " & callerFunction)
+        SW.WriteLine(Now.ToString("dd/MMM/yyyy:HH:mm") & " : " & errMsg & " : " & callerFunction)
         SW.Close()
         FS.Close()
         Return True
