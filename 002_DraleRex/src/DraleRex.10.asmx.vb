@@ -353,12 +353,13 @@ Partial Public Class DraleRex
 
     Private Shared ReadOnly dirLockDX As New Object
 
-    Private Sub closeQuietly(ByVal rs As DAO.Recordset)
-        If rs Is Nothing Then Return
-        Try
-            rs.Close()
-        Catch
-        End Try
+    Private Sub closeQuietly(ByVal ParamArray rsts() As DAO.Recordset)
+        For Each rs As DAO.Recordset In rsts
+            Try
+                If rs IsNot Nothing Then rs.Close()
+            Catch
+            End Try
+        Next
     End Sub
 
     Private Sub closeQuietly(ByVal db As DAO.Database)

@@ -301,26 +301,14 @@ Partial Public Class DraleRex
 
         Catch ex As Exception
 
-            CloseRecordsets(rstInfo, BusInfo, rstBusInfo, rstCustomer, rstProduct, rstSupplier, rstCustPrce, rstMarkup, rstGroup, rstPriceLvl)
-            Try
-                If db IsNot Nothing Then db.Close()
-            Catch
-            End Try
+            closeQuietly(rstInfo, BusInfo, rstBusInfo, rstCustomer, rstProduct, rstSupplier, rstCustPrce, rstMarkup, rstGroup, rstPriceLvl)
+            closeQuietly(db)
 
             getCalculatedPricesDX = "!" & ex.Message
 
         End Try
 
     End Function
-
-    Private Sub CloseRecordsets(ByVal ParamArray rsts() As DAO.Recordset)
-        For Each rs As DAO.Recordset In rsts
-            Try
-                If rs IsNot Nothing Then rs.Close()
-            Catch
-            End Try
-        Next
-    End Sub
 
 #End Region
 

@@ -212,17 +212,9 @@ Partial Public Class DraleRex
             Return "Success"
 
         Catch ex As Exception
-            CloseDbQuietly(DB1)
-            CloseDbQuietly(DB2)
+            closeQuietly(DB1)
+            closeQuietly(DB2)
             Return "!" & ex.Message
         End Try
     End Function
-
-    Private Sub CloseDbQuietly(ByVal dbx As DAO.Database)
-        If dbx Is Nothing Then Return
-        Try
-            dbx.Close()
-        Catch
-        End Try
-    End Sub
 End Class

@@ -276,14 +276,8 @@ Partial Public Class DraleRex
 
 
     Private Sub CloseDaoQuietly(ByVal rs As Recordset, ByVal dbs As Database, ByVal oldDir As String)
-        Try
-            If rs IsNot Nothing Then rs.Close()
-        Catch
-        End Try
-        Try
-            If dbs IsNot Nothing Then dbs.Close()
-        Catch
-        End Try
+        closeQuietly(rs)
+        closeQuietly(dbs)
         Try
             ChDir(oldDir)
             If Mid(oldDir, 2, 1) = ":" Then ChDrive(Mid(oldDir, 1, 1))

@@ -312,15 +312,8 @@ Partial Public Class DraleRex
             End If
             statusMessage = Trim("Success")
         Catch ex As Exception
-            CloseRecordset(daoInfo)
-            CloseRecordset(daoBusInfo)
-            CloseRecordset(daoTempStkTrans)
-            CloseRecordset(daoStkTrans)
-            CloseRecordset(daoProduct)
-            Try
-                daoDBLocation.Close()
-            Catch ex2 As Exception
-            End Try
+            closeQuietly(daoInfo, daoBusInfo, daoTempStkTrans, daoStkTrans, daoProduct)
+            closeQuietly(daoDBLocation)
 
             statusMessage = "!" & ex.Message
         Finally
@@ -333,11 +326,4 @@ Partial Public Class DraleRex
         End SyncLock
         Return statusMessage
     End Function
-
-    Private Sub CloseRecordset(ByVal rs As DAO.Recordset)
-        Try
-            If rs IsNot Nothing Then rs.Close()
-        Catch ex As Exception
-        End Try
-    End Sub
 End Class

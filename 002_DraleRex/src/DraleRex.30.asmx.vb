@@ -226,7 +226,7 @@ Partial Public Class DraleRex
             rsProduct.Close() : db.Close() : ChDir(oldDir) : If Mid(oldDir, 2, 1) = ":" Then ChDrive(Mid(oldDir, 1, 1))
             Return retS
         Catch e As Exception
-            closeDaoQuiet(rsInfo) : closeDaoQuiet(rsPBSInfo) : closeDaoQuiet(rsBusInfo) : closeDaoQuiet(rsProdCsgn) : closeDaoQuiet(rsProdAlt) : closeDaoQuiet(rsProduct) : closeDaoQuiet(db)
+            closeQuietly(rsInfo, rsPBSInfo, rsBusInfo, rsProdCsgn, rsProdAlt, rsProduct) : closeQuietly(db)
             Try
                 If oldDir > "" Then ChDir(oldDir) : If Mid(oldDir, 2, 1) = ":" Then ChDrive(Mid(oldDir, 1, 1))
             Catch
@@ -234,19 +234,5 @@ Partial Public Class DraleRex
             Return "!" & e.Message
         End Try
     End Function
-
-    Private Sub closeDaoQuiet(ByVal rs As DAO.Recordset)
-        Try
-            If rs IsNot Nothing Then rs.Close()
-        Catch
-        End Try
-    End Sub
-
-    Private Sub closeDaoQuiet(ByVal d As DAO.Database)
-        Try
-            If d IsNot Nothing Then d.Close()
-        Catch
-        End Try
-    End Sub
 
 End Class

@@ -225,15 +225,8 @@ Partial Public Class DraleRex
 
             Return ReturnString
         Catch ex As Exception
-            CloseDaoQuietly(InfoTbl)
-            CloseDaoQuietly(mystkTbl)
-            CloseDaoQuietly(PrefSuppTbl)
-            CloseDaoQuietly(RefTbl)
-            CloseDaoQuietly(MyTbl)
-            Try
-                If CurrDB IsNot Nothing Then CurrDB.Close()
-            Catch
-            End Try
+            closeQuietly(InfoTbl, mystkTbl, PrefSuppTbl, RefTbl, MyTbl)
+            closeQuietly(CurrDB)
             Try
                 If savDir <> "" Then
                     ChDir(savDir)
@@ -244,11 +237,4 @@ Partial Public Class DraleRex
             Return "!" & ex.Message
         End Try
     End Function
-
-    Private Sub CloseDaoQuietly(ByVal rs As DAO.Recordset)
-        Try
-            If rs IsNot Nothing Then rs.Close()
-        Catch
-        End Try
-    End Sub
 End Class
