@@ -103,14 +103,17 @@ Partial Public Class GenerateStatistics
                 Dim rec As Data.DataTable
                 Dim sw2 = New Stopwatch
                 ' no part supplied get the next batch of records
-                strsql = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
+                strsql = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1) & " ", "") & "part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
                 ' One row more than maxRecords is fetched to tell whether another batch follows.
                 rec = GetPBSData(strsql, "Product", dbLocation).Tables(0)
                 pfrompart = fromItem
                 ' With the extra row present, the batch ends at the row before it and the extra
                 ' part starts the next call. Otherwise the last part returned ends the batch, and
                 ' reachedend makes the function return "".
-                If rec.Rows.Count > maxRecords Then
+                If rec.Rows.Count = 0 Then
+                    ptopart = ""
+                    reachedend = True
+                ElseIf maxRecords > 0 AndAlso rec.Rows.Count > maxRecords Then
                     ptopart = rec.Rows(rec.Rows.Count - 2)("Part")
 
                     reachedend = False
@@ -179,6 +182,7 @@ Partial Public Class GenerateStatistics
                         If currProdArea > currProdPart Then
                             ' no areas for this product
                         Else
+                            Dim prevUsedArea As Integer = usedArea
                             Do Until currProdArea > currProdPart
                                 If currProdArea = currProdPart Then
                                     ' Appending "" turns a Null field into "", which Val reads as
@@ -199,15 +203,17 @@ Partial Public Class GenerateStatistics
                             Loop
 
                             ' update product details
-                            EditRec(prec)
-                            prec!InStkQty = Instkqty
-                            ' Min and max levels are overwritten only when ConsolidateMinMax is
-                            ' set; otherwise the product keeps its own.
-                            If consolidateMinMax Then
-                                prec!MinLvlQty = minlvlqty
-                                prec!MaxLvlQty = maxlvlqty
+                            If usedArea > prevUsedArea Then
+                                EditRec(prec)
+                                prec!InStkQty = Instkqty
+                                ' Min and max levels are overwritten only when ConsolidateMinMax is
+                                ' set; otherwise the product keeps its own.
+                                If consolidateMinMax Then
+                                    prec!MinLvlQty = minlvlqty
+                                    prec!MaxLvlQty = maxlvlqty
+                                End If
+                                UpdateRec(prec)
                             End If
-                            UpdateRec(prec)
 
                         End If
                         prec.MoveNext()
@@ -231,10 +237,35 @@ Partial Public Class GenerateStatistics
             End If
             Return ptopart
         Catch ex As Exception
+            releaseQuietly(mydb, currDir, prec, rec2)
             Return "!" & ex.Message
         End Try
 
     End Function
+
+    ''' <summary>
+    ''' For the error paths: closes the recordsets and the database, ignoring failures, and goes
+    ''' back to the folder and drive of before (none when origDir is empty).
+    ''' </summary>
+    Private Sub releaseQuietly(ByVal db As DAO.Database, ByVal origDir As String, ByVal ParamArray rsts() As DAO.Recordset)
+        For Each rs As DAO.Recordset In rsts
+            Try
+                If rs IsNot Nothing Then rs.Close()
+            Catch
+            End Try
+        Next
+        Try
+            If db IsNot Nothing Then db.Close()
+        Catch
+        End Try
+        Try
+            If origDir > "" Then
+                ChDir(origDir)
+                If Mid(origDir, 2, 1) = ":" Then ChDrive(Mid(origDir, 1, 1))
+            End If
+        Catch
+        End Try
+    End Sub
 
     ''' <summary>
     ''' Set-based Jet SQL version for Product.InStkQty. It uses the same batching and return rules
@@ -317,13 +348,13 @@ Partial Public Class GenerateStatistics
 
             ' Sums per part over the same area filter as the DAO version (codes after '.' and not
             ' Exclude).
-            sqlcmd = "INSERT INTO [pbssql].tmpProduct SELECT part AS part, sum(prodcsgn.instkqty) AS instkqty"
+            sqlcmd = "INSERT INTO [pbssql].tmpProduct SELECT prodcsgn.part AS part, sum(prodcsgn.instkqty) AS instkqty"
             If consolidateMinMaxVal And consolidateMinMax Then
                 sqlcmd = sqlcmd & ", sum(prodcsgn.minlvlqty) AS minlvlqty, sum(prodcsgn.maxlvlqty) AS maxlvlqty"
             End If
 
-            sqlcmd = sqlcmd & " FROM prodcsgn"
-            sqlcmd = sqlcmd & " where prodcsgn.part >='" & Replace(pfrompart, "'", "''") & "' and prodcsgn.part <='" & Replace(ptopart, "'", "''") & "' and prodcsgn.area > '.' and exclude = false "
+            sqlcmd = sqlcmd & " FROM prodcsgn inner join csgnarea on prodcsgn.area = csgnarea.area"
+            sqlcmd = sqlcmd & " where prodcsgn.part >='" & Replace(pfrompart, "'", "''") & "' and prodcsgn.part <='" & Replace(ptopart, "'", "''") & "' and prodcsgn.area > '.' and csgnarea.exclude = false "
             sqlcmd = sqlcmd & " GROUP BY prodcsgn.part"
             If UpdateSQL(sqlcmd, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                 Return errorMessage
@@ -476,7 +507,7 @@ Partial Public Class GenerateStatistics
                 Return errorMessage
             End If
             ' get parts that have no prodstat record and add
-            sqlcmd = "insert into prodstat select prodgrph.part from prodgrph left join prodstat on prodstat.part = prodgrph.part where isnull(prodstat.part) "
+            sqlcmd = "insert into prodstat select distinct prodgrph.part from prodgrph left join prodstat on prodstat.part = prodgrph.part where isnull(prodstat.part) "
             ' The update below is an inner join, so every part with graph rows needs a ProdStat
             ' row first.
             sqlcmd = sqlcmd & " and prodgrph.part >='" & Replace(pfrompart, "'", "''") & "' and prodgrph.part <='" & Replace(ptopart, "'", "''") & "'"

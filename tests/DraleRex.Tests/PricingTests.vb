@@ -141,6 +141,15 @@ Public Class PricingTests
     End Sub
 
     <Fact>
+    Public Sub ProductAreaJobs_WithNoBatchSize_DoAll_AndLeaveAPartWithoutAreas()
+        Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET InStkQty = 0 WHERE Part = 'P1'; INSERT INTO Product (Part, Descr, InStkQty) VALUES ('P4', 'Wiper', 7);")
+        Assert.Equal("", Rpc("generateproductareaqty", Loc(dir), "false", "", "", "0"))
+        Dim db = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb")
+        Assert.Equal({12.0, 7.0}, {db.OpenRecordset("Select InStkQty from Product where Part = 'P1'").Fields(0).Value, db.OpenRecordset("Select InStkQty from Product where Part = 'P4'").Fields(0).Value})
+    End Sub
+
+    <Fact>
     Public Sub RebalanceProducts_ClearsStaleForwardFigures_WhenNothingIsDue()
         Dim dir = MakePricingCompany()
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET FwdIEQty = 5, FwdIEVal = 50 WHERE Part = 'P1';")
