@@ -11,8 +11,8 @@ Partial Public Class GenerateStatistics
     ''' </summary>
     Public Function GenerateSupplierEOM(ByVal dbLocation As String, ByVal NewPeriodYN As Boolean, Optional ByVal fromItem As String = "", Optional ByVal toItem As String = "", Optional ByVal maxRecords As Integer = 0, Optional ByVal currDate As String = "") As String
         Dim db As DBEngine = New DAO.DBEngine
-        Dim pbsDb As Database
-        Dim suppRs As Recordset, grphRs As Recordset
+        Dim pbsDb As Database = Nothing
+        Dim suppRs As Recordset = Nothing, grphRs As Recordset = Nothing
 
         Dim dumpStr As String = ""
         Dim selectSql As String = ""
@@ -28,6 +28,7 @@ Partial Public Class GenerateStatistics
         Dim iYear As Integer
         Dim cDir As String = ""
         Dim suppcount As Integer = 0
+        Dim OrigDir As String = ""
 
         Dim timespent As New Stopwatch
         timespent.Start()
@@ -58,16 +59,16 @@ Partial Public Class GenerateStatistics
             SearchSupplier.Start()
             ' Asks for one more code than the batch size, and the extra row only signals that more
             ' remain. Quotes are doubled so the key stays inside the SQL literal.
-            selectSql = "select top " & Str(maxRecords + 1) & " suppcode from supplier where suppcode > '" & Replace(fromItem, "'", "''") & "'" & " order by suppcode"
+            selectSql = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " suppcode from supplier where suppcode > '" & Replace(fromItem, "'", "''") & "'" & " order by suppcode"
             Dim SuppDt As DataTable = GetPBSData(selectSql, "supplier", dbLocation).Tables(0)
             fromItemUsed = fromItem
             ' With maxRecords 100 and 101 codes returned, toItemUsed is the 100th code and the
             ' next call resumes after it. Fewer rows than that means this is the last batch.
-            If SuppDt.Rows.Count > maxRecords Then
+            If maxRecords > 0 AndAlso SuppDt.Rows.Count > maxRecords Then
                 toItemUsed = SuppDt.Rows(SuppDt.Rows.Count - 2)("suppcode")
                 LastRec = False
             Else
-                toItemUsed = SuppDt.Rows(SuppDt.Rows.Count - 1)("suppcode")
+                If SuppDt.Rows.Count > 0 Then toItemUsed = SuppDt.Rows(SuppDt.Rows.Count - 1)("suppcode")
                 LastRec = True
             End If
             SearchSupplier.Stop()
@@ -93,7 +94,7 @@ Partial Public Class GenerateStatistics
             ' OpenDatabase below uses a relative file name, so the working folder must be
             ' dbLocation. ChDir does not switch drive, hence ChDrive when the path starts with a
             ' drive letter.
-            Dim OrigDir As String = CurDir()
+            OrigDir = CurDir()
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
 
@@ -158,6 +159,7 @@ Partial Public Class GenerateStatistics
             Return toItemUsed
 
         Catch ex As Exception
+            releaseQuietly(pbsDb, OrigDir, suppRs, grphRs)
             Return "!" & ex.Message
         End Try
 
@@ -206,14 +208,14 @@ Partial Public Class GenerateStatistics
             SearchSupplier.Start()
             ' Batching works as in GenerateSupplierEOM: one extra code is fetched to tell whether
             ' more remain.
-            selectSql = "select top " & Str(maxRecords + 1) & " suppcode from supplier where suppcode > '" & Replace(fromItem, "'", "''") & "'" & " order by suppcode"
+            selectSql = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " suppcode from supplier where suppcode > '" & Replace(fromItem, "'", "''") & "'" & " order by suppcode"
             Dim SuppDt As DataTable = GetPBSData(selectSql, "supplier", dbLocation).Tables(0)
             fromItemUsed = fromItem
-            If SuppDt.Rows.Count > maxRecords Then
+            If maxRecords > 0 AndAlso SuppDt.Rows.Count > maxRecords Then
                 toItemUsed = SuppDt.Rows(SuppDt.Rows.Count - 2)("suppcode")
                 LastRec = False
             Else
-                toItemUsed = SuppDt.Rows(SuppDt.Rows.Count - 1)("suppcode")
+                If SuppDt.Rows.Count > 0 Then toItemUsed = SuppDt.Rows(SuppDt.Rows.Count - 1)("suppcode")
                 LastRec = True
             End If
             SearchSupplier.Stop()
@@ -278,8 +280,8 @@ Partial Public Class GenerateStatistics
     ''' </summary>
     Public Function GenerateProductEOM(ByVal dbLocation As String, ByVal NewPeriodYN As Boolean, Optional ByVal fromItem As String = "", Optional ByVal toItem As String = "", Optional ByVal maxRecords As Integer = 0, Optional ByVal currDate As String = "") As String
         Dim db As DBEngine = New DAO.DBEngine
-        Dim pbsDb As Database
-        Dim prodRs As Recordset, grphRs As Recordset
+        Dim pbsDb As Database = Nothing
+        Dim prodRs As Recordset = Nothing, grphRs As Recordset = Nothing
 
         Dim dumpStr As String = ""
         Dim selectSql As String = ""
@@ -295,6 +297,7 @@ Partial Public Class GenerateStatistics
         Dim iYear As Integer
         Dim cDir As String = ""
         Dim prodcount As Integer = 0
+        Dim OrigDir As String = ""
 
         Dim timespent As New Stopwatch
         timespent.Start()
@@ -320,16 +323,16 @@ Partial Public Class GenerateStatistics
             SearchProduct.Start()
             ' Fetches one part more than the batch size, and the extra row only signals that more
             ' remain.
-            selectSql = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "'" & " order by part"
+            selectSql = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "'" & " order by part"
             Dim ProdDt As DataTable = GetPBSData(selectSql, "Product", dbLocation).Tables(0)
             fromItemUsed = fromItem
             ' With maxRecords 50 and 51 parts returned, toItemUsed is the 50th part. Fewer rows
             ' than that marks the last batch.
-            If ProdDt.Rows.Count > maxRecords Then
+            If maxRecords > 0 AndAlso ProdDt.Rows.Count > maxRecords Then
                 toItemUsed = ProdDt.Rows(ProdDt.Rows.Count - 2)("Part")
                 LastRec = False
             Else
-                toItemUsed = ProdDt.Rows(ProdDt.Rows.Count - 1)("Part")
+                If ProdDt.Rows.Count > 0 Then toItemUsed = ProdDt.Rows(ProdDt.Rows.Count - 1)("Part")
                 LastRec = True
             End If
             SearchProduct.Stop()
@@ -349,7 +352,7 @@ Partial Public Class GenerateStatistics
                 LastMonthLast12 = currYear12 - 1
             End If
 
-            Dim OrigDir As String = CurDir()
+            OrigDir = CurDir()
             ' The relative "pbs.mdb" below resolves against this folder.
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
@@ -415,6 +418,7 @@ Partial Public Class GenerateStatistics
             Return toItemUsed
 
         Catch ex As Exception
+            releaseQuietly(pbsDb, OrigDir, prodRs, grphRs)
             Return "!" & ex.Message
         End Try
 
@@ -461,14 +465,14 @@ Partial Public Class GenerateStatistics
 
             Dim SearchProduct As New Stopwatch
             SearchProduct.Start()
-            selectSql = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "'" & " order by part"
+            selectSql = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "'" & " order by part"
             Dim ProdDt As DataTable = GetPBSData(selectSql, "Product", dbLocation).Tables(0)
             fromItemUsed = fromItem
-            If ProdDt.Rows.Count > maxRecords Then
+            If maxRecords > 0 AndAlso ProdDt.Rows.Count > maxRecords Then
                 toItemUsed = ProdDt.Rows(ProdDt.Rows.Count - 2)("Part")
                 LastRec = False
             Else
-                toItemUsed = ProdDt.Rows(ProdDt.Rows.Count - 1)("Part")
+                If ProdDt.Rows.Count > 0 Then toItemUsed = ProdDt.Rows(ProdDt.Rows.Count - 1)("Part")
                 LastRec = True
             End If
             SearchProduct.Stop()

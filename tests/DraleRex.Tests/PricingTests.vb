@@ -150,6 +150,14 @@ Public Class PricingTests
     End Sub
 
     <Fact>
+    Public Sub SupplierEOM_WithNoBatchSize_OpensEverySupplier()
+        Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "INSERT INTO Supplier (SuppCode, BillTo, Name, Total) VALUES ('S1', 'S1', 'One', 10), ('S2', 'S2', 'Two', 20);")
+        Assert.Equal("", Rpc("generatesuppliereom", Loc(dir), "false", "", "", "0"))
+        Assert.Equal(20.0, New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb").OpenRecordset("Select OpenBal from Supplier where SuppCode = 'S2'").Fields(0).Value)
+    End Sub
+
+    <Fact>
     Public Sub RebalanceProducts_ClearsStaleForwardFigures_WhenNothingIsDue()
         Dim dir = MakePricingCompany()
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET FwdIEQty = 5, FwdIEVal = 50 WHERE Part = 'P1';")
