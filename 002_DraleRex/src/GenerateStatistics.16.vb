@@ -53,12 +53,12 @@ Partial Public Class GenerateStatistics
                 dblDayUid = CDbl(dtStkOrPbs.Rows(0).Item("stktransuid"))
             End If
 
-            ' Stock takes (ST) are found by duedate, not by posting date. A lower uid here
-            ' replaces the marker.
+            ' Stock takes (ST) are found by duedate, not by posting date. A lower uid here, or
+            ' any uid when no marker was found yet, replaces the marker.
             strSql = "SELECT  top 1 duedate, uid as stktransuid from pbs.stktrans where duedate>= #" & strMonthStartdate & "# and trntype='ST' order by duedate asc ,stktrans.uid asc"
             dtStkOrPbs = DataAccess.GetPBSData(strSql, "Stktrans", dbLocation).Tables(0)
             If dtStkOrPbs.Rows.Count > 0 Then
-                If dtStkOrPbs.Rows(0).Item("stktransuid") < dblDayUid Then
+                If dblDayUid = 0 OrElse dtStkOrPbs.Rows(0).Item("stktransuid") < dblDayUid Then
                     dblDayUid = CDbl(dtStkOrPbs.Rows(0).Item("stktransuid"))
                 End If
             End If
@@ -468,6 +468,7 @@ Partial Public Class GenerateStatistics
             rw = DataAccess.GetPBSData(sqlUpdate, "businfo", dbLocation).Tables(0).Rows(0)
             sqlUpdate = "Update Summary set"
             sqlUpdate &= " lastpostinguid=" & Val(rw.Item("lastpostinguid") & "")
+            sqlUpdate &= strCriteria
             If DataAccess.UpdateSQL(sqlUpdate, dbLocation, dbf, "", True) <> "Success" Then Return PBS.errorMessage
 
             Return "Success"

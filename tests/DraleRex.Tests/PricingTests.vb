@@ -158,6 +158,18 @@ Public Class PricingTests
     End Sub
 
     <Fact>
+    Public Sub EOMSummary_MarksTheMonthFromAStocktake_AndLeavesEarlierMonths()
+        Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE BusInfo SET LastPostingUID = 9;" &
+            "INSERT INTO Summary ([month], [year], lastpostinguid) VALUES (11, 2026, '5');" &
+            "INSERT INTO StkTrans (ID, Part, TrnType, Supp, Price, DueDate) VALUES ('ST1', 'P1', 'ST', 3, 10, '2026-12-10 00:00:00'), ('IE7', 'P1', 'IE', 2, 40, '2026-12-11 00:00:00');")
+        Assert.Equal("Success", Rpc("generateeomsummary", Loc(dir)))
+        Dim db = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb")
+        Assert.Equal(80.0, db.OpenRecordset("Select salesgenmtd from Summary where [month] = 12").Fields(0).Value)
+        Assert.Equal("5", db.OpenRecordset("Select lastpostinguid from Summary where [month] = 11").Fields(0).Value)
+    End Sub
+
+    <Fact>
     Public Sub RebalanceProducts_ClearsStaleForwardFigures_WhenNothingIsDue()
         Dim dir = MakePricingCompany()
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET FwdIEQty = 5, FwdIEVal = 50 WHERE Part = 'P1';")
