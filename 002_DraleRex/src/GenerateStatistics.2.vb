@@ -10,7 +10,7 @@ Partial Public Class GenerateStatistics
         Dim prod As DAO.Recordset, prodGrph As DAO.Recordset
         Dim PbsDate As Date
         Dim newPBSdate As String = "", rtnMsg As String
-        Dim currLoc As String, counter As Integer = 0
+        Dim currLoc As String = "", counter As Integer = 0
         Dim lastPart As String = ""
         Dim strSQL As String = ""
         Dim selFields As String = ""
@@ -85,12 +85,12 @@ Partial Public Class GenerateStatistics
 
             If toItem = "" Then
                 Dim swPN As New Stopwatch
-                strSQL = "select top " & Str(maxRecords + 1) & " part from product where part > '" & fromItem.Replace("'", "''") & "' order by part"
+                strSQL = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & fromItem.Replace("'", "''") & "' order by part"
                 Dim pdt As DataTable = DataAccess.GetPBSData(strSQL, "Product", dbLocation).Tables(0)
                 fromPart = fromItem
 
                 ' Last part is second last record...!
-                If pdt.Rows.Count > maxRecords Then
+                If maxRecords > 0 AndAlso pdt.Rows.Count > maxRecords Then
                     ' Rows beyond maxRecords only signal that another batch follows, so this batch
                     ' ends at the last of the first maxRecords parts. Example: maxRecords 50
                     ' returns 51 rows and toPart is taken from row index 49.
@@ -99,8 +99,8 @@ Partial Public Class GenerateStatistics
                 Else
                     ' When no extra row comes back this is the final batch, and the True flag
                     ' makes the function return an empty string rather than a start point. With no
-                    ' parts after fromItem the index is -1 and the Catch returns a "!" message.
-                    toPart = pdt.Rows(pdt.Rows.Count - 1)("Part")
+                    ' parts after fromItem the range is empty.
+                    If pdt.Rows.Count > 0 Then toPart = pdt.Rows(pdt.Rows.Count - 1)("Part")
                     morePartsAvailable = True
                 End If
             Else
@@ -246,6 +246,7 @@ Partial Public Class GenerateStatistics
                             ave6 = 0
                             ave9 = 0
                             ave12 = 0
+                            ctr = 0
 
                             ' A product with no PRODGRPH rows is not written, so its stored totals
                             ' and averages keep their previous values.
@@ -323,6 +324,7 @@ Partial Public Class GenerateStatistics
                                     End If
                                 Loop
 
+                                If ctr > 0 Then
                                 PBS.EditRec(prod)
                                 prod.Fields("SalQtyMTD").Value = salQtyTM
                                 prod.Fields("UseQtyMTD").Value = useQtyTM
@@ -358,6 +360,7 @@ Partial Public Class GenerateStatistics
                                 prod.Fields("Ave12Month").Value = ave12 / 12
 
                                 PBS.UpdateRec(prod)
+                                End If
 
                             End If
 
@@ -406,6 +409,7 @@ Partial Public Class GenerateStatistics
             Return toPart   ' return the PART that will be the next start point (if this is NOT for ALL products
 
         Catch ex As Exception
+            releaseQuietly(pbsDatabase, currLoc, prod, prodGrph)
             Return "!" & ex.Message
         End Try
 

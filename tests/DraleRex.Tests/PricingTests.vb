@@ -158,6 +158,15 @@ Public Class PricingTests
     End Sub
 
     <Fact>
+    Public Sub ProductStatistics_LeaveAPartWithoutGraphRows()
+        Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET SalQtyYTD = 5 WHERE Part = 'P3';")
+        Assert.Equal("", Rpc("generateproductstatistics", Loc(dir), "false", "", "", "10"))
+        Dim db = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb")
+        Assert.Equal({5.0, 5.0}, {db.OpenRecordset("Select SalQtyYTD from Product where Part = 'P3'").Fields(0).Value, db.OpenRecordset("Select SalQtyYTD from Product where Part = 'P1'").Fields(0).Value})
+    End Sub
+
+    <Fact>
     Public Sub EOMSummary_MarksTheMonthFromAStocktake_AndLeavesEarlierMonths()
         Dim dir = MakePricingCompany()
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE BusInfo SET LastPostingUID = 9;" &
