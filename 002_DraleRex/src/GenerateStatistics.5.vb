@@ -77,14 +77,15 @@ Partial Public Class GenerateStatistics
                 Dim sw1 As New Stopwatch()
                 ' Part > fromItem is exclusive, so fromItem is the last part of the previous
                 ' batch. One extra row is fetched to tell whether more parts remain.
-                SQL = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
+                SQL = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
                 dsProduct = DataAccess.GetPBSData(SQL, "Product", dbLocation).Tables(0)
+                If dsProduct.Rows.Count = 0 Then Return ""
 
                 LastPart = fromItem
 
                 ' With maxRecords 100 and 101 rows returned, the batch ends at the 100th part. The
                 ' 101st part is left for the next call.
-                If dsProduct.Rows.Count > maxRecords Then
+                If maxRecords > 0 AndAlso dsProduct.Rows.Count > maxRecords Then
                     CurrPart = dsProduct.Rows(dsProduct.Rows.Count - 2)("Part")
                     finishedYN = False
                 Else
@@ -422,6 +423,7 @@ Partial Public Class GenerateStatistics
             If finishedYN Then CurrPart = ""
             Return CurrPart
         Catch ex As Exception
+            releaseQuietly(d, prevDBLocation, rs, rs2)
             Return "!" & ex.Message
         End Try
 

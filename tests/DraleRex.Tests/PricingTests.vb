@@ -147,6 +147,7 @@ Public Class PricingTests
         Assert.Equal("", Rpc("generateproductareaqty", Loc(dir), "false", "", "", "0"))
         Dim db = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb")
         Assert.Equal({12.0, 7.0}, {db.OpenRecordset("Select InStkQty from Product where Part = 'P1'").Fields(0).Value, db.OpenRecordset("Select InStkQty from Product where Part = 'P4'").Fields(0).Value})
+        Assert.Equal("", Rpc("generateproductareastatistics", Loc(dir), "false", "", "", "0"))
     End Sub
 
     <Fact>
