@@ -66,19 +66,19 @@ Partial Public Class GenerateStatistics
             ConsolidateMinMaxYN = dr("ConsolidateMinMax")
             SalesIncludeUsageYN = dr("SalesIncludeUsage")
             ' Single quotes are doubled so the code stays one SQL string literal.
-            SQL = "select top " & Str(maxRecords + 1) & " custcode from customer where custcode > '" & Replace(fromItem, "'", "''") & "' order by custcode"
+            SQL = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " custcode from customer where custcode > '" & Replace(fromItem, "'", "''") & "' order by custcode"
 
             dt = DataAccess.GetPBSData(SQL, "customer", dbLocation).Tables(0)
             fromCode = fromItem
             ' The page query asks for maxRecords+1 codes; an extra row means more customers
             ' follow, so the page ends at the second-last row and EOR stays False. For example,
             ' with maxRecords=100 and 101 rows back, toCode is the 100th code. With no rows at
-            ' all, the index is -1 and the exception comes back as a "!" message.
-            If dt.Rows.Count > maxRecords Then
+            ' all, the page is empty.
+            If maxRecords > 0 AndAlso dt.Rows.Count > maxRecords Then
                 toCode = (dt.Rows(dt.Rows.Count - 2)("custcode"))
                 EOR = False
             Else
-                toCode = (dt.Rows(dt.Rows.Count - 1)("custcode"))
+                If dt.Rows.Count > 0 Then toCode = (dt.Rows(dt.Rows.Count - 1)("custcode"))
                 EOR = True
             End If
             ' Months are numbered as Year*12+Month, so ageing is plain subtraction. For month 3 of
@@ -132,6 +132,7 @@ Partial Public Class GenerateStatistics
             Dim lastMth As Integer = 0
             Dim prevMth As Integer = 0
             sw.Start()
+            db.Execute("update customer set [current]=0,thirtydays=0,sixtydays=0,ninetydays=0,[120days]=0,total=0,future=0 where custcode >'" & Replace(fromCode, "'", "''") & "' and custcode <= '" & Replace(toCode, "'", "''") & "'")
             SQL = "Select custcode,billto,openbal,current,thirtydays,sixtydays,ninetydays,[120days],future,total from customer"
             SQL = SQL & " where custcode >'" & Replace(fromCode, "'", "''") & "' and custcode <= '" & Replace(toCode, "'", "''") & "'"
             SQL = SQL & " order by custcode"
@@ -171,7 +172,7 @@ Partial Public Class GenerateStatistics
                         lastYSalesVal = 0
                         ' Both lists are ordered by code and walked together. A customer with no
                         ' open items, or one beyond the last transaction code once the array is
-                        ' used up, is skipped and keeps its previous bucket values.
+                        ' used up, is skipped and keeps the zero buckets set before the walk.
                         If lastCustcode <= lastResult Then
                             Do Until lastCustcode > lastResult
                                 If lastCustcode = lastResult Then
@@ -251,6 +252,7 @@ Partial Public Class GenerateStatistics
             End If
             Return toCode
         Catch ex As Exception
+            releaseQuietly(db, startDir, rs1, rs2)
             Return ("!" & ex.Message)
         End Try
     End Function
@@ -313,7 +315,7 @@ Partial Public Class GenerateStatistics
             If copytmpFile(dbLocation, "pbzsql.mdb", "pbssql.mdb") <> "Success" Then
                 Return PBS.errorMessage
             End If
-            SQL = "update customer set current =0,thirtydays=0, sixtydays=0,ninetydays=0,120days=0,total=0,future=0"
+            SQL = "update customer set current =0,thirtydays=0, sixtydays=0,ninetydays=0,[120days]=0,total=0,future=0"
             ' Customers in the range are zeroed first because the join update below only reaches
             ' customers that have open items; the rest must end at zero. The >= bound means the
             ' previous page's last code, passed in as fromItem, is recalculated as well.
@@ -338,7 +340,7 @@ Partial Public Class GenerateStatistics
             SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12= " & last1MStart - 1 & ",unpaid,0)) AS thirtydays "
             SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12= " & last1MStart - 2 & ",unpaid,0)) AS sixtydays "
             SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12<= " & last1MStart - 3 & ",unpaid,0)) AS ninetydays "
-            SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12<= " & (last1MStart - 5) & ",unpaid,0)) AS [120days] "
+            SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12<= " & (last1MStart - 4) & ",unpaid,0)) AS [120days] "
             ' Total takes everything due up to and including the period month, which is the same
             ' range as current plus the three older buckets.
             SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12<= " & last1MStart & ",unpaid,0)) AS total "

@@ -168,6 +168,18 @@ Public Class PricingTests
     End Sub
 
     <Fact>
+    Public Sub CustomerAndSupplierBalances_ClearAnAccountWithNothingOpen_AndGoBackToTheFolderOnAnError()
+        Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Customer SET [Current] = 50, Total = 50;" &
+            "INSERT INTO Supplier (SuppCode, BillTo, Name, [Current], Total) VALUES ('S1', 'S1', 'One', 40, 40), ('S2', 'S2', 'Two', 0, 0);" &
+            "INSERT INTO PbsTrans (ID, CustCode, BillTo, DueDate, Total, Unpaid, Suspended, DontPost) VALUES" &
+            " ('IE1', 'C2', 'C2', '2026-12-10 00:00:00', 30, 30, 0, 0), ('GI1', 'S2', 'S2', '2026-12-10 00:00:00', 25, 25, 0, 0);")
+        Assert.Equal("", Rpc("generatecustomerbalances", Loc(dir), "false", "", "", "10"))
+        Dim db = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb")
+        Assert.Equal({0.0, 30.0}, {db.OpenRecordset("Select Total from Customer where CustCode = 'C1'").Fields(0).Value, db.OpenRecordset("Select Total from Customer where CustCode = 'C2'").Fields(0).Value})
+    End Sub
+
+    <Fact>
     Public Sub EOMSummary_MarksTheMonthFromAStocktake_AndLeavesEarlierMonths()
         Dim dir = MakePricingCompany()
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE BusInfo SET LastPostingUID = 9;" &
