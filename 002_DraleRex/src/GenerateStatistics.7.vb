@@ -67,14 +67,14 @@ Partial Public Class GenerateStatistics
             ' With maxRecords 50, up to 51 codes come back. If all 51 arrive, the batch ends at
             ' the 50th (index Count-2) and allRecords stays False. If fewer arrive, the batch ends
             ' at the last one.
-            SQLstring = "select top " & Str(maxRecords + 1) & " suppcode from supplier where suppcode > '" & Replace(fromItem, "'", "''") & "' order by suppcode"
+            SQLstring = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " suppcode from supplier where suppcode > '" & Replace(fromItem, "'", "''") & "' order by suppcode"
             Dim srows = DataAccess.GetPBSData(SQLstring, "supplier", dbLocation).Tables(0)
             fromSupp = fromItem
-            If srows.Rows.Count > maxRecords Then
+            If maxRecords > 0 AndAlso srows.Rows.Count > maxRecords Then
                 toSupp = srows.Rows(srows.Rows.Count - 2)("suppcode")
                 allRecords = False
             Else
-                toSupp = srows.Rows(srows.Rows.Count - 1)("suppcode")
+                If srows.Rows.Count > 0 Then toSupp = srows.Rows(srows.Rows.Count - 1)("suppcode")
                 allRecords = True
             End If
 
@@ -138,6 +138,8 @@ Partial Public Class GenerateStatistics
             '
             ' read Supp balances
             '
+            ' Suppliers in the range start from zero so those without open transactions are cleared.
+            DB.Execute("update supplier set [current]=0,thirtydays=0,sixtydays=0,ninetydays=0,[120days]=0,future=0,total=0 where suppcode >'" & sqlFromSupp & "' and suppcode <= '" & sqlToSupp & "'")
             watch.Start()
             SQLstring = "Select suppcode,billto,openbal,current,thirtydays,sixtydays,ninetydays,[120days],future,total from supplier"
             ' The lower bound is exclusive because fromSupp is the last code of the previous
@@ -266,6 +268,7 @@ Partial Public Class GenerateStatistics
             GenerateSupplierBalances = toSupp
         Catch ex As Exception
             GenerateSupplierBalances = "!" & ex.Message
+            releaseQuietly(DB, pbsFolder, recPtr, glnPtr)
         End Try
     End Function
 
@@ -342,7 +345,7 @@ Partial Public Class GenerateStatistics
             '------------------------------------------------------------------------
             ' read Trans and amend accordingly
             '------------------------------------------------------------------------
-            sqlstring = "update Supplier set current =0,thirtydays=0, sixtydays=0,ninetydays=0,120days=0,total=0,future=0"
+            sqlstring = "update Supplier set current =0,thirtydays=0, sixtydays=0,ninetydays=0,[120days]=0,total=0,future=0"
             ' Every supplier in the range is zeroed first, because the join update below only
             ' reaches suppliers that have open transactions. The >= bound also includes the
             ' previous batch's last code, and the insert uses the same bound, so that supplier
@@ -370,14 +373,14 @@ Partial Public Class GenerateStatistics
             '------------------------------------------------------------------------
             'Create a new table where from all transactios, make a sum of transaction amount 
             sqlstring = " INSERT INTO [pbssql].tmpSupplier SELECT  billto AS SuppCode,"
-            ' Each bucket sums unpaid amounts by due-month index. Here 120days takes items five or
+            ' Each bucket sums unpaid amounts by due-month index. Here 120days takes items four or
             ' more months back, and total takes everything due up to and including this month.
             ' Future is excluded from total.
             sqlstring = sqlstring & " sum( iif(month(duedate)+year(duedate)*12= " & thisPeriodUpperMtd & ",unpaid,0)) AS [current] "
             sqlstring = sqlstring & ", sum( iif(month(duedate)+year(duedate)*12= " & thisPeriodUpperMtd - 1 & ",unpaid,0)) AS thirtydays "
             sqlstring = sqlstring & ", sum( iif(month(duedate)+year(duedate)*12= " & thisPeriodUpperMtd - 2 & ",unpaid,0)) AS sixtydays "
             sqlstring = sqlstring & ", sum( iif(month(duedate)+year(duedate)*12<= " & thisPeriodUpperMtd - 3 & ",unpaid,0)) AS ninetydays "
-            sqlstring = sqlstring & ", sum( iif(month(duedate)+year(duedate)*12<= " & thisPeriodUpperMtd - 5 & ",unpaid,0)) AS [120days] "
+            sqlstring = sqlstring & ", sum( iif(month(duedate)+year(duedate)*12<= " & thisPeriodUpperMtd - 4 & ",unpaid,0)) AS [120days] "
             sqlstring = sqlstring & ", sum( iif(month(duedate)+year(duedate)*12<= " & thisPeriodUpperMtd & ",unpaid,0)) AS total "
             sqlstring = sqlstring & ", sum( iif(month(duedate)+year(duedate)*12> " & thisPeriodUpperMtd & ",unpaid,0)) AS future "
             If glActivated Then
@@ -508,6 +511,12 @@ Partial Public Class GenerateStatistics
             sqlstring = sqlstring & " from pbs.SuppGrph where [year]*12+[month] >= " & thisPeriodUpperMtd - 24
             sqlstring = sqlstring & " and SuppGrph.SuppCode >='" & sqlFromSupp & "' and SuppGrph.SuppCode <='" & sqlToSupp & "'"
             sqlstring &= " GROUP BY SuppGrph.SuppCode"
+            If DataAccess.UpdateSQL(sqlstring, dbLocation, "pbs.mdb", "", True) <> "Success" Then
+                Return errorMessage
+            End If
+            ' Suppliers in the range start from zero so those without monthly rows are cleared.
+            sqlstring = "update Supplier set purvalmtd=0,purvalytd=0,purvally=0,fobvalmtd=0,fobvalytd=0,fobvally=0,paidmtd=0,paidytd=0,paidly=0"
+            sqlstring &= " where SuppCode >='" & sqlFromSupp & "' and SuppCode <='" & sqlToSupp & "'"
             If DataAccess.UpdateSQL(sqlstring, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                 Return errorMessage
             End If

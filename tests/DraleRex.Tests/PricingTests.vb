@@ -175,8 +175,16 @@ Public Class PricingTests
             "INSERT INTO PbsTrans (ID, CustCode, BillTo, DueDate, Total, Unpaid, Suspended, DontPost) VALUES" &
             " ('IE1', 'C2', 'C2', '2026-12-10 00:00:00', 30, 30, 0, 0), ('GI1', 'S2', 'S2', '2026-12-10 00:00:00', 25, 25, 0, 0);")
         Assert.Equal("", Rpc("generatecustomerbalances", Loc(dir), "false", "", "", "10"))
+        Assert.Equal("", Rpc("generatesupplierbalances", Loc(dir), "false", "", "", "10"))
         Dim db = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb")
         Assert.Equal({0.0, 30.0}, {db.OpenRecordset("Select Total from Customer where CustCode = 'C1'").Fields(0).Value, db.OpenRecordset("Select Total from Customer where CustCode = 'C2'").Fields(0).Value})
+        Assert.Equal({0.0, 25.0}, {db.OpenRecordset("Select Total from Supplier where SuppCode = 'S1'").Fields(0).Value, db.OpenRecordset("Select Total from Supplier where SuppCode = 'S2'").Fields(0).Value})
+        db.Close()
+        ' A due date missing fails the batch, which hands back the working folder it found.
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE PbsTrans SET DueDate = NULL WHERE ID = 'GI1';")
+        Dim here = Directory.GetCurrentDirectory()
+        Assert.StartsWith("!", Rpc("generatesupplierbalances", Loc(dir), "false", "", "", "10"))
+        Assert.Equal(here, Directory.GetCurrentDirectory())
     End Sub
 
     <Fact>
