@@ -38,7 +38,7 @@ Public Module InterCompanyInvoice
 				tblPbsTrans = ds.Tables(0)
 				tblStkTrans = dsStkTrans.Tables(0)
 				' A non-empty Reference replaces Area so that it is sent as CsgnIE and CsgnList.
-				If tblPbsTrans.Rows(0).Item("Reference") > "" Then
+				If tblPbsTrans.Rows(0).Item("Reference") & "" > "" Then
 					tblPbsTrans.Rows(0).Item("Area") = tblPbsTrans.Rows(0).Item("Reference")
 				End If
 				strtransdx = createPbstransDX(tblPbsTrans, "TI", xCustCode)
