@@ -346,6 +346,9 @@ Partial Public Class DraleRex
 
         Catch ex As Exception
             PBS.logError("Function:GetProductStatus dx=" & dx, ex.Message)
+            ' Closing a database also closes the recordsets opened from it
+            closeQuietly(dbO)
+            closeQuietly(db)
             Return "! " & ex.Message
 
         End Try
