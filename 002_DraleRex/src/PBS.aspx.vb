@@ -72,10 +72,11 @@ Partial Public Class GenerateStatistics
                 Dim sw3 As New Stopwatch
                 ' One extra row is fetched to show whether more products remain. For example, with
                 ' maxRecords 100 the query asks for 101 rows.
-                lastProductSQL = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
+                ' A maxRecords of zero or less takes every remaining product in one batch.
+                lastProductSQL = "select " & IIf(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
                 DtTable = GetPBSData(lastProductSQL, "Product", dbLocation).Tables(0)
                 fFromProduct = fromItem
-                If DtTable.Rows.Count > maxRecords Then
+                If maxRecords > 0 AndAlso DtTable.Rows.Count > maxRecords Then
                     ' A full extra row means the batch ends on the row before it, so that last row
                     ' only proves there is more to do.
                     fToProduct = DtTable.Rows(DtTable.Rows.Count - 2).Item("Part")
