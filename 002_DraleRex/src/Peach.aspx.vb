@@ -257,12 +257,12 @@ Partial Public Class DraleRex
                             For Ct = 0 To uTo
                                 If Val(QtyPriceArray(Ct).Split(":"c)(0)) = Val(dvCustPrce(rowc)(PrcUseQty) & "") Then
                                     Ctx = Ct
-                                    QtyPriceArray(Ct) = Val(dvCustPrce(rowc)(PrcUseQty) & "") & ":" & Format(CostP, "n2")
+                                    QtyPriceArray(Ct) = Val(dvCustPrce(rowc)(PrcUseQty) & "") & ":" & Format(CostP, "0.00")
                                 End If
                             Next
                             If Ctx = -1 Then
                                 If QtyPriceLevels > "" Then QtyPriceLevels &= " , "
-                                QtyPriceLevels &= Val(dvCustPrce(rowc)(PrcUseQty) & "") & ":" & Format(CostP, "n2")
+                                QtyPriceLevels &= Val(dvCustPrce(rowc)(PrcUseQty) & "") & ":" & Format(CostP, "0.00")
                             Else
                                 QtyPriceLevels = Join(QtyPriceArray, ",")
                             End If
