@@ -17,7 +17,7 @@ Partial Public Class DraleRex
 
         Dim ds As New DataSet()
         Dim DX As New DAO.DBEngine
-        Dim Db As DAO.Database
+        Dim Db As DAO.Database = Nothing
         Dim Rs0 As DAO.Recordset
         Dim Rs As DAO.Recordset = Nothing
         Dim Rs1 As DAO.Recordset
@@ -229,6 +229,7 @@ Partial Public Class DraleRex
                 Rs5.Close()
                 Rs1.Close()
                 Rs0.Close()
+                Db.Close()
                 GetProductPriceDX = "!Customer Not Found..."
                 Exit Function
             End If
@@ -282,10 +283,12 @@ Partial Public Class DraleRex
                 If InStr(LCase(SrchSQL), "and brand") > 0 Then
                     x01 = InStr(SrchSQL, "'")
                     x02 = InStr(SrchSQL, "*")
-                    CustomerPartNo = Mid(SrchSQL, x01 + 1, x02 - x01 - 1)
-                    Dim yy = Mid(CustomerPartNo, Len(CustomerPartNo), 1)
-                    If yy >= "0" And yy <= "9" Then
-                        SearchPartNumber = True
+                    If x02 > x01 + 1 Then
+                        CustomerPartNo = Mid(SrchSQL, x01 + 1, x02 - x01 - 1)
+                        Dim yy = Mid(CustomerPartNo, Len(CustomerPartNo), 1)
+                        If yy >= "0" And yy <= "9" Then
+                            SearchPartNumber = True
+                        End If
                     End If
 
                 End If
@@ -332,8 +335,8 @@ Partial Public Class DraleRex
                             ReDim Preserve Resp1(Records)
                         End If
 
-                        If Records > SearchRecords Then
-
+                        If SearchRecords > 0 AndAlso Records > SearchRecords Then
+                            Records = Records - 1
                             Exit While
                         End If
 
@@ -748,6 +751,7 @@ Partial Public Class DraleRex
 
         Catch ex As Exception
             GetProductPriceDX = "!" & ex.Message
+            closeQuietly(Db)
         End Try
 
     End Function

@@ -237,6 +237,7 @@ Public Class PricingTests
         Assert.Equal("P1", Cell(Rpc("getproductpricealtdx", "Part Like 'P*'", "ProdAlt.SuppPart Like 'S9*'", "MAIN", Loc(dir), "0", "C2", "false", "1"), 1, "Part"))
         Assert.Equal("R100", Cell(Rpc("getproductpricerefdx", "Part Like 'R*'", "", Loc(dir), "0", "C2", "false", "1"), 1, "Part"))
         Assert.Equal("P1", Cell(Rpc("getcatproductpricedx", "P", "", "", "", "", "MAIN", Loc(dir), "0", "C2", "false", "1"), 1, "Part"))
+        Assert.Equal("P1", Cell(Rpc("getproductpricedx", "Part >= 'P' and Brand Is Null", "MAIN", Loc(dir), "0", "C2", "false", "1"), 1, "Part"))
     End Sub
 
     <Fact>
