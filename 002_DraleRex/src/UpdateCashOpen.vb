@@ -135,12 +135,13 @@ Public Class UpdateCashOpen
 
         ' dxTransaction - holds the sent transaction to be executed
 
+        ' The working directory is saved here and restored after processing.
+        Dim mypath As String = CurDir()
+
         Try
 
             Dim dxTrans As String = _dxTransaction
             Dim TrnSplit() As String
-            ' The working directory is saved here and restored after processing.
-            Dim mypath As String = CurDir()
 
             'Set directory to the data directory
             ChDir(dbLocation)
@@ -177,8 +178,10 @@ Public Class UpdateCashOpen
 
         Catch ex As Exception
 
-            ' Only the message is kept. The directory is restored only on the success path.
+            ' Only the message is kept. The directory is restored on this path as well.
             Status = "!" & ex.Message
+            If Mid(mypath, 2, 1) = ":" Then ChDrive(Mid(mypath, 1, 1))
+            ChDir(mypath)
 
         End Try
 
@@ -237,7 +240,7 @@ Public Class UpdateCashOpen
             ' dd/MMM/yyyy so day and month cannot be swapped, and quotes in CustCode are doubled.
             TrnSQL = "Select top 1 CustCode,PackSlip,OrderNo,Total,PbsTime,BatchID from Pbstrans where duedate = #" & DueDateDT.ToString("dd/MMM/yyyy") & "# "
             TrnSQL = TrnSQL & "and CustCode ='" & Replace(getO(pbsO, 1, "CustCode"), "'", "''") & "' and trntype = 'CR' order By UID Desc"
-            TrnSet = Pbsdb.OpenRecordset(TrnSQL)
+            TrnSet = If(Activated999, Pbodb, Pbsdb).OpenRecordset(TrnSQL)
             If TrnSet.RecordCount > 0 Then
                 If Trim(TrnSet.Fields("CustCode").Value & "") = Trim(getO(pbsO, 1, "CustCode")) Then
                     ' This is a string comparison, so an empty BatchID or "0" skips the duplicate
@@ -275,10 +278,8 @@ Public Class UpdateCashOpen
 
             Status = "Finalising Update ..."
 
-            ' The flag is cleared before the commit, so a failing commit is not followed by
-            ' Rollback.
-            DBBeginTrans = 0
             DBEngine.CommitTrans()
+            DBBeginTrans = 0
 
             ' This runs after the commit, so a close failure reports an error while the receipt
             ' stays posted.
@@ -355,19 +356,20 @@ Public Class UpdateCashOpen
     Private Function CloseRecordsets() As Boolean
 
         Try
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            CustSet.Close()
-            pbsset.Close()
-            InvPmtSet.Close()
-            CGrphSet.Close()
-            csgnareaset.Close()
-            GLInfoSet.Close()
-            GLSet.Close()
+            If Infoset IsNot Nothing Then Infoset.Close()
+            If Pbsinfoset IsNot Nothing Then Pbsinfoset.Close()
+            If Businfoset IsNot Nothing Then Businfoset.Close()
+            If CustSet IsNot Nothing Then CustSet.Close()
+            If pbsset IsNot Nothing Then pbsset.Close()
+            If StkSet IsNot Nothing Then StkSet.Close()
+            If InvPmtSet IsNot Nothing Then InvPmtSet.Close()
+            If CGrphSet IsNot Nothing Then CGrphSet.Close()
+            If csgnareaset IsNot Nothing Then csgnareaset.Close()
+            If GLInfoSet IsNot Nothing Then GLInfoSet.Close()
+            If GLSet IsNot Nothing Then GLSet.Close()
 
-            Pbsdb.Close()
-            Pbodb.Close()
+            If Pbsdb IsNot Nothing Then Pbsdb.Close()
+            If Pbodb IsNot Nothing Then Pbodb.Close()
 
             Return True
 
@@ -434,6 +436,7 @@ Public Class UpdateCashOpen
                 ' UID 0 means the line has no existing transaction. It is aged at DueDateDT with
                 ' UnPaid = Amount - Apply. Example: Amount 0, Apply 50 gives UnPaid -50.
                 If Val(getO(stkO, ln, "UID")) = 0 Then
+                    ApplyAgst = 0
 
                     If Val(getO(stkO, ln, "Amount")) <> 0 Then
                         UnPaid = Val(getO(stkO, ln, "Amount")) - Val(getO(stkO, ln, "Apply"))
@@ -846,7 +849,6 @@ Public Class UpdateCashOpen
             pbsset.Fields("TaxC").Value = 0
             pbsset.Fields("TaxD").Value = 0
             pbsset.Fields("TaxE").Value = 0
-            pbsset.Fields("TaxF").Value = 0
 
             pbsset.Fields("ShiftNo").Value = Val(Infoset.Fields("ShiftNo").Value & "") + 1
             If PBSUser > "" Then pbsset.Fields("UserID").Value = Left(PBSUser, pbsset.Fields("UserID").Size)

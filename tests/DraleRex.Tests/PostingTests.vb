@@ -163,6 +163,14 @@ Public Class PostingTests
         Assert.Equal(0.0, Num(dir, "Select Unpaid from PbsTrans where ID = 'IE1001'"))
         Assert.Equal(0.0, Num(dir, "Select Total from Customer where CustCode = 'C1'"), 6)
         Assert.Contains("CR202", LogText(dir))
+        ' A credit line after an invoice line applies nothing more; an exempt customer's credit is tax free.
+        Post(InvoiceDX("P1", 1, 9), "IE", dir)
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Customer SET GSTExempt = -1 WHERE CustCode = 'C1';")
+        uid = Num(dir, "Select UID from PbsTrans where ID = 'IE1002'")
+        Post(PostingData.Dx("CustCode=C1;BillTo=C1;Name=First Customer;Date=" & D & ";DueDate=" & D & ";PbsDate=" & D & ";PBSUser=tester;BatchID=0;Discount=0;Received=9.9;Reference=chq 6;PmtType=Q",
+                            "UID=" & uid & ";Amount=9.9;Apply=9.9", "UID=0;Amount=5;Apply=5"), "CR", dir)
+        Assert.Equal(9.9, Num(dir, "Select Apply0 from PbsTrans where TrnType = 'CR' order by UID desc"), 6)
+        Assert.Equal(5.0, Num(dir, "Select TaxF from PbsTrans where ID = 'IE501'"))
     End Sub
 
     <Fact>
