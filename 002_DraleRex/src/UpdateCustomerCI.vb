@@ -248,10 +248,8 @@ Public Class UpdateCustomerCI
             Status = "Finalising Update ..."
 
 
-            ' The flag is cleared before committing, so a failure after this point does not
-            ' attempt a rollback.
-            DBBeginTrans = 0
             DBEngine.CommitTrans(0)
+            DBBeginTrans = 0
 
 
             ' Closing happens after the commit. A close failure is reported as an error even
@@ -331,31 +329,42 @@ Public Class UpdateCustomerCI
     End Sub
 
     ''' <summary>
-    ''' The first Close that throws stops the rest from closing. It stores the message and
-    ''' returns False.
+    ''' Every item is attempted even when an earlier Close throws. The last message is
+    ''' stored and the result is False.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
 
         Try
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            GLInfoSet.Close()
-            CustSet.Close()
-            InvPmtSet.Close()
-            CashSet.Close()
-            CGrphSet.Close()
-            PbsSet.Close()
-            StkSet.Close()
-            CsgnAreaSet.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
-            Return True
+            Dim ok As Boolean = True
+            ok = CloseItem(Sub() Infoset.Close()) And ok
+            ok = CloseItem(Sub() Pbsinfoset.Close()) And ok
+            ok = CloseItem(Sub() Businfoset.Close()) And ok
+            ok = CloseItem(Sub() GLInfoSet.Close()) And ok
+            ok = CloseItem(Sub() CustSet.Close()) And ok
+            ok = CloseItem(Sub() InvPmtSet.Close()) And ok
+            ok = CloseItem(Sub() CashSet.Close()) And ok
+            ok = CloseItem(Sub() CGrphSet.Close()) And ok
+            ok = CloseItem(Sub() PbsSet.Close()) And ok
+            ok = CloseItem(Sub() StkSet.Close()) And ok
+            ok = CloseItem(Sub() CsgnAreaSet.Close()) And ok
+            ok = CloseItem(Sub() Pbsdb.Close()) And ok
+            ok = CloseItem(Sub() Pbodb.Close()) And ok
+            Return ok
         Catch ex As Exception
             PBS.errorMessage = ex.Message
             Return False
         End Try
 
+    End Function
+
+    Private Function CloseItem(ByVal closeAction As Action) As Boolean
+        Try
+            closeAction()
+            Return True
+        Catch ex As Exception
+            PBS.errorMessage = ex.Message
+            Return False
+        End Try
     End Function
 
     ''' <summary>
@@ -814,7 +823,11 @@ Public Class UpdateCustomerCI
                 End If
 
             Else
-                ' An unknown consignment area yields 0, which still gets the prefix.
+                ' An unknown consignment area yields 0 in a preview, which still gets the
+                ' prefix. Committing a number for an unknown area is refused.
+                If UpdateCounter = -1 Then
+                    Throw New Exception("Consignment area not found: " & IIf(QOI = "X", CsgnFrom, CsgnList))
+                End If
                 LInvoiceNo = 0
             End If
 

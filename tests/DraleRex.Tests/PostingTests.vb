@@ -84,6 +84,9 @@ Public Class PostingTests
         Assert.Equal("BCI", Cell(dir, "PBS.Mdb", "Select EnteredFrom from PbsTrans where ID = 'IE1001'"))
         Assert.Equal(165.0, Num(dir, "Select Total from Customer where CustCode = 'C1'"))
         Assert.Contains("IE1001", LogText(dir))
+        ' Per-area numbering with an area that is not on file takes no number 0.
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE BusInfo SET CsgnInvoiceNumbers = -1;")
+        Assert.StartsWith("!", Post(dx.Replace("~_Total", "~_CsgnIE~_Total").Replace("~_165", "~_ZZ~_165"), "CI", dir))
     End Sub
 
     <Fact>
