@@ -78,6 +78,7 @@ Partial Public Class UpdateCustomerOrder
             DueDate = Trim(PBS.getO(pbsO, 1, "DueDate"))
 
             w = New IO.StringWriter()                                                               'Create a new instance of StringWriter for generating SQL code
+            writeD("SET XACT_ABORT ON")
             writeD("BEGIN TRAN T1")                                                       'Begin SQL transaction 
             writeD("SET ANSI_WARNINGS OFF")                                                                  'Set to off to allow recordset to update with a null value in the fields
 
@@ -106,7 +107,7 @@ Partial Public Class UpdateCustomerOrder
                 Status = "Deleting PBS Transaction..."
                 ' This delete covers every CO transaction of this customer that has no stktrans
                 ' rows, not only the one being posted.
-                sqlUpdate = "Delete pbstrans from pbstrans left join stktrans on pbstrans.id=stktrans.id where pbstrans.custcode = '" & Replace(Trim(PBS.getO(pbsO, 1, "CustCode")), "'", "''") & "' and id like 'CO%' and stktrans.id is null"
+                sqlUpdate = "Delete pbstrans from pbstrans left join stktrans on pbstrans.id=stktrans.id where pbstrans.custcode = '" & Replace(Trim(PBS.getO(pbsO, 1, "CustCode")), "'", "''") & "' and pbstrans.id like 'CO%' and stktrans.id is null"
                 If Not writeD(sqlUpdate) Then Throw New Exception("Order Deletion:" & PBS.errorMessage)
 
 
@@ -202,7 +203,7 @@ Partial Public Class UpdateCustomerOrder
                 If GSTInvPrice = False Then
                     ' Tax-exclusive mode adds tax on top. For example, Nett 100 at rate 10 gives
                     ' tax 10, and a Price of 50 gives a TaxPrice of 55.
-                    NewTaxAmount = OldNett * TaxRate / 100 * SuppSign
+                    NewTaxAmount = OldNett * TaxRate / 100
                     ' newSuppQty already carries SuppSign, so multiplying again makes the profit
                     ' follow the sign of the Supp as posted.
                     newProfit = newSuppQty * (OldPrice - OldUnitCost) * SuppSign
@@ -213,7 +214,7 @@ Partial Public Class UpdateCustomerOrder
                 Else      'Tax Incl Price
                     ' Tax-inclusive mode takes the tax out of Nett. For example, Nett 110 at rate
                     ' 10 gives tax 110 / 1.1 * 0.1 = 10, and Nett becomes 100.
-                    NewTaxAmount = OldNett / ((100 + TaxRate) / 100) * TaxRate / 100 * SuppSign
+                    NewTaxAmount = OldNett / ((100 + TaxRate) / 100) * TaxRate / 100
                     ' Profit here deducts the line tax. For example, Supp 2, Price 55, Cost 30 and
                     ' tax 10 give 2 * 25 - 10 = 40.
                     newProfit = (newSuppQty * (OldPrice - OldUnitCost) - NewTaxAmount) * SuppSign
@@ -231,7 +232,7 @@ Partial Public Class UpdateCustomerOrder
                 TrnListRow.Item("BkOrd") = Val(PBS.getO(stkO, I, "BOrd") & "")
                 TrnListRow.Item("TaxCode") = Trim(PBS.getO(stkO, I, "TaxCode") & "")
                 TrnListRow.Item("RefPrice") = Val(PBS.getO(stkO, I, "RefPrice") & "")
-                TrnListRow.Item("Disc") = Trim(PBS.getO(stkO, I, "BkOrd") & "")
+                TrnListRow.Item("Disc") = Trim(PBS.getO(stkO, I, "Disc") & "")
                 TrnListRow.Item("Price") = OldPrice
                 TrnListRow.Item("Nett") = newNett
                 TrnListRow.Item("Cost") = OldUnitCost
