@@ -29,10 +29,12 @@ Partial Public Class UpdateCustomerOrder
                             If StkOrderSet.NoMatch = False Then
                                 Tpart = Trim(StkOrderSet.Fields("Part").Value & "")
                                 Prodset.Seek("=", Tpart)
-                                ' A line's FromArea replaces ProdArea. ProdArea is not reset, so
-                                ' the area also carries over to later lines that have no FromArea.
+                                ' A line's FromArea replaces ProdArea. Lines with no FromArea
+                                ' use CsgnList.
                                 If Trim(StkOrderSet.Fields("FromArea").Value & "") > "" Then
                                     ProdArea = Trim(StkOrderSet.Fields("FromArea").Value & "")
+                                Else
+                                    ProdArea = CsgnList
                                 End If
                                 If Prodset.NoMatch = False Then
                                     If PBS.EditRec(Prodset) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
@@ -81,7 +83,7 @@ Partial Public Class UpdateCustomerOrder
                                 End If
                                 ' The order line is deleted even when its product or consignment
                                 ' record was not found.
-                                PBS.DeleteRec(StkOrderSet)
+                                If PBS.DeleteRec(StkOrderSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                             End If
                         End If
                     Next
@@ -111,10 +113,14 @@ Partial Public Class UpdateCustomerOrder
                         If Val(dv(dvI)) > 0 Then
                             uid = Val(dv(dvI))
                             sqlUpdate = "" : sqlFields = ""
-                            ' These updates change only the customer-order totals, whatever the
-                            ' line's Trntype. IsNull counts a null total as 0.
-                            sqlFields &= "Product.CustOrdQty = IsNull(Product.CustOrdQty,0) - Stktrans.Ord"
-                            sqlFields &= ",Product.CustOrdVal = IsNull(Product.CustOrdVal,0) - Stktrans.Ord*Stktrans.Price"
+                            ' These updates change the customer-order, JC or back-order totals
+                            ' according to the line's Trntype. IsNull counts a null total as 0.
+                            sqlFields &= "Product.CustOrdQty = IsNull(Product.CustOrdQty,0) - (Case When Stktrans.Trntype='CO' and IsNull(Stktrans.Suspended,0)=0 Then Stktrans.Ord Else 0 End)"
+                            sqlFields &= ",Product.CustOrdVal = IsNull(Product.CustOrdVal,0) - (Case When Stktrans.Trntype='CO' and IsNull(Stktrans.Suspended,0)=0 Then Stktrans.Ord*Stktrans.Price Else 0 End)"
+                            sqlFields &= ",Product.JCOrdQty = IsNull(Product.JCOrdQty,0) - (Case When Stktrans.Trntype='CO' and IsNull(Stktrans.Suspended,0)<>0 Then Stktrans.Ord Else 0 End)"
+                            sqlFields &= ",Product.JCOrdVal = IsNull(Product.JCOrdVal,0) - (Case When Stktrans.Trntype='CO' and IsNull(Stktrans.Suspended,0)<>0 Then Stktrans.Ord*Stktrans.Price Else 0 End)"
+                            sqlFields &= ",Product.BkOrdQty = IsNull(Product.BkOrdQty,0) - (Case When Stktrans.Trntype='BO' Then Stktrans.BkOrd Else 0 End)"
+                            sqlFields &= ",Product.BkOrdVal = IsNull(Product.BkOrdVal,0) - (Case When Stktrans.Trntype='BO' Then Stktrans.BkOrd*Stktrans.Price Else 0 End)"
                             sqlUpdate = "Update Product set " & sqlFields & " from Product inner Join Stktrans on Stktrans.Part = Product.Part"
                             ' uid comes from Val, so only a number is placed in the statement.
                             sqlUpdate &= " where Stktrans.UID =" & uid
@@ -122,12 +128,14 @@ Partial Public Class UpdateCustomerOrder
                             If writeD(sqlUpdate) = False Then Throw New Exception("Order Line Delete:" & PBS.errorMessage)
                             If CsgnYN = True Then
                                 sqlFields = ""
-                                sqlFields &= "ProdCsgn.CustOrdQty = IsNull(ProdCsgn.CustOrdQty,0) - Stktrans.Ord"
-                                sqlFields &= ",ProdCsgn.CustOrdVal = IsNull(ProdCsgn.CustOrdVal,0) - Stktrans.Ord*Stktrans.Price"
+                                sqlFields &= "ProdCsgn.CustOrdQty = IsNull(ProdCsgn.CustOrdQty,0) - (Case When Stktrans.Trntype='CO' Then Stktrans.Ord Else 0 End)"
+                                sqlFields &= ",ProdCsgn.CustOrdVal = IsNull(ProdCsgn.CustOrdVal,0) - (Case When Stktrans.Trntype='CO' Then Stktrans.Ord*Stktrans.Price Else 0 End)"
+                                sqlFields &= ",ProdCsgn.BkOrdQty = IsNull(ProdCsgn.BkOrdQty,0) - (Case When Stktrans.Trntype='BO' Then Stktrans.BkOrd Else 0 End)"
+                                sqlFields &= ",ProdCsgn.BkOrdVal = IsNull(ProdCsgn.BkOrdVal,0) - (Case When Stktrans.Trntype='BO' Then Stktrans.BkOrd*Stktrans.Price Else 0 End)"
                                 sqlUpdate = "Update ProdCsgn set " & sqlFields & " from ProdCsgn inner Join Stktrans on Stktrans.Part = ProdCsgn.Part"
                                 ' Single quotes are doubled so the area name stays inside the
                                 ' string literal.
-                                sqlUpdate &= " where Stktrans.UID =" & uid & " and Area ='" & Replace(CsgnList, "'", "''") & "'"
+                                sqlUpdate &= " where Stktrans.UID =" & uid & " and Area = Case When LTrim(RTrim(IsNull(Stktrans.FromArea,''))) <> '' Then LTrim(RTrim(Stktrans.FromArea)) Else '" & Replace(CsgnList, "'", "''") & "' End"
                                 If writeD(sqlUpdate) = False Then Throw New Exception("Order Line Delete:" & PBS.errorMessage)
                             End If
                             sqlUpdate = ""

@@ -113,6 +113,13 @@ Public Class PostingTests
         Assert.Equal("CO301", Post(recall, "CO", dir))
         Assert.Equal(0.0, Num(dir, "Select CustOrdQty from Product where Part = 'P2'"))
         Assert.Null(Cell(dir, "PBO.Mdb", "Select ID from PbsTrans where ID = 'CO301'"))
+        ' A deleted line with no FromArea comes off the order's area, not the area of the line before it.
+        UseBranches(dir)
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE ProdCsgn SET CustOrdQty = 3;")
+        RunSqlite(Path.Combine(dir, "PBO.Mdb"), "INSERT INTO PbsTrans (ID, CustCode) VALUES ('CO9', 'C1');" &
+            "INSERT INTO StkTrans (UID, ID, TrnType, Part, Ord, Price, FromArea) VALUES (71, 'CO9', 'CO', 'P1', 1, 9, 'A1'), (72, 'CO9', 'CO', 'P1', 2, 9, '');")
+        Post(PostingData.Dx("ID=CO9;PackSlipNo=9;Recall=R;QOType=O;CustCode=C1;BillTo=C1;UserID=tester;PbsDate=" & D & ";DueDate=" & D & ";BatchID=0;CsgnList=A2;DeletedRows=71,72") & "~~UID~_Part", "CO", dir)
+        Assert.Equal(1.0, Num(dir, "Select CustOrdQty from ProdCsgn where Part = 'P1' and Area = 'A2'"))
     End Sub
 
     <Fact>
