@@ -65,6 +65,7 @@ Partial Public Class UpdateCustomerOrder
             Custset.Seek("=", CustomerCode)
             If Custset.NoMatch Then
                 PBS.errorMessage = "Customer " & CustomerCode & " not found..."
+                PboSet.CancelUpdate()
                 Return False
             End If
 

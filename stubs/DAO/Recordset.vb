@@ -405,6 +405,11 @@ Public Class Recordset
         changed.Clear()
     End Sub
 
+    Public Sub CancelUpdate(Optional UpdateType As Integer = 1)
+        If editMode = 0 Then Throw New DAOException("Update or CancelUpdate without AddNew or Edit.", 3020)
+        CancelEdit()
+    End Sub
+
     Public Sub AddNew()
         If IsTable = False AndAlso Not hasRowid Then Throw New DAOException("Database or object is read-only.", 3027)
         buffer = New Object(Cols.Count - 1) {}
