@@ -62,9 +62,9 @@ Partial Public Class UpdateCustomerOrder
             s &= ",ConNote = " & PBS.sqlDlm(PBS.getO(pbsO, 1, "ConNote"))
             s &= ",Cartons = " & PBS.sqlDlm(PBS.getO(pbsO, 1, "Cartons"))
             s &= ",PackedBy =" & PBS.sqlDlm(PBS.getO(pbsO, 1, "PackedBy"))
-            s &= ",DueDate ='" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
+            s &= ",DueDate ='" & DueDateDT.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
             s &= ",UserID = " & PBS.sqlDlm(PBS.getO(pbsO, 1, "UserID"))
-            s &= ",LastModified ='" & PBSDateDT.ToString("dd/MMM/yyyy") & "'"
+            s &= ",LastModified ='" & PBSDateDT.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
             s &= ",Message = " & PBS.sqlDlm(Note)
             s &= ",PackSlip ='" & Replace(PackSlipNo, "'", "''") & "'"
             If Val(PBS.getO(pbsO, 1, "Cut")) = 1 Then
@@ -121,17 +121,17 @@ Partial Public Class UpdateCustomerOrder
                 s &= ",GST = " & Val(SalesTax)
                 s &= ",Freight = " & Val(Freight)
                 s &= ",Labour = " & Val(Labour) + Invlabour
-                s &= ",Parts = " & Total - (Freight - FreightSalesTax) - (Labour - LabourSalesTax) - SalesTax
+                s &= ",Parts = " & Total - Val(Freight) - Val(Labour) - SalesTax
             End If
 
             s &= ",Total = " & Total
             s &= ",UnPaid = " & Total
-            s &= ",Date = '" & PBSDateDT.ToString("dd/MMM/yyyy") & "'"
+            s &= ",Date = '" & PBSDateDT.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
             ' Entry date and time are only written when UID is 0, so later saves keep the first
             ' entry stamp.
             If Trim(PBS.getO(pbsO, 1, "UID")) = 0 Then
-                s &= ",EntryDate = '" & PBSDateDT.ToString("dd/MMM/yyyy") & "'"
-                s &= ",EntryTime = '" & PBSDateDT.ToString("dd/MMM/yyyy HH:mm:ss") & "'"
+                s &= ",EntryDate = '" & PBSDateDT.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
+                s &= ",EntryTime = '" & PBSDateDT.ToString("dd/MMM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
             End If
             s &= ",Profit = " & InvProfit
             s &= ",RetailTax = " & RetailTax
