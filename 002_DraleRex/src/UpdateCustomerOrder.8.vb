@@ -130,9 +130,9 @@ Partial Public Class UpdateCustomerOrder
             sqlUpdate &= ",'" & SqlText(Trim(getO(pbsO, 1, "CustCode"))) & "'"
             sqlUpdate &= ",'" & SqlText(Trim(getO(pbsO, 1, "OrderNo"))) & "'"
             sqlUpdate &= ",'" & SqlText(Trim(getO(pbsO, 1, "PackSlip"))) & "'"
-            ' The month abbreviation follows the current culture, and SQL Server has to be able to
-            ' parse the result.
-            sqlUpdate &= ",'" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
+            ' The month abbreviation and separator follow the invariant culture, and SQL Server
+            ' has to be able to parse the result.
+            sqlUpdate &= ",'" & DueDateDT.ToString("dd/MMM/yyyy", Globalization.CultureInfo.InvariantCulture) & "'"
             sqlUpdate &= ",'" & SqlText(Trim(getO(pbsO, 1, "SalesMan"))) & "'"
             sqlUpdate &= ",'" & SqlText(Trim(getO(pbsO, 1, "DeptCode"))) & "'"
             sqlUpdate &= ",'" & SqlText(Trim(getO(pbsO, 1, "UserID"))) & "'"
@@ -180,14 +180,13 @@ Partial Public Class UpdateCustomerOrder
                 Throw New Exception("Order Stktrans Update:" & errorMessage)
             End If
 
-            ' The NOT EXISTS is not tied to the row being inserted. Once any part on this list
-            ' already has a COInv row for this customer and pack slip, no rows are inserted at
-            ' all.
+            ' The NOT EXISTS is tied to the row being inserted, so only parts on this list that
+            ' have no COInv row for this customer and pack slip are inserted.
             sqlUpdate = "Insert into COInv (CustCode, PackSlip, Part)"
             sqlUpdate &= " Select '" & SqlText(Trim(getO(pbsO, 1, "CustCode"))) & "','" & SqlText(Trim(PackSlipNo)) & "', TrnList.Part"
             sqlUpdate &= " from TrnList where TrnList.id ='" & SqlText(trnID) & "'"
-            sqlUpdate &= " and not exists (Select CustCode from COInv inner Join TrnList on COinv.Part = TrnList.Part"
-            sqlUpdate &= " where trnList.ID = '" & SqlText(trnID) & "' and COInv.CustCode= '" & SqlText(Trim(getO(pbsO, 1, "CustCode"))) & "' and COInv.PackSlip =  '" & SqlText(Trim(PackSlipNo)) & "' )"
+            sqlUpdate &= " and not exists (Select CustCode from COInv"
+            sqlUpdate &= " where COInv.Part = TrnList.Part and COInv.CustCode= '" & SqlText(Trim(getO(pbsO, 1, "CustCode"))) & "' and COInv.PackSlip =  '" & SqlText(Trim(PackSlipNo)) & "' )"
 
             If writeD(sqlUpdate) = False Then
                 Throw New Exception("BackOrder Update:" & errorMessage)
@@ -195,7 +194,7 @@ Partial Public Class UpdateCustomerOrder
 
             sqlFields = ""
             sqlFields &= "COInv.OrderNumber = '" & SqlText(Trim(getO(pbsO, 1, "OrderNo"))) & "'"
-            sqlFields &= ",COInv.DateOrdered = '" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
+            sqlFields &= ",COInv.DateOrdered = '" & DueDateDT.ToString("dd/MMM/yyyy", Globalization.CultureInfo.InvariantCulture) & "'"
             ' QtyOrdered takes the supplied quantity, not Ord, and DateOrdered takes the due date.
             sqlFields &= ",COInv.QtyOrdered = TrnList.Supp"
             sqlFields &= ",COInv.PriceOrdered = TrnList.Price"
@@ -283,7 +282,7 @@ Partial Public Class UpdateCustomerOrder
             sqlUpdate &= ",'" & SqlText(Trim(getO(pbsO, 1, "CustCode"))) & "'"
             sqlUpdate &= ",'" & SqlText(Trim(getO(pbsO, 1, "OrderNo"))) & "'"
             sqlUpdate &= ",'" & SqlText(Trim(getO(pbsO, 1, "PackSlip"))) & "'"
-            sqlUpdate &= ",'" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
+            sqlUpdate &= ",'" & DueDateDT.ToString("dd/MMM/yyyy", Globalization.CultureInfo.InvariantCulture) & "'"
             sqlUpdate &= ",'" & SqlText(Trim(getO(pbsO, 1, "SalesMan"))) & "'"
             sqlUpdate &= ",'" & SqlText(Trim(getO(pbsO, 1, "DeptCode"))) & "'"
             sqlUpdate &= ",'" & SqlText(Trim(getO(pbsO, 1, "UserID"))) & "'"
