@@ -201,12 +201,12 @@ Partial Public Class UpdateCustomerOrder
         DBEngine = New DAO.DBEngine
     End Sub
     Public Sub ProcessTransaction()
+        Dim tempCurDir As String = CurDir()
         Try
             Dim rawdxTransaction As String = _dxTransaction
             Dim dxData() As String
             ' The working directory is switched to dbLocation while processing and restored
             ' afterwards.
-            Dim tempCurDir As String = CurDir()
             ChDir(dbLocation)
 
             ' ChDir does not switch drives, so a path such as "D:\Shop" also needs its drive
@@ -232,11 +232,12 @@ Partial Public Class UpdateCustomerOrder
             Else
                 Status = "Empty dxTransaction ..."
             End If
-            If Mid(tempCurDir, 2, 1) = ":" Then ChDrive(Mid(tempCurDir, 1, 1))
-            ChDir(tempCurDir)
         Catch ex As Exception
             ' Errors are reported as a Status starting with "!".
             Status = "!" & ex.Message
+        Finally
+            If Mid(tempCurDir, 2, 1) = ":" Then ChDrive(Mid(tempCurDir, 1, 1))
+            ChDir(tempCurDir)
         End Try
     End Sub
     Private Sub UpdateCustomerOrderDAO()
@@ -305,6 +306,7 @@ Partial Public Class UpdateCustomerOrder
                     ' due date is compared.
                     If Trim(getO(pbsO, 1, "BatchID")) > "0" Then
                         If Trim(rsCustomerOrder.Fields("BatchID").Value & "") = Trim(getO(pbsO, 1, "BatchID")) Then
+                            rsCustomerOrder.Close()
                             Throw New Exception("Duplicate: This Customer Order has already processed so it was not updated again. If this continues to happen please advise Northwind Systems...")
                         End If
                     End If
@@ -337,8 +339,8 @@ Partial Public Class UpdateCustomerOrder
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
             If UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & errorMessage)
-            DBBeginTrans = 0
             DBEngine.CommitTrans()
+            DBBeginTrans = 0
             Try
                 ' This cleanup runs after the commit, and its errors are swallowed so they cannot
                 ' fail a posting that is already saved.
