@@ -45,10 +45,10 @@ Public Class UpdateDiscount
     Private _PostingUID As Double
     Private _TransactionID As String
     Sub ProcessTransaction()
+        ' The current directory is saved so it can be restored once the posting finishes.
+        Dim CurrentDir As String = CurDir()
         Try
             Dim tHold As String = _dxTransaction
-            ' The current directory is saved so it can be restored once the posting finishes.
-            Dim CurrentDir As String = CurDir()
             ' ChDir does not switch drives, so the drive letter is changed separately when the
             ' path has one.
             ChDir(dbLocation)
@@ -73,12 +73,13 @@ Public Class UpdateDiscount
             Else
                 Status = "Empty dxTransaction ..."
             End If
+        Catch ex As Exception
+            Status = "!" & ex.Message
+        Finally
             If Mid(CurrentDir, 2, 1) = ":" Then
                 ChDrive(Mid(CurrentDir, 1, 1))
             End If
             ChDir(CurrentDir)
-        Catch ex As Exception
-            Status = "!" & ex.Message
         End Try
     End Sub
     Private Sub UpDateRec()
@@ -122,10 +123,10 @@ Public Class UpdateDiscount
             End If
 
             Status = "Finalising Update ..."
-            ' The flag is cleared before the commit, so a later failure in closing does not roll
+            ' The flag is cleared after the commit, so a later failure in closing does not roll
             ' back work that was already committed.
-            DBBeginTrans = 0
             DBEngine.CommitTrans(0)
+            DBBeginTrans = 0
             If Not CloseRecordsets() Then
                 Throw New System.Exception("Error-Closing Recordsets " & PBS.errorMessage)
             End If
@@ -355,7 +356,7 @@ Public Class UpdateDiscount
             CustSet.Seek("=", Trim(PBS.getO(pbsO, 1, "CustCode")))
             ' Exempt customers carry the whole amount untaxed in TaxF; taxable ones carry the net
             ' in TaxG. Either way Total stays the full negated discount.
-            If CustSet.Fields("GSTExempt").Value = False Then
+            If CustSet.NoMatch OrElse CustSet.Fields("GSTExempt").Value = False Then
                 ' GST is the tax part of a tax-inclusive amount: amount / ((100 + rate) / rate),
                 ' which equals amount * rate / (100 + rate). Example: Discount 115 at rate 15
                 ' gives a total of -115, GST -15 and net -100. With a rate of 0 the divisor is
@@ -408,7 +409,7 @@ Public Class UpdateDiscount
             StkSet.Fields("FromArea").Value = CsgnIEGI
             StkSet.Fields("EnteredFrom").Value = "CR"
             StkSet.Fields("Supp").Value = 1
-            If CustSet.Fields("GSTExempt").Value = False Then
+            If CustSet.NoMatch OrElse CustSet.Fields("GSTExempt").Value = False Then
                 ' Price and Nett hold the amount less its GST. With the same example, -115 at 15
                 ' gives -100.
                 StkSet.Fields("Price").Value = ((Val(PBS.getO(pbsO, 1, "Discount"))) * -1) - ((Val(PBS.getO(pbsO, 1, "Discount"))) * -1) / ((100 + PrimaryGSTRate) / PrimaryGSTRate)
@@ -437,6 +438,7 @@ Public Class UpdateDiscount
             CsgnIEGI = PBS.getO(pbsO, 1, "CsgnGI")
             CsgnList = PBS.getO(pbsO, 1, "CsgnGI")
             CsgnFrom = PBS.getO(pbsO, 1, "CsgnGI")
+            PBSUser = PBS.getO(pbsO, 1, "PBSUser")
             recBatchNo = NextBatchNo(-1)        'Get the next batch No
 
             PBS.AddNewRec(PbsSet)
@@ -552,24 +554,24 @@ Public Class UpdateDiscount
     End Sub
 
     ''' <summary>
-    ''' Closing stops at the first failure and returns False instead of raising. This also happens
-    ''' when opening failed partway and later recordsets were never set.
+    ''' Closing stops at the first failure and returns False instead of raising. Recordsets and
+    ''' databases that were never opened, when opening failed partway, are skipped.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         Try
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            CustSet.Close()
-            CashSet.Close()
-            InvPmtSet.Close()
-            CGrphSet.Close()
-            PbsSet.Close()
-            StkSet.Close()
-            CsgnAreaSet.Close()
-            GLInfoSet.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
+            If Infoset IsNot Nothing Then Infoset.Close()
+            If Pbsinfoset IsNot Nothing Then Pbsinfoset.Close()
+            If Businfoset IsNot Nothing Then Businfoset.Close()
+            If CustSet IsNot Nothing Then CustSet.Close()
+            If CashSet IsNot Nothing Then CashSet.Close()
+            If InvPmtSet IsNot Nothing Then InvPmtSet.Close()
+            If CGrphSet IsNot Nothing Then CGrphSet.Close()
+            If PbsSet IsNot Nothing Then PbsSet.Close()
+            If StkSet IsNot Nothing Then StkSet.Close()
+            If CsgnAreaSet IsNot Nothing Then CsgnAreaSet.Close()
+            If GLInfoSet IsNot Nothing Then GLInfoSet.Close()
+            If Pbsdb IsNot Nothing Then Pbsdb.Close()
+            If Pbodb IsNot Nothing Then Pbodb.Close()
             Return True
         Catch ex As Exception
             PBS.errorMessage = ex.Message
