@@ -79,6 +79,7 @@ Partial Public Class UpdateGoodsin
     ''' of 1 skips all of this.
     ''' </summary>
     Private Function DeleteBackOrdersDAO() As Boolean
+        Dim rsODBC As DAO.Recordset = Nothing
         Try
             If BackOrders = 1 Then
                 Return True
@@ -87,7 +88,7 @@ Partial Public Class UpdateGoodsin
             ' Nothing is reversed unless the order number is above zero.
             If Val(getO(pbsO, 1, "OrderNo")) > 0 Then
                 Dim sql As String = "SELECT * FROM stktrans WHERE ID = '" & "SO" & Replace(Trim(getO(pbsO, 1, "OrderNo")), "'", "''") & "' and Ord > 0 "
-                Dim rsODBC As DAO.Recordset = Pbodb.OpenRecordset(sql)
+                rsODBC = Pbodb.OpenRecordset(sql)
                 If rsODBC.RecordCount > 0 Then
                     rsODBC.MoveFirst()
                     Do While rsODBC.EOF = False
@@ -136,6 +137,7 @@ Partial Public Class UpdateGoodsin
                 End If
                 ' The recordset is closed before the bulk updates run on the same database.
                 rsODBC.Close()
+                rsODBC = Nothing
                 ' Lines are linked by order number and supplier code. Back-order and
                 ' customer-order lines live in Pbodb.
                 Dim Sqlstring As String = "Update stktrans set Status = null, LaybyOrd= null , LayByRef = null"
@@ -156,6 +158,7 @@ Partial Public Class UpdateGoodsin
             Return True
         Catch ex As Exception
             errorMessage = ex.Message
+            If rsODBC IsNot Nothing Then rsODBC.Close()
             Return False
         End Try
     End Function
