@@ -44,7 +44,7 @@ Partial Public Class UpdateGoodsin
                 sqlFields = sqlFields & ",Product.SalQtyYtd = Product.SalQtyYtd + TrnList.Supp * Kit.KitQty "
             End If
 
-            sqlFields = sqlFields & ", Product.InStkVal = Product.InStkQty*Product.AveCost"
+            sqlFields = sqlFields & ", Product.InStkVal = (Product.InStkQty - TrnList.Supp * Kit.KitQty)*Product.AveCost"
             ' The MMM part of the format gives a month name in the current culture.
             sqlFields = sqlFields & ", Product.LastModified = '" & PBSDateDT.ToString("dd/MMM/yyyy") & "'"
             If PbsinfoDS.Tables(0).Rows(0).Item("ActivePartsOnly") = True Then
@@ -54,9 +54,9 @@ Partial Public Class UpdateGoodsin
             If Not writeD(sqlUpdate) Then Throw New System.Exception("Kit Update:" & PBS.errorMessage)
 
             'now ProdGrph
-            sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select TrnList.Part, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList where TrnList.id ='" & trnIDText & "'"
+            sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select distinct Kit.KitPart, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & trnIDText & "' and TrnList.Part >'.'"
             ' Part > '.' keeps blank part codes out.
-            sqlUpdate = sqlUpdate & " and not exists (Select ProdGrph.Part from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join ProdGrph on ProdGrph.Part = Kit.KitPart where TrnList.id ='" & trnIDText & "' and TrnList.Part >'.' and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
+            sqlUpdate = sqlUpdate & " and not exists (Select ProdGrph.Part from ProdGrph where ProdGrph.Part = Kit.KitPart and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
             If Not writeD(sqlUpdate) Then Throw New System.Exception("ProdCsgn Update:" & PBS.errorMessage)
             sqlFields = ""
             sqlFields = sqlFields & " ProdGrph.UsageQty = ProdGrph.UsageQty + TrnList.Supp * Kit.KitQty"
@@ -67,8 +67,8 @@ Partial Public Class UpdateGoodsin
             If Not writeD(sqlUpdate) Then Throw New System.Exception("ProdGrph Update:" & PBS.errorMessage)
 
             If CsgnYN = True Then
-                sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select TrnList.Part, '" & csgnText & "' from TrnList where TrnList.id ='" & trnIDText & "'"
-                sqlUpdate = sqlUpdate & " and not exists (Select ProdCsgn.Part from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join ProdCsgn on ProdCsgn.Part = Kit.KitPart where ProdCsgn.Area = '" & csgnText & "' and TrnList.id ='" & trnIDText & "' )"
+                sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select distinct Kit.KitPart, '" & csgnText & "' from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & trnIDText & "'"
+                sqlUpdate = sqlUpdate & " and not exists (Select ProdCsgn.Part from ProdCsgn where ProdCsgn.Part = Kit.KitPart and ProdCsgn.Area = '" & csgnText & "' )"
                 If Not writeD(sqlUpdate) Then Throw New System.Exception("ProdCsgn Update:" & PBS.errorMessage)
                 sqlFields = ""
                 sqlFields = sqlFields & " ProdCsgn.InstkQty = ProdCsgn.InStkQty -TrnList.Supp * Kit.KitQty "
@@ -76,22 +76,22 @@ Partial Public Class UpdateGoodsin
                 sqlFields = sqlFields & ",ProdCsgn.UseQtyYtd = ProdCsgn.UseQtyYtd + TrnList.Supp * Kit.KitQty "
                 If BusinfoDS.Tables(0).Rows(0).Item("SalesIncludeUsage") = True Then
                     sqlFields = sqlFields & ",ProdCsgn.SalQtyMtd = ProdCsgn.SalQtyMtd + TrnList.Supp * Kit.KitQty "
-                    sqlFields = sqlFields & ",ProdCsgn.USalQtyYtd = ProdCsgn.SalQtyYtd + TrnList.Supp * Kit.KitQty "
+                    sqlFields = sqlFields & ",ProdCsgn.SalQtyYtd = ProdCsgn.SalQtyYtd + TrnList.Supp * Kit.KitQty "
                 End If
-                sqlFields = sqlFields & ", ProdCsgn.InStkVal = ProdCsgn.InStkQty*Product.AveCost"
-                sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join ProdCsgn on ProdCsgn.Part = Kit.KitPart where ProdCsgn.Area = '" & csgnText & "' and TrnList.id ='" & trnIDText & "'"
+                sqlFields = sqlFields & ", ProdCsgn.InStkVal = (ProdCsgn.InStkQty - TrnList.Supp * Kit.KitQty)*Product.AveCost"
+                sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join ProdCsgn on ProdCsgn.Part = Kit.KitPart inner join Product on Product.Part = Kit.KitPart where ProdCsgn.Area = '" & csgnText & "' and TrnList.id ='" & trnIDText & "'"
                 If Not writeD(sqlUpdate) Then Throw New System.Exception("Kit Update:" & PBS.errorMessage)
 
                 'Now do the CsgnGrph
-                sqlUpdate = "Insert Into CsgnGrph (Part, Year, Month) Select TrnList.Part, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList where TrnList.id ='" & trnIDText & "'"
-                sqlUpdate = sqlUpdate & " and not exists (Select CsgnGrph.Part from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join CsgnGrph on CsgnGrph.Part = Kit.KitPart where TrnList.id ='" & trnIDText & "' and TrnList.Part >'.' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & csgnText & "')"
+                sqlUpdate = "Insert Into CsgnGrph (Part, Area, Year, Month) Select distinct Kit.KitPart, '" & csgnText & "', " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & trnIDText & "' and TrnList.Part >'.'"
+                sqlUpdate = sqlUpdate & " and not exists (Select CsgnGrph.Part from CsgnGrph where CsgnGrph.Part = Kit.KitPart and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and CsgnGrph.Area ='" & csgnText & "')"
                 If Not writeD(sqlUpdate) Then Throw New System.Exception("ProdCsgn Update:" & PBS.errorMessage)
                 sqlFields = ""
                 sqlFields = sqlFields & " CsgnGrph.UsageQty = CsgnGrph.UsageQty  + TrnList.Supp * Kit.KitQty"
                 If BusinfoDS.Tables(0).Rows(0).Item("SalesIncludeUsage") = True Then
                     sqlFields = sqlFields & ", CsgnGrph.SalesQty = CsgnGrph.SalesQty  + TrnList.Supp * Kit.KitQty"
                 End If
-                sqlUpdate = "Update CsgnGrph set  " & sqlFields & " from TrnList inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part  where TrnList.id ='" & trnIDText & "' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & csgnText & "'"
+                sqlUpdate = "Update CsgnGrph set  " & sqlFields & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner Join CsgnGrph on CsgnGrph.Part = Kit.KitPart  where TrnList.id ='" & trnIDText & "' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and CsgnGrph.Area ='" & csgnText & "'"
                 If Not writeD(sqlUpdate) Then Throw New System.Exception("CsgnGrph Update:" & PBS.errorMessage)
             End If
 
@@ -130,10 +130,10 @@ Partial Public Class UpdateGoodsin
             sqlFields = sqlFields & " ,Product.CurrCost = TrnList.KitCost"
             sqlFields = sqlFields & " ,Product.LastCost = TrnList.KitCost"
             ' Falls back to KitCost when there is no positive average or fewer than one unit
-            ' remains after taking off Supp. Otherwise it blends the two, e.g. InStkQty 10, Supp
-            ' 4, AveCost 5, KitCost 8 gives ((10-4)*5 + 4*8)/10 = 6.2.
-            sqlFields = sqlFields & " ,Product.AveCost = CASE WHEN (AveCost<=0 or (InStkQty-TrnList.Supp) <1) THEN TrnList.KitCost ELSE ((InStkQty-TrnList.Supp)*AveCost + TrnList.Supp*KitCost)/InStkQty  END"
-            sqlFields = sqlFields & ", Product.InStkVal = Product.InStkQty*Product.AveCost"
+            ' was held before Supp is added. Otherwise it blends the two, e.g. InStkQty 6, Supp
+            ' 4, AveCost 5, KitCost 8 gives (6*5 + 4*8)/(6+4) = 6.2.
+            sqlFields = sqlFields & " ,Product.AveCost = CASE WHEN (AveCost<=0 or InStkQty <1) THEN TrnList.KitCost ELSE (InStkQty*AveCost + TrnList.Supp*KitCost)/(InStkQty+TrnList.Supp)  END"
+            sqlFields = sqlFields & ", Product.InStkVal = CASE WHEN (AveCost<=0 or InStkQty <1) THEN (InStkQty+TrnList.Supp)*TrnList.KitCost ELSE InStkQty*AveCost + TrnList.Supp*KitCost END"
             sqlFields = sqlFields & ", Product.LastModified = '" & PBSDateDT.ToString("dd/MMM/yyyy") & "'"
             If PbsinfoDS.Tables(0).Rows(0).Item("ActivePartsOnly") = True Then
                 sqlFields = sqlFields & ",Active = 1"
@@ -147,15 +147,15 @@ Partial Public Class UpdateGoodsin
             ' row created first in the same way.
             If CsgnYN = True Then
                 sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select TrnList.Part, '" & csgnText & "' from TrnList where TrnList.id ='" & trnIDText & "' and TrnList.KitCost > -1"
-                sqlUpdate = sqlUpdate & " and not exists (Select ProdCsgn.Part from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part"
-                sqlUpdate = sqlUpdate & " where ProdCsgn.Area = '" & csgnText & " ' and TrnList.id ='" & trnIDText & "' and TrnList.KitCost > -1 )"
+                sqlUpdate = sqlUpdate & " and not exists (Select ProdCsgn.Part from ProdCsgn"
+                sqlUpdate = sqlUpdate & " where ProdCsgn.Area = '" & csgnText & " ' and ProdCsgn.Part = TrnList.Part )"
                 If Not writeD(sqlUpdate) Then Throw New System.Exception("ProdCsgn Update:" & PBS.errorMessage)
                 sqlFields = ""
                 sqlFields = sqlFields & " ProdCsgn.InstkQty = ProdCsgn.InStkQty + TrnList.Supp "
                 sqlFields = sqlFields & " ,ProdCsgn.CurrCost = TrnList.KitCost"
                 sqlFields = sqlFields & " ,ProdCsgn.LastCost = TrnList.KitCost"
-                sqlFields = sqlFields & " ,ProdCsgn.AveCost = CASE WHEN (AveCost<=0 or InStkQty <=1) THEN TrnList.KitCost ELSE ((InStkQty-TrnList.Supp)*AveCost + TrnList.Supp*KitCost)/InStkQty  END"
-                sqlFields = sqlFields & ", ProdCsgn.InStkVal = Product.InStkQty*Product.AveCost"
+                sqlFields = sqlFields & " ,ProdCsgn.AveCost = CASE WHEN (AveCost<=0 or InStkQty <=1) THEN TrnList.KitCost ELSE (InStkQty*AveCost + TrnList.Supp*KitCost)/(InStkQty+TrnList.Supp)  END"
+                sqlFields = sqlFields & ", ProdCsgn.InStkVal = CASE WHEN (AveCost<=0 or InStkQty <=1) THEN (InStkQty+TrnList.Supp)*TrnList.KitCost ELSE InStkQty*AveCost + TrnList.Supp*KitCost END"
                 sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part"
                 sqlUpdate = sqlUpdate & " where ProdCsgn.Area = '" & csgnText & " ' and TrnList.id ='" & trnIDText & "' and TrnList.KitCost > -1 "
                 If Not writeD(sqlUpdate) Then Throw New System.Exception("Kit Update:" & PBS.errorMessage)
