@@ -31,7 +31,7 @@ Partial Public Class UpdateGoodsin
             For j = 1 To stkO.Length - 1
                 KitCost = 0
                 KitLoc = CsgnList
-                Kit = Trim(getO(stkO, j, "Part"))
+                Kit = Trim(getO(stkO, j, "Part")).Replace("'", "''")
                 SuppQty = Val(getO(stkO, j, "Supp"))
                 If Trim(Kit) > Space(20) And SuppQty <> 0 Then
                     Dim ds As DataSet = New DataSet
@@ -233,7 +233,7 @@ Partial Public Class UpdateGoodsin
 
                                             c = c + " where Part ='" + Kit + "' and Area ='" + KitLoc + "'"
                                             writeD(c)
-                                            s = s + ",InStkQty = " & getInStkQtySQL(Kit, "ALL", CsgnYN)
+                                            s = s + ",InStkQty = " & getInStkQtySQL(Trim(getO(stkO, j, "Part")), "ALL", CsgnYN)
                                         Else
                                             If BusinfoDS.Tables(0).Rows(0)("SyncLocationQty") = True Then
                                                 writeD("Update Product Set Location = 'TBA' where Part ='" + Kit + "' and Location<'0'")
@@ -295,8 +295,7 @@ Partial Public Class UpdateGoodsin
             Dim ds As DataSet = New DataSet
             If getD("Select * from CsgnArea where Area = '" + CsgnList + "'").Tables(0).Rows.Count > 0 Then
                 If UpdateCounter = -1 Then
-                    writeD("Update CsgnArea set BatchNo=BatchNo + 1 where Area = '" + CsgnList + "'")
-                    recBatchNo = Val(getD("Select BatchNo from CsgnArea where Area = '" + CsgnList + "'").Tables(0).Rows(0)("BatchNo"))
+                    recBatchNo = Val(getD("Update CsgnArea set BatchNo=BatchNo + 1 output inserted.BatchNo where Area = '" + CsgnList + "'").Tables(0).Rows(0)("BatchNo"))
                 Else
                     recBatchNo = Val(getD("Select BatchNo from CsgnArea where Area = '" + CsgnList + "'").Tables(0).Rows(0)("BatchNo")) + 1
                 End If
@@ -305,9 +304,8 @@ Partial Public Class UpdateGoodsin
             End If
         Else
             If UpdateCounter = -1 Then
-                writeD("Update Info set RecBatchNo=RecBatchNo + 1")
+                recBatchNo = Val(getD("Update Info set RecBatchNo=RecBatchNo + 1 output inserted.RecBatchNo").Tables(0).Rows(0)("RecBatchNo"))
                 writeD("Update Info set LastPostingUID=LastPostingUID + 1")
-                recBatchNo = Val(getD("Select RecBatchNo from Info").Tables(0).Rows(0)("RecBatchNo"))
             Else
                 recBatchNo = Val(getD("Select RecBatchNo from Info").Tables(0).Rows(0)("RecBatchNo")) + 1
             End If
@@ -329,9 +327,7 @@ Partial Public Class UpdateGoodsin
             If Recall = "R" And Val(getO(pbsO, 1, "DelDkt")) = 2 Then 'Re-try
                 SQL = "SELECT * FROM stktrans in " & trn999DB & " WHERE ID = 'GI" & Trim(getO(pbsO, 1, "RecBatchNo")) & "' order by lne asc"
                 rs = Pbsdb.OpenRecordset(SQL)
-            End If
-
-            If Recall = "E" Then
+            ElseIf Recall = "E" Then
                 SQL = "SELECT * FROM stktrans WHERE ID = 'SO" & Trim(getO(pbsO, 1, "OrderNo")) & "' order by lne asc"
                 rs = Pbodb.OpenRecordset(SQL)
             Else
