@@ -104,26 +104,26 @@ Partial Public Class UpdateGoodsin
             'Ready to insert into TRNList table
             'First Delete any existing items from trnList
             s = "Delete TrnList where ID = '" & Replace(trnID, "'", "''") & "'"
-            UpdatedRecords = PBS.UpdateD(s)
-            ' Only -1 counts as failure. Deleting zero rows is fine when no list exists yet
-            ' for this ID.
-            If UpdatedRecords = -1 Then
-                Throw New Exception("Error Deleting TRNList ")
-            End If
-
-            ' The delete and the procedure run on separate connections with no shared
-            ' transaction. If GenTrnList fails, the old list stays deleted and the function
-            ' returns False.
+            ' The delete and the procedure run on one connection in a shared transaction.
+            ' If GenTrnList fails, the transaction is rolled back, the old list is kept and
+            ' the function returns False.
             Using con As New SqlConnection(PBS.SQLConnectionString)
-                Using cmd As SqlCommand = New SqlCommand("GenTrnList", con)
-                    con.Open()
-                    cmd.CommandType = CommandType.StoredProcedure
-                    Dim param As SqlParameter
-                    ' A DataTable sent as a table-valued parameter is matched to the table
-                    ' type by column position. The order of the selected columns and the
-                    ' columns added above must stay as it is.
-                    param = cmd.Parameters.AddWithValue("@trn", GIL)
-                    insertCount = cmd.ExecuteNonQuery()
+                con.Open()
+                Using tran As SqlTransaction = con.BeginTransaction()
+                    Using delCmd As New SqlCommand(s, con, tran)
+                        UpdatedRecords = delCmd.ExecuteNonQuery()
+                    End Using
+
+                    Using cmd As SqlCommand = New SqlCommand("GenTrnList", con, tran)
+                        cmd.CommandType = CommandType.StoredProcedure
+                        Dim param As SqlParameter
+                        ' A DataTable sent as a table-valued parameter is matched to the table
+                        ' type by column position. The order of the selected columns and the
+                        ' columns added above must stay as it is.
+                        param = cmd.Parameters.AddWithValue("@trn", GIL)
+                        insertCount = cmd.ExecuteNonQuery()
+                    End Using
+                    tran.Commit()
                 End Using
             End Using
             Return True
