@@ -22,10 +22,11 @@ Partial Public Class UpdateGoodsin
                     Suppset.Fields("LastModified").Value = PbsDate
                     Suppset.Fields("BatchNo").Value = recBatchNo
                     If PBS.UpdateRec(Suppset) = False Then Throw New Exception("Error SuppUpdate " & PBS.errorMessage)
-                    ' The ageing buckets belong to the bill-to account when one is set, so the
-                    ' cursor is moved there before the second edit.
+                    ' The ageing buckets belong to the bill-to account when one is set and found,
+                    ' so the cursor is moved there before the second edit.
                     If Trim(Suppset.Fields("Billto").Value & "") > "" Then
                         Suppset.Seek("=", Suppset.Fields("Billto").Value & "")
+                        If Suppset.NoMatch Then Suppset.Seek("=", SupplierCode)
                     Else
                         Suppset.Seek("=", SupplierCode)
                     End If

@@ -17,6 +17,11 @@ Public Class PostingTests
         Assert.Equal(20.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
         Assert.Equal(55.0, Num(dir, "Select Total from Supplier where SuppCode = 'S1'"))
         Assert.Contains("GI201", LogText(dir))
+        ' A bill-to code with no supplier row: the ageing goes to the receiving supplier.
+        dir = MakePostingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Supplier SET BillTo = 'S9';")
+        Assert.Equal("GI201", Post(GoodsInDX(), "GI", dir))
+        Assert.Equal(55.0, Num(dir, "Select Total from Supplier where SuppCode = 'S1'"))
     End Sub
 
     <Fact>
