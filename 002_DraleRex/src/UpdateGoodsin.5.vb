@@ -88,14 +88,14 @@ Partial Public Class UpdateGoodsin
             ' For a NoGL supplier, or when the supplier is not to be updated, the receipt is
             ' recorded as fully paid and internal.
             If SupplierDS.Tables(0).Rows(0).Item("NoGL") = False And Not DontUpdateSupplier Then
-                s = s & ",UnPaid =" & Val(PBS.getO(pbsO, 1, "Total"))
+                s = s & ",UnPaid =" & IIf(KitMfg = 1 Or DelDocket = 1, 0, Val(PBS.getO(pbsO, 1, "Total")))
                 s = s & ",Paid = 0"
                 s = s & ",Internal = 0"
                 s = s & ",NOGL =0"
 
             Else
                 s = s & ",UnPaid =0"
-                s = s & ",Paid =" & Val(PBS.getO(pbsO, 1, "Total"))
+                s = s & ",Paid =" & IIf(KitMfg = 1 Or DelDocket = 1, 0, Val(PBS.getO(pbsO, 1, "Total")))
                 s = s & ",Internal = 1"
                 s = s & ",NOGL =1"
 
@@ -141,7 +141,7 @@ Partial Public Class UpdateGoodsin
             'Insert into invenpmt unapplied expense
 
             If DelDocket = 0 Then
-                s = "Insert into InvPmt (TrnDate, ApplyDate, CustSupp,Reference,InvNo,GST,Batch,GLCode) Values ("
+                s = "Insert into InvPmt (TrnDate, ApplyDate, CustSupp,Reference,Amount,GST,Batch,GLCode) Values ("
                 s = s & "'" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
                 s = s & ",'" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
                 s = s & ",'" & QuoteText(PBS.getO(pbsO, 1, "BillTo")) & "'"
