@@ -21,7 +21,7 @@ Partial Public Class UpdateGoodsin
                 sqlFields += "  ,Product.PurQtyYtd = IsNull(Product.PurQtyYtd,0) - Stktrans.Supp"
                 sqlFields += "  ,Product.PurValMtd = IsNull(Product.PurValMtd,0) - Stktrans.Nett"
                 sqlFields += "  ,Product.PurValYtd = IsNull(Product.PurValYtd,0) - Stktrans.Nett"
-                sqlFields += "  ,Product.InStkVal = IsNull(Product.InStkQty,0) * Product.AveCost"
+                sqlFields += "  ,Product.InStkVal = (IsNull(Product.InStkQty,0) - Stktrans.Supp) * Product.AveCost"
                 sqlUpdate = "Update Product set " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner join Product on Product.Part = TrnList.Part"
                 ' Only lines already linked to a Stktrans row (StktransUID > 0) are reversed.
                 ' Lines added since the first receipt are only posted below.
@@ -33,9 +33,9 @@ Partial Public Class UpdateGoodsin
                 End If
 
                 'Update Stock Value Because Average Cost does not change
-                sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select TrnList.Part, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList where TrnList.id ='" & SqlText(trnID) & "'"
-                sqlUpdate += " and  not exists (Select ProdGrph.Part from TrnList  inner Join ProdGrph on ProdGrph.Part = TrnList.Part "
-                sqlUpdate += " where TrnList.id ='" & SqlText(trnID) & "' and TrnList.Part >'.' and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
+                sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select Distinct TrnList.Part, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList where TrnList.id ='" & SqlText(trnID) & "'"
+                sqlUpdate += " and TrnList.Part >'.' and  not exists (Select ProdGrph.Part from ProdGrph "
+                sqlUpdate += " where ProdGrph.Part = TrnList.Part and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
                 If Not writeD(sqlUpdate) Then
                     Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
                 End If
@@ -46,7 +46,7 @@ Partial Public Class UpdateGoodsin
                 ' The bucket is the year and month of DueDateDT. A recall therefore reverses from
                 ' the current due month, which need not be the month the earlier receipt went
                 ' into.
-                sqlUpdate = "Update ProdGrph set  " & sqlFields & " from TrnList inner Join ProdGrph on ProdGrph.Part = TrnList.Part " _
+                sqlUpdate = "Update ProdGrph set  " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner Join ProdGrph on ProdGrph.Part = TrnList.Part " _
                         & " where TrnList.id ='" & SqlText(trnID) & "' and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT)
                 If Not writeD(sqlUpdate) Then
                     Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
@@ -55,10 +55,9 @@ Partial Public Class UpdateGoodsin
                 ' Here if Commitment Total that has been recalled 
                 If CsgnYN And CsgnList > "" Then
                     'Insert Part  Commitment
-                    sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select TrnList.Part, '" & SqlText(CsgnList) & "' from TrnList inner Join Product on Product.Part = TrnList.Part where TrnList.id ='" & SqlText(trnID) & "'"
-                    sqlUpdate += " and not exists (Select ProdCsgn.Part from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part " _
-                             & " inner Join Product on Product.Part = ProdCsgn.Part"
-                    sqlUpdate += " where TrnList.id ='" & SqlText(trnID) & "' and TrnList.Part >'.' and Area ='" & SqlText(CsgnList) & "')"
+                    sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select Distinct TrnList.Part, '" & SqlText(CsgnList) & "' from TrnList inner Join Product on Product.Part = TrnList.Part where TrnList.id ='" & SqlText(trnID) & "'"
+                    sqlUpdate += " and TrnList.Part >'.' and not exists (Select ProdCsgn.Part from ProdCsgn"
+                    sqlUpdate += " where ProdCsgn.Part = TrnList.Part and ProdCsgn.Area ='" & SqlText(CsgnList) & "')"
                     If Not writeD(sqlUpdate) Then
                         Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
                     End If
@@ -70,18 +69,18 @@ Partial Public Class UpdateGoodsin
                     sqlFields += "  ,ProdCsgn.PurQtyYtd = IsNull(ProdCsgn.PurQtyYtd,0)  - Stktrans.Supp"
                     sqlFields += "  ,ProdCsgn.PurValMtd = IsNull(ProdCsgn.PurValMtd,0) - Stktrans.Nett"
                     sqlFields += "  ,ProdCsgn.PurValYtd = IsNull(ProdCsgn.PurValYtd,0)  - Stktrans.Nett"
-                    sqlFields += "  ,ProdCsgn.InStkVal = IsNull(ProdCsgn.InStkQty,0) * Product.AveCost"
-                    sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part inner Join Product on Product.Part = ProdCsgn.Part" _
+                    sqlFields += "  ,ProdCsgn.InStkVal = (IsNull(ProdCsgn.InStkQty,0) - Stktrans.Supp) * Product.AveCost"
+                    sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part inner Join Product on Product.Part = ProdCsgn.Part" _
                             & " where TrnList.id ='" & SqlText(trnID) & "' and TrnList.Part >'.' and Area ='" & SqlText(CsgnList) & "'"
                     If Not writeD(sqlUpdate) Then
                         Throw New Exception("TrnList Update:" & PBS.errorMessage)
                     End If
 
-                    sqlUpdate = "Insert Into CsgnGrph (Part, Area, Year, Month) Select TrnList.Part, '" & SqlText(CsgnList) & "'," & Year(DueDateDT) & ", " & Month(DueDateDT)
-                    sqlUpdate += " from TrnList inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part"
+                    sqlUpdate = "Insert Into CsgnGrph (Part, Area, Year, Month) Select Distinct TrnList.Part, '" & SqlText(CsgnList) & "'," & Year(DueDateDT) & ", " & Month(DueDateDT)
+                    sqlUpdate += " from TrnList"
                     sqlUpdate += " where TrnList.id ='" & SqlText(trnID) & "'"
-                    sqlUpdate += " and  not exists (Select CsgnGrph.Part from TrnList inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part"
-                    sqlUpdate += " where TrnList.id ='" & SqlText(trnID) & "' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & SqlText(CsgnList) & "')"
+                    sqlUpdate += " and  not exists (Select CsgnGrph.Part from CsgnGrph where CsgnGrph.Part = TrnList.Part"
+                    sqlUpdate += " and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and CsgnGrph.Area ='" & SqlText(CsgnList) & "')"
                     If Not writeD(sqlUpdate) Then
                         Throw New Exception("CsgnGrph Update:" & PBS.errorMessage)
                     End If
@@ -89,7 +88,7 @@ Partial Public Class UpdateGoodsin
                     sqlFields = ""
                     sqlFields += " CsgnGrph.PurchQty = IsNull(CsgnGrph.PurchQty,0)  - Stktrans.Supp"
                     sqlFields += ", CsgnGrph.PurchVal = IsNull(CsgnGrph.PurchVal,0) - Stktrans.Nett"
-                    sqlUpdate = "Update CsgnGrph set  " & sqlFields & " from TrnList inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part  where"
+                    sqlUpdate = "Update CsgnGrph set  " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part  where"
                     sqlUpdate += " TrnList.id ='" & SqlText(trnID) & "' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & SqlText(CsgnList) & "'"
                     If Not writeD(sqlUpdate) Then
                         Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
@@ -122,20 +121,20 @@ Partial Public Class UpdateGoodsin
                     ' the receipt price is above CurrCost. Both branches apply only when the
                     ' preferred supplier is this supplier or blank.
                     If PbsinfoDS.Tables(0).Rows(0).Item("ActivePartsOnly") = True Then
-                        sqlFields += ",Product.CurrCost = CASE WHEN (TrnList.Supp>0 and (Product.PrefSupp='" & SqlText(SupplierCode) & "' or (Product.PrefSupp Is NULL or Product.PrefSupp =''))  and TrnList.PreTaxPrice>Product.CurrCost ) THEN TrnList.PreTaxPrice END"
+                        sqlFields += ",Product.CurrCost = CASE WHEN (TrnList.Supp>0 and (Product.PrefSupp='" & SqlText(SupplierCode) & "' or (Product.PrefSupp Is NULL or Product.PrefSupp =''))  and TrnList.PreTaxPrice>Product.CurrCost ) THEN TrnList.PreTaxPrice ELSE Product.CurrCost END"
                     Else
-                        sqlFields += ",Product.CurrCost = CASE WHEN (TrnList.Supp>0 and (Product.PrefSupp='" & SqlText(SupplierCode) & "' or (Product.PrefSupp Is NULL or Product.PrefSupp =''))  ) THEN TrnList.PreTaxPrice END"
+                        sqlFields += ",Product.CurrCost = CASE WHEN (TrnList.Supp>0 and (Product.PrefSupp='" & SqlText(SupplierCode) & "' or (Product.PrefSupp Is NULL or Product.PrefSupp =''))  ) THEN TrnList.PreTaxPrice ELSE Product.CurrCost END"
                     End If
                 End If
                 ' Falls back to the receipt price when the cost or stock is zero, negative or
-                ' NULL, or when stock less this receipt is not positive. Otherwise it takes a
-                ' weighted average: AveCost 10, InStkQty 8, Supp 2, price 13 gives ((8-2)*10 +
-                ' 2*13)/8 = 86/8 = 10.75.
-                sqlFields += ",Product.AveCost = CASE WHEN (isnull(Product.AveCost,0) <=0 or isnull(Product.InStkQty,0) <=0 or isnull(Product.InStkQty,0)-TrnList.Supp <=0 ) "
+                ' NULL, or when stock plus this receipt is not positive. The SET expressions read
+                ' InStkQty from before this update. Otherwise it takes a weighted average:
+                ' AveCost 10, InStkQty 6, Supp 2, price 13 gives (6*10 + 2*13)/8 = 86/8 = 10.75.
+                sqlFields += ",Product.AveCost = CASE WHEN (isnull(Product.AveCost,0) <=0 or isnull(Product.InStkQty,0) <=0 or isnull(Product.InStkQty,0)+TrnList.Supp <=0 ) "
                 sqlFields += " THEN TrnList.PreTaxPrice "
-                sqlFields += " ELSE ( (isnull(Product.InStkQty,0)-TrnList.Supp) * isnull(Product.AveCost,0) + TrnList.Supp*TrnList.PreTaxPrice) / Product.InStkQty"
+                sqlFields += " ELSE ( isnull(Product.InStkQty,0) * isnull(Product.AveCost,0) + TrnList.Supp*TrnList.PreTaxPrice) / (isnull(Product.InStkQty,0)+TrnList.Supp)"
                 sqlFields += " END"
-                sqlFields += "  ,Product.InStkVal = IsNull(Product.InStkQty,0) * Product.AveCost"
+                sqlFields += "  ,Product.InStkVal = CASE WHEN (isnull(Product.AveCost,0) <=0 or isnull(Product.InStkQty,0) <=0 or isnull(Product.InStkQty,0)+TrnList.Supp <=0 ) THEN (isnull(Product.InStkQty,0)+TrnList.Supp)*TrnList.PreTaxPrice ELSE isnull(Product.InStkQty,0)*isnull(Product.AveCost,0) + TrnList.Supp*TrnList.PreTaxPrice END"
                 ' NULL prices are stored as 0.
                 sqlFields += " ,Product.Price1 = IsNull(Product.Price1,0)"
                 sqlFields += " ,Product.Price2 = IsNull(Product.Price2,0)"
@@ -145,7 +144,7 @@ Partial Public Class UpdateGoodsin
                 sqlFields += " ,Product.Price6 = IsNull(Product.Price6,0)"
                 ' Only prices 1 to 3 are compared. A change in prices 4 to 6 does not set
                 ' PriceUpdated.
-                sqlFields += " ,Product.PriceUpdated = CASE WHEN (TrnList.Price1 <> Product.Price1 or TrnList.Price2 <> Product.Price2 or TrnList.Price3 <> Product.Price3) THEN '" & DueDateDT.ToString("dd/MMM/yyyy") & "' END"
+                sqlFields += " ,Product.PriceUpdated = CASE WHEN (TrnList.Price1 <> Product.Price1 or TrnList.Price2 <> Product.Price2 or TrnList.Price3 <> Product.Price3) THEN '" & DueDateDT.ToString("dd/MMM/yyyy") & "' ELSE Product.PriceUpdated END"
             End If
 
             If KitMfg = 0 Then
@@ -179,9 +178,9 @@ Partial Public Class UpdateGoodsin
             If Not writeD(sqlUpdate) Then
                 Throw New Exception("Product Update:" & PBS.errorMessage)
             End If
-            sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select TrnList.Part, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList where TrnList.id ='" & SqlText(trnID) & "'"
-            sqlUpdate += " and  not exists (Select ProdGrph.Part from TrnList  inner Join ProdGrph on ProdGrph.Part = TrnList.Part "
-            sqlUpdate += " where TrnList.id ='" & SqlText(trnID) & "' and TrnList.Part >'.' and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
+            sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select Distinct TrnList.Part, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList where TrnList.id ='" & SqlText(trnID) & "'"
+            sqlUpdate += " and TrnList.Part >'.' and  not exists (Select ProdGrph.Part from ProdGrph "
+            sqlUpdate += " where ProdGrph.Part = TrnList.Part and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
             If Not writeD(sqlUpdate) Then
                 Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
             End If
@@ -198,10 +197,9 @@ Partial Public Class UpdateGoodsin
             ' Here if Commitment Total that has been recalled 
             If CsgnYN And CsgnList > "" Then
                 'Insert Part  Commitment
-                sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select TrnList.Part, '" & SqlText(CsgnList) & "' from TrnList inner Join Product on Product.Part = TrnList.Part where TrnList.id ='" & SqlText(trnID) & "'"
-                sqlUpdate += " and not exists (Select ProdCsgn.Part from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part " _
-                         & " inner Join Product on Product.Part = ProdCsgn.Part"
-                sqlUpdate += " where TrnList.id ='" & SqlText(trnID) & "' and TrnList.Part >'.' and Area ='" & SqlText(CsgnList) & "')"
+                sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select Distinct TrnList.Part, '" & SqlText(CsgnList) & "' from TrnList inner Join Product on Product.Part = TrnList.Part where TrnList.id ='" & SqlText(trnID) & "'"
+                sqlUpdate += " and TrnList.Part >'.' and not exists (Select ProdCsgn.Part from ProdCsgn"
+                sqlUpdate += " where ProdCsgn.Part = TrnList.Part and ProdCsgn.Area ='" & SqlText(CsgnList) & "')"
                 If Not writeD(sqlUpdate) Then
                     Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
                 End If
@@ -213,7 +211,7 @@ Partial Public Class UpdateGoodsin
                 sqlFields += "  ,ProdCsgn.PurQtyYtd = IsNull(ProdCsgn.PurQtyYtd,0) + TrnList.Supp"
                 sqlFields += "  ,ProdCsgn.PurValMtd = IsNull(ProdCsgn.PurValMtd,0) + TrnList.PreTaxPrice*TrnList.Supp"
                 sqlFields += "  ,ProdCsgn.PurValYtd = IsNull(ProdCsgn.PurValYtd,0) + TrnList.PreTaxPrice*TrnList.Supp"
-                sqlFields += "  ,ProdCsgn.InStkVal = IsNull(ProdCsgn.InStkQty,0) * Product.AveCost"
+                sqlFields += "  ,ProdCsgn.InStkVal = (IsNull(ProdCsgn.InStkQty,0) + TrnList.Supp) * Product.AveCost"
                 sqlFields += "  ,ProdCsgn.LPurDate = '" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
                 sqlFields += "  ,ProdCsgn.FPurDate = CASE WHEN (isDate(ProdCsgn.FPurDate)= 0) THEN  '" & DueDateDT.ToString("dd/MMM/yyyy") & "'  END"
                 sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part inner Join Product on Product.Part = ProdCsgn.Part" _
@@ -222,11 +220,11 @@ Partial Public Class UpdateGoodsin
                     Throw New Exception("TrnList Update:" & PBS.errorMessage)
                 End If
 
-                sqlUpdate = "Insert Into CsgnGrph (Part, Area, Year, Month) Select TrnList.Part, '" & SqlText(CsgnList) & "'," & Year(DueDateDT) & ", " & Month(DueDateDT)
-                sqlUpdate += " from TrnList inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part"
+                sqlUpdate = "Insert Into CsgnGrph (Part, Area, Year, Month) Select Distinct TrnList.Part, '" & SqlText(CsgnList) & "'," & Year(DueDateDT) & ", " & Month(DueDateDT)
+                sqlUpdate += " from TrnList"
                 sqlUpdate += " where TrnList.id ='" & SqlText(trnID) & "'"
-                sqlUpdate += " and  not exists (Select CsgnGrph.Part from TrnList inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part"
-                sqlUpdate += " where TrnList.id ='" & SqlText(trnID) & "' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & SqlText(CsgnList) & "')"
+                sqlUpdate += " and  not exists (Select CsgnGrph.Part from CsgnGrph where CsgnGrph.Part = TrnList.Part"
+                sqlUpdate += " and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and CsgnGrph.Area ='" & SqlText(CsgnList) & "')"
                 If Not writeD(sqlUpdate) Then
                     Throw New Exception("CsgnGrph Update:" & PBS.errorMessage)
                 End If
@@ -248,7 +246,7 @@ Partial Public Class UpdateGoodsin
                 ' Runs after all product updates, so Stktrans records the stock as it stands once
                 ' this receipt is posted.
                 sqlUpdate = "Update Stktrans set Stktrans.InStkQty = Product.InStkQty from Stktrans inner Join Product on Stktrans.Part = Product.Part where Stktrans.id ='" & SqlText(trnID) & "' "
-                sqlUpdate += " and TrnList.StktransUID = 0"
+                sqlUpdate += " and exists (Select TrnList.Part from TrnList where TrnList.id = Stktrans.id and TrnList.Part = Stktrans.Part and TrnList.StktransUID = 0)"
             Else
                 sqlUpdate = "Update Stktrans set Stktrans.InStkQty = Product.InStkQty from Stktrans inner Join Product on Stktrans.Part = Product.Part where Stktrans.id ='" & SqlText(trnID) & "' "
                 ' Limits the snapshot to Stktrans rows stamped with this batch number.
@@ -265,7 +263,7 @@ Partial Public Class UpdateGoodsin
                 If Recall = "R" Then
                     sqlUpdate = "Update Stktrans set Stktrans.WHQty = ProdCsgn.inStkQty from Stktrans inner Join ProdCsgn on Stktrans.Part = ProdCsgn.Part "
                     sqlUpdate += "  where StkTrans.id ='" & SqlText(trnID) & "' and ProdCsgn.Area = '" & SqlText(CsgnList) & "'"
-                    sqlUpdate += " and TrnList.StktransUID = 0"
+                    sqlUpdate += " and exists (Select TrnList.Part from TrnList where TrnList.id = Stktrans.id and TrnList.Part = Stktrans.Part and TrnList.StktransUID = 0)"
                 Else
                     sqlUpdate = "Update Stktrans set Stktrans.WHQty = ProdCsgn.inStkQty from Stktrans inner Join ProdCsgn on Stktrans.Part = ProdCsgn.Part "
                     sqlUpdate += "  where StkTrans.id ='" & SqlText(trnID) & "' and ProdCsgn.Area = '" & SqlText(CsgnList) & "'"
@@ -285,13 +283,13 @@ Partial Public Class UpdateGoodsin
                     ' Distinct gives one ProdLcn row even when a part appears on several lines.
                     sqlUpdate = "Insert Into ProdLcn (Part, Location) Select Distinct TrnList.Part, Product.Location from TrnList inner join Product On Product.Part=TrnList.Part "
                     sqlUpdate += " where TrnList.ID ='" & SqlText(trnID) & "'"
-                    sqlUpdate += " and not exists (Select ProdLcn.Part from Product inner Join TrnList on Product.Part=TrnList.Part inner Join ProdLcn on ProdLcn.Part = Product.Part"
-                    sqlUpdate += " where TrnList.ID ='" & SqlText(trnID) & "' and TrnList.Part >'.' and ProdLcn.Location = Product.Location )"
+                    sqlUpdate += " and TrnList.Part >'.' and not exists (Select ProdLcn.Part from ProdLcn"
+                    sqlUpdate += " where ProdLcn.Part = Product.Part and ProdLcn.Location = Product.Location )"
                     If Not writeD(sqlUpdate) Then
                         Throw New Exception("Location Update:" & PBS.errorMessage)
                     End If
 
-                    sqlUpdate = "Update ProdLcn set ProdLcn.InStkQty = isNull(ProdLcn.InStkQty,0) - TrnList.Supp, LastUpdated = '" & Now.Date.ToString("dd/MMM/yyyy") & "'"
+                    sqlUpdate = "Update ProdLcn set ProdLcn.InStkQty = isNull(ProdLcn.InStkQty,0) + TrnList.Supp, LastUpdated = '" & Now.Date.ToString("dd/MMM/yyyy") & "'"
                     sqlUpdate += " from Product inner Join TrnList on Product.Part=TrnList.Part inner Join ProdLcn on ProdLcn.Part = Product.Part"
                     sqlUpdate += " where TrnList.id ='" & SqlText(trnID) & "' and ProdLcn.Location = Product.Location"
                     If Not writeD(sqlUpdate) Then
@@ -301,13 +299,13 @@ Partial Public Class UpdateGoodsin
                 Else
                     sqlUpdate = "Insert Into ProdLcn (Part, Area, Location) Select Distinct TrnList.Part, '" & SqlText(CsgnFrom) & "', ProdCsgn.Location from TrnList inner join ProdCsgn On ProdCsgn.Part=TrnList.Part "
                     sqlUpdate += " where TrnList.ID ='" & SqlText(trnID) & "'"
-                    sqlUpdate += " and not exists (Select ProdLcn.Part from ProdCsgn inner Join TrnList on ProdCsgn.Part=TrnList.Part inner Join ProdLcn on ProdLcn.Part = ProdCsgn.Part"
-                    sqlUpdate += " where TrnList.ID ='" & SqlText(trnID) & "' and TrnList.Part >'.' and ProdLcn.Location = ProdCsgn.Location and ProdCsgn.Area = '" & SqlText(CsgnList) & "'  )"
+                    sqlUpdate += " and TrnList.Part >'.' and ProdCsgn.Area = '" & SqlText(CsgnList) & "' and not exists (Select ProdLcn.Part from ProdLcn"
+                    sqlUpdate += " where ProdLcn.Part = ProdCsgn.Part and ProdLcn.Location = ProdCsgn.Location )"
                     If Not writeD(sqlUpdate) Then
                         Throw New Exception("Location Update:" & PBS.errorMessage)
                     End If
 
-                    sqlUpdate = "Update ProdLcn set ProdLcn.InStkQty = isNull(ProdLcn.InStkQty,0) - TrnList.Supp, LastUpdated = '" & Now.Date.ToString("dd/MMM/yyyy") & "'"
+                    sqlUpdate = "Update ProdLcn set ProdLcn.InStkQty = isNull(ProdLcn.InStkQty,0) + TrnList.Supp, LastUpdated = '" & Now.Date.ToString("dd/MMM/yyyy") & "'"
                     sqlUpdate += " from ProdCsgn inner Join TrnList on ProdCsgn.Part=TrnList.Part inner Join ProdLcn on ProdLcn.Part = ProdCsgn.Part"
                     sqlUpdate += " where TrnList.id ='" & SqlText(trnID) & "' and ProdLcn.Location = ProdCsgn.Location and ProdCsgn.Area = '" & SqlText(CsgnList) & "'"
                     If Not writeD(sqlUpdate) Then
@@ -323,8 +321,8 @@ Partial Public Class UpdateGoodsin
                 sqlUpdate = "Insert into ProdAlt (SuppCode, SuppProd, SuppPart)"
                 sqlUpdate += " Select '" & SqlText(SupplierCode) & "',TrnList.Part, TrnList.RefPart"
                 sqlUpdate += " from TrnList where TrnList.id ='" & SqlText(trnID) & "'"
-                sqlUpdate += " and not exists (Select SuppCode from ProdAlt inner Join TrnList on ProdAlt.SuppProd = TrnList.Part "
-                sqlUpdate += " where trnList.ID = '" & SqlText(trnID) & "' and ProdAlt.SuppPart = TrnList.RefPart and ProdAlt.SuppCode = '" & SqlText(SupplierCode) & "' )"
+                sqlUpdate += " and not exists (Select SuppCode from ProdAlt"
+                sqlUpdate += " where ProdAlt.SuppProd = TrnList.Part and ProdAlt.SuppPart = TrnList.RefPart and ProdAlt.SuppCode = '" & SqlText(SupplierCode) & "' )"
                 If Not writeD(sqlUpdate) Then
                     Throw New Exception("BackOrder Update:" & PBS.errorMessage)
                 End If
