@@ -89,13 +89,13 @@ Partial Public Class UpdateGoodsin
         End Try
     End Function
     Private Function CsgnTfrUpdateDAO() As Boolean
+        Dim pbs999set As DAO.Recordset = Nothing, Pbssql As String
+        Dim trnset As DAO.Recordset = Nothing, pbstset As DAO.Recordset = Nothing
         Try
             Dim sp As String, tfrQty As Double, AveCostEx As Double, OldCost As Double, lineNo As Integer
             Dim previousInstkVal As Double, locnQty As Single
             Dim tfrLocnPosted As Boolean
             Dim openQty As Single, prevQty As Double, newQty As Single, totalQty As Double, supplyQty As Single, newtotalQty As Single, locnInstkQty As Double, prevLocnQty As Single
-            Dim pbs999set As DAO.Recordset, Pbssql As String
-            Dim trnset As DAO.Recordset, pbstset As DAO.Recordset
             ' The transfer entries go to the 999 database's StkTrans only when that database is
             ' active.
             If Activated999 = False Then
@@ -262,7 +262,7 @@ Partial Public Class UpdateGoodsin
                         trnset.Close()
                         ' One CT transfer entry is written per received product line, all sharing
                         ' the batch number.
-                        AddNewRec(pbstset)
+                        If AddNewRec(pbstset) = False Then Throw New System.Exception("Error CsgnTfrUpdate " & errorMessage)
                         pbstset.Fields("ID").Value = "CT" & Trim(Str(recBatchNo))
                         _TransactionID = pbstset.Fields("ID").Value
                         pbstset.Fields("FromArea").Value = CsgnFrom ' this is consignment location being received
@@ -290,7 +290,7 @@ Partial Public Class UpdateGoodsin
                         pbstset.Fields("InStkQty").Value = Val(Prodset.Fields("InStkQty").Value & "")
                         pbstset.Fields("WHQty").Value = newtotalQty
                         pbstset.Fields("BatchNo").Value = recBatchNo
-                        UpdateRec(pbstset)
+                        If UpdateRec(pbstset) = False Then Throw New System.Exception("Error CsgnTfrUpdate " & errorMessage)
                     End If
                 End If
             Next
@@ -299,6 +299,17 @@ Partial Public Class UpdateGoodsin
         Catch e As Exception
             errorMessage = e.Message
             CsgnTfrUpdateDAO = False
+            CloseRecordsetQuietly(pbstset)
+            CloseRecordsetQuietly(trnset)
+            CloseRecordsetQuietly(pbs999set)
         End Try
     End Function
+    Private Sub CloseRecordsetQuietly(ByVal rs As DAO.Recordset)
+        If rs Is Nothing Then Exit Sub
+        Try
+            rs.Close()
+        Catch ex As Exception
+            ' Already closed
+        End Try
+    End Sub
 End Class
