@@ -92,17 +92,17 @@ Partial Public Class UpdateGoodsin
                     Loop
                 End If
             ElseIf Area > "" Then
-                CsgnSet.Seek(">=", CGPart, Area)
+                CsgnSet.Seek("=", CGPart, Area)
                 If Not CsgnSet.NoMatch Then getInStkQtyDAO = Val(CsgnSet.Fields("InStkQty").Value & "")
             End If
         End If
     End Function
 
     Function updateLcnDAO(Part As String, Area As String, lcn As String, qty As Single) As Boolean
+        Dim rSet As DAO.Recordset = Nothing
         Try
             ' A blank location is treated as success without touching ProdLcn.
             If Trim(lcn) = "" Then Return True
-            Dim rSet As DAO.Recordset
             rSet = Pbsdb.OpenRecordset("ProdLcn")
             rSet.Index = "Part"
             ' The "Part" index is keyed on part, area and location together.
@@ -124,6 +124,7 @@ Partial Public Class UpdateGoodsin
             Return True
         Catch ex As Exception
             PBS.errorMessage = ex.Message
+            If rSet IsNot Nothing Then rSet.Close()
             Return False
         End Try
     End Function
