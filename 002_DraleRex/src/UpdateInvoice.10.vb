@@ -31,9 +31,9 @@ Partial Public Class UpdateInvoice
             sqlFields = sqlFields & "  ,Product.SalValYtd = IsNull(Product.SalValYtd,0) + TrnList.PreTaxPrice*TrnList.Supp"
             sqlFields = sqlFields & "  ,Product.PftValMtd = IsNull(Product.PftValMtd,0) + TrnList.Profit"
             sqlFields = sqlFields & "  ,Product.PftValYtd = IsNull(Product.PftValYtd,0) + TrnList.Profit"
-            sqlFields = sqlFields & "  ,Product.LocalQty = IsNull(Product.InStkQty,0) - IsNull(Product.CustOrdQty,0) - IsNull(Product.JCOrdQty,0)"
-            sqlFields = sqlFields & "  ,Product.LocalVal = IsNull(Product.LocalQty,0)* Product.AveCost"
-            sqlFields = sqlFields & "  ,Product.InStkVal = IsNull(Product.InStkQty,0) * Product.AveCost"
+            sqlFields = sqlFields & "  ,Product.LocalQty = IsNull(Product.InStkQty,0) - TrnList.Supp - IsNull(Product.CustOrdQty,0) - IsNull(Product.JCOrdQty,0)"
+            sqlFields = sqlFields & "  ,Product.LocalVal = (IsNull(Product.InStkQty,0) - TrnList.Supp - IsNull(Product.CustOrdQty,0) - IsNull(Product.JCOrdQty,0))* Product.AveCost"
+            sqlFields = sqlFields & "  ,Product.InStkVal = (IsNull(Product.InStkQty,0) - TrnList.Supp) * Product.AveCost"
             ' The dd/MMM/yyyy format spells the month as a name, so the server cannot swap day and
             ' month. The name comes from the current culture.
             sqlFields = sqlFields & "  ,Product.LSaleDate = '" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
@@ -82,7 +82,7 @@ Partial Public Class UpdateInvoice
             ' The ProdGrph update below is an inner join, so it changes only month rows that
             ' already exist. This insert adds the row for the due date's year and month first.
             sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select TrnList.Part, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList where TrnList.id ='" & trnID & "'"
-            sqlUpdate = sqlUpdate & " and  not exists (Select ProdGrph.Part from TrnList  inner Join ProdGrph on ProdGrph.Part = TrnList.Part  where TrnList.id ='" & trnID & "' and TrnList.Part >'.' and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
+            sqlUpdate = sqlUpdate & " and TrnList.Part >'.' and  not exists (Select ProdGrph.Part from ProdGrph where ProdGrph.Part = TrnList.Part and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
 
             If Not writeD(sqlUpdate) Then
                 Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
@@ -107,8 +107,8 @@ Partial Public Class UpdateInvoice
                 ' Adds the part's row for this consignment area, so the update below has a row to
                 ' change.
                 sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select TrnList.Part, '" & SqlText(CsgnList) & "' from TrnList inner Join Product on Product.Part = TrnList.Part where TrnList.id ='" & trnID & "'"
-                sqlUpdate = sqlUpdate & " and not exists (Select ProdCsgn.Part from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part  inner Join Product on Product.Part = ProdCsgn.Part"
-                sqlUpdate = sqlUpdate & " where TrnList.id ='" & trnID & "' and TrnList.Part >'.' and Area ='" & SqlText(CsgnList) & "')"
+                sqlUpdate = sqlUpdate & " and TrnList.Part >'.' and not exists (Select ProdCsgn.Part from ProdCsgn"
+                sqlUpdate = sqlUpdate & " where ProdCsgn.Part = TrnList.Part and ProdCsgn.Area ='" & SqlText(CsgnList) & "')"
                 If Not writeD(sqlUpdate) Then
                     Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
                 End If
@@ -121,15 +121,15 @@ Partial Public Class UpdateInvoice
                 sqlFields = sqlFields & "  ,ProdCsgn.SalValYtd = IsNull(ProdCsgn.SalValYtd,0) + TrnList.PreTaxPrice*TrnList.Supp"
                 sqlFields = sqlFields & "  ,ProdCsgn.PftValMtd = IsNull(ProdCsgn.PftValMtd,0) + TrnList.Profit"
                 sqlFields = sqlFields & "  ,ProdCsgn.PftValYtd = IsNull(ProdCsgn.PftValYtd,0) + TrnList.Profit"
-                sqlFields = sqlFields & "  ,ProdCsgn.LocalQty = IsNull(ProdCsgn.InStkQty,0) - IsNull(ProdCsgn.CustOrdQty,0) - IsNull(ProdCsgn.JCOrdQty,0)"
+                sqlFields = sqlFields & "  ,ProdCsgn.LocalQty = IsNull(ProdCsgn.InStkQty,0) - TrnList.Supp - IsNull(ProdCsgn.CustOrdQty,0) - IsNull(ProdCsgn.JCOrdQty,0)"
                 ' Consignment stock has no cost of its own here. It is valued at the product's
                 ' average cost, which is why Product is joined in.
-                sqlFields = sqlFields & "  ,ProdCsgn.LocalVal = IsNull(ProdCsgn.LocalQty,0)* Product.AveCost"
-                sqlFields = sqlFields & "  ,ProdCsgn.InStkVal = IsNull(ProdCsgn.InStkQty,0) * Product.AveCost"
+                sqlFields = sqlFields & "  ,ProdCsgn.LocalVal = (IsNull(ProdCsgn.InStkQty,0) - TrnList.Supp - IsNull(ProdCsgn.CustOrdQty,0) - IsNull(ProdCsgn.JCOrdQty,0))* Product.AveCost"
+                sqlFields = sqlFields & "  ,ProdCsgn.InStkVal = (IsNull(ProdCsgn.InStkQty,0) - TrnList.Supp) * Product.AveCost"
                 sqlFields = sqlFields & "  ,ProdCsgn.LSaleDate = '" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
-                sqlFields = sqlFields & "  ,ProdCsgn.FSaleDate = CASE WHEN (isDate(ProdCsgn.FSaleDate)= 0) THEN  '" & DueDateDT.ToString("dd/MMM/yyyy") & "'  END"
-                sqlFields = sqlFields & "  ,ProdCsgn.PftPcMtd = CASE WHEN (ProdCsgn.SalValMtd<>0) THEN ProdCsgn.PftValMtd*100 / ProdCsgn.SalValMtd END"
-                sqlFields = sqlFields & "  ,ProdCsgn.PftPcYtd = CASE WHEN (ProdCsgn.SalValYtd<>0) THEN ProdCsgn.PftValYtd*100 / ProdCsgn.SalValYtd END"
+                sqlFields = sqlFields & "  ,ProdCsgn.FSaleDate = CASE WHEN (isDate(ProdCsgn.FSaleDate)= 0) THEN  '" & DueDateDT.ToString("dd/MMM/yyyy") & "' ELSE ProdCsgn.FSaleDate END"
+                sqlFields = sqlFields & "  ,ProdCsgn.PftPcMtd = CASE WHEN (IsNull(ProdCsgn.SalValMtd,0) + TrnList.PreTaxPrice*TrnList.Supp<>0) THEN (IsNull(ProdCsgn.PftValMtd,0) + TrnList.Profit)*100 / (IsNull(ProdCsgn.SalValMtd,0) + TrnList.PreTaxPrice*TrnList.Supp) END"
+                sqlFields = sqlFields & "  ,ProdCsgn.PftPcYtd = CASE WHEN (IsNull(ProdCsgn.SalValYtd,0) + TrnList.PreTaxPrice*TrnList.Supp<>0) THEN (IsNull(ProdCsgn.PftValYtd,0) + TrnList.Profit)*100 / (IsNull(ProdCsgn.SalValYtd,0) + TrnList.PreTaxPrice*TrnList.Supp) END"
                 sqlFields = sqlFields & "  ,ProdCsgn.PftPcLY = CASE WHEN (ProdCsgn.SalValLY<>0) THEN ProdCsgn.PftValLY*100 / ProdCsgn.SalValLY END"
 
                 sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part inner Join Product on Product.Part = ProdCsgn.Part"
@@ -142,10 +142,10 @@ Partial Public Class UpdateInvoice
 
                 ' Adds the month row for this area that the update below adds into.
                 sqlUpdate = "Insert Into CsgnGrph (Part, Area, Year, Month) Select TrnList.Part, '" & SqlText(CsgnList) & "'," & Year(DueDateDT) & ", " & Month(DueDateDT)
-                sqlUpdate = sqlUpdate & " from TrnList inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part"
+                sqlUpdate = sqlUpdate & " from TrnList"
                 sqlUpdate = sqlUpdate & " where TrnList.id ='" & trnID & "'"
-                sqlUpdate = sqlUpdate & " and  not exists (Select CsgnGrph.Part from TrnList inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part"
-                sqlUpdate = sqlUpdate & " where TrnList.id ='" & trnID & "' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & SqlText(CsgnList) & "')"
+                sqlUpdate = sqlUpdate & " and TrnList.Part >'.' and  not exists (Select CsgnGrph.Part from CsgnGrph"
+                sqlUpdate = sqlUpdate & " where CsgnGrph.Part = TrnList.Part and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and CsgnGrph.Area ='" & SqlText(CsgnList) & "')"
                 If Not writeD(sqlUpdate) Then
                     Throw New Exception("CsgnGrph Update:" & PBS.errorMessage)
                 End If
@@ -181,6 +181,7 @@ Partial Public Class UpdateInvoice
             If CsgnYN Then
                 sqlUpdate = "Update Stktrans set Stktrans.WHQty = ProdCsgn.inStkQty from Stktrans inner Join ProdCsgn on Stktrans.Part = ProdCsgn.Part "
                 sqlUpdate = sqlUpdate & "  where StkTrans.id ='" & trnID & "' and ProdCsgn.Area = '" & SqlText(CsgnList) & "'"
+                sqlUpdate = sqlUpdate & " and Stktrans.BatchNo = " & Trim(Str(recBatchNo))
                 If Not writeD(sqlUpdate) Then
                     Throw New Exception("Stktrans.WHQty Update:" & PBS.errorMessage)
                 End If
@@ -194,8 +195,8 @@ Partial Public Class UpdateInvoice
                     ' created first so the decrement that follows has a row to change.
                     sqlUpdate = "Insert Into ProdLcn (Part, Location) Select Distinct TrnList.Part, Product.Location from TrnList inner join Product On Product.Part=TrnList.Part "
                     sqlUpdate = sqlUpdate & " where TrnList.ID ='" & trnID & "'"
-                    sqlUpdate = sqlUpdate & " and not exists (Select ProdLcn.Part from Product inner Join TrnList on Product.Part=TrnList.Part inner Join ProdLcn on ProdLcn.Part = Product.Part"
-                    sqlUpdate = sqlUpdate & " where TrnList.ID ='" & trnID & "' and TrnList.Part >'.' and ProdLcn.Location = Product.Location )"
+                    sqlUpdate = sqlUpdate & " and TrnList.Part >'.' and not exists (Select ProdLcn.Part from ProdLcn"
+                    sqlUpdate = sqlUpdate & " where ProdLcn.Part = Product.Part and ProdLcn.Location = Product.Location )"
                     If Not writeD(sqlUpdate) Then
                         Throw New Exception("Location Update:" & PBS.errorMessage)
                     End If
@@ -214,8 +215,8 @@ Partial Public Class UpdateInvoice
                     ' not the product's default location.
                     sqlUpdate = "Insert Into ProdLcn (Part, Area, Location) Select Distinct TrnList.Part, '" & SqlText(CsgnFrom) & "', ProdCsgn.Location from TrnList inner join ProdCsgn On ProdCsgn.Part=TrnList.Part "
                     sqlUpdate = sqlUpdate & " where TrnList.ID ='" & trnID & "'"
-                    sqlUpdate = sqlUpdate & " and not exists (Select ProdLcn.Part from ProdCsgn inner Join TrnList on ProdCsgn.Part=TrnList.Part inner Join ProdLcn on ProdLcn.Part = ProdCsgn.Part"
-                    sqlUpdate = sqlUpdate & " where TrnList.ID ='" & trnID & "' and TrnList.Part >'.' and ProdLcn.Location = ProdCsgn.Location and ProdCsgn.Area = '" & SqlText(CsgnList) & "'  )"
+                    sqlUpdate = sqlUpdate & " and TrnList.Part >'.' and ProdCsgn.Area = '" & SqlText(CsgnList) & "' and not exists (Select ProdLcn.Part from ProdLcn"
+                    sqlUpdate = sqlUpdate & " where ProdLcn.Part = ProdCsgn.Part and ProdLcn.Location = ProdCsgn.Location )"
                     If Not writeD(sqlUpdate) Then
                         Throw New Exception("Location Update:" & PBS.errorMessage)
                     End If
