@@ -26,10 +26,9 @@ Partial Public Class UpdateInvoice
                 sqlFields += "  Product.CustOrdQty = IsNull(Product.CustOrdQty,0) - Stktrans.Ord + TrnList.BkOrd"
                 sqlFields += "  ,Product.CustOrdVal = IsNull(Product.CustOrdVal,0) - Stktrans.Ord*Stktrans.Price + TrnList.BkOrd*TrnList.Price"
                 ' In an UPDATE, right-hand column references read the row as it was before the
-                ' statement. So LocalQty uses the earlier CustOrdQty, and LocalVal uses the
-                ' earlier LocalQty.
-                sqlFields += "  ,Product.LocalQty = IsNull(Product.InStkQty,0) - IsNull(Product.CustOrdQty,0) - IsNull(Product.JCOrdQty,0)"
-                sqlFields += "  ,Product.LocalVal = Product.LocalQty* Product.AveCost"
+                ' statement, so LocalQty and LocalVal repeat the CustOrdQty change.
+                sqlFields += "  ,Product.LocalQty = IsNull(Product.InStkQty,0) - (IsNull(Product.CustOrdQty,0) - Stktrans.Ord + TrnList.BkOrd) - IsNull(Product.JCOrdQty,0)"
+                sqlFields += "  ,Product.LocalVal = (IsNull(Product.InStkQty,0) - (IsNull(Product.CustOrdQty,0) - Stktrans.Ord + TrnList.BkOrd) - IsNull(Product.JCOrdQty,0))* Product.AveCost"
                 sqlUpdate = "Update Product set " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner join Product on Product.Part = Stktrans.Part"
                 sqlUpdate += " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.StktransUID >0"
                 If writeD(sqlUpdate) = False Then Throw New Exception("Order Update:" & errorMessage)
@@ -61,8 +60,8 @@ Partial Public Class UpdateInvoice
                 sqlFields = ""
                 sqlFields += "  Product.CustOrdQty = IsNull(Product.CustOrdQty,0) - Stktrans.Ord"
                 sqlFields += "  ,Product.CustOrdVal = IsNull(Product.CustOrdVal,0) - Stktrans.Ord*Stktrans.Price"
-                sqlFields += "  ,Product.LocalQty = IsNull(Product.InStkQty,0) - IsNull(Product.CustOrdQty,0) - IsNull(Product.JCOrdQty,0)"
-                sqlFields += "  ,Product.LocalVal = Product.LocalQty* Product.AveCost"
+                sqlFields += "  ,Product.LocalQty = IsNull(Product.InStkQty,0) - (IsNull(Product.CustOrdQty,0) - Stktrans.Ord) - IsNull(Product.JCOrdQty,0)"
+                sqlFields += "  ,Product.LocalVal = (IsNull(Product.InStkQty,0) - (IsNull(Product.CustOrdQty,0) - Stktrans.Ord) - IsNull(Product.JCOrdQty,0))* Product.AveCost"
                 sqlUpdate = "Update Product set " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner join Product on Product.Part = Stktrans.Part"
                 sqlUpdate += " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.StktransUID >0"
                 If writeD(sqlUpdate) = False Then Throw New Exception("BackOrder Stktrans:" & errorMessage)
@@ -70,8 +69,8 @@ Partial Public Class UpdateInvoice
                 ' Lines with no back order are skipped, so their Product back-order totals stay
                 ' unchanged.
                 sqlFields = ""
-                sqlFields += " Product.BkOrdQty = IsNull(Product.BkOrdQty,0) + Stktrans.BkOrd"
-                sqlFields += "  ,Product.BkOrdVal = IsNull(Product.BkOrdVal,0) + Stktrans.BkOrd*Stktrans.Price"
+                sqlFields += " Product.BkOrdQty = IsNull(Product.BkOrdQty,0) + TrnList.BkOrd"
+                sqlFields += "  ,Product.BkOrdVal = IsNull(Product.BkOrdVal,0) + TrnList.BkOrd*TrnList.Price"
                 sqlUpdate = "Update Product set " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner join Product on Product.Part = Stktrans.Part"
                 sqlUpdate += " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.BkOrd >0"
                 If writeD(sqlUpdate) = False Then Throw New Exception("Order Update:" & errorMessage)
@@ -80,8 +79,8 @@ Partial Public Class UpdateInvoice
                     sqlFields = ""
                     sqlFields += "  ProdCsgn.CustOrdQty = IsNull(ProdCsgn.CustOrdQty,0) - Stktrans.Ord"
                     sqlFields += "  ,ProdCsgn.CustOrdVal = IsNull(ProdCsgn.CustOrdVal,0) - Stktrans.Ord*Stktrans.Price"
-                    sqlFields += "  ,ProdCsgn.BkOrdQty = IsNull(ProdCsgn.BkOrdQty,0) + Stktrans.BkOrd"
-                    sqlFields += "  ,ProdCsgn.BkOrdVal =IsNull( ProdCsgn.BkOrdVal,0) + Stktrans.BkOrd*Stktrans.Price"
+                    sqlFields += "  ,ProdCsgn.BkOrdQty = IsNull(ProdCsgn.BkOrdQty,0) + TrnList.BkOrd"
+                    sqlFields += "  ,ProdCsgn.BkOrdVal =IsNull( ProdCsgn.BkOrdVal,0) + TrnList.BkOrd*TrnList.Price"
                     sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner join ProdCsgn on ProdCsgn.Part = Stktrans.Part"
                     sqlUpdate += " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.StktransUID >0 and Area ='" & SqlQuote(CsgnList) & "'"
                     If writeD(sqlUpdate) = False Then Throw New Exception("Order Csgn Update:" & errorMessage)
@@ -158,7 +157,7 @@ Partial Public Class UpdateInvoice
 
             ' Runs in both modes. It removes this customer's CO order headers once no Stktrans
             ' rows share their id.
-            sqlUpdate = "Delete pbstrans from pbstrans left join stktrans on pbstrans.id=stktrans.id where pbstrans.custcode = '" & SqlQuote(Trim(getO(pbsO, 1, "CustCode"))) & "' and id like 'CO%' and stktrans.id is null"
+            sqlUpdate = "Delete pbstrans from pbstrans left join stktrans on pbstrans.id=stktrans.id where pbstrans.custcode = '" & SqlQuote(Trim(getO(pbsO, 1, "CustCode"))) & "' and pbstrans.id like 'CO%' and stktrans.id is null"
             If writeD(sqlUpdate) = False Then Throw New Exception("Order Deletion:" & errorMessage)
 
             OrderUpdateSQL = True
