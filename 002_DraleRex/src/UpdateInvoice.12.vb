@@ -79,9 +79,9 @@ Partial Public Class UpdateInvoice
                                 If Val(CsgnSet.Fields("CustOrdQty").Value & "") < 0 Then CsgnSet.Fields("CustOrdQty").Value = 0
                                 If Val(CsgnSet.Fields("CustOrdVal").Value & "") < 0 Then CsgnSet.Fields("CustOrdVal").Value = 0
 
-                                ' This recalculation leaves out JCOrdQty and is valued at the
+                                ' This recalculation is valued at the
                                 ' product's AveCost.
-                                CsgnSet.Fields("LocalQty").Value = Val(CsgnSet.Fields("InStkQty").Value & "") - CsgnSet.Fields("CustOrdQty").Value
+                                CsgnSet.Fields("LocalQty").Value = Val(CsgnSet.Fields("InStkQty").Value & "") - Val(CsgnSet.Fields("CustOrdQty").Value & "") - Val(CsgnSet.Fields("JCOrdQty").Value & "")
                                 CsgnSet.Fields("LocalVal").Value = Val(CsgnSet.Fields("LocalQty").Value & "") * Val(Prodset.Fields("AveCost").Value & "")
                                 If Not EditRec(COrderSet) Then
                                     Throw New System.Exception("Error StkUpdate " & errorMessage)

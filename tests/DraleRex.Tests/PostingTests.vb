@@ -79,6 +79,12 @@ Public Class PostingTests
         Assert.Equal("CG701", Post(transfer, "IE", dir))
         Assert.Equal(3.0, Num(dir, "Select InStkQty from ProdCsgn where Part = 'P1' and Area = 'A1'"))
         Assert.Equal(7.0, Num(dir, "Select InStkQty from ProdCsgn where Part = 'P1' and Area = 'A2'"))
+
+        ' A transfer that clears a linked order leaves the area's job-order quantity out of its free stock.
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE BusInfo SET CsgnTfrCO = -1; UPDATE ProdCsgn SET JCOrdQty = 1 WHERE Area = 'A1';")
+        RunSqlite(Path.Combine(dir, "PBO.Mdb"), "INSERT INTO StkTrans (UID, ID, TrnType, Part, Ord, Price) VALUES (7, 'CO5', 'CO', 'P1', 2, 9);")
+        Assert.Equal("CG702", Post(transfer.Replace("~|1~_0~_", "~|1~_7~_"), "IE", dir))
+        Assert.Equal(-1.0, Num(dir, "Select LocalQty from ProdCsgn where Part = 'P1' and Area = 'A1'"))
     End Sub
 
     <Fact>
