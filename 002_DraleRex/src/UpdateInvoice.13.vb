@@ -15,8 +15,8 @@ Partial Public Class UpdateInvoice
         Try
             '*** Try to update if the Product Area is not exist and then update the stock if Area is exist
             sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select TrnList.Part, '" & SqlQuote(CsgnFrom) & "' from TrnList where TrnList.id ='" & SqlQuote(trnID) & "'"
-            sqlUpdate &= " and not exists (Select ProdCsgn.Part from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part "
-            sqlUpdate &= " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.Part >'.' and Area ='" & SqlQuote(CsgnFrom) & "')"
+            sqlUpdate &= " and TrnList.Part >'.' and not exists (Select ProdCsgn.Part from ProdCsgn "
+            sqlUpdate &= " where ProdCsgn.Part = TrnList.Part and ProdCsgn.Area ='" & SqlQuote(CsgnFrom) & "')"
             If writeD(sqlUpdate) = False Then
                 ' writeD reports failure by returning False. Throwing sends every failure to the
                 ' one Catch, which copies the message into errorMessage.
@@ -28,8 +28,8 @@ Partial Public Class UpdateInvoice
             ' A row just inserted has a null quantity. IsNull treats it as 0, so a Supp of 5
             ' leaves -5 in the source area instead of null.
             sqlFields &= " ProdCsgn.InStkQty = IsNull(ProdCsgn.InStkQty,0) - TrnList.Supp"
-            sqlFields &= " ,ProdCsgn.InStkVal = IsNull(ProdCsgn.InStkQty,0) * Product.AveCost"
-            sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part"
+            sqlFields &= " ,ProdCsgn.InStkVal = (IsNull(ProdCsgn.InStkQty,0) - TrnList.Supp) * Product.AveCost"
+            sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part inner Join Product on Product.Part = TrnList.Part"
             sqlUpdate &= " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.Part >'.' and Area ='" & SqlQuote(CsgnFrom) & "'"
             If writeD(sqlUpdate) = False Then
                 Throw New Exception("TrnList Update:" & errorMessage)
@@ -55,9 +55,9 @@ Partial Public Class UpdateInvoice
             If BusinfoDS.Tables(0).Rows(0).Item("SyncLocationQty") = True Then
                 '*** Update the ProdLcn 
                 sqlUpdate = "Insert Into ProdLcn (Part, Area, Location) Select Distinct TrnList.Part, '" & SqlQuote(CsgnFrom) & "', ProdCsgn.Location from TrnList inner join ProdCsgn On ProdCsgn.Part=TrnList.Part "
-                sqlUpdate &= " where TrnList.ID ='IE" & SqlQuote(Trim(InvoiceNo)) & "'"
-                sqlUpdate &= " and not exists (Select ProdLcn.Part from ProdCsgn inner Join TrnList on ProdCsgn.Part=TrnList.Part inner Join ProdLcn on ProdLcn.Part = ProdCsgn.Part"
-                sqlUpdate &= " where TrnList.ID ='IE" & SqlQuote(Trim(InvoiceNo)) & "' and TrnList.Part >'.' and ProdLcn.Location = ProdCsgn.Location and ProdCsgn.Area = '" & SqlQuote(CsgnFrom) & "'  )"
+                sqlUpdate &= " where TrnList.ID ='" & SqlQuote(trnID) & "'"
+                sqlUpdate &= " and TrnList.Part >'.' and ProdCsgn.Area = '" & SqlQuote(CsgnFrom) & "' and not exists (Select ProdLcn.Part from ProdLcn"
+                sqlUpdate &= " where ProdLcn.Part = TrnList.Part and ProdLcn.Location = ProdCsgn.Location and ProdLcn.Area = '" & SqlQuote(CsgnFrom) & "'  )"
                 If writeD(sqlUpdate) = False Then
                     Throw New Exception("Location Update:" & errorMessage)
                 End If
@@ -66,7 +66,7 @@ Partial Public Class UpdateInvoice
                 ' the month name taken from the current culture.
                 sqlUpdate = "Update ProdLcn set ProdLcn.InStkQty = isNull(ProdLcn.InStkQty,0) - TrnList.Supp, LastUpdated = '" & Now.Date.ToString("dd/MMM/yyyy") & "'"
                 sqlUpdate &= " from ProdCsgn inner Join TrnList on ProdCsgn.Part=TrnList.Part inner Join ProdLcn on ProdLcn.Part = ProdCsgn.Part"
-                sqlUpdate &= " where TrnList.id ='IE" & SqlQuote(Trim(InvoiceNo)) & "' and ProdLcn.Location = ProdCsgn.Location and ProdCsgn.Area = '" & SqlQuote(CsgnFrom) & "'"
+                sqlUpdate &= " where TrnList.id ='" & SqlQuote(trnID) & "' and ProdLcn.Location = ProdCsgn.Location and ProdLcn.Area = ProdCsgn.Area and ProdCsgn.Area = '" & SqlQuote(CsgnFrom) & "'"
                 If writeD(sqlUpdate) = False Then
                     Throw New Exception("Location Update:" & errorMessage)
                 End If
@@ -76,8 +76,8 @@ Partial Public Class UpdateInvoice
             '*** Try to update if the Product Area “To” does not exist.  
             '*** Update second times after data deduced from ProdCsgn and ProdLcn
             sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select TrnList.Part, '" & SqlQuote(CsgnTo) & "' from TrnList where TrnList.id ='" & SqlQuote(trnID) & "'"
-            sqlUpdate &= " and not exists (Select ProdCsgn.Part from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part "
-            sqlUpdate &= " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.Part >'.' and Area ='" & SqlQuote(CsgnTo) & "')"
+            sqlUpdate &= " and TrnList.Part >'.' and not exists (Select ProdCsgn.Part from ProdCsgn "
+            sqlUpdate &= " where ProdCsgn.Part = TrnList.Part and ProdCsgn.Area ='" & SqlQuote(CsgnTo) & "')"
             If writeD(sqlUpdate) = False Then
                 Throw New Exception("ProdCsgn Update:" & errorMessage)
             End If
@@ -85,8 +85,8 @@ Partial Public Class UpdateInvoice
             '*** Update the ProdCsgn
             sqlFields = ""
             sqlFields &= " ProdCsgn.InStkQty = IsNull(ProdCsgn.InStkQty,0) + TrnList.Supp"
-            sqlFields &= " ,ProdCsgn.InStkVal = IsNull(ProdCsgn.InStkQty,0) * Product.AveCost"
-            sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part"
+            sqlFields &= " ,ProdCsgn.InStkVal = (IsNull(ProdCsgn.InStkQty,0) + TrnList.Supp) * Product.AveCost"
+            sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part inner Join Product on Product.Part = TrnList.Part"
             sqlUpdate &= " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.Part >'.' and Area ='" & SqlQuote(CsgnTo) & "'"
             If writeD(sqlUpdate) = False Then
                 Throw New Exception("TrnList Update:" & errorMessage)
@@ -96,15 +96,15 @@ Partial Public Class UpdateInvoice
                 '*** Update the ProdLcn 
                 sqlUpdate = "Insert Into ProdLcn (Part, Area, Location) Select Distinct TrnList.Part, '" & SqlQuote(CsgnTo) & "', ProdCsgn.Location from TrnList inner join ProdCsgn On ProdCsgn.Part=TrnList.Part "
                 sqlUpdate &= " where TrnList.ID ='" & SqlQuote(trnID) & "'"
-                sqlUpdate &= " and not exists (Select ProdLcn.Part from ProdCsgn inner Join TrnList on ProdCsgn.Part=TrnList.Part inner Join ProdLcn on ProdLcn.Part = ProdCsgn.Part"
-                sqlUpdate &= " where TrnList.ID ='" & SqlQuote(trnID) & "' and TrnList.Part >'.' and ProdLcn.Location = ProdCsgn.Location and ProdCsgn.Area = '" & SqlQuote(CsgnTo) & "'  )"
+                sqlUpdate &= " and TrnList.Part >'.' and ProdCsgn.Area = '" & SqlQuote(CsgnTo) & "' and not exists (Select ProdLcn.Part from ProdLcn"
+                sqlUpdate &= " where ProdLcn.Part = TrnList.Part and ProdLcn.Location = ProdCsgn.Location and ProdLcn.Area = '" & SqlQuote(CsgnTo) & "'  )"
                 If writeD(sqlUpdate) = False Then
                     Throw New Exception("Location Update:" & errorMessage)
                 End If
 
                 sqlUpdate = "Update ProdLcn set ProdLcn.InStkQty = isNull(ProdLcn.InStkQty,0) + TrnList.Supp, LastUpdated = '" & Now.Date.ToString("dd/MMM/yyyy") & "'"
                 sqlUpdate &= " from ProdCsgn inner Join TrnList on ProdCsgn.Part=TrnList.Part inner Join ProdLcn on ProdLcn.Part = ProdCsgn.Part"
-                sqlUpdate &= " where TrnList.id ='" & SqlQuote(trnID) & "' and ProdLcn.Location = ProdCsgn.Location and ProdCsgn.Area = '" & SqlQuote(CsgnTo) & "'"
+                sqlUpdate &= " where TrnList.id ='" & SqlQuote(trnID) & "' and ProdLcn.Location = ProdCsgn.Location and ProdLcn.Area = ProdCsgn.Area and ProdCsgn.Area = '" & SqlQuote(CsgnTo) & "'"
                 If writeD(sqlUpdate) = False Then
                     Throw New Exception("Location Update:" & errorMessage)
                 End If
