@@ -70,11 +70,11 @@ Partial Public Class UpdateInvoice
                 If GSTInvPrice = 0 Then
                     ' Prices exclude tax here, so tax is added on top. Example: Nett 100 at 15%
                     ' gives 15 tax, and a Price of 20 gives a TaxPrice of 23.
-                    SalesTax = (Nett * TaxPC / 100) * rowAdj
+                    SalesTax = (Nett * TaxPC / 100)
                     ' The exemption check compares the first pbsO line's trimmed TaxNumber with
                     ' "EXEMPT" exactly.
                     If Trim(PBS.getO(pbsO, 1, "TaxNumber")) = "EXEMPT" Then SalesTax = 0
-                    Profit = (Supp * (Price - Cost)) * rowAdj
+                    Profit = (Supp * (Price - Cost))
                     PreTaxPrice = Price
                     TaxPrice = Price * (100 + TaxPC) / 100
                     If Trim(PBS.getO(pbsO, 1, "TaxNumber")) = "EXEMPT" Then TaxPrice = Price
@@ -82,9 +82,9 @@ Partial Public Class UpdateInvoice
                 Else
                     ' Prices include tax here, so tax is taken out of Nett. Example: Nett 115 at
                     ' 15% gives 115 / 1.15 * 0.15 = 15 tax, and Nett is stored as 100.
-                    SalesTax = (Nett / ((100 + TaxPC) / 100)) * TaxPC / 100 * rowAdj
+                    SalesTax = (Nett / ((100 + TaxPC) / 100)) * TaxPC / 100
                     If Trim(PBS.getO(pbsO, 1, "TaxNumber")) = "EXEMPT" Then SalesTax = 0
-                    Profit = ((Supp * (Price - Cost)) - SalesTax) * rowAdj
+                    Profit = ((Supp * (Price - Cost)) - SalesTax)
                     PreTaxPrice = Price / ((100 + TaxPC) / 100)
                     TaxPrice = Price
                     If Trim(PBS.getO(pbsO, 1, "TaxNumber")) = "EXEMPT" Then PreTaxPrice = Price
@@ -141,22 +141,29 @@ Partial Public Class UpdateInvoice
             Next
             '...delete all related lines in the Trnlist table which contain the same Transaction ID
             s = "Delete TrnList where ID = '" & Replace(trnID, "'", "''") & "'"
-            Me.UpdatedRecords = PBS.UpdateD(s)
-            ' A result of -1 from UpdateD is treated as failure. The exception is caught below,
-            ' logged, and the method returns False.
-            If Me.UpdatedRecords = -1 Then
-                Throw New System.Exception("Error Deleting TRNList ")
-            End If
 
             '...This part is for calling the Stored Procedure
             Using cnn As SqlConnection = New SqlConnection(PBS.SQLConnectionString)
-                Using cmd As New SqlCommand("GenTrnList", cnn)
-                    cnn.Open()
-                    cmd.CommandType = CommandType.StoredProcedure
-                    ' AddWithValue with a DataTable makes this a structured (table-valued)
-                    ' parameter.
-                    Dim paramTvp As SqlParameter = cmd.Parameters.AddWithValue("@trn", stktrans)
-                    RecordsAffected = cmd.ExecuteNonQuery()
+                cnn.Open()
+                ' The delete and the procedure call share one transaction, so the old lines are
+                ' kept unless the new ones are saved.
+                Using trn As SqlTransaction = cnn.BeginTransaction()
+                    Using delCmd As New SqlCommand(s, cnn, trn)
+                        Me.UpdatedRecords = delCmd.ExecuteNonQuery()
+                    End Using
+                    ' A result of -1 from the delete is treated as failure. The exception is caught below,
+                    ' logged, and the method returns False.
+                    If Me.UpdatedRecords = -1 Then
+                        Throw New System.Exception("Error Deleting TRNList ")
+                    End If
+                    Using cmd As New SqlCommand("GenTrnList", cnn, trn)
+                        cmd.CommandType = CommandType.StoredProcedure
+                        ' AddWithValue with a DataTable makes this a structured (table-valued)
+                        ' parameter.
+                        Dim paramTvp As SqlParameter = cmd.Parameters.AddWithValue("@trn", stktrans)
+                        RecordsAffected = cmd.ExecuteNonQuery()
+                    End Using
+                    trn.Commit()
                 End Using
             End Using
 
@@ -211,7 +218,9 @@ Partial Public Class UpdateInvoice
                     recBatchNo = Val(Me.CsgnAreaSet.Fields("Batchno").Value & "") + 1
                 End If
             Else
-                ' An area that is not found yields number 0 and leaves recBatchNo as it was.
+                ' An area that is not found yields number 0 in a preview. Committing a number for
+                ' an unknown area is refused.
+                If UpdateCounter = -1 Then Throw New Exception("Consignment area not found: " & IIf(QOI = "X", CsgnFrom, CsgnList))
                 InvoiceNo = 0
             End If
         Else
@@ -265,16 +274,13 @@ Partial Public Class UpdateInvoice
                 If UpdateCounter = -1 Then
                     '...Try Update first 
                     If QOI = "I" Then
-                        writeD("Update CsgnArea set InvoiceNo=InvoiceNo + 1,BatchNo=BatchNo + 1 where Area = '" & CsgnArea & "'")
-                        InvoiceNo = Val(PBS.getD("Select InvoiceNo from CsgnArea where Area = '" & CsgnArea & "'").Tables(0).Rows(0).Item("InvoiceNo"))
+                        InvoiceNo = Val(PBS.getD("Update CsgnArea set InvoiceNo=InvoiceNo + 1,BatchNo=BatchNo + 1 output inserted.InvoiceNo where Area = '" & CsgnArea & "'").Tables(0).Rows(0).Item("InvoiceNo"))
                     End If
                     If QOI = "C" Then
-                        writeD("Update CsgnArea set CreditNo=CreditNo + 1,BatchNo=BatchNo + 1 where Area = '" & CsgnArea & "'")
-                        InvoiceNo = Val(PBS.getD("Select CreditNo from CsgnArea where Area = '" & CsgnArea & "'").Tables(0).Rows(0).Item("CreditNo"))
+                        InvoiceNo = Val(PBS.getD("Update CsgnArea set CreditNo=CreditNo + 1,BatchNo=BatchNo + 1 output inserted.CreditNo where Area = '" & CsgnArea & "'").Tables(0).Rows(0).Item("CreditNo"))
                     End If
                     If QOI = "X" Then
-                        writeD("Update CsgnArea set TransferNo=TransferNo + 1,BatchNo=BatchNo + 1 where Area = '" & CsgnArea & "'")
-                        InvoiceNo = Val(PBS.getD("Select TransferNo from CsgnArea where Area = '" & CsgnArea & "'").Tables(0).Rows(0).Item("TransferNo"))
+                        InvoiceNo = Val(PBS.getD("Update CsgnArea set TransferNo=TransferNo + 1,BatchNo=BatchNo + 1 output inserted.TransferNo where Area = '" & CsgnArea & "'").Tables(0).Rows(0).Item("TransferNo"))
                     End If
                     recBatchNo = Val(PBS.getD("Select BatchNo from CsgnArea where Area = '" & CsgnArea & "'").Tables(0).Rows(0).Item("BatchNo"))
                 Else
@@ -284,6 +290,7 @@ Partial Public Class UpdateInvoice
                     recBatchNo = Val(PBS.getD("Select BatchNo from CsgnArea where Area = '" & CsgnArea & "'").Tables(0).Rows(0).Item("BatchNo")) + 1
                 End If
             Else
+                If UpdateCounter = -1 Then Throw New Exception("Consignment area not found: " & IIf(QOI = "X", CsgnFrom, CsgnList))
                 InvoiceNo = 0
             End If
         Else
@@ -291,16 +298,13 @@ Partial Public Class UpdateInvoice
                 If QOI = "I" Then
                     ' The Info update has no filter, so every row is incremented. The reads take
                     ' the first row, which assumes Info holds one row.
-                    writeD("Update Info set InvoiceNo=InvoiceNo + 1,RecBatchNo=RecBatchNo + 1")
-                    InvoiceNo = Val(PBS.getD("Select InvoiceNo from Info").Tables(0).Rows(0).Item("InvoiceNo"))
+                    InvoiceNo = Val(PBS.getD("Update Info set InvoiceNo=InvoiceNo + 1,RecBatchNo=RecBatchNo + 1 output inserted.InvoiceNo").Tables(0).Rows(0).Item("InvoiceNo"))
                 End If
                 If QOI = "C" Then
-                    writeD("Update Info set CreditNo=CreditNo + 1,RecBatchNo=RecBatchNo + 1")
-                    InvoiceNo = Val(PBS.getD("Select CreditNo from Info").Tables(0).Rows(0).Item("CreditNo"))
+                    InvoiceNo = Val(PBS.getD("Update Info set CreditNo=CreditNo + 1,RecBatchNo=RecBatchNo + 1 output inserted.CreditNo").Tables(0).Rows(0).Item("CreditNo"))
                 End If
                 If QOI = "X" Then
-                    writeD("Update Info set TransferNo=TransferNo + 1,RecBatchNo=RecBatchNo + 1")
-                    InvoiceNo = Val(PBS.getD("Select TransferNo from Info").Tables(0).Rows(0).Item("TransferNo"))
+                    InvoiceNo = Val(PBS.getD("Update Info set TransferNo=TransferNo + 1,RecBatchNo=RecBatchNo + 1 output inserted.TransferNo").Tables(0).Rows(0).Item("TransferNo"))
                 End If
                 recBatchNo = Val(PBS.getD("Select RecBatchNo from Info").Tables(0).Rows(0).Item("RecBatchNo"))
             Else
