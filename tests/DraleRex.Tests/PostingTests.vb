@@ -85,6 +85,13 @@ Public Class PostingTests
         RunSqlite(Path.Combine(dir, "PBO.Mdb"), "INSERT INTO StkTrans (UID, ID, TrnType, Part, Ord, Price) VALUES (7, 'CO5', 'CO', 'P1', 2, 9);")
         Assert.Equal("CG702", Post(transfer.Replace("~|1~_0~_", "~|1~_7~_"), "IE", dir))
         Assert.Equal(-1.0, Num(dir, "Select LocalQty from ProdCsgn where Part = 'P1' and Area = 'A1'"))
+
+        ' A sale in an area that holds no row for the part records no area stock.
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "INSERT INTO CsgnArea (Area, Name) VALUES ('A15', 'Branch new');")
+        Dim areaSale = PostingData.Dx("ID=IE;CustCode=C1;BillTo=C1;Name=First Customer;InvType=I;CsgnIE=A15;CsgnList=A15;PbsDate=" & D & ";DueDate=" & D & ";EntryDate=" & D & ";Paymethod=0;Account=1;AdjustStock=0;BatchID=0;Total=9.9",
+                                     "Lne=1;UID=0;ApplyUID=0;Part=P1;Desc=Brake pad;Ord=1;Supp=1;BOrd=0;RefPrice=9;Price=9;Nett=9;TaxCode=G;UnitCost=4")
+        Assert.Equal("IE1001", Post(areaSale, "IE", dir))
+        Assert.Equal(0.0, Num(dir, "Select WHQty from StkTrans where ID = 'IE1001'"))
     End Sub
 
     <Fact>
