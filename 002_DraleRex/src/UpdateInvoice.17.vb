@@ -25,6 +25,7 @@ Partial Public Class UpdateInvoice
         Dim partQuantity As Single
 
         Try
+            DBEngine.BeginTrans()
             'derived from generateIED IED and IER in datasync.ied and ied.ier 
             SQL = "Select * from stktrans where id = " + "'" + Replace(ID, "'", "''") + "'" + " and interco=false"
 
@@ -108,6 +109,7 @@ Partial Public Class UpdateInvoice
                     ' change.
                     currentSupp = Val(stktrans.Fields("Supp").Value & "")
                     currentArea = Trim(stktrans.Fields("FromArea").Value & "")
+                    partQuantity = 0
 
                     'update stktrans TI in interco
                     If PBS.AddNewRec(stktransInterco) = False Then
@@ -186,9 +188,8 @@ Partial Public Class UpdateInvoice
                             ' The supplied quantity is subtracted with no lower bound, so InStkQty
                             ' can go below zero. Example: 5 in stock and Supp 8 gives -3.
                             supplierPart.Fields("InStkQty").Value = supplierPart.Fields("InStkQty").Value - currentSupp
-                            ' partQuantity is not reset for each line. When a part is skipped or
-                            ' not found, the line gets the value left by the previous line, or 0
-                            ' before the first match.
+                            ' partQuantity is reset for each line. When a part is skipped or
+                            ' not found, the line gets 0.
                             partQuantity = Val(supplierPart.Fields("InStkQty").Value & "")
                             If PBS.UpdateRec(supplierPart) = False Then
                                 Throw New Exception("Error GenerateTI " + PBS.errorMessage)
@@ -224,9 +225,9 @@ Partial Public Class UpdateInvoice
                     If PBS.UpdateRec(stktransInterco) = False Then
                         Throw New Exception("Error GenerateTI " + PBS.errorMessage)
                     End If
-                    ' The source line is marked only after its TI line is saved. There is no
-                    ' transaction, so header, line and stock changes saved before a failure stay
-                    ' saved, while the source line stays unmarked.
+                    ' The source line is marked only after its TI line is saved. All changes run
+                    ' in one transaction, so a failure undoes header, line and stock changes
+                    ' together with the marks.
                     If PBS.EditRec(stktrans) = False Then
                         Throw New Exception("Error GenerateTI " + PBS.errorMessage)
                     End If
@@ -241,22 +242,25 @@ Partial Public Class UpdateInvoice
                 End While
             End If
 
+            DBEngine.CommitTrans()
             stktrans.Close()
             pbstransInterco.Close()
             stktransInterco.Close()
             supplierPartToArea.Close()
             supplierPart.Close()
-            PBSDB.Close()
-            PBODB.Close()
-            PBSIntercoDB.Close()
-            PBOIntercoDB.Close()
 
             Return True
         Catch ex As Exception
             ' The message says the primary invoice went through and only the TI step failed, and
             ' it keeps the original error text.
             PBS.errorMessage = "!The primary invoice has updated but the TI transaction was not processed..." + ex.Message
+            DBEngine.Rollback()
             Return False
+        Finally
+            PBSDB.Close()
+            PBODB.Close()
+            PBSIntercoDB.Close()
+            PBOIntercoDB.Close()
         End Try
     End Function
 End Class
