@@ -83,6 +83,7 @@ Partial Public Class UpdateInvoice
             ApplyInvoiceNo = Trim(getO(pbsO, 1, "ApplyInvoiceNo"))
             Status = "Updating..."
             w = New StringWriter
+            writeD("SET XACT_ABORT ON")
             writeD("BEGIN TRAN T1")
             ' With ANSI_WARNINGS OFF, SQL Server truncates over-long strings instead of failing
             ' the whole batch.
