@@ -73,7 +73,7 @@ Partial Public Class UpdateInvoice
                 Custset.Fields("LSale").Value = PBSDateDT.ToString("dd/MMM/yyyy")
 
                 If Custset.Fields("Rewards").Value = True Then
-                    Dim rewardPointsAmount As Double = Val(Total) * Val(Businfoset.Fields("RewardPointsperDollar").Value & "")
+                    Dim rewardPointsAmount As Double = Val(Total) * Val(Businfoset.Fields("RewardPointsperDollar").Value & "") * sign
                     ' Adding 0.49 and truncating rounds up only from .51, so 10.50 becomes 10 and
                     ' 10.51 becomes 11.
                     Custset.Fields("LoyaltyPoints").Value = Int(Val(Custset.Fields("LoyaltyPoints").Value & "") + rewardPointsAmount + 0.49)
@@ -86,7 +86,7 @@ Partial Public Class UpdateInvoice
                 Custset.Fields("BatchNo").Value = recBatchNo
 
                 If LastROInvoice > "" Then Custset.Fields("LastROInvoice").Value = Val(LastROInvoice) + 1
-                If IsDate(LastRODate) Then Custset.Fields("LastRODate").Value = Val(LastRODate)
+                If IsDate(LastRODate) Then Custset.Fields("LastRODate").Value = CDate(LastRODate).ToString("dd/MMM/yyyy")
 
                 ' The record is saved here because the bill-to Seek below moves Custset to another
                 ' record.
@@ -183,9 +183,9 @@ Partial Public Class UpdateInvoice
                 End If
             End If
 
-            s &= ",LSale = '" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
-            s &= ",FSale = CASE WHEN (IsDate(FSale)=0) THEN  '" & DueDateDT.ToString("dd/MMM/yyyy") & "' ELSE FSale END"
-            Dim reward As Double = Val(Total) * Val(BusinfoDS.Tables(0).Rows(0).Item("RewardPointsperDollar") & "")
+            s &= ",LSale = '" & PBSDateDT.ToString("dd/MMM/yyyy") & "'"
+            s &= ",FSale = CASE WHEN (IsDate(FSale)=0) THEN  '" & PBSDateDT.ToString("dd/MMM/yyyy") & "' ELSE FSale END"
+            Dim reward As Double = Val(Total) * Val(BusinfoDS.Tables(0).Rows(0).Item("RewardPointsperDollar") & "") * sign
             s &= ",LoyaltyPoints = CASE WHEN (Rewards<>0) THEN IsNull(LoyaltyPoints,0) + " & reward & " ELSE LoyaltyPoints END"
             s &= ",LastModified = '" & PBSDateDT.ToString("dd/MMM/yyyy") & "'"
             ' Single quotes in the code are doubled so they stay inside the SQL string literal.

@@ -68,10 +68,12 @@ Public Class PostingTests
     <Fact>
     Public Sub Invoice_CreditAndConsignmentTransfer()
         Dim dir = MakePostingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE BusInfo SET RewardPointsperDollar = 1; UPDATE Customer SET Rewards = -1, LoyaltyPoints = 100;")
         Dim credit = InvoiceDX("P1", 2, 9).Replace("~_I~_", "~_C~_")
         Assert.Equal("IE501", Post(credit, "IE", dir))
         Assert.Equal(12.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
         Assert.Equal(-19.8, Num(dir, "Select Total from Customer where CustCode = 'C1'"), 6)
+        Assert.Equal(80.0, Num(dir, "Select LoyaltyPoints from Customer where CustCode = 'C1'"))
 
         UseBranches(dir)
         Dim transfer = PostingData.Dx("ID=IE;CustCode=A2;BillTo=A2;Name=Branch two;InvType=X;CsgnFrom=A1;CsgnIE=A1;CsgnList=A2;PbsDate=" & D & ";DueDate=" & D & ";EntryDate=" & D & ";Paymethod=0;Account=1;AdjustStock=1;BatchID=0;Total=0",
