@@ -302,13 +302,13 @@ Partial Public Class UpdateInvoice
             If Trim(PBS.getO(pbsO, 1, "AuthCode")) > "" Then PbsSet.Fields("SalesMan").Value = Trim(PBS.getO(pbsO, 1, "AuthCode"))
             If Trim(PBS.getO(pbsO, 1, "InterCompanyStatus")) > "" Then PbsSet.Fields("FileStatus").Value = Trim(PBS.getO(pbsO, 1, "InterCompanyStatus"))
 
-            PBS.EditRec(Businfoset)
+            If PBS.EditRec(Businfoset) = False Then Throw New Exception("Error PbsUpdate " & PBS.errorMessage)
 
 
             ' LastUID takes the UID held on the pending row before it is saved. An empty UID gives
             ' 0.
             Businfoset.Fields("LastUID").Value = Val(PbsSet.Fields("UID").Value & "")
-            PBS.UpdateRec(Businfoset)
+            If PBS.UpdateRec(Businfoset) = False Then Throw New Exception("Error PbsUpdate " & PBS.errorMessage)
 
             '************************Generate UID as primary key for syncing***************************
 
@@ -345,7 +345,7 @@ Partial Public Class UpdateInvoice
                     InvPmtSet.Fields("ChequeNo").Value = "APPLY"
                     InvPmtSet.Fields("Invno").Value = Trim(Set1.Fields("Invno").Value & "")
                     InvPmtSet.Fields("Batch").Value = recBatchNo
-                    PBS.UpdateRec(InvPmtSet)
+                    If PBS.UpdateRec(InvPmtSet) = False Then Throw New Exception("Error PbsUpdate:InvPmt " & PBS.errorMessage)
 
                     If PBS.UpdateRec(Set1) = False Then Throw New Exception("Error PbsUpdate:InvPmt " & PBS.errorMessage)
                 End If
@@ -373,7 +373,7 @@ Partial Public Class UpdateInvoice
                     InvPmtSet.Fields("ChequeNo").Value = "APPLY"
                     InvPmtSet.Fields("Invno").Value = Trim(Set1.Fields("Invno").Value & "")
                     InvPmtSet.Fields("Batch").Value = recBatchNo
-                    PBS.UpdateRec(InvPmtSet)
+                    If PBS.UpdateRec(InvPmtSet) = False Then Throw New Exception("Error PbsUpdate:InvPmt " & PBS.errorMessage)
 
                     If PBS.UpdateRec(Set1) = False Then Throw New Exception("Error PbsUpdate:InvPmt " & PBS.errorMessage)
                 End If
