@@ -92,7 +92,7 @@ Partial Public Class UpdateInvoice
             s += ",DelAd3 =" + PBS.sqlDlm(PBS.getO(pbsO, 1, "DelAd3"))
             s += ",PackSlip =" + PBS.sqlDlm(PBS.getO(pbsO, 1, "PackSlip"))
             s += ",TaxNumber =" + PBS.sqlDlm(Mid(PBS.getO(pbsO, 1, "TaxNumber"), 1, 10))
-            s += ",SalesMan =" + PBS.sqlDlm(PBS.getO(pbsO, 1, "SalesMan"))
+            If Trim(PBS.getO(pbsO, 1, "AuthCode")) = "" Then s += ",SalesMan =" + PBS.sqlDlm(PBS.getO(pbsO, 1, "SalesMan"))
             ' Dates use month names to avoid day/month mix-ups. The names come from the current
             ' culture.
             s += ",DueDate =" + PBS.sqlDlm(DueDateDT.ToString("dd/MMM/yyyy"))
@@ -101,9 +101,12 @@ Partial Public Class UpdateInvoice
             s += ",Cartons =" + PBS.sqlDlm(PBS.getO(pbsO, 1, "Cartons"))
             s += ",OrderNo =" + PBS.sqlDlm(PBS.getO(pbsO, 1, "OrderNo"))
             s += ",Weight =" + PBS.sqlDlm(PBS.getO(pbsO, 1, "Weight"))
-            s += ",Reference =" + PBS.sqlDlm(PBS.getO(pbsO, 1, "Reference"))
-            If PbsinfoDS.Tables(0).Rows(0)("EnforceInvoiceSalesperson") = True Then
+            If Paymethod = 8 Then
+                ' Cheques record the bank reference below.
+            ElseIf PbsinfoDS.Tables(0).Rows(0)("EnforceInvoiceSalesperson") = True Then
                 s += ",Reference =" + PBS.sqlDlm(PBS.getO(pbsO, 1, "SalesMan"))
+            Else
+                s += ",Reference =" + PBS.sqlDlm(PBS.getO(pbsO, 1, "Reference"))
             End If
             ' The customer's phone is stored in Ship, cut to 20 characters.
             s += ",Ship =" + PBS.sqlDlm(Mid(cDS.Tables(0).Rows(0)("Phone") & "", 1, 20))
@@ -171,7 +174,7 @@ Partial Public Class UpdateInvoice
 
             ' Invoice Fully Paid
             If Paymethod <> 9 Then
-                s += ",Disputed ='I'"
+                If AllowCashDisc <> 0 Then s += ",Disputed ='I'"
                 s += ",LastPaid='" + PBSDateDT.ToString("dd/MMM/yyyy") + "'"
             End If
 
@@ -184,14 +187,17 @@ Partial Public Class UpdateInvoice
             ' into Arrival.
             s += ",JobStatus ='" + Trim(cDS.Tables(0).Rows(0)("ID") & "").Replace("'", "''") + "'"
 
-            If Paymethod = 9 Then s += ",RefNote ='Account'"
-            If Paymethod = 8 Then s += ",RefNote ='Cheque'"
-            If Paymethod = 1 Then s += ",RefNote ='Cash'"
-            If Paymethod = 7 Then s += ",RefNote ='Direct'"
-            ' Codes 2 to 6 are all recorded as card payments.
-            If Paymethod > 1 And Paymethod < 7 Then s += ",RefNote ='Card'"
             ' COD Cash on Delevery
-            If InStr(Trim(cDS.Tables(0).Rows(0)("Terms") & ""), "COD") > 0 Or InStr(Trim(cDS.Tables(0).Rows(0)("Fax") & ""), "C.O.D.") > 0 Or InStr(Trim(cDS.Tables(0).Rows(0)("Fax") & ""), "COD") > 0 Or InStr(Trim(cDS.Tables(0).Rows(0)("Fax") & ""), "C.O.D.") > 0 Then s += ",RefNote ='COD'"
+            Dim isCOD As Boolean = InStr(Trim(cDS.Tables(0).Rows(0)("Terms") & ""), "COD") > 0 Or InStr(Trim(cDS.Tables(0).Rows(0)("Fax") & ""), "C.O.D.") > 0 Or InStr(Trim(cDS.Tables(0).Rows(0)("Fax") & ""), "COD") > 0 Or InStr(Trim(cDS.Tables(0).Rows(0)("Fax") & ""), "C.O.D.") > 0
+            If Not isCOD Then
+                If Paymethod = 9 Then s += ",RefNote ='Account'"
+                If Paymethod = 8 Then s += ",RefNote ='Cheque'"
+                If Paymethod = 1 Then s += ",RefNote ='Cash'"
+                If Paymethod = 7 Then s += ",RefNote ='Direct'"
+                ' Codes 2 to 6 are all recorded as card payments.
+                If Paymethod > 1 And Paymethod < 7 Then s += ",RefNote ='Card'"
+            End If
+            If isCOD Then s += ",RefNote ='COD'"
 
             s += ",PmtMethod =" & Paymethod
             ' Tedered
@@ -225,7 +231,7 @@ Partial Public Class UpdateInvoice
             s += ",PbsTime = GETDATE()"
 
             ' Add Cash Discount to message fields
-            If PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscRate")) > 0 And PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscRate")) > 0 Then
+            If PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscRate")) > 0 And PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscAmount")) > 0 Then
                 ' Example: a rate of 2.5 and an amount of 12.5 give "A 2.5% discount of $12.50
                 ' applies if paid by ...". The amount is rounded with RoundTo before formatting.
                 Dim asDM As String = "A " & Trim(PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscRate"))) & "% discount of " & Format(PBS.Rounding(PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscAmount")), RoundTo), "$####0.#0") & " "
@@ -235,18 +241,22 @@ Partial Public Class UpdateInvoice
             End If
 
             ' Consignmen Dlls
-            s += ",Area='" + Trim(CsgnList).Replace("'", "''") + "'"
+            Dim sArea As String = Trim(CsgnList)
             If InvType = "X" Then
-                s += ",Area='" + Replace(CsgnFrom, "'", "''") + "'"
-                s += ",ToArea='" + Trim(CsgnList).Replace("'", "''") + "'"
+                sArea = CsgnFrom & ""
                 ' A result of -1 (VB True) means the move passes through transit, so the
                 ' destination is recorded as TRNST.
-                If isTransitAreaSQL(CsgnFrom, CsgnList) = -1 Then s += ",TOArea='TRNST'"
+                If isTransitAreaSQL(CsgnFrom, CsgnList) = -1 Then
+                    s += ",TOArea='TRNST'"
+                Else
+                    s += ",ToArea='" + Trim(CsgnList).Replace("'", "''") + "'"
+                End If
             End If
-            If UCase(PbsinfoDS.Tables(0).Rows(0)("IndustryStyle") & "") = "PX" Then s += ",Area='" + Replace(CsgnWH, "'", "''") + "'"
+            If UCase(PbsinfoDS.Tables(0).Rows(0)("IndustryStyle") & "") = "PX" Then sArea = CsgnWH & ""
 
             ' Cut List Repport Code as Area
-            If InfoDS.Tables(0).Rows(0)("CutYn") = True And Trim(cDS.Tables(0).Rows(0)("RptCode") & "") > "" Then s += ",Area='" + Trim(cDS.Tables(0).Rows(0)("RptCode") & "").Replace("'", "''") + "'"
+            If InfoDS.Tables(0).Rows(0)("CutYn") = True And Trim(cDS.Tables(0).Rows(0)("RptCode") & "") > "" Then sArea = Trim(cDS.Tables(0).Rows(0)("RptCode") & "")
+            s += ",Area='" + sArea.Replace("'", "''") + "'"
 
             ' Terms
             s += ",Terms=" + PBS.sqlDlm(cDS.Tables(0).Rows(0)("Terms") & "")
@@ -295,15 +305,16 @@ Partial Public Class UpdateInvoice
                     ' Add Payment Recoed to Matched by CreditNo And InvoiceNo
                     c = "Insert Into InvPmt"               ' Append Paymenr
                     c += " (TrnDate,ApplyDate,CustSupp,Reference,Amount,ChequeNo,InvNo,Batch) Values ("
-                    c += ",'" + DueDateDT.ToString("dd/MMM/yyyy") + "'"
+                    c += "'" + DueDateDT.ToString("dd/MMM/yyyy") + "'"
                     c += ",'" + CDate(ipDS.Tables(0).Rows(0)("DueDate")).ToString("dd/MMM/yyyy") + "'"
-                    c += ",'" + Trim(PBS.getO(pbsO, 1, "BillTo")) + "'"
+                    c += ",'" + Trim(PBS.getO(pbsO, 1, "BillTo")).Replace("'", "''") + "'"
                     c += ",'" + "CR" + Trim(InvoiceNo) + "'"
                     c += "," & Val(Total)
                     c += ",'" + "APPLY'"
-                    c += "," + Trim(ipDS.Tables(0).Rows(0)("InvNo") & "") + "'"
+                    c += ",'" + Trim(ipDS.Tables(0).Rows(0)("InvNo") & "").Replace("'", "''") + "'"
                     c += "," & recBatchNo
                     c += ")"
+                    If writeD(c) = False Then Throw New Exception("InvPmt Update:" + PBS.errorMessage)
 
                 End If
 
@@ -325,15 +336,16 @@ Partial Public Class UpdateInvoice
                     ' Add Payment Recoed to Matched by CreditNo And InvoiceNo
                     c = "Insert Into InvPmt"               ' Append Paymenr
                     c += " (TrnDate,ApplyDate,CustSupp,Reference,Amount,ChequeNo,InvNo,Batch) Values ("
-                    c += ",'" + DueDateDT.ToString("dd/MMM/yyyy") + "'"
+                    c += "'" + DueDateDT.ToString("dd/MMM/yyyy") + "'"
                     c += ",'" + CDate(cpDS.Tables(0).Rows(0)("DueDate")).ToString("dd/MMM/yyyy") + "'"
-                    c += ",'" + Trim(PBS.getO(pbsO, 1, "BillTo")) + "'"
+                    c += ",'" + Trim(PBS.getO(pbsO, 1, "BillTo")).Replace("'", "''") + "'"
                     c += ",'" + "CR" + Trim(InvoiceNo) + "'"
                     c += "," & -Val(Total)
                     c += ",'" + "APPLY'"
-                    c += "," + Trim(cpDS.Tables(0).Rows(0)("InvNo") & "") + "'"
+                    c += ",'" + Trim(cpDS.Tables(0).Rows(0)("InvNo") & "").Replace("'", "''") + "'"
                     c += "," & recBatchNo
                     c += ")"
+                    If writeD(c) = False Then Throw New Exception("InvPmt Update:" + PBS.errorMessage)
 
                 End If
             End If
