@@ -83,7 +83,7 @@ Partial Public Class UpdateInvoice
                                 ' Walks the component rows for this kit. It relies on KitInvset's
                                 ' index keeping all rows for one KitCode together, and it stops at
                                 ' the first row with a different code.
-                                Do While Trim(KitInvset.Fields("KitCode").Value & "") = Trim(Part)
+                                Do While Not KitInvset.EOF AndAlso Trim(KitInvset.Fields("KitCode").Value & "") = Trim(Part)
                                     ' K reverses every movement on a credit: components are added
                                     ' back and the kit's own stock is reduced.
                                     K = 1 'update instock +1
@@ -392,6 +392,7 @@ Partial Public Class UpdateInvoice
                                         Prodset.Fields("LocalVal").Value = Val(Prodset.Fields("LocalQty").Value & "") * Val(Prodset.Fields("AveCost").Value & "")
                                         If Pbsinfoset.Fields("ActivePartsOnly").Value = True Then Prodset.Fields("Active").Value = True
 
+                                        Prodset.Fields("InStkVal").Value = Val(Prodset.Fields("InStkQty").Value & "") * Val(Prodset.Fields("AveCost").Value & "")
                                         ' The new average cost is saved here so the movement
                                         ' record carries it after the product record is released.
                                         KitCost = Val(Prodset.Fields("AveCost").Value & "")

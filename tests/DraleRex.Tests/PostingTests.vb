@@ -97,6 +97,16 @@ Public Class PostingTests
     End Sub
 
     <Fact>
+    Public Sub Invoice_AutoKit_BuildsTheKitFromItsComponents()
+        Dim dir = MakePostingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Info SET AutoKit = -1;")
+        Assert.Equal("IE1001", Post(InvoiceDX("K1", 1, 60).Replace("~_0~_1~_1~_0~_", "~_0~_1~_0~_0~_"), "IE", dir))
+        Assert.Equal(8.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
+        Assert.Equal(19.0, Num(dir, "Select InStkQty from Product where Part = 'P2'"))
+        Assert.Equal(18.0, Num(dir, "Select InStkVal from Product where Part = 'K1'"))
+    End Sub
+
+    <Fact>
     Public Sub BatchCustomerInvoice_ChargesCustomer()
         Dim dir = MakePostingCompany()
         Dim dx = PostingData.Dx("CustCode=C1;BillTo=C1;Name=First Customer;Date=" & D & ";DueDate=" & D & ";PbsDate=" & D & ";PBSUser=tester;Parts=100;Labour=50;SubTotal=150;GST=15;Total=165")
