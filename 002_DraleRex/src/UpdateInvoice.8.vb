@@ -46,15 +46,15 @@ Partial Public Class UpdateInvoice
             sqlFields = ""
             ' Each component leaves stock as Supp times KitQty. For example, 3 kits needing 2
             ' of a part take 6 from InStkQty and add 6 to month and year usage.
-            sqlFields = sqlFields & " Product.InstkQty = Product.InStkQty - TrnList.Supp * Kit.KitQty "
-            sqlFields = sqlFields & ",Product.UseQtyMtd = Product.UseQtyMtd + TrnList.Supp * Kit.KitQty "
-            sqlFields = sqlFields & ",Product.UseQtyYtd = Product.UseQtyYtd + TrnList.Supp * Kit.KitQty "
+            sqlFields = sqlFields & " Product.InstkQty = Product.InStkQty - KitUse.UseQty "
+            sqlFields = sqlFields & ",Product.UseQtyMtd = Product.UseQtyMtd + KitUse.UseQty "
+            sqlFields = sqlFields & ",Product.UseQtyYtd = Product.UseQtyYtd + KitUse.UseQty "
             ' When SalesIncludeUsage is set, component usage also counts as sales quantity.
             If BusinfoDS.Tables(0).Rows(0)("SalesIncludeUsage") = True Then
-                sqlFields = sqlFields & ",Product.SalQtyMtd = Product.SalQtyMtd + TrnList.Supp * Kit.KitQty "
-                sqlFields = sqlFields & ",Product.SalQtyYtd = Product.SalQtyYtd + TrnList.Supp * Kit.KitQty "
+                sqlFields = sqlFields & ",Product.SalQtyMtd = Product.SalQtyMtd + KitUse.UseQty "
+                sqlFields = sqlFields & ",Product.SalQtyYtd = Product.SalQtyYtd + KitUse.UseQty "
             End If
-            sqlFields = sqlFields & ", Product.InStkVal = Product.InStkQty*Product.AveCost"
+            sqlFields = sqlFields & ", Product.InStkVal = (Product.InStkQty - KitUse.UseQty)*Product.AveCost"
             ' The month name in this format follows the current culture, so the database has
             ' to accept that text as a date.
             sqlFields = sqlFields & ", Product.LastModified = '" & PBSDateDT.ToString("dd/MMM/yyyy") & "'"
@@ -63,55 +63,57 @@ Partial Public Class UpdateInvoice
                 sqlFields = sqlFields & ",Active = 1"
             End If
 
-            sqlUpdate = "Update Product set " & sqlFields & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join Product on Product.Part = Kit.KitPart where TrnList.id ='" & QuoteSql(trnID) & "'"
+            ' One row per component, so a part used by several kit lines is counted in full.
+            Dim kitUse As String = " from (Select Kit.KitPart, SUM(TrnList.Supp * Kit.KitQty) as UseQty from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & QuoteSql(trnID) & "' group by Kit.KitPart) as KitUse"
+            sqlUpdate = "Update Product set " & sqlFields & kitUse & " inner join Product on Product.Part = KitUse.KitPart"
             If writeD(sqlUpdate) = False Then Throw New System.Exception("Kit Update:" & PBS.errorMessage)
 
             ' Update the ProdGrph record for Instock Qty
-            sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select TrnList.Part, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList where TrnList.id ='" & QuoteSql(trnID) & "'"
-            sqlUpdate = sqlUpdate & " and not exists (Select ProdGrph.Part from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join ProdGrph on ProdGrph.Part = Kit.KitPart where TrnList.id ='" & QuoteSql(trnID) & "' and TrnList.Part >'.' and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
+            sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select Distinct Kit.KitPart, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & QuoteSql(trnID) & "' and TrnList.Part >'.'"
+            sqlUpdate = sqlUpdate & " and not exists (Select ProdGrph.Part from ProdGrph where ProdGrph.Part = Kit.KitPart and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
             If writeD(sqlUpdate) = False Then Throw New System.Exception("ProdCsgn Update:" & PBS.errorMessage)
 
             sqlFields = ""
-            sqlFields = sqlFields & " ProdGrph.UsageQty = ProdGrph.UsageQty + TrnList.Supp * Kit.KitQty"
+            sqlFields = sqlFields & " ProdGrph.UsageQty = ProdGrph.UsageQty + KitUse.UseQty"
             If BusinfoDS.Tables(0).Rows(0)("SalesIncludeUsage") = True Then
-                sqlFields = sqlFields & ", ProdGrph.SalesQty = ProdGrph.SalesQty + TrnList.Supp * Kit.KitQty"
+                sqlFields = sqlFields & ", ProdGrph.SalesQty = ProdGrph.SalesQty + KitUse.UseQty"
             End If
 
             ' Touches only rows for the due date's year and month, which is why the insert
             ' above comes first.
-            sqlUpdate = "Update ProdGrph set  " & sqlFields & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join ProdGrph on ProdGrph.Part = Kit.KitPart where TrnList.id ='" & QuoteSql(trnID) & "' and TrnList.Part >'.' and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT)
+            sqlUpdate = "Update ProdGrph set  " & sqlFields & kitUse & " inner join ProdGrph on ProdGrph.Part = KitUse.KitPart where ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT)
             If writeD(sqlUpdate) = False Then Throw New System.Exception("ProdGrph Update:" & PBS.errorMessage)
 
             'If the Consignment option used then, Update the ProdCsgn for Instock Qty
             If CsgnYN = True Then
-                sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select TrnList.Part, '" & QuoteSql(CsgnList) & "' from TrnList where TrnList.id ='" & QuoteSql(trnID) & "'"
-                sqlUpdate = sqlUpdate & " and not exists (Select ProdCsgn.Part from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join ProdCsgn on ProdCsgn.Part = Kit.KitPart where ProdCsgn.Area = '" & QuoteSql(CsgnList) & "' and TrnList.id ='" & QuoteSql(trnID) & "' )"
+                sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select Distinct Kit.KitPart, '" & QuoteSql(CsgnList) & "' from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & QuoteSql(trnID) & "'"
+                sqlUpdate = sqlUpdate & " and not exists (Select ProdCsgn.Part from ProdCsgn where ProdCsgn.Part = Kit.KitPart and ProdCsgn.Area = '" & QuoteSql(CsgnList) & "' )"
                 If writeD(sqlUpdate) = False Then Throw New System.Exception("ProdCsgn Update:" & PBS.errorMessage)
 
                 sqlFields = ""
-                sqlFields = sqlFields & " ProdCsgn.InstkQty = ProdCsgn.InStkQty -TrnList.Supp * Kit.KitQty "
-                sqlFields = sqlFields & ",ProdCsgn.UseQtyMtd = ProdCsgn.UseQtyMtd + TrnList.Supp * Kit.KitQty "
-                sqlFields = sqlFields & ",ProdCsgn.UseQtyYtd = ProdCsgn.UseQtyYtd + TrnList.Supp * Kit.KitQty "
+                sqlFields = sqlFields & " ProdCsgn.InstkQty = ProdCsgn.InStkQty -KitUse.UseQty "
+                sqlFields = sqlFields & ",ProdCsgn.UseQtyMtd = ProdCsgn.UseQtyMtd + KitUse.UseQty "
+                sqlFields = sqlFields & ",ProdCsgn.UseQtyYtd = ProdCsgn.UseQtyYtd + KitUse.UseQty "
                 If BusinfoDS.Tables(0).Rows(0)("SalesIncludeUsage") = True Then
-                    sqlFields = sqlFields & ",ProdCsgn.SalQtyMtd = ProdCsgn.SalQtyMtd + TrnList.Supp * Kit.KitQty "
-                    sqlFields = sqlFields & ",ProdCsgn.SalQtyYtd = ProdCsgn.SalQtyYtd + TrnList.Supp * Kit.KitQty "
+                    sqlFields = sqlFields & ",ProdCsgn.SalQtyMtd = ProdCsgn.SalQtyMtd + KitUse.UseQty "
+                    sqlFields = sqlFields & ",ProdCsgn.SalQtyYtd = ProdCsgn.SalQtyYtd + KitUse.UseQty "
                 End If
-                sqlFields = sqlFields & ", ProdCsgn.InStkVal = ProdCsgn.InStkQty*Product.AveCost"
+                sqlFields = sqlFields & ", ProdCsgn.InStkVal = (ProdCsgn.InStkQty - KitUse.UseQty)*Product.AveCost"
 
-                sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join ProdCsgn on ProdCsgn.Part = Kit.KitPart where ProdCsgn.Area = '" & QuoteSql(CsgnList) & "' and TrnList.id ='" & QuoteSql(trnID) & "'"
+                sqlUpdate = "Update ProdCsgn set " & sqlFields & kitUse & " inner join ProdCsgn on ProdCsgn.Part = KitUse.KitPart inner join Product on Product.Part = KitUse.KitPart where ProdCsgn.Area = '" & QuoteSql(CsgnList) & "'"
                 If writeD(sqlUpdate) = False Then Throw New System.Exception("Kit Update:" & PBS.errorMessage)
 
                 ' Update the CsgnGrph record for Instock Qty
-                sqlUpdate = "Insert Into CsgnGrph (Part, Year, Month) Select TrnList.Part, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList where TrnList.id ='" & QuoteSql(trnID) & "'"
-                sqlUpdate = sqlUpdate & " and not exists (Select CsgnGrph.Part from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join CsgnGrph on CsgnGrph.Part = Kit.KitPart where TrnList.id ='" & QuoteSql(trnID) & "' and TrnList.Part >'.' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & QuoteSql(CsgnList) & "')"
+                sqlUpdate = "Insert Into CsgnGrph (Part, Area, Year, Month) Select Distinct Kit.KitPart, '" & QuoteSql(CsgnList) & "', " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & QuoteSql(trnID) & "' and TrnList.Part >'.'"
+                sqlUpdate = sqlUpdate & " and not exists (Select CsgnGrph.Part from CsgnGrph where CsgnGrph.Part = Kit.KitPart and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and CsgnGrph.Area ='" & QuoteSql(CsgnList) & "')"
                 If writeD(sqlUpdate) = False Then Throw New System.Exception("ProdCsgn Update:" & PBS.errorMessage)
 
                 sqlFields = ""
-                sqlFields = sqlFields & " CsgnGrph.UsageQty = CsgnGrph.UsageQty  + TrnList.Supp * Kit.KitQty"
+                sqlFields = sqlFields & " CsgnGrph.UsageQty = CsgnGrph.UsageQty  + KitUse.UseQty"
                 If BusinfoDS.Tables(0).Rows(0)("SalesIncludeUsage") = True Then
-                    sqlFields = sqlFields & ", CsgnGrph.SalesQty = CsgnGrph.SalesQty  + TrnList.Supp * Kit.KitQty"
+                    sqlFields = sqlFields & ", CsgnGrph.SalesQty = CsgnGrph.SalesQty  + KitUse.UseQty"
                 End If
-                sqlUpdate = "Update CsgnGrph set  " & sqlFields & " from TrnList inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part  where TrnList.id ='" & QuoteSql(trnID) & "' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & QuoteSql(CsgnList) & "'"
+                sqlUpdate = "Update CsgnGrph set  " & sqlFields & kitUse & " inner Join CsgnGrph on CsgnGrph.Part = KitUse.KitPart  where CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and CsgnGrph.Area ='" & QuoteSql(CsgnList) & "'"
                 If writeD(sqlUpdate) = False Then Throw New System.Exception("CsgnGrph Update:" & PBS.errorMessage)
             End If
 
@@ -153,11 +155,10 @@ Partial Public Class UpdateInvoice
             sqlFields = sqlFields & " ,Product.CurrCost = TrnList.KitCost"
             sqlFields = sqlFields & " ,Product.LastCost = TrnList.KitCost"
             ' Blends the stock already held at AveCost with Supp units at KitCost. For
-            ' example, InStkQty 10, Supp 4, AveCost 5 and KitCost 8 give (6*5 + 4*8)/10 = 6.2.
+            ' example, InStkQty 6 before the update, Supp 4, AveCost 5 and KitCost 8 give (6*5 + 4*8)/10 = 6.2.
             ' It falls back to KitCost when there is no usable average or fewer than one unit
             ' of earlier stock.
-            sqlFields = sqlFields & " ,Product.AveCost = CASE WHEN (AveCost<=0 or (InStkQty-TrnList.Supp) <1) THEN TrnList.KitCost ELSE ((InStkQty-TrnList.Supp)*AveCost + TrnList.Supp*KitCost)/InStkQty  END"
-            sqlFields = sqlFields & ", Product.InStkVal = Product.InStkQty*Product.AveCost"
+            sqlFields = sqlFields & " ,Product.AveCost = CASE WHEN (AveCost<=0 or InStkQty <1) THEN TrnList.KitCost ELSE (InStkQty*AveCost + TrnList.Supp*KitCost)/(InStkQty+TrnList.Supp)  END"
             sqlFields = sqlFields & ", Product.LastModified = '" & PBSDateDT.ToString("dd/MMM/yyyy") & "'"
             If PbsinfoDS.Tables(0).Rows(0)("ActivePartsOnly") = True Then
                 sqlFields = sqlFields & ",Active = 1"
@@ -167,14 +168,17 @@ Partial Public Class UpdateInvoice
             ' Only lines with KitCost > -1 are treated as kits here and in every later step.
             sqlUpdate = sqlUpdate & " and TrnList.KitCost > -1"
             If writeD(sqlUpdate) = False Then Throw New System.Exception("Kit Update:" & PBS.errorMessage)
+            ' Valued in a statement of its own, so it sees the quantity and cost set above.
+            sqlUpdate = "Update Product set Product.InStkVal = Product.InStkQty*Product.AveCost from TrnList inner join Product on Product.Part = TrnList.Part where TrnList.id ='" & QuoteSql(trnID) & "' and TrnList.KitCost > -1"
+            If writeD(sqlUpdate) = False Then Throw New System.Exception("Kit Update:" & PBS.errorMessage)
 
             'If the Consignment option used then, Update the ProdCsgn for Instock Qty
             If CsgnYN = True Then
                 ' Adds a ProdCsgn row for the kit part in this area when none exists, so the
                 ' UPDATE that follows has a row to change.
                 sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select TrnList.Part, '" & QuoteSql(CsgnList) & "' from TrnList where TrnList.id ='" & QuoteSql(trnID) & "' and TrnList.KitCost > -1"
-                sqlUpdate = sqlUpdate & " and not exists (Select ProdCsgn.Part from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part"
-                sqlUpdate = sqlUpdate & " where ProdCsgn.Area = '" & QuoteSql(CsgnList) & " ' and TrnList.id ='" & QuoteSql(trnID) & "' and TrnList.KitCost > -1 )"
+                sqlUpdate = sqlUpdate & " and not exists (Select ProdCsgn.Part from ProdCsgn"
+                sqlUpdate = sqlUpdate & " where ProdCsgn.Area = '" & QuoteSql(CsgnList) & " ' and ProdCsgn.Part = TrnList.Part )"
                 If writeD(sqlUpdate) = False Then Throw New System.Exception("ProdCsgn Update:" & PBS.errorMessage)
 
                 sqlFields = ""
@@ -183,10 +187,12 @@ Partial Public Class UpdateInvoice
                 sqlFields = sqlFields & " ,ProdCsgn.LastCost = TrnList.KitCost"
                 ' The area average falls back to KitCost when the area holds one unit or
                 ' fewer.
-                sqlFields = sqlFields & " ,ProdCsgn.AveCost = CASE WHEN (AveCost<=0 or InStkQty <=1) THEN TrnList.KitCost ELSE ((InStkQty-TrnList.Supp)*AveCost + TrnList.Supp*KitCost)/InStkQty  END"
-                sqlFields = sqlFields & ", ProdCsgn.InStkVal = Product.InStkQty*Product.AveCost"
+                sqlFields = sqlFields & " ,ProdCsgn.AveCost = CASE WHEN (AveCost<=0 or InStkQty <=1) THEN TrnList.KitCost ELSE (InStkQty*AveCost + TrnList.Supp*KitCost)/(InStkQty+TrnList.Supp)  END"
 
                 sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part"
+                sqlUpdate = sqlUpdate & " where ProdCsgn.Area = '" & QuoteSql(CsgnList) & " ' and TrnList.id ='" & QuoteSql(trnID) & "' and TrnList.KitCost > -1 "
+                If writeD(sqlUpdate) = False Then Throw New System.Exception("Kit Update:" & PBS.errorMessage)
+                sqlUpdate = "Update ProdCsgn set ProdCsgn.InStkVal = ProdCsgn.InStkQty*ProdCsgn.AveCost from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part"
                 sqlUpdate = sqlUpdate & " where ProdCsgn.Area = '" & QuoteSql(CsgnList) & " ' and TrnList.id ='" & QuoteSql(trnID) & "' and TrnList.KitCost > -1 "
                 If writeD(sqlUpdate) = False Then Throw New System.Exception("Kit Update:" & PBS.errorMessage)
             End If
