@@ -96,24 +96,24 @@ Partial Public Class UpdateInvoice
 
                 'Prod ===============================================================================================
 
+                If partCode > Space(20) Or getO(stkO, p, "Desc") > Space(100) Then
+                    'labour profit reporting start 
+                    RetailTax = RetailTax + Val(getO(stkO, p, "RetailTax"))
+                    PartSalesTax = PartSalesTax + TaxVal
+                    ' Lines with tax code "L" count as labour; all other lines count as parts.
+                    If partCode <= Space(20) Or
+                                getO(stkO, p, "TaxCode") = "L" Then
+                        InvLabour = InvLabour + Nett
+                    Else
+                        InvParts = InvParts + Nett
+                    End If
+                End If
+
                 '19/2/13 condition on part > 0
                 If partCode > Space(20) Then
 
                     ' Only lines with a supplied quantity over 0.01 are counted as items.
                     If Qty > 0.01 Then Items = Items + 1
-
-                    If partCode > Space(20) Or getO(stkO, p, "Desc") > Space(100) Then
-                        'labour profit reporting start 
-                        RetailTax = RetailTax + Val(getO(stkO, p, "RetailTax"))
-                        PartSalesTax = PartSalesTax + TaxVal
-                        ' Lines with tax code "L" count as labour; all other lines count as parts.
-                        If partCode <= Space(20) Or
-                                    getO(stkO, p, "TaxCode") = "L" Then
-                            InvLabour = InvLabour + Nett
-                        Else
-                            InvParts = InvParts + Nett
-                        End If
-                    End If
 
                     Dim newrec As Boolean
                     newrec = False
@@ -122,6 +122,12 @@ Partial Public Class UpdateInvoice
 
                     If Not Prodset.NoMatch And (partCode > Space(20)) Then '19/2/13 condition on part > 0
                         FileUpdate = True
+
+                        prodQty = Val(Prodset.Fields("InStkQty").Value & "")
+                        If CsgnYN = True Then
+                            CsgnSet.Seek("=", partCode, CsgnWH)
+                            If CsgnSet.NoMatch <> True Then prodQty = Val(CsgnSet.Fields("InStkqty").Value & "") Else prodQty = 0
+                        End If
 
                         If EditRec(Prodset) = False Then Throw New System.Exception("Error StkUpdate " & errorMessage)
 
@@ -462,7 +468,8 @@ Partial Public Class UpdateInvoice
                                 If EditRec(Prodset) = False Then Throw New System.Exception("Error StkUpdate " & errorMessage)
 
                                 'if csgn system
-                                If CsgnYN = True And Trim(COrderSet.Fields("FromArea").Value & "") > "" Then
+                                Dim ordCsgn As Boolean = CsgnYN = True And Trim(COrderSet.Fields("FromArea").Value & "") > ""
+                                If ordCsgn Then
                                     CsgnSet.Seek("=", partCode, COrderSet.Fields("FromArea").Value & "")
                                     If EditRec(CsgnSet) = False Then Throw New System.Exception("Error StkUpdate " & errorMessage)
 
@@ -482,7 +489,7 @@ Partial Public Class UpdateInvoice
 
                                         End If
 
-                                        If CsgnYN = True Then 'added customer group
+                                        If ordCsgn Then 'added customer group
                                             CsgnSet.Fields("CustOrdQty").Value = Val(CsgnSet.Fields("CustOrdQty").Value & "") - Val(COrderSet.Fields("Ord").Value & "")
                                             CsgnSet.Fields("CustOrdVal").Value = Val(CsgnSet.Fields("CustOrdVal").Value & "") - (Val(COrderSet.Fields("Ord").Value & "") * PriceInc)
                                         End If
@@ -493,7 +500,7 @@ Partial Public Class UpdateInvoice
                                         Prodset.Fields("BkOrdQty").Value = Val(Prodset.Fields("BkOrdQty").Value & "") - Val(COrderSet.Fields("BkOrd").Value & "")
                                         Prodset.Fields("BkOrdVal").Value = Val(Prodset.Fields("BkOrdVal").Value & "") - (Val(COrderSet.Fields("BkOrd").Value & "") * PriceInc)
 
-                                        If CsgnYN = True Then '  might not be complete to csgn
+                                        If ordCsgn Then '  might not be complete to csgn
                                             CsgnSet.Fields("BkOrdQty").Value = Val(CsgnSet.Fields("BkOrdQty").Value & "") - Val(COrderSet.Fields("BkOrd").Value & "")
                                             CsgnSet.Fields("BkOrdVal").Value = Val(CsgnSet.Fields("BkOrdVal").Value & "") - (Val(COrderSet.Fields("BkOrd").Value & "") * PriceInc)
                                         End If
@@ -503,7 +510,7 @@ Partial Public Class UpdateInvoice
                                     Prodset.Fields("CustOrdQty").Value = Val(Prodset.Fields("CustOrdQty").Value & "") - Val(COrderSet.Fields("Ord").Value & "") + BOQty
                                     Prodset.Fields("CustOrdVal").Value = Val(Prodset.Fields("CustOrdVal").Value & "") - (Val(COrderSet.Fields("Ord").Value & "") * PriceInc) + (BOQty * UnitPrice)
 
-                                    If CsgnYN = True Then
+                                    If ordCsgn Then
                                         CsgnSet.Fields("CustOrdQty").Value = Val(CsgnSet.Fields("CustOrdQty").Value & "") - Val(COrderSet.Fields("Ord").Value & "") + BOQty
                                         CsgnSet.Fields("CustOrdVal").Value = Val(CsgnSet.Fields("CustOrdVal").Value & "") - (Val(COrderSet.Fields("Ord").Value & "") * PriceInc) + (BOQty * UnitPrice)
                                     End If
@@ -520,7 +527,7 @@ Partial Public Class UpdateInvoice
                                 If Val(Prodset.Fields("CustOrdQty").Value & "") < 0 Then Prodset.Fields("CustOrdQty").Value = 0
                                 If Val(Prodset.Fields("CustOrdVal").Value & "") < 0 Then Prodset.Fields("CustOrdVal").Value = 0
 
-                                If CsgnYN = True Then
+                                If ordCsgn Then
                                     If Val(CsgnSet.Fields("CustOrdQty").Value & "") < 0 Then CsgnSet.Fields("CustOrdQty").Value = 0
                                     If Val(CsgnSet.Fields("CustOrdVal").Value & "") < 0 Then CsgnSet.Fields("CustOrdVal").Value = 0
 
@@ -528,7 +535,7 @@ Partial Public Class UpdateInvoice
                                     CsgnSet.Fields("LocalVal").Value = Val(CsgnSet.Fields("LocalQty").Value & "") * Val(Prodset.Fields("AveCost").Value & "")
 
                                 End If
-                                If CsgnYN = True Then
+                                If ordCsgn Then
 
                                     If UpdateRec(CsgnSet) = False Then Throw New System.Exception("Error StkUpdate " & errorMessage)
 
