@@ -133,10 +133,10 @@ Partial Public Class UpdateInvoice
     Public Sub ProcessTransaction()
         '-------------------------------------------------------------
         Dim trn, trnO() As String
+        Dim sourceDir As String = CurDir()
         Try
 
 
-            Dim sourceDir As String = CurDir()
             trn = dxTransaction
             ChDir(dbLocation)
             ' ChDir on another drive does not switch drives, so ChDrive is also needed to make
@@ -164,13 +164,13 @@ Partial Public Class UpdateInvoice
             Else
                 Status = "Empty dxTransaction ..."
             End If
-            ' Puts back the caller's drive and folder. This is reached only when nothing above
-            ' throws.
-            If Mid(sourceDir, 2, 1) = ":" Then ChDrive(Mid(sourceDir, 1, 1))
-            ChDir(sourceDir)
 
         Catch ex As Exception
             Status = "!" & ex.Message
+        Finally
+            ' Puts back the caller's drive and folder, whether or not anything above throws.
+            If Mid(sourceDir, 2, 1) = ":" Then ChDrive(Mid(sourceDir, 1, 1))
+            ChDir(sourceDir)
         End Try
     End Sub
     ''' <summary>
@@ -330,9 +330,9 @@ Partial Public Class UpdateInvoice
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
 
             If PBS.UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
-            ' The flag is cleared before the commit, so a later failure does not call Rollback.
-            DBBeginTrans = 0
+            ' The flag is cleared after the commit, so a failed commit still calls Rollback.
             DBEngine.CommitTrans(0)
+            DBBeginTrans = 0
             Try
                 ' This cleanup runs outside the transaction, and its errors are ignored.
                 Pbodb.Execute("Delete from Stktrans where ID = 'XX'")

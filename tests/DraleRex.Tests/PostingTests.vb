@@ -285,6 +285,9 @@ Public Class PostingTests
     Public Sub Refused_EmptyLockedDuplicateAndOutOfPeriod()
         Dim dir = MakePostingCompany()
         Assert.StartsWith("!", Post("", "IE", dir))
+        Dim here = CurDir()
+        Assert.StartsWith("!", Post(PostingData.Dx("ID=IE;CustCode=C1"), "IE", dir))
+        Assert.Equal(here, CurDir())
 
         Dim web As New DraleRex.DraleRex
         Assert.Equal("Success", web.LockDatabase(dir, "LOCKWRITE", "EOM", 300))
