@@ -12,7 +12,7 @@ Partial Public Class UpdateKitMfg
         ' zero quantities.
         Dim kitqty As Single = Microsoft.VisualBasic.Val(PBS.getO(pbsO, 1, "KitQty"))
         Try
-            JCDeleteRowsDAO()
+            If Not JCDeleteRowsDAO() Then Throw New System.Exception(PBS.errorMessage)
             Dim i As Integer
             Dim Part As String
             Dim Qty As Single
@@ -48,7 +48,7 @@ Partial Public Class UpdateKitMfg
                     iuid = Microsoft.VisualBasic.Val(PBS.getO(stkO, i, "UID"))
                     ' When an existing transaction row was a job card, its job-order quantity is
                     ' backed out first, so that reposting it does not count the quantity twice.
-                    ' The reversal uses this row's Qty and kitqty.
+                    ' The reversal uses the quantity stored on that row.
                     If iuid > 0 Then
                         GIStkSet.Seek("=", iuid)
                         If Not GIStkSet.NoMatch Then
@@ -56,17 +56,17 @@ Partial Public Class UpdateKitMfg
                                 Prodset.Seek("=", GIStkSet.Fields("Part").Value & "")
                                 If Not Prodset.NoMatch Then
                                     If PBS.EditRec(Prodset) = False Then Throw New System.Exception("Error UpdateKits " & PBS.errorMessage)
-                                    Prodset.Fields("JCOrdQty").Value = Microsoft.VisualBasic.Val(Prodset.Fields("JCOrdQty").Value & "") - Qty * kitqty * sign
+                                    Prodset.Fields("JCOrdQty").Value = Microsoft.VisualBasic.Val(Prodset.Fields("JCOrdQty").Value & "") - Microsoft.VisualBasic.Val(GIStkSet.Fields("Ord").Value & "")
                                     ' The value is recomputed from the whole quantity at the
                                     ' current average cost rather than adjusted by the change.
                                     ' Example: JCOrdQty 4 at AveCost 2.50 gives 10.00.
                                     Prodset.Fields("JCOrdVal").Value = Microsoft.VisualBasic.Val(Prodset.Fields("JCOrdQty").Value & "") * Microsoft.VisualBasic.Val(Prodset.Fields("AveCost").Value & "")
                                     If PBS.UpdateRec(Prodset) = False Then Throw New System.Exception("Error UpdateKits " & PBS.errorMessage)
-                                    If CsgnYN And GIStkSet.Fields("FromArea").Value > "" Then
+                                    If CsgnYN And GIStkSet.Fields("FromArea").Value & "" > "" Then
                                         CsgnSet.Seek("=", GIStkSet.Fields("Part").Value & "", GIStkSet.Fields("FromArea").Value & "")
                                         If Not CsgnSet.NoMatch Then
                                             If PBS.EditRec(CsgnSet) = False Then Throw New System.Exception("Error UpdateKits " & PBS.errorMessage)
-                                            CsgnSet.Fields("JCOrdQty").Value = Microsoft.VisualBasic.Val(CsgnSet.Fields("JCOrdQty").Value & "") - Qty * kitqty * sign
+                                            CsgnSet.Fields("JCOrdQty").Value = Microsoft.VisualBasic.Val(CsgnSet.Fields("JCOrdQty").Value & "") - Microsoft.VisualBasic.Val(GIStkSet.Fields("Ord").Value & "")
                                             CsgnSet.Fields("JCOrdVal").Value = Microsoft.VisualBasic.Val(CsgnSet.Fields("JCOrdQty").Value & "") * Microsoft.VisualBasic.Val(Prodset.Fields("AveCost").Value & "")
                                             If PBS.UpdateRec(CsgnSet) = False Then Throw New System.Exception("Error UpdateKits " & PBS.errorMessage)
                                         End If
@@ -139,13 +139,13 @@ Partial Public Class UpdateKitMfg
                             Prodset.Fields("InStkVal").Value = Microsoft.VisualBasic.Val(Prodset.Fields("InStkQty").Value & "") * Microsoft.VisualBasic.Val(Prodset.Fields("AveCost").Value & "")
                         Else
                             ' Amend OnHand/OnOrder
-                            If Businfoset.Fields("SyncLocationQty").Value = True Then
+                            If transactionId = "KM" And Businfoset.Fields("SyncLocationQty").Value = True Then
                                 If Microsoft.VisualBasic.Trim(Prodset.Fields("Location").Value & "") = "" Then Prodset.Fields("Location").Value = "TBA"
                                 rc = updateLcnDAO(Part, "", Microsoft.VisualBasic.Trim(Prodset.Fields("Location").Value & ""), -Qty * kitqty * sign)
                             End If
-                            ' Without consignment areas, stock on hand is reduced directly on the
-                            ' product record.
-                            Prodset.Fields("Instkqty").Value = Microsoft.VisualBasic.Val(Prodset.Fields("InStkqty").Value & "") - Qty * kitqty * sign
+                            ' Without consignment areas, kit manufacture reduces stock on hand
+                            ' directly on the product record.
+                            If transactionId = "KM" Then Prodset.Fields("Instkqty").Value = Microsoft.VisualBasic.Val(Prodset.Fields("InStkqty").Value & "") - Qty * kitqty * sign
                             Prodset.Fields("InStkVal").Value = Microsoft.VisualBasic.Val(Prodset.Fields("InStkQty").Value & "") * Microsoft.VisualBasic.Val(Prodset.Fields("AveCost").Value & "")
                         End If
 
@@ -368,7 +368,7 @@ Partial Public Class UpdateKitMfg
             PBS.Qtrn(GIStkSet, "TrnType", transactionId)
             PBS.Qtrn(GIStkSet, "Status", "K")
             PBS.Qtrn(GIStkSet, "Part", kitPart)
-            If Microsoft.VisualBasic.Trim(Prodset.Fields("Descr").Value & "") > "" Then PBS.Qtrn(GIStkSet, "Desc", Microsoft.VisualBasic.Trim(Prodset.Fields("Descr").Value & ""))
+            If Not Prodset.NoMatch AndAlso Microsoft.VisualBasic.Trim(Prodset.Fields("Descr").Value & "") > "" Then PBS.Qtrn(GIStkSet, "Desc", Microsoft.VisualBasic.Trim(Prodset.Fields("Descr").Value & ""))
             PBS.Qtrn(GIStkSet, "Ord", kitqty * sign)
             If transactionId = "KM" Then
                 PBS.Qtrn(GIStkSet, "Supp", kitqty * sign)

@@ -254,6 +254,22 @@ Public Class PostingTests
         Assert.Equal(18.0, Num(dir, "Select InStkQty from Product where Part = 'P2'"))
         Assert.Equal("JC801", Post(PostingData.Dx(head & "JC", "Part=K1;Qty=3;Lne=1"), "JC", dir))
         Assert.Equal(6.0, Num(dir, "Select JCOrdQty from Product where Part = 'P1'"))
+        Assert.Equal(6.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
+        ' A job card of one kit's components commits them without taking stock; reposting a line backs out its stored quantity.
+        Dim jc = "KitPart=K1;KitQty=1;UID=0;DueDate=" & D & ";PbsDate=" & D & ";PBSUser=tester;CustCode=C1;TransactionType=JC"
+        Assert.Equal("JC802", Post(PostingData.Dx(jc, "Part=P2;Qty=2;UID=0"), "JC", dir))
+        Assert.Equal(18.0, Num(dir, "Select InStkQty from Product where Part = 'P2'"))
+        Dim kitRow = Num(dir, "Select UID from StkTrans where ID = 'JC802' and Part = 'K1'")
+        Dim line = Num(dir, "Select UID from StkTrans where ID = 'JC802' and Part = 'P2'")
+        Assert.Equal("JC802", Post(PostingData.Dx(jc.Replace("UID=0", "UID=" & kitRow), "Part=P2;Qty=5;UID=" & line), "JC", dir))
+        Assert.Equal(8.0, Num(dir, "Select JCOrdQty from Product where Part = 'P2'"))
+
+        ' With branches the components come out of the branch, and each keeps its own all-branch total.
+        dir = MakePostingCompany()
+        UseBranches(dir)
+        Assert.Equal("KM201", Post(PostingData.Dx("CsgnList=A1;" & head & "KM", "Part=K1;Qty=2;Lne=1"), "KM", dir))
+        Assert.Equal(2.0, Num(dir, "Select InStkQty from ProdCsgn where Part = 'P1' and Area = 'A1'"))
+        Assert.Equal(6.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
     End Sub
 
     <Fact>
