@@ -25,7 +25,7 @@ Partial Public Class UpdateKitMfg
                 sqlFields = sqlFields & "  ,Product.PurValYtd = IsNull(Product.PurValYtd,0) - Stktrans.Nett"
                 ' Stock value is rebuilt from quantity times AveCost rather than adjusted by the
                 ' Nett value.
-                sqlFields = sqlFields & "  ,Product.InStkVal = IsNull(Product.InStkQty,0) * Product.AveCost"
+                sqlFields = sqlFields & "  ,Product.InStkVal = (IsNull(Product.InStkQty,0) - Stktrans.Supp) * Product.AveCost"
                 sqlUpdate = "Update Product set " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner join Product on Product.Part = TrnList.Part"
                 sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.StktransUID >0 "
                 If writeD(sqlUpdate) = False Then
@@ -34,7 +34,7 @@ Partial Public Class UpdateKitMfg
 
                 'Has to Create the ProdGrph 
                 sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select TrnList.Part, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList where TrnList.id ='" & SqlQuote(trnID) & "'"
-                sqlUpdate = sqlUpdate & " and  not exists (Select ProdGrph.Part from TrnList  inner Join ProdGrph on ProdGrph.Part = TrnList.Part  where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.Part >'.' and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
+                sqlUpdate = sqlUpdate & " and TrnList.Part >'.' and  not exists (Select ProdGrph.Part from ProdGrph where ProdGrph.Part = TrnList.Part and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
                 If writeD(sqlUpdate) = False Then
                     Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
                 End If
@@ -42,7 +42,7 @@ Partial Public Class UpdateKitMfg
                 sqlFields = ""
                 sqlFields = sqlFields & " ProdGrph.PurchQty = IsNull(ProdGrph.PurchQty,0) - Stktrans.Supp"
                 sqlFields = sqlFields & ", ProdGrph.PurchVal = IsNull(ProdGrph.PurchVal,0) - Stktrans.Nett"
-                sqlUpdate = "Update ProdGrph set  " & sqlFields & " from TrnList inner Join ProdGrph on ProdGrph.Part = TrnList.Part  where TrnList.id ='" & SqlQuote(trnID) & "' and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT)
+                sqlUpdate = "Update ProdGrph set  " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner Join ProdGrph on ProdGrph.Part = TrnList.Part  where TrnList.id ='" & SqlQuote(trnID) & "' and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT)
                 If writeD(sqlUpdate) = False Then
                     Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
                 End If
@@ -51,8 +51,8 @@ Partial Public Class UpdateKitMfg
                 ' named; otherwise only Product and ProdGrph change.
                 If CsgnYN And CsgnList > "" Then
                     sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select TrnList.Part, '" & SqlQuote(CsgnList) & "' from TrnList inner Join Product on Product.Part = TrnList.Part where TrnList.id ='" & SqlQuote(trnID) & "'"
-                    sqlUpdate = sqlUpdate & " and not exists (Select ProdCsgn.Part from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part  inner Join Product on Product.Part = ProdCsgn.Part"
-                    sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.Part >'.' and Area ='" & SqlQuote(CsgnList) & "')"
+                    sqlUpdate = sqlUpdate & " and TrnList.Part >'.' and not exists (Select ProdCsgn.Part from ProdCsgn"
+                    sqlUpdate = sqlUpdate & " where ProdCsgn.Part = TrnList.Part and ProdCsgn.Area ='" & SqlQuote(CsgnList) & "')"
                     If writeD(sqlUpdate) = False Then
                         Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
                     End If
@@ -63,8 +63,8 @@ Partial Public Class UpdateKitMfg
                     sqlFields = sqlFields & "  ,ProdCsgn.PurQtyYtd = IsNull(ProdCsgn.PurQtyYtd,0)  - Stktrans.Supp"
                     sqlFields = sqlFields & "  ,ProdCsgn.PurValMtd = IsNull(ProdCsgn.PurValMtd,0) - Stktrans.Nett"
                     sqlFields = sqlFields & "  ,ProdCsgn.PurValYtd = IsNull(ProdCsgn.PurValYtd,0)  - Stktrans.Nett"
-                    sqlFields = sqlFields & "  ,ProdCsgn.InStkVal = IsNull(ProdCsgn.InStkQty,0) * Product.AveCost"
-                    sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part inner Join Product on Product.Part = ProdCsgn.Part"
+                    sqlFields = sqlFields & "  ,ProdCsgn.InStkVal = (IsNull(ProdCsgn.InStkQty,0) - Stktrans.Supp) * Product.AveCost"
+                    sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part inner Join Product on Product.Part = ProdCsgn.Part"
                     sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.Part >'.' and Area ='" & SqlQuote(CsgnList) & "'"
                     If writeD(sqlUpdate) = False Then
                         Throw New Exception("TrnList Update:" & PBS.errorMessage)
@@ -73,8 +73,8 @@ Partial Public Class UpdateKitMfg
                     sqlUpdate = "Insert Into CsgnGrph (Part, Area, Year, Month) Select TrnList.Part, '" & SqlQuote(CsgnList) & "'," & Year(DueDateDT) & ", " & Month(DueDateDT)
                     sqlUpdate = sqlUpdate & " from TrnList"
                     sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "'"
-                    sqlUpdate = sqlUpdate & " and  not exists (Select CsgnGrph.Part from TrnList inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part"
-                    sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & SqlQuote(CsgnList) & "')"
+                    sqlUpdate = sqlUpdate & " and  not exists (Select CsgnGrph.Part from CsgnGrph where CsgnGrph.Part = TrnList.Part"
+                    sqlUpdate = sqlUpdate & " and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and CsgnGrph.Area ='" & SqlQuote(CsgnList) & "')"
                     If writeD(sqlUpdate) = False Then
                         Throw New Exception("CsgnGrph Update:" & PBS.errorMessage)
                     End If
@@ -82,7 +82,7 @@ Partial Public Class UpdateKitMfg
                     sqlFields = ""
                     sqlFields = sqlFields & " CsgnGrph.PurchQty = IsNull(CsgnGrph.PurchQty,0)  - Stktrans.Supp"
                     sqlFields = sqlFields & ", CsgnGrph.PurchVal = IsNull(CsgnGrph.PurchVal,0) - Stktrans.Nett"
-                    sqlUpdate = "Update CsgnGrph set  " & sqlFields & " from TrnList inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part  where"
+                    sqlUpdate = "Update CsgnGrph set  " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part  where"
                     sqlUpdate = sqlUpdate & " TrnList.id ='" & SqlQuote(trnID) & "' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & SqlQuote(CsgnList) & "'"
                     If writeD(sqlUpdate) = False Then
                         Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
@@ -105,25 +105,26 @@ Partial Public Class UpdateKitMfg
                 ' Freight is spread per unit into LastCost only, and only when Supp is above zero,
                 ' so the divide never sees zero. Price 10 plus freight 6 over 3 units gives 12.
                 sqlFields = sqlFields & ",Product.LastCost = CASE WHEN (TrnList.Supp>0) THEN TrnList.PreTaxPrice + TrnList.Freight/TrnList.Supp END"
-                sqlFields = sqlFields & ",Product.AllocQty = CASE WHEN (TrnList.Supp>0) THEN TrnList.PreTaxPrice END"
+                sqlFields = sqlFields & ",Product.AllocQty = Product.AllocQty"
                 If UpdateCurrentCost Then
                     If PbsinfoDS.Tables(0).Rows(0).Item("ActivePartsOnly") = True Then
                         ' With ActivePartsOnly set, CurrCost is only raised, never lowered. In
                         ' both branches only the preferred supplier, or a part with no preferred
                         ' supplier, moves it.
-                        sqlFields = sqlFields & ",Product.CurrCost = CASE WHEN (TrnList.Supp>0 and (Product.PrefSupp='" & SqlQuote(CustomerCode) & "' or (Product.PrefSupp Is NULL or Product.PrefSupp ='')) and TrnList.PreTaxPrice>Product.CurrCost ) THEN TrnList.PreTaxPrice END"
+                        sqlFields = sqlFields & ",Product.CurrCost = CASE WHEN (TrnList.Supp>0 and (Product.PrefSupp='" & SqlQuote(CustomerCode) & "' or (Product.PrefSupp Is NULL or Product.PrefSupp ='')) and TrnList.PreTaxPrice>Product.CurrCost ) THEN TrnList.PreTaxPrice ELSE Product.CurrCost END"
                     Else
-                        sqlFields = sqlFields & ",Product.CurrCost = CASE WHEN (TrnList.Supp>0 and (Product.PrefSupp='" & SqlQuote(CustomerCode) & "' or (Product.PrefSupp Is NULL or Product.PrefSupp =''))  ) THEN TrnList.PreTaxPrice END"
+                        sqlFields = sqlFields & ",Product.CurrCost = CASE WHEN (TrnList.Supp>0 and (Product.PrefSupp='" & SqlQuote(CustomerCode) & "' or (Product.PrefSupp Is NULL or Product.PrefSupp =''))  ) THEN TrnList.PreTaxPrice ELSE Product.CurrCost END"
                     End If
                 End If
-                ' The divide is reached only when AveCost and InStkQty are above zero and InStkQty
-                ' exceeds Supp; otherwise the line price becomes the average. With InStkQty 10,
+                ' InStkQty here is the level before this update. The divide is reached only when
+                ' AveCost and InStkQty are above zero and InStkQty plus Supp is above zero;
+                ' otherwise the line price becomes the average. With InStkQty 6,
                 ' AveCost 4 and 4 received at 5: (6*4 + 4*5)/10 = 4.4.
-                sqlFields = sqlFields & ",Product.AveCost = CASE WHEN (isnull(Product.AveCost,0) <=0 or isnull(Product.InStkQty,0) <=0 or isnull(Product.InStkQty,0)-TrnList.Supp <=0 ) "
+                sqlFields = sqlFields & ",Product.AveCost = CASE WHEN (isnull(Product.AveCost,0) <=0 or isnull(Product.InStkQty,0) <=0 or isnull(Product.InStkQty,0)+TrnList.Supp <=0 ) "
                 sqlFields = sqlFields & " THEN TrnList.PreTaxPrice "
-                sqlFields = sqlFields & " ELSE ( (isnull(Product.InStkQty,0)-TrnList.Supp) * isnull(Product.AveCost,0) + TrnList.Supp*TrnList.PreTaxPrice) / Product.InStkQty"
+                sqlFields = sqlFields & " ELSE ( isnull(Product.InStkQty,0) * isnull(Product.AveCost,0) + TrnList.Supp*TrnList.PreTaxPrice) / (Product.InStkQty + TrnList.Supp)"
                 sqlFields = sqlFields & " END"
-                sqlFields = sqlFields & "  ,Product.InStkVal = IsNull(Product.InStkQty,0) * Product.AveCost"
+                sqlFields = sqlFields & "  ,Product.InStkVal = CASE WHEN (isnull(Product.AveCost,0) <=0 or isnull(Product.InStkQty,0) <=0 or isnull(Product.InStkQty,0)+TrnList.Supp <=0) THEN (isnull(Product.InStkQty,0)+TrnList.Supp)*TrnList.PreTaxPrice ELSE isnull(Product.InStkQty,0)*Product.AveCost + TrnList.Supp*TrnList.PreTaxPrice END"
                 sqlFields = sqlFields & " ,Product.Price1 = IsNull(Product.Price1,0)"
                 sqlFields = sqlFields & " ,Product.Price2 = IsNull(Product.Price2,0)"
                 sqlFields = sqlFields & " ,Product.Price3 = IsNull(Product.Price3,0)"
@@ -132,7 +133,7 @@ Partial Public Class UpdateKitMfg
                 sqlFields = sqlFields & " ,Product.Price6 = IsNull(Product.Price6,0)"
                 ' PriceUpdated compares only Price1 to Price3. The line's prices are not copied
                 ' into the product; Price1 to Price6 above only turn NULL into zero.
-                sqlFields = sqlFields & " ,Product.PriceUpdated = CASE WHEN (TrnList.Price1 <> Product.Price1 or TrnList.Price2 <> Product.Price2 or TrnList.Price3 <> Product.Price3) THEN '" & DueDateDT.ToString("dd/MMM/yyyy") & "' END"
+                sqlFields = sqlFields & " ,Product.PriceUpdated = CASE WHEN (TrnList.Price1 <> Product.Price1 or TrnList.Price2 <> Product.Price2 or TrnList.Price3 <> Product.Price3) THEN '" & DueDateDT.ToString("dd/MMM/yyyy") & "' ELSE Product.PriceUpdated END"
             End If
             If KitMfg = 0 Then
                 ' The date literals use the current culture's month abbreviations, so the server
@@ -171,7 +172,7 @@ Partial Public Class UpdateKitMfg
 
             'Has to Create the ProdGrph 
             sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select TrnList.Part, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList where TrnList.id ='" & SqlQuote(trnID) & "'"
-            sqlUpdate = sqlUpdate & " and  not exists (Select ProdGrph.Part from TrnList  inner Join ProdGrph on ProdGrph.Part = TrnList.Part  where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.Part >'.' and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
+            sqlUpdate = sqlUpdate & " and TrnList.Part >'.' and  not exists (Select ProdGrph.Part from ProdGrph where ProdGrph.Part = TrnList.Part and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
             If writeD(sqlUpdate) = False Then
                 Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
             End If
@@ -190,8 +191,8 @@ Partial Public Class UpdateKitMfg
                 ' The ProdCsgn row for this part and area is created first so the update below,
                 ' which joins on it, has a row to change.
                 sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select TrnList.Part, '" & SqlQuote(CsgnList) & "' from TrnList inner Join Product on Product.Part = TrnList.Part where TrnList.id ='" & SqlQuote(trnID) & "'"
-                sqlUpdate = sqlUpdate & " and not exists (Select ProdCsgn.Part from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part  inner Join Product on Product.Part = ProdCsgn.Part"
-                sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.Part >'.' and Area ='" & SqlQuote(CsgnList) & "')"
+                sqlUpdate = sqlUpdate & " and TrnList.Part >'.' and not exists (Select ProdCsgn.Part from ProdCsgn"
+                sqlUpdate = sqlUpdate & " where ProdCsgn.Part = TrnList.Part and ProdCsgn.Area ='" & SqlQuote(CsgnList) & "')"
                 If writeD(sqlUpdate) = False Then
                     Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
                 End If
@@ -204,11 +205,11 @@ Partial Public Class UpdateKitMfg
                 sqlFields = sqlFields & "  ,ProdCsgn.PurValYtd = IsNull(ProdCsgn.PurValYtd,0) + TrnList.PreTaxPrice*TrnList.Supp"
                 ' Warehouse stock is valued at the product-wide AveCost; there is no per-warehouse
                 ' average.
-                sqlFields = sqlFields & "  ,ProdCsgn.InStkVal = IsNull(ProdCsgn.InStkQty,0) * Product.AveCost"
+                sqlFields = sqlFields & "  ,ProdCsgn.InStkVal = (IsNull(ProdCsgn.InStkQty,0) + TrnList.Supp) * Product.AveCost"
                 sqlFields = sqlFields & "  ,ProdCsgn.LPurDate = '" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
                 ' The first warehouse purchase date is kept once it holds a valid date; LPurDate
                 ' is overwritten on every receipt.
-                sqlFields = sqlFields & "  ,ProdCsgn.FPurDate = CASE WHEN (isDate(ProdCsgn.FPurDate)= 0) THEN  '" & DueDateDT.ToString("dd/MMM/yyyy") & "'  END"
+                sqlFields = sqlFields & "  ,ProdCsgn.FPurDate = CASE WHEN (isDate(ProdCsgn.FPurDate)= 0) THEN  '" & DueDateDT.ToString("dd/MMM/yyyy") & "' ELSE ProdCsgn.FPurDate END"
                 sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part inner Join Product on Product.Part = ProdCsgn.Part"
                 sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.Part >'.' and Area ='" & SqlQuote(CsgnList) & "'"
                 If writeD(sqlUpdate) = False Then
@@ -218,8 +219,8 @@ Partial Public Class UpdateKitMfg
                 sqlUpdate = "Insert Into CsgnGrph (Part, Area, Year, Month) Select TrnList.Part, '" & SqlQuote(CsgnList) & "'," & Year(DueDateDT) & ", " & Month(DueDateDT)
                 sqlUpdate = sqlUpdate & " from TrnList"
                 sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "'"
-                sqlUpdate = sqlUpdate & " and  not exists (Select CsgnGrph.Part from TrnList inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part"
-                sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & SqlQuote(CsgnList) & "')"
+                sqlUpdate = sqlUpdate & " and  not exists (Select CsgnGrph.Part from CsgnGrph where CsgnGrph.Part = TrnList.Part"
+                sqlUpdate = sqlUpdate & " and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and CsgnGrph.Area ='" & SqlQuote(CsgnList) & "')"
                 If writeD(sqlUpdate) = False Then
                     Throw New Exception("CsgnGrph Update:" & PBS.errorMessage)
                 End If
@@ -237,7 +238,7 @@ Partial Public Class UpdateKitMfg
                 ' This copies the running stock level onto the transaction rows, so it must run
                 ' after every Product update above. Outside a recall, only rows of this batch are
                 ' touched, and earlier rows keep their own levels.
-                sqlUpdate = "Update Stktrans set Stktrans.InStkQty = Product.InStkQty from Stktrans inner Join Product on Stktrans.Part = Product.Part where Stktrans.id ='" & SqlQuote(trnID) & "' "
+                sqlUpdate = "Update Stktrans set Stktrans.InStkQty = Product.InStkQty from Stktrans inner Join Product on Stktrans.Part = Product.Part inner Join TrnList on TrnList.id = Stktrans.id and TrnList.Part = Stktrans.Part where Stktrans.id ='" & SqlQuote(trnID) & "' "
                 sqlUpdate = sqlUpdate & " and TrnList.StktransUID = 0"
             Else
                 sqlUpdate = "Update Stktrans set Stktrans.InStkQty = Product.InStkQty from Stktrans inner Join Product on Stktrans.Part = Product.Part where Stktrans.id ='" & SqlQuote(trnID) & "' "
@@ -248,7 +249,7 @@ Partial Public Class UpdateKitMfg
             End If
             If CsgnYN = True Then
                 If Recall = "R" Then
-                    sqlUpdate = "Update Stktrans set Stktrans.WHQty = ProdCsgn.inStkQty from Stktrans inner Join ProdCsgn on Stktrans.Part = ProdCsgn.Part "
+                    sqlUpdate = "Update Stktrans set Stktrans.WHQty = ProdCsgn.inStkQty from Stktrans inner Join ProdCsgn on Stktrans.Part = ProdCsgn.Part inner Join TrnList on TrnList.id = Stktrans.id and TrnList.Part = Stktrans.Part "
                     sqlUpdate = sqlUpdate & "  where StkTrans.id ='" & SqlQuote(trnID) & "' and ProdCsgn.Area = '" & SqlQuote(CsgnList) & "'"
                     sqlUpdate = sqlUpdate & " and TrnList.StktransUID = 0"
                 Else
@@ -269,14 +270,14 @@ Partial Public Class UpdateKitMfg
                 If CsgnYN = False Then
                     sqlUpdate = "Insert Into ProdLcn (Part, Location) Select Distinct TrnList.Part, Product.Location from TrnList inner join Product On Product.Part=TrnList.Part "
                     sqlUpdate = sqlUpdate & " where TrnList.ID ='" & SqlQuote(trnID) & "'"
-                    sqlUpdate = sqlUpdate & " and not exists (Select ProdLcn.Part from Product inner Join TrnList on Product.Part=TrnList.Part inner Join ProdLcn on ProdLcn.Part = Product.Part"
-                    sqlUpdate = sqlUpdate & " where TrnList.ID ='" & SqlQuote(trnID) & "' and TrnList.Part >'.' and ProdLcn.Location = Product.Location )"
+                    sqlUpdate = sqlUpdate & " and TrnList.Part >'.' and not exists (Select ProdLcn.Part from ProdLcn"
+                    sqlUpdate = sqlUpdate & " where ProdLcn.Part = Product.Part and ProdLcn.Location = Product.Location )"
                     If writeD(sqlUpdate) = False Then
                         Throw New Exception("Location Update:" & PBS.errorMessage)
                     End If
 
                     ' LastUpdated takes today's server date, not DueDateDT.
-                    sqlUpdate = "Update ProdLcn set ProdLcn.InStkQty = isNull(ProdLcn.InStkQty,0) - TrnList.Supp, LastUpdated = '" & Now.Date.ToString("dd/MMM/yyyy") & "'"
+                    sqlUpdate = "Update ProdLcn set ProdLcn.InStkQty = isNull(ProdLcn.InStkQty,0) + TrnList.Supp, LastUpdated = '" & Now.Date.ToString("dd/MMM/yyyy") & "'"
                     sqlUpdate = sqlUpdate & " from Product inner Join TrnList on Product.Part=TrnList.Part inner Join ProdLcn on ProdLcn.Part = Product.Part"
                     sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "' and ProdLcn.Location = Product.Location"
                     If writeD(sqlUpdate) = False Then
@@ -285,13 +286,13 @@ Partial Public Class UpdateKitMfg
                 Else
                     sqlUpdate = "Insert Into ProdLcn (Part, Area, Location) Select Distinct TrnList.Part, '" & SqlQuote(CsgnFrom) & "', ProdCsgn.Location from TrnList inner join ProdCsgn On ProdCsgn.Part=TrnList.Part "
                     sqlUpdate = sqlUpdate & " where TrnList.ID ='" & SqlQuote(trnID) & "'"
-                    sqlUpdate = sqlUpdate & " and not exists (Select ProdLcn.Part from ProdCsgn inner Join TrnList on ProdCsgn.Part=TrnList.Part inner Join ProdLcn on ProdLcn.Part = ProdCsgn.Part"
-                    sqlUpdate = sqlUpdate & " where TrnList.ID ='" & SqlQuote(trnID) & "' and TrnList.Part >'.' and ProdLcn.Location = ProdCsgn.Location and ProdCsgn.Area = '" & SqlQuote(CsgnList) & "'  )"
+                    sqlUpdate = sqlUpdate & " and TrnList.Part >'.' and ProdCsgn.Area = '" & SqlQuote(CsgnList) & "' and not exists (Select ProdLcn.Part from ProdLcn"
+                    sqlUpdate = sqlUpdate & " where ProdLcn.Part = ProdCsgn.Part and ProdLcn.Location = ProdCsgn.Location )"
                     If writeD(sqlUpdate) = False Then
                         Throw New Exception("Location Update:" & PBS.errorMessage)
                     End If
 
-                    sqlUpdate = "Update ProdLcn set ProdLcn.InStkQty = isNull(ProdLcn.InStkQty,0) - TrnList.Supp, LastUpdated = '" & Now.Date.ToString("dd/MMM/yyyy") & "'"
+                    sqlUpdate = "Update ProdLcn set ProdLcn.InStkQty = isNull(ProdLcn.InStkQty,0) + TrnList.Supp, LastUpdated = '" & Now.Date.ToString("dd/MMM/yyyy") & "'"
                     sqlUpdate = sqlUpdate & " from ProdCsgn inner Join TrnList on ProdCsgn.Part=TrnList.Part inner Join ProdLcn on ProdLcn.Part = ProdCsgn.Part"
                     sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "' and ProdLcn.Location = ProdCsgn.Location and ProdCsgn.Area = '" & SqlQuote(CsgnList) & "'"
                     If writeD(sqlUpdate) = False Then
@@ -308,8 +309,8 @@ Partial Public Class UpdateKitMfg
                 sqlUpdate = "Insert into ProdAlt (SuppCode, SuppProd, SuppPart)"
                 sqlUpdate = sqlUpdate & " Select '" & SqlQuote(CustomerCode) & "',TrnList.Part, TrnList.RefPart"
                 sqlUpdate = sqlUpdate & " from TrnList where TrnList.id ='" & SqlQuote(trnID) & "'"
-                sqlUpdate = sqlUpdate & " and not exists (Select SuppCode from ProdAlt inner Join TrnList on ProdAlt.SuppProd = TrnList.Part "
-                sqlUpdate = sqlUpdate & " where trnList.ID = '" & SqlQuote(trnID) & "' and ProdAlt.SuppPart = TrnList.RefPart and ProdAlt.SuppCode = '" & SqlQuote(CustomerCode) & "' )"
+                sqlUpdate = sqlUpdate & " and not exists (Select SuppCode from ProdAlt"
+                sqlUpdate = sqlUpdate & " where ProdAlt.SuppProd = TrnList.Part and ProdAlt.SuppPart = TrnList.RefPart and ProdAlt.SuppCode = '" & SqlQuote(CustomerCode) & "' )"
                 If writeD(sqlUpdate) = False Then
                     Throw New Exception("BackOrder Update:" & PBS.errorMessage)
                 End If
