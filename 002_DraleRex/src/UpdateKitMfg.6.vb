@@ -19,7 +19,7 @@ Partial Public Class UpdateKitMfg
         Dim i, rMul, j As Int32
         Dim tStr As String
 
-        Dim rst As DAO.Recordset
+        Dim rst As DAO.Recordset = Nothing
         ' tType drives every branch. Only "KM" adds usage, receives the kit into stock and changes
         ' the kit's costs; "JC" accumulates JCOrdQty and JCOrdVal on the components.
         Dim tType As String = Trim(PBS.getO(pbsO, 1, "TransactionType"))
@@ -162,9 +162,9 @@ Partial Public Class UpdateKitMfg
                                                         If Trim(CsgnSet.Fields("Location").Value & "") = "" Then CsgnSet.Fields("Location").Value = "TBA"
                                                         If Trim(Prodset.Fields("Location").Value & "") = "" Then Prodset.Fields("Location").Value = "TBA"
                                                         If CsgnFrom = CsgnWH Then
-                                                            rc = updateLcnDAO(ky1, CsgnFrom, Trim(Prodset.Fields("Location").Value & ""), -tCost * tQty * rMul)
+                                                            rc = updateLcnDAO(ky4, CsgnFrom, Trim(Prodset.Fields("Location").Value & ""), -tCost * tQty * rMul)
                                                         Else
-                                                            rc = updateLcnDAO(ky1, CsgnFrom, Trim(CsgnSet.Fields("Location").Value & ""), -tCost * tQty * rMul)
+                                                            rc = updateLcnDAO(ky4, CsgnFrom, Trim(CsgnSet.Fields("Location").Value & ""), -tCost * tQty * rMul)
                                                         End If
                                                     End If
                                                 End If
@@ -182,19 +182,18 @@ Partial Public Class UpdateKitMfg
                                                 ' recomputed across all warehouses rather than
                                                 ' decremented. CsgnSet is saved first, so the total
                                                 ' includes this line.
-                                                Prodset.Fields("InStkQty").Value = getInStkQtyDAO(ky1, "ALL", CsgnYN)
+                                                Prodset.Fields("InStkQty").Value = getInStkQtyDAO(ky4, "ALL", CsgnYN)
                                                 Prodset.Fields("InStkVal").Value = Val(Prodset.Fields("InStkQty").Value & "") * Val(Prodset.Fields("AveCost").Value & "")
                                             Else
 
-                                                If Businfoset.Fields("SyncLocationQty").Value = True Then
+                                                If tType = "KM" And Businfoset.Fields("SyncLocationQty").Value = True Then
                                                     If Trim(Prodset.Fields("Location").Value & "") = "" Then Prodset.Fields("Location").Value = "TBA"
-                                                    rc = updateLcnDAO(ky1, "", Trim(Prodset.Fields("Location").Value & ""), -tCost * tQty * rMul)
+                                                    rc = updateLcnDAO(ky4, "", Trim(Prodset.Fields("Location").Value & ""), -tCost * tQty * rMul)
                                                 End If
 
-                                                ' Without consignment the product quantity is
-                                                ' decremented directly, whatever the transaction
-                                                ' type.
-                                                Prodset.Fields("Instkqty").Value = Val(Prodset.Fields("InStkqty").Value & "") - (tCost * tQty * rMul)
+                                                ' Without consignment kit manufacture decrements the
+                                                ' product quantity directly.
+                                                If tType = "KM" Then Prodset.Fields("Instkqty").Value = Val(Prodset.Fields("InStkqty").Value & "") - (tCost * tQty * rMul)
                                                 Prodset.Fields("InStkVal").Value = Val(Prodset.Fields("InStkQty").Value & "") * Val(Prodset.Fields("AveCost").Value & "")
                                             End If
 
@@ -480,6 +479,7 @@ Partial Public Class UpdateKitMfg
                                 End If
 
                                 rst.Close()
+                                rst = Nothing
                             End If
                         End If
                     End If
@@ -504,6 +504,7 @@ Partial Public Class UpdateKitMfg
             ' Records written before the failure are not undone by this method; the caller sees
             ' False and the message.
             PBS.errorMessage = ex.Message
+            If rst IsNot Nothing Then rst.Close()
             Return False
         End Try
 
