@@ -1,8 +1,8 @@
 Partial Public Class UpdateKitMfg
 
     Private Function ReverseJCDAO(ByVal JCID As String) As Boolean
+        Dim JCset As DAO.Recordset = Nothing
         Try
-            Dim JCset As DAO.Recordset
             Dim sqlstr As String
             Dim Part As String
             Dim RevSign As Integer = 1
@@ -59,6 +59,7 @@ Partial Public Class UpdateKitMfg
                 Loop
             End If
             JCset.Close()
+            JCset = Nothing
             ' This runs only after the loop has finished without an exception. On failure the
             ' method returns False, with the message in PBS.errorMessage.
             Pbsdb.Execute("Delete * from stktrans in " & trn999DB & " where id = '" & Replace(JCID, "'", "''") & "' and enteredfrom = 'KM'")
@@ -66,6 +67,7 @@ Partial Public Class UpdateKitMfg
             ReverseJCDAO = True
         Catch ex As Exception
             PBS.errorMessage = ex.Message
+            If JCset IsNot Nothing Then JCset.Close()
             ReverseJCDAO = False
         End Try
     End Function
@@ -85,6 +87,7 @@ Partial Public Class UpdateKitMfg
                             If Not GIStkSet.NoMatch Then
                                 StkPart = Trim(GIStkSet.Fields("Part").Value & "")
                                 Prodset.Seek("=", StkPart)
+                                FromCgn = CsgnList
                                 If Trim(GIStkSet.Fields("FromArea").Value & "") > "" Then
                                     FromCgn = Trim(GIStkSet.Fields("FromArea").Value & "")
                                 End If
@@ -102,7 +105,7 @@ Partial Public Class UpdateKitMfg
 
                                     ' The area record is not created here when it is missing.
                                     If CsgnYN Then
-                                        CsgnSet.Seek("=", StkPart, CsgnList)
+                                        CsgnSet.Seek("=", StkPart, FromCgn)
                                         If Not CsgnSet.NoMatch Then
                                             If PBS.EditRec(CsgnSet) = False Then
                                                 Throw New Exception("Error JCDeleteRows " & PBS.errorMessage)
@@ -116,7 +119,9 @@ Partial Public Class UpdateKitMfg
                                     End If
                                 End If
                                 ' The stock row is deleted even when its product is not found.
-                                PBS.DeleteRec(GIStkSet)
+                                If PBS.DeleteRec(GIStkSet) = False Then
+                                    Throw New Exception("Error JCDeleteRows " & PBS.errorMessage)
+                                End If
                             End If
                         End If
                     Next

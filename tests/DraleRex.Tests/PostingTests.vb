@@ -270,6 +270,11 @@ Public Class PostingTests
         Assert.Equal("KM201", Post(PostingData.Dx("CsgnList=A1;" & head & "KM", "Part=K1;Qty=2;Lne=1"), "KM", dir))
         Assert.Equal(2.0, Num(dir, "Select InStkQty from ProdCsgn where Part = 'P1' and Area = 'A1'"))
         Assert.Equal(6.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
+        ' A deleted job card line is backed out of the branch it was committed in.
+        Assert.Equal("JC801", Post(PostingData.Dx("CsgnList=A1;" & jc, "Part=P1;Qty=2;UID=0"), "JC", dir))
+        Dim gone = Num(dir, "Select UID from StkTrans where ID = 'JC801' and Part = 'P1'")
+        Assert.Equal("JC802", Post(PostingData.Dx("CsgnList=A2;DeletedRows=" & gone & ";" & jc, "Part=P2;Qty=1;UID=0"), "JC", dir))
+        Assert.Equal(0.0, Num(dir, "Select JCOrdQty from ProdCsgn where Part = 'P1' and Area = 'A1'"))
     End Sub
 
     <Fact>
