@@ -166,7 +166,7 @@ Partial Public Class UpdateKitMfg
                 End If
             Else
                 If Area > "" Then
-                    CsgnSet.Seek(">=", CGPart, Area)
+                    CsgnSet.Seek("=", CGPart, Area)
                     If CsgnSet.NoMatch = False Then
                         Qty = Val(CsgnSet.Fields("InStkQty").Value & "")
                     End If
@@ -184,7 +184,7 @@ Partial Public Class UpdateKitMfg
     ''' </summary>
     Public Function updateLcnDAO(ByVal Part As String, ByVal Area As String, ByVal lcn As String, ByVal qty As Single) As Boolean
         'write GIN quantity to location. At the moment, only CSggn are by LOCATION
-        Dim ProdLcnset As DAO.Recordset
+        Dim ProdLcnset As DAO.Recordset = Nothing
         Try
 
             ' A blank location counts as success, with nothing written.
@@ -211,6 +211,7 @@ Partial Public Class UpdateKitMfg
             Return True
         Catch ex As Exception
             PBS.errorMessage = ex.Message
+            If ProdLcnset IsNot Nothing Then ProdLcnset.Close()
             Return False
         End Try
 
