@@ -41,7 +41,7 @@ Partial Public Class UpdateKitMfg
                 sqlFields &= ",Product.SalQtyYtd = Product.SalQtyYtd + TrnList.Supp * Kit.KitQty "
             End If
 
-            sqlFields &= ", Product.InStkVal = Product.InStkQty*Product.AveCost"
+            sqlFields &= ", Product.InStkVal = (Product.InStkQty - TrnList.Supp * Kit.KitQty)*Product.AveCost"
             ' ToString with no provider uses the current culture's month abbreviation.
             sqlFields &= ", Product.LastModified = '" & PBSDateDT.ToString("dd/MMM/yyyy") & "'"
 
@@ -52,8 +52,8 @@ Partial Public Class UpdateKitMfg
             sqlUpdate = "Update Product set " & sqlFields & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join Product on Product.Part = Kit.KitPart where TrnList.id ='" & SqlQuote(trnID) & "'"
             If writeD(sqlUpdate) = False Then Throw New Exception("Kit Update:" & errorMessage)
             'Production Totals
-            sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select TrnList.Part, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList where TrnList.id ='" & SqlQuote(trnID) & "'"
-            sqlUpdate &= " and not exists (Select ProdGrph.Part from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join ProdGrph on ProdGrph.Part = Kit.KitPart where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.Part >'.' and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
+            sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select distinct Kit.KitPart, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.Part >'.'"
+            sqlUpdate &= " and not exists (Select ProdGrph.Part from ProdGrph where ProdGrph.Part = Kit.KitPart and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
             If writeD(sqlUpdate) = False Then Throw New Exception("ProdCsgn Update:" & errorMessage)
 
             sqlFields = ""
@@ -68,8 +68,8 @@ Partial Public Class UpdateKitMfg
             ' CsgnList.
             If CsgnYN = True Then
                 'Kit
-                sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select TrnList.Part, '" & SqlQuote(CsgnList) & "' from TrnList where TrnList.id ='" & SqlQuote(trnID) & "'"
-                sqlUpdate &= " and not exists (Select ProdCsgn.Part from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join ProdCsgn on ProdCsgn.Part = Kit.KitPart where ProdCsgn.Area = '" & SqlQuote(CsgnList) & "' and TrnList.id ='" & SqlQuote(trnID) & "' )"
+                sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select distinct Kit.KitPart, '" & SqlQuote(CsgnList) & "' from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & SqlQuote(trnID) & "'"
+                sqlUpdate &= " and not exists (Select ProdCsgn.Part from ProdCsgn where ProdCsgn.Part = Kit.KitPart and ProdCsgn.Area = '" & SqlQuote(CsgnList) & "')"
                 If writeD(sqlUpdate) = False Then Throw New Exception("ProdCsgn Update:" & errorMessage)
 
                 sqlFields = ""
@@ -79,16 +79,16 @@ Partial Public Class UpdateKitMfg
 
                 If BusinfoDS.Tables(0).Rows(0).Item("SalesIncludeUsage") = True Then
                     sqlFields &= ",ProdCsgn.SalQtyMtd = ProdCsgn.SalQtyMtd + TrnList.Supp * Kit.KitQty "
-                    sqlFields &= ",ProdCsgn.USalQtyYtd = ProdCsgn.SalQtyYtd + TrnList.Supp * Kit.KitQty "
+                    sqlFields &= ",ProdCsgn.SalQtyYtd = ProdCsgn.SalQtyYtd + TrnList.Supp * Kit.KitQty "
                 End If
 
-                sqlFields &= ", ProdCsgn.InStkVal = ProdCsgn.InStkQty*Product.AveCost"
-                sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join ProdCsgn on ProdCsgn.Part = Kit.KitPart where ProdCsgn.Area = '" & SqlQuote(CsgnList) & "' and TrnList.id ='" & SqlQuote(trnID) & "'"
+                sqlFields &= ", ProdCsgn.InStkVal = (ProdCsgn.InStkQty - TrnList.Supp * Kit.KitQty)*Product.AveCost"
+                sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join ProdCsgn on ProdCsgn.Part = Kit.KitPart inner join Product on Product.Part = Kit.KitPart where ProdCsgn.Area = '" & SqlQuote(CsgnList) & "' and TrnList.id ='" & SqlQuote(trnID) & "'"
                 If writeD(sqlUpdate) = False Then Throw New Exception("Kit Update:" & errorMessage)
 
                 'Production Totals
-                sqlUpdate = "Insert Into CsgnGrph (Part, Year, Month) Select TrnList.Part, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList where TrnList.id ='" & SqlQuote(trnID) & "'"
-                sqlUpdate &= " and not exists (Select CsgnGrph.Part from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join CsgnGrph on CsgnGrph.Part = Kit.KitPart where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.Part >'.' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & SqlQuote(CsgnList) & "')"
+                sqlUpdate = "Insert Into CsgnGrph (Part, Year, Month, Area) Select distinct Kit.KitPart, " & Year(DueDateDT) & ", " & Month(DueDateDT) & ", '" & SqlQuote(CsgnList) & "' from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.Part >'.'"
+                sqlUpdate &= " and not exists (Select CsgnGrph.Part from CsgnGrph where CsgnGrph.Part = Kit.KitPart and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and CsgnGrph.Area ='" & SqlQuote(CsgnList) & "')"
                 If writeD(sqlUpdate) = False Then Throw New Exception("ProdCsgn Update:" & errorMessage)
 
                 sqlFields = ""
@@ -96,7 +96,7 @@ Partial Public Class UpdateKitMfg
                 If BusinfoDS.Tables(0).Rows(0).Item("SalesIncludeUsage") = True Then
                     sqlFields &= ", CsgnGrph.SalesQty = CsgnGrph.SalesQty  + TrnList.Supp * Kit.KitQty"
                 End If
-                sqlUpdate = "Update CsgnGrph set  " & sqlFields & " from TrnList inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part  where TrnList.id ='" & SqlQuote(trnID) & "' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & SqlQuote(CsgnList) & "'"
+                sqlUpdate = "Update CsgnGrph set  " & sqlFields & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join CsgnGrph on CsgnGrph.Part = Kit.KitPart  where TrnList.id ='" & SqlQuote(trnID) & "' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and CsgnGrph.Area ='" & SqlQuote(CsgnList) & "'"
                 If writeD(sqlUpdate) = False Then Throw New Exception("CsgnGrph Update:" & errorMessage)
             End If
 
@@ -129,11 +129,11 @@ Partial Public Class UpdateKitMfg
             sqlFields &= " ,Product.CurrCost = TrnList.KitCost"
             sqlFields &= " ,Product.LastCost = TrnList.KitCost"
             ' The new average cost blends the stock on hand with the kits just made. With InStkQty
-            ' 10, Supp 4, AveCost 5 and KitCost 8 the expression gives (6*5 + 4*8)/10 = 6.2. When
-            ' AveCost is zero or less, or InStkQty less Supp is below one, the kit cost is taken
+            ' 6 before the posting, Supp 4, AveCost 5 and KitCost 8 the expression gives (6*5 + 4*8)/10 = 6.2. When
+            ' AveCost is zero or less, or InStkQty before the posting is below one, the kit cost is taken
             ' as it stands.
-            sqlFields &= " ,Product.AveCost = CASE WHEN (AveCost<=0 or (InStkQty-TrnList.Supp) <1) THEN TrnList.KitCost ELSE ((InStkQty-TrnList.Supp)*AveCost + TrnList.Supp*KitCost)/InStkQty  END"
-            sqlFields &= ", Product.InStkVal = Product.InStkQty*Product.AveCost"
+            sqlFields &= " ,Product.AveCost = CASE WHEN (AveCost<=0 or InStkQty <1) THEN TrnList.KitCost ELSE (InStkQty*AveCost + TrnList.Supp*KitCost)/(InStkQty + TrnList.Supp)  END"
+            sqlFields &= ", Product.InStkVal = CASE WHEN (AveCost<=0 or InStkQty <1) THEN (InStkQty + TrnList.Supp)*TrnList.KitCost ELSE InStkQty*AveCost + TrnList.Supp*TrnList.KitCost END"
             sqlFields &= ", Product.LastModified = '" & PBSDateDT.ToString("dd/MMM/yyyy") & "'"
 
             If PbsinfoDS.Tables(0).Rows(0).Item("ActivePartsOnly") = True Then
@@ -148,16 +148,16 @@ Partial Public Class UpdateKitMfg
             If CsgnYN = True Then
                 'Product
                 sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select TrnList.Part, '" & SqlQuote(CsgnList) & "' from TrnList where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.KitCost > -1"
-                sqlUpdate &= " and not exists (Select ProdCsgn.Part from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part"
-                sqlUpdate &= " where ProdCsgn.Area = '" & SqlQuote(CsgnList) & " ' and TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.KitCost > -1 )"
+                sqlUpdate &= " and not exists (Select ProdCsgn.Part from ProdCsgn"
+                sqlUpdate &= " where ProdCsgn.Area = '" & SqlQuote(CsgnList) & " ' and ProdCsgn.Part = TrnList.Part )"
                 If writeD(sqlUpdate) = False Then Throw New Exception("ProdCsgn Update:" & errorMessage)
 
                 sqlFields = ""
                 sqlFields &= " ProdCsgn.InstkQty = ProdCsgn.InStkQty + TrnList.Supp "
                 sqlFields &= " ,ProdCsgn.CurrCost = TrnList.KitCost"
                 sqlFields &= " ,ProdCsgn.LastCost = TrnList.KitCost"
-                sqlFields &= " ,ProdCsgn.AveCost = CASE WHEN (AveCost<=0 or InStkQty <=1) THEN TrnList.KitCost ELSE ((InStkQty-TrnList.Supp)*AveCost + TrnList.Supp*KitCost)/InStkQty  END"
-                sqlFields &= ", ProdCsgn.InStkVal = Product.InStkQty*Product.AveCost"
+                sqlFields &= " ,ProdCsgn.AveCost = CASE WHEN (ProdCsgn.AveCost<=0 or ProdCsgn.InStkQty <=1) THEN TrnList.KitCost ELSE (ProdCsgn.InStkQty*ProdCsgn.AveCost + TrnList.Supp*TrnList.KitCost)/(ProdCsgn.InStkQty + TrnList.Supp)  END"
+                sqlFields &= ", ProdCsgn.InStkVal = CASE WHEN (ProdCsgn.AveCost<=0 or ProdCsgn.InStkQty <=1) THEN (ProdCsgn.InStkQty + TrnList.Supp)*TrnList.KitCost ELSE ProdCsgn.InStkQty*ProdCsgn.AveCost + TrnList.Supp*TrnList.KitCost END"
                 sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part"
                 sqlUpdate &= " where ProdCsgn.Area = '" & SqlQuote(CsgnList) & " ' and TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.KitCost > -1 "
                 If writeD(sqlUpdate) = False Then Throw New Exception("Kit Update:" & errorMessage)
@@ -254,8 +254,7 @@ Partial Public Class UpdateKitMfg
         If CsgnGI > "" And BusinfoDS.Tables(0).Rows(0).Item("CsgnInvoiceNumbers") = True Then
             If getD("Select * from CsgnArea where Area = '" & SqlQuote(CsgnGI) & "'").Tables(0).Rows.Count > 0 Then
                 If UpdateCounter = -1 Then
-                    writeD("Update CsgnArea set BatchNo=BatchNo + 1 where Area = '" & SqlQuote(CsgnGI) & "'")
-                    recBatchNo = Val(getD("Select BatchNo from CsgnArea where Area = '" & SqlQuote(CsgnGI) & "'").Tables(0).Rows(0).Item("BatchNo"))
+                    recBatchNo = Val(getD("Update CsgnArea set BatchNo=BatchNo + 1 output inserted.BatchNo where Area = '" & SqlQuote(CsgnGI) & "'").Tables(0).Rows(0).Item("BatchNo"))
                 Else
                     recBatchNo = Val(getD("Select BatchNo from CsgnArea where Area = '" & SqlQuote(CsgnGI) & "'").Tables(0).Rows(0).Item("BatchNo")) + 1
                 End If
@@ -264,11 +263,10 @@ Partial Public Class UpdateKitMfg
             End If
         Else
             If UpdateCounter = -1 Then
-                writeD("Update Info set RecBatchNo=RecBatchNo + 1")
+                recBatchNo = Val(getD("Update Info set RecBatchNo=RecBatchNo + 1 output inserted.RecBatchNo").Tables(0).Rows(0).Item("RecBatchNo"))
                 ' LastPostingUID only advances on the shared Info counter, never on a consignment
                 ' area counter.
                 writeD("Update Info set LastPostingUID=LastPostingUID + 1")
-                recBatchNo = Val(getD("Select RecBatchNo from Info").Tables(0).Rows(0).Item("RecBatchNo"))
             Else
                 recBatchNo = Val(getD("Select RecBatchNo from Info").Tables(0).Rows(0).Item("RecBatchNo")) + 1
             End If
