@@ -75,12 +75,12 @@ Partial Public Class UpdatePOS
 
     Public Sub ProcessTransaction()
 
+        Dim currentDir As String = CurDir()
         Try
             Dim dxTrans As String = _dxTransaction
 
             Dim Args() As String
 
-            Dim currentDir As String = CurDir()
             ' The drive is switched as well as the folder, so relative file names resolve under
             ' dbLocation. The DAO IN clause in UpdateTransaction depends on this.
             ChDir(dbLocation)
@@ -102,11 +102,12 @@ Partial Public Class UpdatePOS
             Else
                 Status = "Empty dxTransaction ..."
             End If
-            If Mid(currentDir, 2, 1) = ":" Then ChDrive(Mid(currentDir, 1, 1))
-            ChDir(currentDir)
         Catch ex As Exception
             Status = "!" + ex.Message
 
+        Finally
+            If Mid(currentDir, 2, 1) = ":" Then ChDrive(Mid(currentDir, 1, 1))
+            ChDir(currentDir)
         End Try
     End Sub
 
@@ -300,10 +301,8 @@ Partial Public Class UpdatePOS
             If PBS.UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
 
             Status = "Finalising Update ..."
-            ' The flag is cleared before the commit, so a failure in CloseRecordsets after the
-            ' commit cannot trigger a Rollback in the Catch.
-            DBBeginTrans = 0
             DBEngine.CommitTrans(0)
+            DBBeginTrans = 0
 
 
             If Not CloseRecordsets() Then Throw New Exception("Error-Closing Recordsets " & errorMessage)
@@ -551,10 +550,19 @@ Partial Public Class UpdatePOS
             Return True
         Catch ex As Exception
             errorMessage = ex.Message
+            CloseQuietly(Pbsdb)
+            CloseQuietly(Pbodb)
             Return False
         End Try
 
     End Function
+
+    Private Sub CloseQuietly(obj As Object)
+        Try
+            If obj IsNot Nothing Then obj.Close()
+        Catch
+        End Try
+    End Sub
 
 
 #End Region
@@ -837,6 +845,7 @@ Partial Public Class UpdatePOS
                 pbsset.Fields("ID").Value = "CO" & Trim(PackSlipNo)
                 pbsset.Fields("PackSlip").Value = PackSlipNo
                 pbsset.Fields("TrnType").Value = "CO"
+                pbsset.Fields("ShipDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
                 If Val(Infoset.Fields("LayByWks").Value & "") > 0.01 Then
                     Dim dat1 As Date = DueDateDT
                     If IsDate(dat1) Then
@@ -844,7 +853,6 @@ Partial Public Class UpdatePOS
                         pbsset.Fields("ShipDate").Value = dat1
                     End If
                 End If
-                pbsset.Fields("ShipDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
             ElseIf QOIType = "Q" Then  '"I"nvoice or
                 pbsset.Fields("ID").Value = "QT" & Trim(QuoteNo)
                 pbsset.Fields("PackSlip").Value = QuoteNo
@@ -873,7 +881,7 @@ Partial Public Class UpdatePOS
                     CalcSalesTax = SalesTax + thisTaxAmount
                 Else
                     thisNett = Val(Freight)
-                    thisTaxAmount = Val(Freight) * ((100 + PrimaryGSTRate) / 100)
+                    thisTaxAmount = Val(Freight) * PrimaryGSTRate / 100
                     CalcSalesTax = SalesTax + thisTaxAmount
                 End If
             End If
@@ -969,7 +977,7 @@ Partial Public Class UpdatePOS
             ' 10% is stored as 100. Parts is the subtotal less that labour and less the
             ' prepayments.
             pbsset.Fields("Labour").Value = ((PackLab + popLab) / ((100 + PrimaryGSTRate) / 100)) * CoDbCr
-            pbsset.Fields("Parts").Value = ((Val(SubTotal) - Val(pbsset.Fields("Labour").Value & "") - PrePayments) * CoDbCr)
+            pbsset.Fields("Parts").Value = ((Val(SubTotal) - Val(pbsset.Fields("Labour").Value & "") * CoDbCr - PrePayments) * CoDbCr)
             ' Only the "POSPD" industry style stores the client's PrePayments as sent. Other
             ' styles store the applied or prior payments.
             If UCase(Trim(Pbsinfoset.Fields("IndustryStyle").Value & "")) <> "POSPD" Then
@@ -1066,12 +1074,12 @@ Partial Public Class UpdatePOS
                     recBatchNo = Val(pbscoset.Fields("BatchNo").Value & "")
                     Dim rSuspended As Integer = pbscoset.Fields("Suspended").Value
                     Pbodb.Execute("Delete * from Pbstrans where ID ='CO" & Replace(Trim(PackSlipNo), "'", "''") & "'")
-                    ProdReverse(rSuspended)
+                    If Not ProdReverse(rSuspended) Then Throw New Exception("Error ProdReverse " & errorMessage)
                 End If
 
             Else
                 ' A new order gets a fresh pack slip number and batch number.
-                InfoUpdate()
+                If Not InfoUpdate() Then Throw New Exception("Error InfoUpdate " & errorMessage)
             End If
 
 
@@ -1748,7 +1756,7 @@ Partial Public Class UpdatePOS
                 End While
             End If
         ElseIf Area > "" Then
-            CsgnSet.Seek(">=", CGPart, Area)
+            CsgnSet.Seek("=", CGPart, Area)
             If CsgnSet.NoMatch = False Then getInStkQtyDAO = Val(CsgnSet.Fields("InStkQty").Value & "")
         End If
 
