@@ -117,7 +117,7 @@ Public Class UpdatePmtOpen
         ' 1. Validate Transaction
         ' 2. Do the transfer !!
 
-        Dim xCurDir As String
+        Dim xCurDir As String = CurDir()                        ' Get Current Dir
 
         Try
             Dim dxT As String = _dxTransaction
@@ -128,7 +128,6 @@ Public Class UpdatePmtOpen
             ' The current directory is switched to the database folder and restored
             ' afterwards. ChDir alone does not change drive, hence ChDrive when the path
             ' starts with a drive letter.
-            xCurDir = CurDir()                                      ' Get Current Dir
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then                     ' Sets the primary Drive
                 ChDrive(Mid(dbLocation, 1, 1))
@@ -154,16 +153,16 @@ Public Class UpdatePmtOpen
 
             End If
 
+        Catch ex As Exception
+            ' Mark Trans as Not Completed
+            Status = "!" & ex.Message
+
+        Finally
             ' Finished so reset to original Dir if it had changed !!  Important to do !!
             If Mid(xCurDir, 2, 1) = ":" Then                        ' Resets the primary Drive
                 ChDrive(Mid(xCurDir, 1, 1))
             End If
             ChDir(xCurDir)                                          ' Go back to original Directory
-
-        Catch ex As Exception
-            ' Mark Trans as Not Completed
-            Status = "!" & ex.Message
-
         End Try
 
     End Sub
@@ -209,7 +208,7 @@ Public Class UpdatePmtOpen
             ' Single quotes are doubled so the supplier code stays inside the SQL string
             ' literal.
             strC &= "and SuppCode ='" & Replace(PBS.getO(pbsO, 1, "SuppCode"), "'", "''") & "' and trntype = 'SP' order By UID Desc"
-            Dim tempSet As DAO.Recordset = Pbsdb.OpenRecordset(strC, Reflection.Missing.Value, Reflection.Missing.Value, Reflection.Missing.Value) ' Open Recordset
+            Dim tempSet As DAO.Recordset = If(Activated999, Pbodb, Pbsdb).OpenRecordset(strC, Reflection.Missing.Value, Reflection.Missing.Value, Reflection.Missing.Value) ' Open Recordset
 
             If tempSet.RecordCount > 0 Then
                 If Trim(tempSet.Fields("SuppCode").Value & "") = Trim(PBS.getO(pbsO, 1, "SuppCode")) Then
@@ -258,8 +257,8 @@ Public Class UpdatePmtOpen
 
 
             ' Finished in Process - end the Transaction
-            DBBeginTrans = False
             DBEngine.CommitTrans()
+            DBBeginTrans = False
 
 
             'Finished Completely - So Close the Recordsets

@@ -218,11 +218,19 @@ Public Class PostingTests
         Dim dir = MakePostingCompany()
         Post(GoodsInDX(), "GI", dir)
         Dim uid = Num(dir, "Select UID from PbsTrans where ID = 'GI201'")
-        Dim dx = PostingData.Dx("SuppCode=S1;BillTo=S1;Name=First Supplier;Date=" & D & ";PbsDate=" & D & ";PbsUser=tester;BatchID=0;Discount=0;Received=55;Reference=chq 9;Presented=0",
-                               "UID=" & uid & ";Amount=55;InvNo=INV77;Apply=55")
+        Dim pay = "SuppCode=S1;BillTo=S1;Name=First Supplier;Date=" & D & ";PbsDate=" & D & ";PbsUser=tester;BatchID=0;Discount=0;Received=55;Reference=chq 9;Presented=0"
+        Dim dx = PostingData.Dx(pay, "UID=" & uid & ";Amount=55;InvNo=INV77;Apply=55")
         Assert.Equal("SP202", Post(dx, "SP", dir))
         Assert.Equal(0.0, Num(dir, "Select Unpaid from PbsTrans where ID = 'GI201'"))
         Assert.Equal(0.0, Num(dir, "Select Total from Supplier where SuppCode = 'S1'"))
+
+        ' With the transactions kept in PBO, a payment sent again with the same batch is still refused.
+        dir = MakePostingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE BusInfo SET Activated999 = -1;")
+        Post(GoodsInDX(), "GI", dir)
+        dx = PostingData.Dx(pay.Replace("BatchID=0", "BatchID=9"), "UID=" & Num(dir, "Select UID from PbsTrans where ID = 'GI201'", "PBO.Mdb") & ";Amount=55;InvNo=INV77;Apply=55")
+        Assert.Equal("SP202", Post(dx, "SP", dir))
+        Assert.StartsWith("!Duplicate", Post(dx, "SP", dir))
     End Sub
 
     <Fact>
