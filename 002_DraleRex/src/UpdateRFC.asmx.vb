@@ -105,15 +105,15 @@ Public Class UpdateRFC
 
     ''' <summary>
     ''' Parses the packed transaction and posts it. Any failure ends up in Status with a leading
-    ''' "!". An exception before the directory restore leaves the working directory at dbLocation.
+    ''' "!".
     ''' </summary>
     Sub ProcessTransaction()
 
+        Dim stp As String = CurDir()
         Try
 
             Dim dxTX As String = _dxTransaction
             Dim oTrans() As String
-            Dim stp As String = CurDir()
 
             If LCase(dbLocation) <> "sqlserver" Then
                 ChDir(dbLocation)
@@ -144,11 +144,11 @@ Public Class UpdateRFC
                 Status = "Empty dxTransaction ..."
             End If
 
-            If Mid(stp, 2, 1) = ":" Then ChDrive(Mid(stp, 1, 1))
-            ChDir(stp)
-
         Catch ex As Exception
             Status = "!" & ex.Message
+        Finally
+            If Mid(stp, 2, 1) = ":" Then ChDrive(Mid(stp, 1, 1))
+            ChDir(stp)
         End Try
 
     End Sub
@@ -233,8 +233,8 @@ Public Class UpdateRFC
             If PBS.UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
 
             Status = "Finalising Update ..."
-            DBBeginTrans = 0
             DBEngine.CommitTrans()
+            DBBeginTrans = 0
 
             If Not CloseRecordsets() Then Throw New Exception("Error-Closing Recordsets " & PBS.errorMessage)
 
@@ -1230,20 +1230,27 @@ Public Class UpdateRFC
                             ' trn999DB, and the CO line in PBO, with status "R". Quotes are
                             ' doubled so part and pack slip fit inside the SQL literals.
                             If Pbsinfoset.Fields("GIJCActiveTracking").Value = True Then
-                                If Val(PBS.getO(stkO, lne, "Supp")) >= Val(PBS.getO(stkO, lne, "Supp")) And Val(PBS.getO(stkO, lne, "Supp")) > 0 Then
+                                If Val(PBS.getO(stkO, lne, "Supp")) >= Val(PBS.getO(stkO, lne, "Ord")) And Val(PBS.getO(stkO, lne, "Supp")) > 0 Then
                                     Dim XSet As DAO.Recordset = Pbsdb.OpenRecordset("Select * from stktrans in " & trn999DB & "  where id = 'JC" & Replace(Trim(PBS.getO(stkO, lne, "PackSlip")), "'", "''") & "' and Part = '" & Replace(Trim(PBS.getO(stkO, lne, "Part")), "'", "''") & "'")
-                                    If XSet.RecordCount > 0 Then
-                                        If PBS.EditRec(XSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
-                                        XSet.Fields("Status").Value = "R"
-                                        If PBS.UpdateRec(XSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
-                                    End If
+                                    Try
+                                        If XSet.RecordCount > 0 Then
+                                            If PBS.EditRec(XSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
+                                            XSet.Fields("Status").Value = "R"
+                                            If PBS.UpdateRec(XSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
+                                        End If
+                                    Finally
+                                        XSet.Close()
+                                    End Try
                                     XSet = Pbodb.OpenRecordset("Select * from stktrans where id = 'CO" & Replace(Trim(PBS.getO(stkO, lne, "PackSlip")), "'", "''") & "' and Part = '" & Replace(Trim(PBS.getO(stkO, lne, "Part")), "'", "''") & "'")
-                                    If XSet.RecordCount > 0 Then
-                                        If PBS.EditRec(XSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
-                                        XSet.Fields("Status").Value = "R"
-                                        If PBS.UpdateRec(XSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
-                                    End If
-                                    XSet.Close()
+                                    Try
+                                        If XSet.RecordCount > 0 Then
+                                            If PBS.EditRec(XSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
+                                            XSet.Fields("Status").Value = "R"
+                                            If PBS.UpdateRec(XSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
+                                        End If
+                                    Finally
+                                        XSet.Close()
+                                    End Try
                                 End If
                             End If
                         End If
@@ -1318,8 +1325,7 @@ Public Class UpdateRFC
             DS = PBS.getD("Select * from CsgnArea where Area = '" & Replace(CsgnGI, "'", "''") & "'")
             If DS.Tables(0).Rows.Count > 0 Then
                 If UpdateCounter = -1 Then
-                    writeD("Update CsgnArea set BatchNo=BatchNo + 1 where Area = '" & Replace(CsgnGI, "'", "''") & "'")
-                    recBatchNo = Val(PBS.getD("Select BatchNo from CsgnArea where Area = '" & Replace(CsgnGI, "'", "''") & "'").Tables(0).Rows(0)("BatchNo"))
+                    recBatchNo = Val(PBS.getD("Update CsgnArea set BatchNo=BatchNo + 1 output inserted.BatchNo where Area = '" & Replace(CsgnGI, "'", "''") & "'").Tables(0).Rows(0)("BatchNo"))
                 Else
                     recBatchNo = Val(PBS.getD("Select BatchNo from CsgnArea where Area = '" & Replace(CsgnGI, "'", "''") & "'").Tables(0).Rows(0)("BatchNo")) + 1
                 End If
@@ -1328,9 +1334,8 @@ Public Class UpdateRFC
             End If
         Else
             If UpdateCounter = -1 Then
-                writeD("Update Info set RecBatchNo=RecBatchNo + 1")
+                recBatchNo = Val(PBS.getD("Update Info set RecBatchNo=RecBatchNo + 1 output inserted.RecBatchNo").Tables(0).Rows(0)("RecBatchNo"))
                 writeD("Update Info set LastPostingUID=LastPostingUID + 1")
-                recBatchNo = Val(PBS.getD("Select RecBatchNo from Info").Tables(0).Rows(0)("RecBatchNo"))
             Else
                 recBatchNo = Val(PBS.getD("Select RecBatchNo from Info").Tables(0).Rows(0)("RecBatchNo")) + 1
             End If
@@ -1376,7 +1381,7 @@ Public Class UpdateRFC
                 End If
 
             ElseIf Area > "" Then
-                CsgnSet.Seek(">=", CGPart, Area)
+                CsgnSet.Seek("=", CGPart, Area)
                 If Not CsgnSet.NoMatch Then
                     ret = Val(CsgnSet.Fields("InStkQty").Value & "")
                 End If
