@@ -93,10 +93,10 @@ Public Class UpdateStocktake
 #Region " Process Transaction "
 
     Public Sub ProcessTransaction()
+        Dim CurrentDir As String = CurDir()
         Try
             Dim dx_Transaction As String = _dxTransaction
             Dim DBAll() As String
-            Dim CurrentDir As String = CurDir()
             ' The working directory and drive are switched to the database folder and restored
             ' afterwards.
             ChDir(dbLocation)
@@ -118,10 +118,11 @@ Public Class UpdateStocktake
                 Status = "Empty dxTransaction ..."
             End If
 
-            If Mid(CurrentDir, 2, 1) = ":" Then ChDrive(Mid(CurrentDir, 1, 1))
-            ChDir(CurrentDir)
         Catch ex As Exception
             Status = "!" & ex.Message
+        Finally
+            If Mid(CurrentDir, 2, 1) = ":" Then ChDrive(Mid(CurrentDir, 1, 1))
+            ChDir(CurrentDir)
         End Try
     End Sub
 #End Region
@@ -151,10 +152,8 @@ Public Class UpdateStocktake
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
             If PBS.UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
             Status = "Finalising Update ..."
-            ' The flag is cleared before CommitTrans, so a failure during or after the commit
-            ' reaches the Catch without a Rollback being attempted.
-            DBBeginTrans = 0
             DBEngine.CommitTrans(0)
+            DBBeginTrans = 0
             If Not CloseRecordsets() Then Throw New Exception("Error-Closing Recordsets " & PBS.errorMessage)
             Status = "Completed..."
         Catch ex As Exception
@@ -194,15 +193,25 @@ Public Class UpdateStocktake
     End Sub
     Private Function CloseRecordsets() As Boolean
         Try
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            ProdSet.Close()
-            CsgnSet.Close()
-            StkSet.Close()
-            csgnareaset.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
+            Dim ok As Boolean = True
+            ok = CloseRs(Infoset) And ok
+            ok = CloseRs(Pbsinfoset) And ok
+            ok = CloseRs(Businfoset) And ok
+            ok = CloseRs(ProdSet) And ok
+            ok = CloseRs(CsgnSet) And ok
+            ok = CloseRs(StkSet) And ok
+            ok = CloseRs(csgnareaset) And ok
+            ok = CloseRs(Pbsdb) And ok
+            ok = CloseRs(Pbodb) And ok
+            Return ok
+        Catch ex As Exception
+            PBS.errorMessage = ex.Message
+            Return False
+        End Try
+    End Function
+    Private Function CloseRs(ByVal rs As Object) As Boolean
+        Try
+            If rs IsNot Nothing Then rs.Close()
             Return True
         Catch ex As Exception
             PBS.errorMessage = ex.Message
@@ -276,7 +285,7 @@ Public Class UpdateStocktake
                             ' already includes the new count for this area.
                             ProdSet.Fields("InStkQty").Value = getInStkQtyDAO(CGPart, "ALL", CsgnYN)
                             If Businfoset.Fields("SyncLocationQty").Value = True Then
-                                If updateLcnDAO(CGPart, CsgnArea, Location, StkQty - InstkQty) = False Then
+                                If updateLcnDAO(CGPart, CsgnArea, Location, If(Status = "T", StkQty, StkQty - InstkQty)) = False Then
                                     Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                                 End If
                             End If
@@ -289,7 +298,7 @@ Public Class UpdateStocktake
                                 ProdSet.Fields("Instkqty").Value = StkQty
                             End If
                             If Businfoset.Fields("SyncLocationQty").Value = True Then
-                                If updateLcnDAO(CGPart, "", Location, StkQty - InstkQty) = False Then
+                                If updateLcnDAO(CGPart, "", Location, If(Status = "T", StkQty, StkQty - InstkQty)) = False Then
                                     Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                                 End If
                             End If
@@ -376,7 +385,7 @@ Public Class UpdateStocktake
                     Loop
                 End If
             ElseIf Area > "" Then
-                CsgnSet.Seek(">=", CGPart, Area)
+                CsgnSet.Seek("=", CGPart, Area)
                 If Not CsgnSet.NoMatch Then qty = Val(CsgnSet.Fields("InStkQty").Value & "")
             End If
         End If
@@ -390,9 +399,9 @@ Public Class UpdateStocktake
             lcnset.Index = "Part"
             lcnset.Seek("=", Part, Area, lcn)
             If Not lcnset.NoMatch Then
-                PBS.EditRec(lcnset)
+                If PBS.EditRec(lcnset) = False Then Throw New Exception(PBS.errorMessage)
             Else
-                PBS.addNewRec(lcnset)
+                If PBS.addNewRec(lcnset) = False Then Throw New Exception(PBS.errorMessage)
                 lcnset.Fields("Part").Value = Part
                 lcnset.Fields("CsgnArea").Value = Area
                 lcnset.Fields("Location").Value = lcn
@@ -402,7 +411,7 @@ Public Class UpdateStocktake
             lcnset.Fields("InStkQty").Value = Val(lcnset.Fields("InStkQty").Value & "") + qty
             ' The date is stored as text in dd/MMM/yyyy form.
             lcnset.Fields("LastUpdated").Value = Now.Date.ToString("dd/MMM/yyyy")
-            PBS.UpdateRec(lcnset)
+            If PBS.UpdateRec(lcnset) = False Then Throw New Exception(PBS.errorMessage)
             lcnset.Close()
             Return True
         Catch ex As Exception

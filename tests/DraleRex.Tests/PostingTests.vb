@@ -251,6 +251,12 @@ Public Class PostingTests
         Assert.Equal("201", Post(dx, "ST", dir))
         Assert.Equal(7.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
         Assert.Equal(2.0, Num(dir, "Select Supp from StkTrans where TrnType = 'ST' and Part = 'P2'"))
+        ' An add-to-stock batch with location syncing adds the counted qty to the location too.
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE BusInfo SET SyncLocationQty = -1; UPDATE Product SET Location = 'L1';" &
+            "INSERT INTO ProdLcn (Part, CsgnArea, Location, InStkQty) VALUES ('P1', '', 'L1', 7);")
+        Assert.Equal("202", Post(PostingData.Dx("PbsDate=" & D & ";Comment=Count;Status=T;PbsUser=tester", "Part=P1;Qty=3"), "ST", dir))
+        Assert.Equal(10.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
+        Assert.Equal(10.0, Num(dir, "Select Sum(InStkQty) from ProdLcn where Part = 'P1' and Location = 'L1'"))
     End Sub
 
     <Fact>
