@@ -48,10 +48,10 @@ Public Class UpdateSupplierBI
 #End Region
 
     Public Sub ProcessTransaction()
-        Dim ts() As String
+        Dim ts() As String, startCurDir As String = CurDir()
 
         Try
-            Dim s As String = _dxTransaction, startCurDir As String = CurDir()
+            Dim s As String = _dxTransaction
             ' ChDir changes only the current directory, so the drive is switched separately when
             ' dbLocation starts with a drive letter.
             ChDir(dbLocation) : If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
@@ -70,10 +70,11 @@ Public Class UpdateSupplierBI
             Else
                 Status = "Empty dxTransaction ..."
             End If
-            If Mid(startCurDir, 2, 1) = ":" Then ChDrive(Mid(startCurDir, 1, 1))
-            ChDir(startCurDir)
         Catch ex As Exception
             Status = "!" & ex.Message
+        Finally
+            If Mid(startCurDir, 2, 1) = ":" Then ChDrive(Mid(startCurDir, 1, 1))
+            ChDir(startCurDir)
         End Try
     End Sub
 
@@ -161,14 +162,26 @@ Public Class UpdateSupplierBI
 
     Private Function CloseRecordsets() As Boolean
         Try
-            Infoset.Close() : Pbsinfoset.Close() : Businfoset.Close()
-            SuppSet.Close() : InvPmtSet.Close() : CashSet.Close() : SGrphSet.Close() : GLInfoSet.Close() : PbsSet.Close() : csgnareaset.Close()
-            Pbsdb.Close() : Pbodb.Close()
-            Return True
+            Return CloseAll(Sub() Infoset.Close(), Sub() Pbsinfoset.Close(), Sub() Businfoset.Close(),
+                Sub() SuppSet.Close(), Sub() InvPmtSet.Close(), Sub() CashSet.Close(), Sub() SGrphSet.Close(), Sub() GLInfoSet.Close(), Sub() PbsSet.Close(), Sub() csgnareaset.Close(),
+                Sub() Pbsdb.Close(), Sub() Pbodb.Close())
         Catch ex As Exception
             PBS.errorMessage = ex.Message
             Return False
         End Try
+    End Function
+
+    Private Function CloseAll(ByVal ParamArray closers() As Action) As Boolean
+        Dim ok As Boolean = True
+        For Each c As Action In closers
+            Try
+                c()
+            Catch ex As Exception
+                PBS.errorMessage = ex.Message
+                ok = False
+            End Try
+        Next
+        Return ok
     End Function
 
 #End Region
@@ -244,7 +257,8 @@ Public Class UpdateSupplierBI
                     If stype = "C" Then SuppSet.Fields("Current").Value = Val(SuppSet.Fields("Current").Value & "") + amt
                     If stype = "T" Then SuppSet.Fields("ThirtyDays").Value = Val(SuppSet.Fields("ThirtyDays").Value & "") + amt
                     If stype = "S" Then SuppSet.Fields("SixtyDays").Value = Val(SuppSet.Fields("SixtyDays").Value & "") + amt
-                    If stype = "N" Then SuppSet.Fields("NinetyDays").Value = Val(SuppSet.Fields("NinetyDays").Value & "") + amt
+                    If stype = "N" Or stype = "O" Then SuppSet.Fields("NinetyDays").Value = Val(SuppSet.Fields("NinetyDays").Value & "") + amt
+                    If stype = "O" Then SuppSet.Fields("120Days").Value = Val(SuppSet.Fields("120Days").Value & "") + amt
                     If stype = "F" Then SuppSet.Fields("Future").Value = Val(SuppSet.Fields("Future").Value & "") + amt
                     If Not stype = "F" Then SuppSet.Fields("Total").Value = Val(SuppSet.Fields("Total").Value & "") + amt
 
@@ -368,13 +382,21 @@ Public Class UpdateSupplierBI
             csgnareaset.Seek("=", CsgnGI)
             If Not csgnareaset.NoMatch Then
                 recBatchNo = Val(csgnareaset.Fields("Batchno").Value & "") + 1
-                If UpdateCounter = -1 Then PBS.EditRec(csgnareaset) : csgnareaset.Fields("Batchno").Value = recBatchNo : PBS.UpdateRec(csgnareaset)
+                If UpdateCounter = -1 Then
+                    If Not PBS.EditRec(csgnareaset) Then Throw New Exception("ErrorUpdate " & PBS.errorMessage)
+                    csgnareaset.Fields("Batchno").Value = recBatchNo
+                    If Not PBS.UpdateRec(csgnareaset) Then Throw New Exception("ErrorUpdate " & PBS.errorMessage)
+                End If
             Else
                 recBatchNo = 0
             End If
         Else
             recBatchNo = Val(Infoset.Fields("Recbatchno").Value & "") + 1
-            If UpdateCounter = -1 Then PBS.EditRec(Infoset) : Infoset.Fields("Recbatchno").Value = recBatchNo : PBS.UpdateRec(Infoset)
+            If UpdateCounter = -1 Then
+                If Not PBS.EditRec(Infoset) Then Throw New Exception("ErrorUpdate " & PBS.errorMessage)
+                Infoset.Fields("Recbatchno").Value = recBatchNo
+                If Not PBS.UpdateRec(Infoset) Then Throw New Exception("ErrorUpdate " & PBS.errorMessage)
+            End If
         End If
         Return recBatchNo
     End Function

@@ -242,6 +242,12 @@ Public Class PostingTests
         Assert.Equal("GI201", Post(dx, "SI", dir))
         Assert.Equal(2.0, Num(dir, "Select Count(*) from PbsTrans where ID = 'GI201'"))
         Assert.Equal(165.0, Num(dir, "Select Total from Supplier where SuppCode = 'S1'"))
+        ' A line due four or more months back is aged with the ninety days and the 120 days.
+        Dim old = Format(Today.AddMonths(-5), "dd/MM/yyyy")
+        Assert.Equal("GI202", Post(PostingData.Dx("SuppCode=S1;BillTo=S1;Name=First Supplier;PbsDate=" & D & ";PbsUser=tester",
+                                                 "UID=0;Amount=22;InvNo=B3;Date=" & old & ";DueDate=" & old & ";GST=2;Details=Old"), "SI", dir))
+        Assert.Equal(22.0, Num(dir, "Select NinetyDays from Supplier where SuppCode = 'S1'"))
+        Assert.Equal(22.0, Num(dir, "Select [120Days] from Supplier where SuppCode = 'S1'"))
     End Sub
 
     <Fact>
