@@ -207,9 +207,11 @@ Partial Public Class UpdateSupplierOrder
                                 Prodset.Seek("=", sPart)
 
                                 If Trim(StkOrderSet.Fields("FromArea").Value & "") > "" Then
-                                    ' sCsgn is not reset for each row, so a FromArea read here
-                                    ' carries over to later deleted rows that have none.
+                                    ' sCsgn is reset for each row, so a row with no FromArea
+                                    ' uses the list area.
                                     sCsgn = Trim(StkOrderSet.Fields("FromArea").Value & "")
+                                Else
+                                    sCsgn = CsgnList
                                 End If
 
                                 If Prodset.NoMatch = False Then
