@@ -52,7 +52,7 @@ Partial Public Class UpdateSupplierOrder
             If Trim(PBS.getO(pbsO, 1, "UID")) = 0 Then
                 s += ",EntryDate = '" & PBSDateDT.ToString("dd/MMM/yyyy") & "'"
                 s += ",Date = '" & PBSDateDT.ToString("dd/MMM/yyyy") & "'"
-                s += ",EntryTime = '" & PBSDateDT.ToString("dd/MMM/yyyy hh:mm:ss") & "'"
+                s += ",EntryTime = '" & PBSDateDT.ToString("dd/MMM/yyyy HH:mm:ss") & "'"
             End If
             ' A source area marks a consignment transfer, stored as 'TO' with the destination list
             ' in both ToArea and CustCode.
