@@ -230,6 +230,7 @@ Partial Public Class UpdateSupplierOrder
                     End If
 
                     'UpDate Orderlines
+                    Prodset.Seek("=", Part)
 
                     SOInvSet.Seek("=", Trim(GetO(pbsO, 1, "SuppCode")), Trim(SupplierOrdNo), Part)
 
@@ -324,6 +325,7 @@ Partial Public Class UpdateSupplierOrder
                         If FndStr = "" Then
 
                             StkOrderSet.Fields("ShipDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
+                            If Prodset.NoMatch = False Then
                             If EditRec(Prodset) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
                             If IsDate(Prodset.Fields("SuppordDate").Value) = False Then
                                 Prodset.Fields("SuppordDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
@@ -340,6 +342,7 @@ Partial Public Class UpdateSupplierOrder
                             End If
 
                             If UpdateRec(Prodset) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
+                            End If
 
                             If CsgnYN = True Then
 
@@ -385,9 +388,11 @@ Partial Public Class UpdateSupplierOrder
                         StkOrderSet.Fields("FOB").Value = Priceptr
                         StkOrderSet.Fields("Nett").Value = Val(getO(stkO, i, "Nett"))
 
+                        If Prodset.NoMatch = False Then
                         If Trim(Prodset.Fields("GrpCode").Value & "") > "" Then StkOrderSet.Fields("GrpCode").Value = Left(Prodset.Fields("GrpCode").Value & "", StkOrderSet.Fields("GrpCode").Size)
 
                         If Trim(Prodset.Fields("Location").Value & "") > "" Then StkOrderSet.Fields("Location").Value = Left(Prodset.Fields("Location").Value & "", StkOrderSet.Fields("Location").Size)
+                        End If
 
 
                         ' When ordering into an area other than CsgnWH, that area's own location
@@ -409,6 +414,7 @@ Partial Public Class UpdateSupplierOrder
                         ' By default the pack size is the order unit. When ROUnitQty is set,
                         ' UnitQty is used instead and the pack text shows the pack size with the
                         ' unit quantity in brackets.
+                        If Prodset.NoMatch = False Then
                         OrderUnit = Val(Prodset.Fields("PackSize").Value & "")
 
                         packstring = "(" & OrderUnit & ")"
@@ -430,6 +436,7 @@ Partial Public Class UpdateSupplierOrder
                             StkOrderSet.Fields("cutqty").Value = Qty / OrderUnit
 
                         End If
+                        End If
 
                         ' The supplier's barcode, when present, is copied as the alternate part
                         ' number.
@@ -450,7 +457,7 @@ Partial Public Class UpdateSupplierOrder
 
                     ' Products in subgroup "XX" (in any case) keep their alternate supplier cost
                     ' and code unchanged.
-                    If UCase(Trim(Prodset.Fields("SubGroup").Value & "")) <> "XX" Then
+                    If Prodset.NoMatch = False AndAlso UCase(Trim(Prodset.Fields("SubGroup").Value & "")) <> "XX" Then
                         'dont Change the alternate supplier cost and code if this is product that has its own subgroup 
                         Altset.Seek("=", Part, SupplierCode)
                         If Altset.NoMatch = False Then
@@ -599,9 +606,12 @@ Partial Public Class UpdateSupplierOrder
 
                         Else
 
-                            ' A new misc line gets the order header fields and prices, with Lne
-                            ' set to its row number.
                             If AddNewRec(StkOrderSet) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
+
+                        End If
+
+                            ' A misc line gets the order header fields and prices, with Lne
+                            ' set to its row number.
                             StkOrderSet.Fields("ID").Value = "SO" & Trim(SupplierOrdNo)
                             StkOrderSet.Fields("Part").Value = Part
                             StkOrderSet.Fields("Reference").Value = Trim(GetO(pbsO, 1, "SuppCode"))
@@ -632,7 +642,6 @@ Partial Public Class UpdateSupplierOrder
                             StkOrderSet.Fields("Lne").Value = i
                             StkOrderSet.Fields("PartsLabour").Value = "P"
 
-                        End If
                         If UpdateRec(StkOrderSet) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
 
                     End If

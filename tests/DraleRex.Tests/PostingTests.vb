@@ -174,6 +174,13 @@ Public Class PostingTests
         Assert.Equal("SO601", Post(recall, "SO", dir))
         Assert.Equal(0.0, Num(dir, "Select SuppOrdQty from Product where Part = 'P1'"))
         Assert.Null(Cell(dir, "PBO.Mdb", "Select ID from PbsTrans where ID = 'SO601'"))
+        ' A part not on file and a misc line are ordered; a recalled misc line takes its new quantity.
+        Dim head = "SuppCode=S1;BillTo=S1;PBSUser=tester;PbsDate=" & D & ";ShipDate=" & D & ";BatchID=0;"
+        Assert.Equal("SO602", Post(PostingData.Dx(head & "ID=;UID=0", "UID=0;Part=P9;Desc=Not on file;Ord=3;Price=5;Nett=15", "UID=0;Part=;Desc=Courier;Ord=1;Price=5;Nett=5"), "SO", dir))
+        Assert.Equal(3.0, Num(dir, "Select Ord from StkTrans where ID = 'SO602' and Part = 'P9'", "PBO.Mdb"))
+        Dim misc = Num(dir, "Select UID from StkTrans where ID = 'SO602' and [Desc] = 'Courier'", "PBO.Mdb")
+        Assert.Equal("SO602", Post(PostingData.Dx(head & "ID=SO602;SupplierOrdNo=602;Recall=R", "UID=" & misc & ";Part=;Desc=Courier;Ord=2;Price=5;Nett=10"), "SO", dir))
+        Assert.Equal(2.0, Num(dir, "Select Ord from StkTrans where UID = " & misc, "PBO.Mdb"))
     End Sub
 
     <Fact>
