@@ -95,8 +95,8 @@ Partial Public Class UpdateSupplierOrder
             If ds.Tables(0).Rows.Count > 0 Then
                 For y = 0 To ds.Tables(0).Rows.Count - 1
                     For k = 1 To stkO.Length - 1
-                        If Trim(PBS.getO(stkO, k, "StoredPart")) = Trim(ds.Tables(0).Rows(y)("Part")) And Val(PBS.getO(stkO, k, "UID")) = 0 Then
-                            PBS.putO(stkO, k, "UID", Val(ds.Tables(0).Rows(y)("UID")))
+                        If Trim(PBS.getO(stkO, k, "StoredPart")) = Trim(ds.Tables(0).Rows(y)("Part") & "") And Val(PBS.getO(stkO, k, "UID")) = 0 Then
+                            PBS.putO(stkO, k, "UID", Val(ds.Tables(0).Rows(y)("UID") & ""))
                             Exit For
                         End If
                     Next
