@@ -179,14 +179,14 @@ Partial Public Class DraleRex
             Dim [cstr] As String = ""
             Dim args As String
             If LocalDBLocation > "." Then
-                args = "f=getpbsdatadx&sql=" & SrchSQL & "&lcn=" & POLDBLocation & "&db=" & POLdb
+                args = "f=getpbsdatadx&sql=" & formValue(SrchSQL) & "&lcn=" & formValue(POLDBLocation) & "&db=" & formValue(POLdb)
                 Using wc As New Net.WebClient : wc.Proxy = Nothing
                     wc.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
                     ' Convert your String to an array of Byte.
-                    Dim data As Byte() = System.Text.Encoding.ASCII.GetBytes(args)
+                    Dim data As Byte() = System.Text.Encoding.UTF8.GetBytes(args)
                     ' Upload and retrieve the response as a Byte array.
                     Dim retData() As Byte = wc.UploadData(New Uri(url), "POST", data)
-                    [cstr] = System.Text.Encoding.ASCII.GetString(retData)
+                    [cstr] = System.Text.Encoding.UTF8.GetString(retData)
                 End Using
             Else    ' working on POL server so don't use HTTP...
                 [cstr] = GetPBSDataDX(SrchSQL, POLDBLocation, POLdb, 0, False, "", "", False)
