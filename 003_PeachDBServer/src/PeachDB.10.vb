@@ -6,12 +6,12 @@ Partial Public Class PeachDB
     ''' warehouse row. Returns "Success", or "!" followed by the error text.
     ''' </summary>
     Private Function UpdateCSGN(ByVal StoreCode As String, ByVal pbsdb As DAO.Database, ByVal ps As DAO.Recordset) As String
-        Dim psc As DAO.Recordset
+        Dim psc As DAO.Recordset = Nothing
         Dim StoreCode2 As String = ""
         Dim IsCsgnYN As Boolean
         Dim Qty As Double
-        Dim pbsinfo As DAO.Recordset
-        Dim rsPROD As DAO.Recordset, rsPG As DAO.Recordset
+        Dim pbsinfo As DAO.Recordset = Nothing
+        Dim rsPROD As DAO.Recordset = Nothing, rsPG As DAO.Recordset = Nothing
         Dim msg As String, Part As String
         Try
 
@@ -117,6 +117,14 @@ Partial Public Class PeachDB
             msg = "Success"
         Catch ex As Exception
             msg = "!" & ex.Message
+            For Each rs As DAO.Recordset In New DAO.Recordset() {pbsinfo, rsPROD, rsPG, psc}
+                If rs IsNot Nothing Then
+                    Try
+                        rs.Close()
+                    Catch
+                    End Try
+                End If
+            Next
         End Try
         Return msg
     End Function
