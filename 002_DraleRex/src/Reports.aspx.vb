@@ -51,7 +51,7 @@ Public Class Reports
             Else
                 SrchSQL = sCalledForm
             End If
-            DBLoc = xS(Request.QueryString(2))
+            DBLoc = If(Request.QueryString.Count > 2, xS(Request.QueryString(2)), "")
             If LCase(tbl) = "backorders" Then SrchSQL = " where Reference = '" & Replace(sCalledForm, "'", "''") & "'"
         Else
             tbl = "POLInvoice"
@@ -246,7 +246,7 @@ Public Class Reports
             SmtpServer.Send(mail)
 
         Catch exc As Exception
-
+            PBS.logError("Sub:EmailOrder", exc.Message)
         End Try
 
     End Sub
@@ -279,7 +279,7 @@ Public Class Reports
             Else
                 SrchSQL = sCalledForm
             End If
-            DBLoc = xS(Request.QueryString(2))
+            DBLoc = If(Request.QueryString.Count > 2, xS(Request.QueryString(2)), "")
         Else
             tbl = "POLInvoice"
             SrchSQL = " where Pbstrans.ID='CO3593'"
@@ -333,6 +333,7 @@ Public Class Reports
         Catch ex As Exception
 
             getBytePDF = bytes
+            Throw
         End Try
 
 
@@ -341,7 +342,8 @@ Public Class Reports
     Function GetPBSData(ByVal SrchSQL As String, ByVal SrchTbl As String, ByVal DBLocation As String) As DataSet
         Dim ds As New DataSet
         Dim DB As New DAO.DBEngine
-        Dim rs As DAO.Recordset
+        Dim rs As DAO.Recordset = Nothing
+        Dim Db1 As DAO.Database = Nothing
         Dim SQL As String
         Dim flds As Integer
         GetPBSData = ds
@@ -363,7 +365,7 @@ Public Class Reports
 
             ChDir(DBLocation)
             If Mid(DBLocation, 2, 1) = ":" Then ChDrive(Mid(DBLocation, 1, 1))
-            Dim Db1 As DAO.Database = DB.OpenDatabase("PBS.Mdb", False, True)
+            Db1 = DB.OpenDatabase(DBLocation & "\PBS.Mdb", False, True)
             ' this is a new addition, so we can compare values 
             If InStr(SrchSQL, "'IE") > 0 Then
                 SrchSQL = SrchSQL.Replace("PBO.", "PBS.")
@@ -445,7 +447,15 @@ Public Class Reports
         Catch ex As Exception
             Dim strError As String
             strError = ex.Message()
-            GetPBSData = ds
+            Try
+                If rs IsNot Nothing Then rs.Close()
+            Catch
+            End Try
+            Try
+                If Db1 IsNot Nothing Then Db1.Close()
+            Catch
+            End Try
+            Throw
         End Try
 
     End Function
