@@ -182,12 +182,12 @@ Partial Public Class DraleRex
                             For ijk = 0 To llevs.Length - 1
                                 If Val(llevs(ijk).Split(":")(0)) = Val(custprceset(Qty, Prow) & "") Then
                                     qfound = ijk
-                                    llevs(ijk) = Val(custprceset(Qty, Prow) & "") & ":" & Format(retp, "n2")
+                                    llevs(ijk) = Val(custprceset(Qty, Prow) & "") & ":" & Format(retp, "0.00")
                                 End If
                             Next
                             If qfound = -1 Then
                                 If QtyPriceLevels > "" Then QtyPriceLevels = QtyPriceLevels & ","
-                                QtyPriceLevels = QtyPriceLevels & Val(custprceset(Qty, Prow) & "") & ":" & Format(retp, "n2")
+                                QtyPriceLevels = QtyPriceLevels & Val(custprceset(Qty, Prow) & "") & ":" & Format(retp, "0.00")
                             Else
                                 QtyPriceLevels = Join(llevs, ",")
                             End If

@@ -23,6 +23,7 @@ Public Class PricingTests
         ' A customer break price of 1,000 or more stays one "qty:price" entry.
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "INSERT INTO CustPrce (CustCode, Part, Price, QtyPrice) VALUES ('C2', 'P1', 1500, 5);")
         Assert.StartsWith("5:1500.00,", Cell(Rpc("getproductpricealtdx", "Part = 'P1'", "ProdAlt.SuppPart Like 'S9*'", "MAIN", Loc(dir), "10", "C2", "false", "1"), 1, "QtyPriceLevels"))
+        Assert.StartsWith("5:1500.00,", Cell(Rpc("getproductpricedx", "Part = 'P1'", "MAIN", Loc(dir), "10", "C2", "false", "1"), 1, "QtyPriceLevels"))
     End Sub
 
     <Fact>
