@@ -5,7 +5,7 @@ Partial Public Class UpdateCustomerOrder
     ''' <summary>
     ''' SQL twin of NextNumberSeriesDAO: gives the next pack slip number (QOI "O") or quote number
     ''' (QOI "Q") of the area (CsgnFrom, else CsgnList) or of Info, prefixed with BusInfo's Prefix.
-    ''' With UpdateCounter -1 the counter and batch number increments are written into the batch
+    ''' With UpdateCounter -1 the counter and batch number are advanced at once, outside the batch,
     ''' and recBatchNo is set.
     ''' </summary>
     Public Function NextNumberSeriesSQL(ByVal QOI As String, ByVal UpdateCounter As Integer) As String
@@ -18,19 +18,15 @@ Partial Public Class UpdateCustomerOrder
             Dim AreaDS As DataSet = PBS.getParamD("Select * from CsgnArea where Area = @p0", If(CsgnFrom > "", CsgnFrom, CsgnList))
             If AreaDS.Tables(0).Rows.Count > 0 Then
                 Dim r As DataRow = AreaDS.Tables(0).Rows(0)
+                ' The counters advance and their values before it come back in one statement.
+                If UpdateCounter = -1 Then r = PBS.getD("Update CsgnArea set " & If(Counter > "", Counter & "=" & Counter & " + 1,", "") & "Batchno=Batchno + 1 output deleted.* where UID = " & r.Item("UID")).Tables(0).Rows(0)
                 If Counter > "" Then NextNumber = Val(r.Item(Counter) & "") + 1
-                If UpdateCounter = -1 Then
-                    recBatchNo = Val(r.Item("Batchno") & "") + 1
-                    writeD("Update CsgnArea set " & If(Counter > "", Counter & "=" & Counter & " + 1,", "") & "Batchno=Batchno + 1 where UID = " & r.Item("UID"))
-                End If
+                If UpdateCounter = -1 Then recBatchNo = Val(r.Item("Batchno") & "") + 1
             End If
         Else
-            Dim r As DataRow = PBS.getD("Select * from Info").Tables(0).Rows(0)
+            Dim r As DataRow = PBS.getD(If(UpdateCounter = -1, "Update Info set " & If(Counter > "", Counter & "=" & Counter & " + 1,", "") & "Recbatchno=Recbatchno + 1 output deleted.*", "Select * from Info")).Tables(0).Rows(0)
             If Counter > "" Then NextNumber = Val(r.Item(Counter) & "") + 1
-            If UpdateCounter = -1 Then
-                recBatchNo = Val(r.Item("Recbatchno") & "") + 1
-                writeD("Update Info set " & If(Counter > "", Counter & "=" & Counter & " + 1,", "") & "Recbatchno=Recbatchno + 1")
-            End If
+            If UpdateCounter = -1 Then recBatchNo = Val(r.Item("Recbatchno") & "") + 1
         End If
 
         Return Trim(PBS.getD("Select Prefix from BusInfo").Tables(0).Rows(0).Item("Prefix") & "") & Trim(Str(NextNumber))
@@ -91,7 +87,7 @@ Partial Public Class UpdateCustomerOrder
                     Loop
                 End If
             ElseIf Area > "" Then
-                CsgnSet.Seek(">=", CGPart, Area)
+                CsgnSet.Seek("=", CGPart, Area)
                 If Not CsgnSet.NoMatch Then getInStkQtyDAO = Val(CsgnSet.Fields("InStkQty").Value & "")
             End If
         End If
