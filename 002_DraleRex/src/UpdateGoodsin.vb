@@ -151,13 +151,13 @@ Partial Public Class UpdateGoodsin
 
     Public Sub ProcessTransaction()
 
+        Dim vCurrPath As String
+        vCurrPath = CurDir()
         Try
 
             Dim vData As String
             vData = _dxTransaction
             Dim pO() As String
-            Dim vCurrPath As String
-            vCurrPath = CurDir()
             ChDir(dbLocation) ' Changes to the drive and directory you desire
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1)) 'only changes drive if required
 
@@ -183,11 +183,11 @@ Partial Public Class UpdateGoodsin
                 Status = "Empty dxTransaction ..."
             End If
 
-            If Mid(vCurrPath, 2, 1) = ":" Then ChDrive(Mid(vCurrPath, 1, 1))
-            ChDir(vCurrPath)
-
         Catch ex As Exception
             Status = "!" & ex.Message
+        Finally
+            If Mid(vCurrPath, 2, 1) = ":" Then ChDrive(Mid(vCurrPath, 1, 1))
+            ChDir(vCurrPath)
         End Try
 
     End Sub
@@ -243,6 +243,7 @@ Partial Public Class UpdateGoodsin
                 If Trim(SuppCodeRS.Fields("SuppCode").Value & "") = Trim(PBS.getO(pbsO, 1, "SuppCode")) Then 'SuppCode matches
                     If Trim(PBS.getO(pbsO, 1, "BatchID")) > "0" Then 'AutoTransfer Stock
                         If Trim(SuppCodeRS.Fields("BatchID").Value & "") = Trim(PBS.getO(pbsO, 1, "BatchID")) Then 'match
+                            SuppCodeRS.Close()
                             Throw New Exception("Duplicate: This Goods In has already processed so it was not updated again. If this continues to happen please advise Jalnotia Software...")
                         End If
                     End If
@@ -295,8 +296,8 @@ Partial Public Class UpdateGoodsin
 
             Status = "Finalising Update ..."
 
-            DBBeginTrans = False
             DBEngine.CommitTrans()
+            DBBeginTrans = False
 
             If Not CloseRecordsets() Then Throw New Exception("Error-Closing Recordsets " & PBS.errorMessage)
 
@@ -379,6 +380,7 @@ Partial Public Class UpdateGoodsin
 
             w = New System.IO.StringWriter
 
+            writeD("SET XACT_ABORT ON")
             writeD("BEGIN TRAN T1")
             writeD("SET ANSI_WARNINGS OFF")
 
@@ -451,6 +453,9 @@ Partial Public Class UpdateGoodsin
             If UpdatedRecords = -1 Then
                 Throw New Exception("Error Updating SQL " & PBS.errorMessage)
             End If
+
+            Dim PostingDS As DataSet = PBS.getD("Select LastPostingUID from BusInfo")
+            If PostingDS.Tables.Count > 0 AndAlso PostingDS.Tables(0).Rows.Count > 0 Then _PostingUID = Val(PostingDS.Tables(0).Rows(0).Item("LastPostingUID") & "")
 
             Status = "Completed..."
 
