@@ -71,13 +71,13 @@ Public Class UpdateGoodsImport
 
 
     Public Sub ProcessTransaction()
+        ' The caller's directory and drive are put back at the end, whether or not the run
+        ' throws.
+        Dim intCurrentLocation As String = CurDir()
         Try
 
             Dim dxT As String = _dxTransaction
             Dim Tables() As String
-            ' The caller's directory and drive are put back at the end of a run that does not
-            ' throw.
-            Dim intCurrentLocation As String = CurDir()
 
             ' The IN clause in the duplicate check names PBS.MDB or PBO.MDB without a folder, so
             ' the current directory has to be dbLocation. A path of the form "X:..." also needs
@@ -102,10 +102,11 @@ Public Class UpdateGoodsImport
             Else
                 Status = "Empty dxTransaction ..."
             End If
-            If Mid(intCurrentLocation, 2, 1) = ":" Then ChDrive(Mid(intCurrentLocation, 1, 1))
-            ChDir(intCurrentLocation)
         Catch ex As Exception
             Status = "!" & ex.Message
+        Finally
+            If Mid(intCurrentLocation, 2, 1) = ":" Then ChDrive(Mid(intCurrentLocation, 1, 1))
+            ChDir(intCurrentLocation)
         End Try
     End Sub
 
@@ -260,10 +261,10 @@ Public Class UpdateGoodsImport
             Status = "Finalising Update ..."
 
             ' 5. Commit the double entry Transaction and Commit...
-            DBBeginTrans = 0
-            ' DBBeginTrans was set back to 0 just before this call. So a failure in CommitTrans,
-            ' or in CloseRecordsets after it, never triggers Rollback.
+            ' DBBeginTrans is set back to 0 only after this call. So a failure in CommitTrans
+            ' triggers Rollback, and one in CloseRecordsets after it does not.
             DBEngine.CommitTrans()
+            DBBeginTrans = 0
             '*********************************************************************************
             'Double Enrty Ends 
             '*********************************************************************************
@@ -1480,7 +1481,7 @@ Public Class UpdateGoodsImport
                 End If
 
             ElseIf Area > "" Then
-                CsgnSet.Seek(">=", CGPart, Area)    ' csgnset in part order This Area Only
+                CsgnSet.Seek("=", CGPart, Area)    ' csgnset in part order This Area Only
                 If Not CsgnSet.NoMatch Then
                     InStkQty = Val(CsgnSet.Fields("InStkQty").Value & "")
 
