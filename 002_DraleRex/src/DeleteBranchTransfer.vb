@@ -237,10 +237,9 @@ Public Class DeleteBranchTransfer
                 Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
             End If
             Status = "Finalising Update ..."
-            ' The flag is cleared before the commit, so the catch block does not roll back after a
-            ' failed commit.
-            DBBeginTrans = False
+            ' The flag is cleared after the commit, so a failed commit still calls Rollback.
             DBEngine.CommitTrans(0)
+            DBBeginTrans = False
             If CloseRecordsets() = False Then
                 Throw New Exception("Error-Closing Recordsets " & PBS.errorMessage)
             End If
