@@ -224,10 +224,10 @@ Public Class DeleteCustomerOrder
             End If
 
             Status = "Finalising Update ..."
-            ' Cleared before the commit so a later failure in CloseRecordsets does not call
-            ' Rollback on committed work.
-            DBBeginTrans = 0
+            ' Cleared right after the commit so a failed commit calls Rollback, and a later failure
+            ' in CloseRecordsets does not call Rollback on committed work.
             DBEngine.CommitTrans()
+            DBBeginTrans = 0
 
             ' At this point the delete is already committed, even if closing fails and the status
             ' reports an error.
