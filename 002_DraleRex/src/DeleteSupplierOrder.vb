@@ -357,10 +357,10 @@ Public Class DeleteSupplierOrder
             End If
 
             Status = "Finalising Update ..."
-            ' Cleared before the commit so a failure when closing afterwards does not call
-            ' Rollback on a committed transaction.
-            DBBeginTrans = 0
+            ' Cleared right after the commit so a failed commit calls Rollback, and a failure when
+            ' closing afterwards does not call Rollback on a committed transaction.
             DBEngine.CommitTrans(0)
+            DBBeginTrans = 0
             rsReturnCode = CloseRecordsets()
             If rsReturnCode = False Then
                 Throw New Exception("Error-Closing Recordsets " & PBS.errorMessage)
