@@ -63,7 +63,8 @@ Public Class UpdatePbsData
             dxStr = _dxTransaction.Replace("||", errorChar)
             dxTableList = dxStr.Split(errorChar)(0)
             mtd = dxStr.Split(errorChar)(1)
-            UpdatePBSDataDX(mtd, dxTableList, _dbLocation, "pbs.mdb")
+            Dim resultStr As String = UpdatePBSDataDX(mtd, dxTableList, _dbLocation, "pbs.mdb")
+            If Left(resultStr, 1) = "!" Then Status = resultStr
         Catch ex As Exception
             Status = "!" & ex.Message
         End Try
@@ -123,11 +124,11 @@ Public Class UpdatePbsData
         '  each field has a field name and value.
         'Sample dx string from the browser:     25ab|flat_rate~R0Y0915ENV.tif~R0Y3521ENV.tif|
         'field delimiters: 125=}     126=~   149=•   155=▒  
+        Dim db1 As DAO.Database = Nothing
         Try
             Dim fld, addUID As Integer
             Dim rcdData(), fldData() As String
             '-----------------------------
-            Dim db1 As DAO.Database
             '-----------------------------
             'begin transaction
             'open database
@@ -229,6 +230,7 @@ Public Class UpdatePbsData
             responseStr = Trim("Success")
         Catch ex As Exception
             If intError = -1 Then DBEngine.Rollback()
+            If db1 IsNot Nothing Then db1.Close()
             responseStr = "!" & ex.Message
         End Try
         Return (responseStr)
