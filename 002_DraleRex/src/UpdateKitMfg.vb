@@ -25,10 +25,10 @@ Partial Public Class UpdateKitMfg
     ''' or DAO. Failures do not throw to the caller; they end up in Status with a leading "!".
     ''' </summary>
     Public Sub ProcessTransaction()
+        Dim currDir = CurDir()
         Try
 
             Dim s = _dxTransaction
-            Dim currDir = CurDir()
             ChDir(dbLocation)
 
             ' A path such as "D:\Data" has ":" as its second character, so its first character,
@@ -56,12 +56,11 @@ Partial Public Class UpdateKitMfg
             Else
                 Status = "Empty dxTransaction ..."
             End If
-            ' This is skipped when an exception is thrown, so the working directory then stays at
-            ' dbLocation.
-            If Mid(currDir, 2, 1) = ":" Then ChDrive(Mid(currDir, 1, 1))
-            ChDir(currDir)
         Catch ex As Exception
             Status = "!" + ex.Message
+        Finally
+            If Mid(currDir, 2, 1) = ":" Then ChDrive(Mid(currDir, 1, 1))
+            ChDir(currDir)
         End Try
     End Sub
 
@@ -153,10 +152,8 @@ Partial Public Class UpdateKitMfg
 
             '----------------------------------------------------------------------------------------
             Status = "Finalising Update ..."
-            ' The flag is cleared before CommitTrans. An error after this point, including in
-            ' CloseRecordsets, does not call Rollback.
-            DBBeginTrans = 0
             DBEngine.CommitTrans()
+            DBBeginTrans = 0
             If Not CloseRecordsets() Then
                 Throw New Exception("Error-Closing Recordsets " & errorMessage)
             End If
@@ -233,6 +230,7 @@ Partial Public Class UpdateKitMfg
             End If
             w = New StringWriter
 
+            writeD("SET XACT_ABORT ON")
             writeD("BEGIN TRAN T1")
             ' With ANSI_WARNINGS off, SQL Server truncates over-long strings instead of failing
             ' the batch.
