@@ -372,9 +372,9 @@ Partial Public Class UpdateSupplierOrder
                     If QOI = "O" Then
                         ' Unlike the DAO version, the batch number advances here only when an
                         ' order number ("O") is issued.
-                        writeD("Update CsgnArea set SuppOrdNo=SuppOrdNo + 1,BatchNo=BatchNo + 1 where Area = '" & SqlText(CsgnArea) & "'")
-                        i = Val(PBS.getD("Select SuppOrdNo from CsgnArea where Area = '" & SqlText(CsgnArea) & "'").Tables(0).Rows(0)("SuppOrdNo"))
-                        recBatchNo = Val(PBS.getD("Select BatchNo from CsgnArea where Area = '" & SqlText(CsgnArea) & "'").Tables(0).Rows(0)("BatchNo"))
+                        Dim counters = PBS.getD("Update CsgnArea set SuppOrdNo=SuppOrdNo + 1,BatchNo=BatchNo + 1 output inserted.SuppOrdNo, inserted.BatchNo where Area = '" & SqlText(CsgnArea) & "'").Tables(0).Rows(0)
+                        i = Val(counters("SuppOrdNo"))
+                        recBatchNo = Val(counters("BatchNo"))
                     End If
                 Else
                     If QOI = "O" Then i = Val(PBS.getD("Select SuppOrdNo from CsgnArea where Area = '" & SqlText(CsgnArea) & "'").Tables(0).Rows(0)("SuppOrdNo")) + 1
@@ -387,9 +387,9 @@ Partial Public Class UpdateSupplierOrder
                 If QOI = "O" Then
                     ' This has no Where clause, so every Info row is incremented. The reads below
                     ' take only the first row.
-                    writeD("Update Info set SuppOrdNo=SuppOrdNo + 1,RecBatchNo=RecBatchNo + 1")
-                    i = Val(PBS.getD("Select SuppOrdNo from Info").Tables(0).Rows(0)("SuppOrdNo"))
-                    recBatchNo = Val(PBS.getD("Select RecBatchNo from Info").Tables(0).Rows(0)("RecBatchNo"))
+                    Dim counters = PBS.getD("Update Info set SuppOrdNo=SuppOrdNo + 1,RecBatchNo=RecBatchNo + 1 output inserted.SuppOrdNo, inserted.RecBatchNo").Tables(0).Rows(0)
+                    i = Val(counters("SuppOrdNo"))
+                    recBatchNo = Val(counters("RecBatchNo"))
                 End If
             Else
                 If QOI = "O" Then i = Val(PBS.getD("Select SuppOrdNo from Info").Tables(0).Rows(0)("SuppOrdNo")) + 1
