@@ -88,7 +88,7 @@ Partial Public Class UpdateSupplierOrder
                 r("BkOrd") = Val(PBS.getO(stkO, rowNo, "BOrd") & "")
                 r("TaxCode") = Trim(PBS.getO(stkO, rowNo, "TaxCode") & "")
                 r("RefPrice") = Val(PBS.getO(stkO, rowNo, "RefPrice") & "")
-                r("Disc") = Trim(PBS.getO(stkO, rowNo, "BkOrd") & "")
+                r("Disc") = Trim(PBS.getO(stkO, rowNo, "Disc") & "")
                 r("Price") = Price
                 r("Nett") = NettTaxFree
                 r("Cost") = Cost
@@ -164,16 +164,17 @@ Partial Public Class UpdateSupplierOrder
             sqlFields = sqlFields & ", Product.SOTrnMtd = IsNull(Product.SOTrnMtd,0) - Stktrans.Ord"
             sqlFields = sqlFields & ", Product.SOTrnYtd = IsNull(Product.SOTrnYtd,0) - Stktrans.Ord"
             sqlFields = sqlFields & ", Product.SuppOrdVal = (IsNull(Product.SuppOrdQty,0) - Stktrans.Ord)*IsNull(Product.LastCost,0)"
-            sqlUpdate = "Update Product set " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner join Product on Product.Part = TrnList.Part"
-            sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.StktransUID >0 and Stktrans.TrnType='SO'"
+            sqlUpdate = "Update Product set " & sqlFields & " from (Select TrnList.Part, Sum(Stktrans.Ord) as Ord from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID"
+            sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.StktransUID >0 and Stktrans.TrnType='SO' group by TrnList.Part) as Stktrans inner join Product on Product.Part = Stktrans.Part"
             If PBS.UpdateD(sqlUpdate) = -1 Then Throw New Exception("Order Update:" & PBS.errorMessage)
             ' Consignment figures change only for the ProdCsgn rows whose Area equals CsgnList.
             If CsgnYN = True Then
                 sqlFields = ""
                 sqlFields = sqlFields & "ProdCsgn.SuppOrdQty = IsNull(ProdCsgn.SuppOrdQty,0) - Stktrans.Ord"
                 sqlFields = sqlFields & ",ProdCsgn.SuppOrdVal = (IsNull(ProdCsgn.SuppOrdQty,0) - Stktrans.Ord) * IsNull(Product.LastCost,0)"
-                sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner join Product on Product.Part = Stktrans.Part inner join ProdCsgn on ProdCsgn.Part = Product.Part"
-                sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.StktransUID >0 and Stktrans.TrnType='SO' and Area ='" & SqlQuote(CsgnList) & "'"
+                sqlUpdate = "Update ProdCsgn set " & sqlFields & " from (Select Stktrans.Part, Sum(Stktrans.Ord) as Ord from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID"
+                sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "' and TrnList.StktransUID >0 and Stktrans.TrnType='SO' group by Stktrans.Part) as Stktrans inner join Product on Product.Part = Stktrans.Part inner join ProdCsgn on ProdCsgn.Part = Product.Part"
+                sqlUpdate = sqlUpdate & " where Area ='" & SqlQuote(CsgnList) & "'"
                 If PBS.UpdateD(sqlUpdate) = -1 Then Throw New Exception("Order Csgn Update:" & PBS.errorMessage)
             End If
 
@@ -183,14 +184,14 @@ Partial Public Class UpdateSupplierOrder
             sqlFields = sqlFields & ", Product.SOTrnMtd = IsNull(Product.SOTrnMtd,0) + TrnList.Ord"
             sqlFields = sqlFields & ", Product.SOTrnYtd = IsNull(Product.SOTrnYtd,0) + TrnList.Ord"
             sqlFields = sqlFields & ", Product.SuppOrdVal = (IsNull(Product.SuppOrdQty,0) + TrnList.Ord)*IsNull(Product.LastCost,0)"
-            sqlUpdate = "Update Product set " & sqlFields & " from TrnList inner join Product on Product.Part = TrnList.Part"
+            sqlUpdate = "Update Product set " & sqlFields & " from (Select ID, Part, Sum(Ord) as Ord from TrnList group by ID, Part) as TrnList inner join Product on Product.Part = TrnList.Part"
             sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "'"
             If PBS.UpdateD(sqlUpdate) = -1 Then Throw New Exception("Order Update:" & PBS.errorMessage)
             If CsgnYN = True Then
                 sqlFields = ""
                 sqlFields = sqlFields & "  ProdCsgn.SuppOrdQty = IsNull(ProdCsgn.SuppOrdQty,0) + TrnList.Ord "
                 sqlFields = sqlFields & ", ProdCsgn.SuppOrdVal = (IsNull(ProdCsgn.SuppOrdQty,0) + TrnList.Ord)*IsNull(Product.LastCost,0)"
-                sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner join Product on Product.Part = trnList.Part inner join ProdCsgn on ProdCsgn.Part = Product.Part"
+                sqlUpdate = "Update ProdCsgn set " & sqlFields & " from (Select ID, Part, Sum(Ord) as Ord from TrnList group by ID, Part) as TrnList inner join Product on Product.Part = trnList.Part inner join ProdCsgn on ProdCsgn.Part = Product.Part"
                 sqlUpdate = sqlUpdate & " where TrnList.id ='" & SqlQuote(trnID) & "' and Area ='" & SqlQuote(CsgnList) & "'"
                 If PBS.UpdateD(sqlUpdate) = -1 Then Throw New Exception("Order Update:" & PBS.errorMessage)
             End If
@@ -273,8 +274,8 @@ Partial Public Class UpdateSupplierOrder
             sqlUpdate = "Insert into SOInv (SuppCode, OrderNumber, Part)"
             sqlUpdate = sqlUpdate & " Select '" & SqlQuote(Trim(PBS.getO(pbsO, 1, "SuppCode"))) & "','" & SqlQuote(Trim(SupplierOrdNo)) & "', TrnList.Part"
             sqlUpdate = sqlUpdate & " from TrnList where TrnList.id ='" & SqlQuote(trnID) & "'"
-            sqlUpdate = sqlUpdate & " and not exists (Select SuppCode from SOInv inner Join TrnList on SOinv.Part = TrnList.Part"
-            sqlUpdate = sqlUpdate & " where trnList.ID = '" & SqlQuote(trnID) & "' and SOInv.SuppCode= '" & SqlQuote(Trim(PBS.getO(pbsO, 1, "SuppCode"))) & "' and SOInv.OrderNumber =  '" & SqlQuote(Trim(SupplierOrdNo)) & "' )"
+            sqlUpdate = sqlUpdate & " and not exists (Select SuppCode from SOInv where SOinv.Part = TrnList.Part"
+            sqlUpdate = sqlUpdate & " and SOInv.SuppCode= '" & SqlQuote(Trim(PBS.getO(pbsO, 1, "SuppCode"))) & "' and SOInv.OrderNumber =  '" & SqlQuote(Trim(SupplierOrdNo)) & "' )"
             If PBS.UpdateD(sqlUpdate) = -1 Then Throw New Exception("SOInv Update:" & PBS.errorMessage)
 
             ' SOInv rows are matched by Part, SuppCode and SupplierOrdNo; rows for other suppliers
