@@ -110,10 +110,10 @@ Partial Public Class UpdateSupplierOrder
     Dim CsgnQty As Single, EntryDate As String, COReference As String, SalesTaxInc As Single, RoundTo As Single, Note As String, PostingID As String
 
     Public Sub ProcessTransaction()
+        Dim currentDir As String = CurDir()
         Try
             Dim sTransaction As String = _dxTransaction
             Dim sTables() As String
-            Dim currentDir As String = CurDir()
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
             If sTransaction > "" Then
@@ -132,10 +132,11 @@ Partial Public Class UpdateSupplierOrder
             Else
                 Status = "Empty dxTransaction ..."
             End If
-            If Mid(currentDir, 2, 1) = ":" Then ChDrive(Mid(currentDir, 1, 1))
-            ChDir(currentDir)
         Catch ex As Exception
             Status = "!" & ex.Message
+        Finally
+            If Mid(currentDir, 2, 1) = ":" Then ChDrive(Mid(currentDir, 1, 1))
+            ChDir(currentDir)
         End Try
     End Sub
 
@@ -188,6 +189,7 @@ Partial Public Class UpdateSupplierOrder
                 If Trim(CStr(rsCheck.Fields("SuppCode").Value & "")) = Trim(PBS.getO(pbsO, 1, "SuppCode")) Then
                     If Trim(PBS.getO(pbsO, 1, "BatchID")) > "0" Then
                         If Trim(CStr(rsCheck.Fields("BatchID").Value & "")) = Trim(PBS.getO(pbsO, 1, "BatchID")) Then
+                            rsCheck.Close()
                             Throw New Exception("Duplicate: This Goods In has already processed so it was not updated again. If this continues to happen please advise Jalnotia Software...")
                         End If
                     End If
@@ -211,8 +213,8 @@ Partial Public Class UpdateSupplierOrder
             _PostingUID = CDbl(Businfoset.Fields("LastPostingUID").Value)
             If PBS.UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & PBS.errorMessage)
             Status = "Finalising Update ..."
-            DBBeginTrans = 0
             DBEngine.CommitTrans()
+            DBBeginTrans = 0
             sLinesSQL = "select pbstrans.id, count(stktrans.uid) as Lines from pbstrans LEFT join stktrans on pbstrans.id = stktrans.id where pbstrans.suppcode = '" & Replace(SupplierCode, "'", "''") & "' and Pbstrans.TrnType ='SO' group by pbstrans.id"
             rsLines = Pbodb.OpenRecordset(sLinesSQL)
             Try
@@ -276,6 +278,7 @@ Partial Public Class UpdateSupplierOrder
             InvType = Trim(PBS.getO(pbsO, 1, "InvType"))
             PBSUser = PBS.getO(pbsO, 1, "PBSUser")
             w = New System.IO.StringWriter
+            writeD("SET XACT_ABORT ON")
             writeD("BEGIN TRAN T1")
             writeD("SET ANSI_WARNINGS OFF")
             DBBeginTrans = -1
