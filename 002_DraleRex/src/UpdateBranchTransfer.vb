@@ -134,13 +134,13 @@ Public Class UpdateBranchTransfer
     Dim Items As Integer
 
     Public Sub ProcessTransaction()
+        ' The current directory is saved so it can be restored after the posting. ChDir does
+        ' not switch drives, so ChDrive is called separately when the path starts with a drive
+        ' letter.
+        Dim CurrDir As String = CurDir()
         Try
             Dim dxTransaction As String = _dxTransaction 'Create Transaction from incoming Transaction String
             Dim ts() As String
-            ' The current directory is saved so it can be restored after the posting. ChDir does
-            ' not switch drives, so ChDrive is called separately when the path starts with a drive
-            ' letter.
-            Dim CurrDir As String = CurDir()
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
             ' Nothing and "" both fail this test.
@@ -161,10 +161,11 @@ Public Class UpdateBranchTransfer
             Else
                 Status = "Empty dxTransaction ..."
             End If
-            If Mid(CurrDir, 2, 1) = ":" Then ChDrive(Mid(CurrDir, 1, 1))
-            ChDir(CurrDir)
         Catch ex As Exception
             Status = "!" & ex.Message
+        Finally
+            If Mid(CurrDir, 2, 1) = ":" Then ChDrive(Mid(CurrDir, 1, 1))
+            ChDir(CurrDir)
         End Try
     End Sub
 
@@ -213,8 +214,8 @@ Public Class UpdateBranchTransfer
             Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
             _PostingUID = Businfoset.Fields("LastPostingUID").Value
             If UpdateRec(Businfoset) = False Then Throw New Exception("Error BusInfo Update " & errorMessage)
-            DBBeginTrans = 0
             DBEngine.CommitTrans()
+            DBBeginTrans = 0
             ' The data is already committed here, so a close failure reports an error status for a
             ' posting that was saved.
             If Not CloseRecordsets() Then Throw New Exception("Error-Closing Recordsets " & errorMessage)
@@ -397,9 +398,9 @@ Public Class UpdateBranchTransfer
                 row("BkOrd") = Val(getO(stkO, s, "BOrd") & "")
                 row("TaxCode") = Trim(getO(stkO, s, "TaxCode") & "")
                 row("RefPrice") = Val(getO(stkO, s, "RefPrice") & "")
-                row("Disc") = Trim(getO(stkO, s, "BkOrd") & "")
+                row("Disc") = Trim(getO(stkO, s, "Disc") & "")
                 row("Price") = Price
-                row("Nett") = NettValue
+                row("Nett") = Nett
                 row("Cost") = UnitCost
                 row("Profit") = Profit
                 row("SerialNo") = Trim(getO(stkO, s, "SerialNo") & "")
@@ -496,16 +497,16 @@ Public Class UpdateBranchTransfer
         Try
             ' Closes in order and stops at the first Close that throws. Later recordsets and
             ' databases stay open, and the message goes to errorMessage.
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            Prodset.Close()
-            CsgnSet.Close()
-            PbsSet.Close()
-            StkSet.Close()
-            CsgnAreaSet.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
+            If Infoset IsNot Nothing Then Infoset.Close()
+            If Pbsinfoset IsNot Nothing Then Pbsinfoset.Close()
+            If Businfoset IsNot Nothing Then Businfoset.Close()
+            If Prodset IsNot Nothing Then Prodset.Close()
+            If CsgnSet IsNot Nothing Then CsgnSet.Close()
+            If PbsSet IsNot Nothing Then PbsSet.Close()
+            If StkSet IsNot Nothing Then StkSet.Close()
+            If CsgnAreaSet IsNot Nothing Then CsgnAreaSet.Close()
+            If Pbsdb IsNot Nothing Then Pbsdb.Close()
+            If Pbodb IsNot Nothing Then Pbodb.Close()
             Return True
         Catch ex As Exception
             errorMessage = ex.Message
@@ -981,10 +982,10 @@ Public Class UpdateBranchTransfer
             'Lookup InvNo for this Area
             If getD("Select * from CsgnArea where Area = '" & areaKey & "'").Tables(0).Rows.Count > 0 Then
                 If UpdateCounter = -1 Then
-                    ' Both counters advance in one statement and are then read back separately.
-                    UpdateD("Update CsgnArea set TransferNo=TransferNo + 1,BatchNo=BatchNo + 1 where Area = '" & areaKey & "'")
-                    NextInvNo = Val(getD("Select TransferNo from CsgnArea where Area = '" & areaKey & "'").Tables(0).Rows(0)("TransferNo"))
-                    recBatchNo = Val(getD("Select BatchNo from CsgnArea where Area = '" & areaKey & "'").Tables(0).Rows(0)("BatchNo"))
+                    ' Both counters advance and are read back in one statement.
+                    Dim counters = getD("Update CsgnArea set TransferNo=TransferNo + 1,BatchNo=BatchNo + 1 output inserted.TransferNo, inserted.BatchNo where Area = '" & areaKey & "'").Tables(0).Rows(0)
+                    NextInvNo = Val(counters("TransferNo"))
+                    recBatchNo = Val(counters("BatchNo"))
                 Else
                     NextInvNo = Val(getD("Select TransferNo from CsgnArea where Area = '" & areaKey & "'").Tables(0).Rows(0)("TransferNo")) + 1
                 End If
@@ -993,9 +994,9 @@ Public Class UpdateBranchTransfer
             End If
         Else
             If UpdateCounter = -1 Then
-                UpdateD("Update Info set TransferNo=TransferNo + 1,RecBatchNo=RecBatchNo + 1")
-                NextInvNo = Val(getD("Select TransferNo from Info").Tables(0).Rows(0)("TransferNo"))
-                recBatchNo = Val(getD("Select RecBatchNo from Info").Tables(0).Rows(0)("RecBatchNo"))
+                Dim counters = getD("Update Info set TransferNo=TransferNo + 1,RecBatchNo=RecBatchNo + 1 output inserted.TransferNo, inserted.RecBatchNo").Tables(0).Rows(0)
+                NextInvNo = Val(counters("TransferNo"))
+                recBatchNo = Val(counters("RecBatchNo"))
             Else
                 NextInvNo = Val(getD("Select TransferNo from Info").Tables(0).Rows(0)("TransferNo")) + 1
             End If
@@ -1088,7 +1089,7 @@ Public Class UpdateBranchTransfer
                     Loop
                 End If
             ElseIf Area > "" Then
-                CsgnSet.Seek(">=", CGPart, Area)
+                CsgnSet.Seek("=", CGPart, Area)
                 If Not CsgnSet.NoMatch Then
                     InstkQty = Val(CsgnSet.Fields("InStkQty").Value & "")
                 End If
