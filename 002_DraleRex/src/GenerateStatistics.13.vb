@@ -272,16 +272,16 @@ Partial Public Class GenerateStatistics
             'Based on from and to customers given, a new customer list is put together
             'with the primary key CustCode. 
 
-            SQL_Command = "select top " + Str(maxRecords + 1) + " custcode from customer where custcode > '" & Replace(fromItem, "'", "''") & "' order by custcode"
+            SQL_Command = "select " + If(maxRecords > 0, "top " + Str(maxRecords + 1), "") + " custcode from customer where custcode > '" & Replace(fromItem, "'", "''") & "' order by custcode"
             Dim dt2 As DataTable = GetPBSData(SQL_Command, "customer", dbLocation).Tables(0)
             'Customer is based on primary key; thus
             fromCust = fromItem
             ' Same batching as for parts: the extra row means more customers remain.
-            If dt2.Rows.Count > maxRecords Then
+            If maxRecords > 0 AndAlso dt2.Rows.Count > maxRecords Then
                 toCust = dt2.Rows(dt2.Rows.Count - 2)("custcode")
                 lastRec = False
             Else
-                toCust = dt2.Rows(dt2.Rows.Count - 1)("custcode")
+                If dt2.Rows.Count > 0 Then toCust = dt2.Rows(dt2.Rows.Count - 1)("custcode")
                 lastRec = True
             End If
 
