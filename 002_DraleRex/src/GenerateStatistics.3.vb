@@ -105,14 +105,14 @@ Partial Public Class GenerateStatistics
                 ' One row more than maxRecords is fetched so that a surplus row shows more items
                 ' remain. In that case the batch ends at the second-last row and the surplus row
                 ' is left for the next call.
-                PSpart = "select top " & Str(maxRecords + 1) & " part from product where part > '" & fromItem.Replace("'", "''") & "'order by part"
+                PSpart = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & fromItem.Replace("'", "''") & "'order by part"
                 Dim dt As DataTable = DataAccess.GetPBSData(PSpart, "Product", dbLocation).Tables(0)
                 maxFromPart = fromItem
-                If dt.Rows.Count > maxRecords Then
+                If maxRecords > 0 AndAlso dt.Rows.Count > maxRecords Then
                     ProcessedUpTo = dt.Rows(dt.Rows.Count - 2).Item("Part")
                     lastRowToProcess = False
                 Else
-                    ProcessedUpTo = dt.Rows(dt.Rows.Count - 1).Item("Part")
+                    If dt.Rows.Count > 0 Then ProcessedUpTo = dt.Rows(dt.Rows.Count - 1).Item("Part")
                     lastRowToProcess = True
                 End If
             Else
