@@ -98,18 +98,18 @@ Partial Public Class GenerateStatistics
                 ' This will let us load all those product values into an array
                 ' and use stored values to calculate and save all those products info in one hit.
                 ' We need nn+1 products cos we build saving from the highest product so we can use the next one as the nextstockcode.
-                strSQL = "select top " & Str(maxRecords + 1) & " part from product where part > '" & fromItem.Replace("'", "''") & "' order by part"
+                strSQL = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & fromItem.Replace("'", "''") & "' order by part"
                 Dim prodTable As DataTable = DataAccess.GetPBSData(strSQL, "Product", dbLocation).Tables(0)
 
                 fromItem2 = fromItem
                 ' With maxRecords 100 and 101 rows back, the batch ends at row 100 and its code is
                 ' returned. With 60 rows back, the batch ends at the last product and the run is
                 ' finished.
-                If prodTable.Rows.Count > maxRecords Then ' if nn+1 products  then part = the nn code so we can use it to get the final code.
+                If maxRecords > 0 AndAlso prodTable.Rows.Count > maxRecords Then ' if nn+1 products  then part = the nn code so we can use it to get the final code.
                     toItem2 = prodTable.Rows(prodTable.Rows.Count - 2).Item("Part")
                     maxReached = False
                 Else
-                    toItem2 = prodTable.Rows(prodTable.Rows.Count - 1).Item("Part") 'Else part=the final product in the last row.
+                    If prodTable.Rows.Count > 0 Then toItem2 = prodTable.Rows(prodTable.Rows.Count - 1).Item("Part") Else toItem2 = "" 'Else part=the final product in the last row.
                     maxReached = True
                 End If
 
