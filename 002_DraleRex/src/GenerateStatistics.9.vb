@@ -158,15 +158,15 @@ Partial Public Class GenerateStatistics
             End If
 
             If toItem = "" Then
-                SQL = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
+                SQL = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
                 Dim table As DataTable = GetPBSData(SQL, "Product", dbLocation).Tables(0)
 
                 fromPart = fromItem
-                If table.Rows.Count > maxRecords Then
+                If maxRecords > 0 AndAlso table.Rows.Count > maxRecords Then
                     toPart = table.Rows(table.Rows.Count - 2)("Part")
                     moreItems = False 'not the last part
                 Else
-                    toPart = table.Rows(table.Rows.Count - 1)("Part")
+                    If table.Rows.Count > 0 Then toPart = table.Rows(table.Rows.Count - 1)("Part")
                     moreItems = True
                 End If
 
