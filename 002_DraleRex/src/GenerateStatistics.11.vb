@@ -115,17 +115,17 @@ Partial Public Class GenerateStatistics
             daoYBwDb = daoDbEngine.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
             If toItem = "" Then
                 'Purpose : retrieve high no of products for statistics top up
-                SqlWhr = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
+                SqlWhr = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
                 Dim prodDetails As DataTable = GetPBSData(SqlWhr, "Product", dbLocation).Tables(0)
                 fromitmout = fromItem
                 ' With maxRecords 100 and 101 rows returned, the batch ends at the 100th part and
                 ' more batches follow. With fewer rows, the last part returned closes the final
                 ' batch.
-                If prodDetails.Rows.Count > maxRecords Then
+                If maxRecords > 0 AndAlso prodDetails.Rows.Count > maxRecords Then
                     toitmout = prodDetails.Rows(prodDetails.Rows.Count - 2).Item("Part")
                     lastitem = False
                 Else
-                    toitmout = prodDetails.Rows(prodDetails.Rows.Count - 1).Item("Part")
+                    If prodDetails.Rows.Count > 0 Then toitmout = prodDetails.Rows(prodDetails.Rows.Count - 1).Item("Part")
                     lastitem = True
                 End If
             Else
