@@ -57,16 +57,16 @@ Partial Public Class GenerateStatistics
             swGetPart.Start()
             ' Fetching one row more than maxRecords shows whether parts remain. With maxRecords
             ' 100 and 101 rows back, row 100 ends the batch. With 100 rows or fewer, the last row
-            ' ends it and this is the final batch. If no part follows fromItem, the row lookup
-            ' below throws and the Catch returns a "!" message.
-            sqlStr = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
+            ' ends it and this is the final batch. With maxRecords 0 every remaining part is one
+            ' batch, and if no part follows fromItem the range is empty.
+            sqlStr = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
             dt = DataAccess.GetPBSData(sqlStr, "Product", dbLocation).Tables(0)
             fromPart = fromItem
-            If dt.Rows.Count > maxRecords Then
+            If maxRecords > 0 AndAlso dt.Rows.Count > maxRecords Then
                 toPart = dt.Rows(dt.Rows.Count - 2)("Part")
                 endOfFile = False
             Else
-                toPart = dt.Rows(dt.Rows.Count - 1)("Part")
+                If dt.Rows.Count > 0 Then toPart = dt.Rows(dt.Rows.Count - 1)("Part")
                 endOfFile = True
             End If
             swGetPart.Stop()
@@ -207,14 +207,14 @@ Partial Public Class GenerateStatistics
             'Get the next maxRecords part in product following fromItem
             Dim swGetPart As New Stopwatch
             swGetPart.Start()
-            sqlStr = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
+            sqlStr = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
             dt = DataAccess.GetPBSData(sqlStr, "Product", dbLocation).Tables(0)
             fromPart = fromItem
-            If dt.Rows.Count > maxRecords Then
+            If maxRecords > 0 AndAlso dt.Rows.Count > maxRecords Then
                 toPart = dt.Rows(dt.Rows.Count - 2)("Part")
                 endOfFile = False
             Else
-                toPart = dt.Rows(dt.Rows.Count - 1)("Part")
+                If dt.Rows.Count > 0 Then toPart = dt.Rows(dt.Rows.Count - 1)("Part")
                 endOfFile = True
             End If
             swGetPart.Stop()
