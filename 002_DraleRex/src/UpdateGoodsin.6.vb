@@ -665,7 +665,7 @@ Partial Public Class UpdateGoodsin
 
                         'currently 10/02/2011 activetracking is stock item based
                         If Pbsinfoset.Fields("GIJCActiveTracking").Value = True Then
-                            If Val(getO(stkO, xi, "Supp")) >= Val(getO(stkO, xi, "Supp")) And Val(getO(stkO, xi, "Supp")) > 0 Then 'reset the qty supplied for the job
+                            If Val(getO(stkO, xi, "Supp")) >= Val(getO(stkO, xi, "Ord")) And Val(getO(stkO, xi, "Supp")) > 0 Then 'reset the qty supplied for the job
                                 Dim JCTranSet As DAO.Recordset
                                 Dim JCQuery As DAO.QueryDef
                                 ' Parameters keep the packing slip text out of the SQL string. The
