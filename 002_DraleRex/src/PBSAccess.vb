@@ -177,6 +177,22 @@ Module PBS
             trys = trys + 1
         End While
     End Function
+    ''' <summary>
+    ''' Closes each recordset or database given, going on past one that is Nothing or fails to
+    ''' close. The last failure's message goes to errorMessage and the result is then False.
+    ''' </summary>
+    Public Function CloseAll(ByVal ParamArray items() As Object) As Boolean
+        Dim ok As Boolean = True
+        For Each item As Object In items
+            Try
+                If item IsNot Nothing Then item.Close()
+            Catch exc As Exception
+                errorMessage = exc.Message
+                ok = False
+            End Try
+        Next
+        Return ok
+    End Function
     Private Sub Delay()
         Call wait(2)
     End Sub

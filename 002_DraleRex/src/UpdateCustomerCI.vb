@@ -333,38 +333,7 @@ Public Class UpdateCustomerCI
     ''' stored and the result is False.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
-
-        Try
-            Dim ok As Boolean = True
-            ok = CloseItem(Sub() Infoset.Close()) And ok
-            ok = CloseItem(Sub() Pbsinfoset.Close()) And ok
-            ok = CloseItem(Sub() Businfoset.Close()) And ok
-            ok = CloseItem(Sub() GLInfoSet.Close()) And ok
-            ok = CloseItem(Sub() CustSet.Close()) And ok
-            ok = CloseItem(Sub() InvPmtSet.Close()) And ok
-            ok = CloseItem(Sub() CashSet.Close()) And ok
-            ok = CloseItem(Sub() CGrphSet.Close()) And ok
-            ok = CloseItem(Sub() PbsSet.Close()) And ok
-            ok = CloseItem(Sub() StkSet.Close()) And ok
-            ok = CloseItem(Sub() CsgnAreaSet.Close()) And ok
-            ok = CloseItem(Sub() Pbsdb.Close()) And ok
-            ok = CloseItem(Sub() Pbodb.Close()) And ok
-            Return ok
-        Catch ex As Exception
-            PBS.errorMessage = ex.Message
-            Return False
-        End Try
-
-    End Function
-
-    Private Function CloseItem(ByVal closeAction As Action) As Boolean
-        Try
-            closeAction()
-            Return True
-        Catch ex As Exception
-            PBS.errorMessage = ex.Message
-            Return False
-        End Try
+        Return PBS.CloseAll(Infoset, Pbsinfoset, Businfoset, GLInfoSet, CustSet, InvPmtSet, CashSet, CGrphSet, PbsSet, StkSet, CsgnAreaSet, Pbsdb, Pbodb)
     End Function
 
     ''' <summary>

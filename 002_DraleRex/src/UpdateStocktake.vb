@@ -192,31 +192,7 @@ Public Class UpdateStocktake
         Businfoset.MoveFirst()
     End Sub
     Private Function CloseRecordsets() As Boolean
-        Try
-            Dim ok As Boolean = True
-            ok = CloseRs(Infoset) And ok
-            ok = CloseRs(Pbsinfoset) And ok
-            ok = CloseRs(Businfoset) And ok
-            ok = CloseRs(ProdSet) And ok
-            ok = CloseRs(CsgnSet) And ok
-            ok = CloseRs(StkSet) And ok
-            ok = CloseRs(csgnareaset) And ok
-            ok = CloseRs(Pbsdb) And ok
-            ok = CloseRs(Pbodb) And ok
-            Return ok
-        Catch ex As Exception
-            PBS.errorMessage = ex.Message
-            Return False
-        End Try
-    End Function
-    Private Function CloseRs(ByVal rs As Object) As Boolean
-        Try
-            If rs IsNot Nothing Then rs.Close()
-            Return True
-        Catch ex As Exception
-            PBS.errorMessage = ex.Message
-            Return False
-        End Try
+        Return PBS.CloseAll(Infoset, Pbsinfoset, Businfoset, ProdSet, CsgnSet, StkSet, csgnareaset, Pbsdb, Pbodb)
     End Function
 
     Private Function StocktakeUpdate() As Boolean

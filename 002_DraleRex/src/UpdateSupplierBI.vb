@@ -161,27 +161,7 @@ Public Class UpdateSupplierBI
     End Sub
 
     Private Function CloseRecordsets() As Boolean
-        Try
-            Return CloseAll(Sub() Infoset.Close(), Sub() Pbsinfoset.Close(), Sub() Businfoset.Close(),
-                Sub() SuppSet.Close(), Sub() InvPmtSet.Close(), Sub() CashSet.Close(), Sub() SGrphSet.Close(), Sub() GLInfoSet.Close(), Sub() PbsSet.Close(), Sub() csgnareaset.Close(),
-                Sub() Pbsdb.Close(), Sub() Pbodb.Close())
-        Catch ex As Exception
-            PBS.errorMessage = ex.Message
-            Return False
-        End Try
-    End Function
-
-    Private Function CloseAll(ByVal ParamArray closers() As Action) As Boolean
-        Dim ok As Boolean = True
-        For Each c As Action In closers
-            Try
-                c()
-            Catch ex As Exception
-                PBS.errorMessage = ex.Message
-                ok = False
-            End Try
-        Next
-        Return ok
+        Return PBS.CloseAll(Infoset, Pbsinfoset, Businfoset, SuppSet, InvPmtSet, CashSet, SGrphSet, GLInfoSet, PbsSet, csgnareaset, Pbsdb, Pbodb)
     End Function
 
 #End Region
