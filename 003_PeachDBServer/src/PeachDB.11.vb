@@ -74,12 +74,12 @@ Partial Public Class PeachDB
             DBLocation = "c:\pbsvb"
         End If
         dxdb = dbs.OpenDatabase(DBLocation & "\" & Db, False, False, "")
-        dxset = dxdb.OpenRecordset(dxTable)
-        dxset.Index = "UID"
         Try
+            dxset = dxdb.OpenRecordset(dxTable)
+            dxset.Index = "UID"
             dxset.Seek("=", UID)
             If Not (dxset.NoMatch) Then
-                EditRec(dxset)
+                If EditRec(dxset) = False Then Throw New Exception("Error-Edit " & dxset.Name & "-" & errorMessage)
                 If dxset.Fields(FldName).Type = DataTypeEnum.dbBoolean Then
                     If NewValue = "True" Or NewValue = "true" Or NewValue = "-1" Then
                         dxset.Fields(FldName).Value = True
@@ -93,13 +93,13 @@ Partial Public Class PeachDB
                         dxset.Fields(FldName).Value = Trim(NewValue)
                     End If
                 End If
-                UpdateRec(dxset)
+                If UpdateRec(dxset) = False Then Throw New Exception("Error-Update " & dxset.Name & "-" & errorMessage)
             End If
             dxset.Close()
             dxdb.Close()
             UpdateUID = "Success"
         Catch ex As Exception
-            dxset.Close()
+            If Not dxset Is Nothing Then dxset.Close()
             dxdb.Close()
             UpdateUID = "!" & ex.Message
         End Try
@@ -219,6 +219,8 @@ Partial Public Class PeachDB
             End If
             DataSetOut = dtsDataSet
         Catch Ex
+            CloseQuietly(rset, dbPBS, dbPBO)
+            RestoreDirQuiet(saveDir)
             sError = Ex.Message
             dtsDataSet.DataSetName = "!" & Mid(sError, 1, 100)
             DataSetOut = dtsDataSet
@@ -309,6 +311,7 @@ Partial Public Class PeachDB
                 rsCustomer.Close()
                 rsProduct.Close()
                 dbPBS.Close()
+                RestoreDirQuiet(saveDir)
                 DataSetOut = dtsDataSet
                 Return DataSetOut
             End If
@@ -424,11 +427,37 @@ Partial Public Class PeachDB
             End If
             DataSetOut = dtsDataSet
         Catch Ex
+            CloseQuietly(rsSearch, rsPbsInfo, rsPBS, rsCustomer, rsProduct, rsCustPrce, dbPBS)
+            RestoreDirQuiet(saveDir)
             sError = Ex.Message
             dtsDataSet.DataSetName = "!" & Mid(sError, 1, 200)
             DataSetOut = dtsDataSet
         End Try
         GetProductPriceDS = DataSetOut
     End Function  'GetProductPriceDS
+
+    ''' <summary>
+    ''' Closes each recordset, query or database given, skipping one that is Nothing and going
+    ''' on past one that fails to close.
+    ''' </summary>
+    Private Sub CloseQuietly(ByVal ParamArray items() As Object)
+        For Each item As Object In items
+            Try
+                If item IsNot Nothing Then item.Close()
+            Catch
+            End Try
+        Next
+    End Sub
+
+    Private Sub RestoreDirQuiet(ByVal dirPath As String)
+        If Not dirPath > "" Then Return
+        Try
+            ChDir(dirPath)
+            If Mid(dirPath, 2, 1) = ":" Then
+                ChDrive(Mid(dirPath, 1, 1))
+            End If
+        Catch
+        End Try
+    End Sub
 
 End Class
