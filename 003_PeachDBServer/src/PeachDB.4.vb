@@ -39,13 +39,13 @@ Partial Public Class PeachDB
             Dim dt As DataTable
             Dim Info As StreamReader = File.OpenText("c:\pbsvb\co.xml")
             Dim s As String = Info.ReadToEnd
+            Info.Close()
             Dim sr As StringReader
             dt = New DataTable
 
             sr = New StringReader(s)
             ' Rows from co.xml are merged into ds before the update.
             ds.ReadXml(sr, XmlReadMode.InferSchema)
-            Info.Close()
         End If
 
         UpdateCustomerOrderDS = UpdateCustomerOrder(ds, DBLocation)
