@@ -116,10 +116,9 @@ Partial Public Class PeachDB
     Public Function GetInfoFields(ByVal db As String) As DataSet
         Dim DBEngine As New DAO.DBEngine
         Dim ds As New DataSet
+        Dim dbs As DAO.Database = Nothing
+        Dim rst As DAO.Recordset = Nothing
         Try
-            Dim dbs As DAO.Database
-            Dim rst As DAO.Recordset
-
             dbs = DBEngine.OpenDatabase(db, False, True, ";pwd=PASSWORD_PLACEHOLDER;")
             Dim str_dsname As String
             str_dsname = "dsInfo"
@@ -179,6 +178,7 @@ Partial Public Class PeachDB
         Catch ex As Exception
 
             Dim msg As String = ex.Message
+            CloseQuietly(rst, dbs)
             GetInfoFields = ds
         End Try
     End Function
@@ -200,9 +200,9 @@ Partial Public Class PeachDB
         dc3 = New DataColumn("SQL", GetType(String))
         dc4 = New DataColumn("Records", GetType(Integer))
 
+        Dim dbs As DAO.Database = Nothing
+        Dim rst As DAO.Recordset = Nothing
         Try
-            Dim dbs As DAO.Database
-            Dim rst As DAO.Recordset
             Dim tblJokeX As DataTable
 
             dbs = DBEngine.OpenDatabase(db, , True, "")
@@ -266,6 +266,7 @@ Partial Public Class PeachDB
         Catch ex As Exception
 
             Dim msg As String = ex.Message
+            CloseQuietly(rst, dbs)
             GetDS = ds
         End Try
     End Function
@@ -285,10 +286,10 @@ Partial Public Class PeachDB
         dc3 = New DataColumn("SQL", GetType(String))
         dc4 = New DataColumn("Records", GetType(Integer))
 
+        Dim dbs As DAO.Database = Nothing
+        Dim rst As DAO.Recordset = Nothing
+        Dim rstIdx As DAO.Recordset = Nothing
         Try
-            Dim dbs As DAO.Database
-            Dim rst As DAO.Recordset
-            Dim rstIdx As DAO.Recordset
             Dim tblJoke As DataTable
 
             dbs = DBEngine.OpenDatabase(db, , True, "")
@@ -360,6 +361,7 @@ Partial Public Class PeachDB
         Catch ex As Exception
 
             Dim msg As String = ex.Message
+            CloseQuietly(rstIdx, rst, dbs)
             GetDSFilter = ds
         End Try
     End Function
