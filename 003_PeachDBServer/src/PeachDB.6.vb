@@ -74,7 +74,7 @@ Partial Public Class PeachDB
             End If
             custrs.Fields("PftPcYtd").Value = v
             custrs.Fields("LSale").Value = ps.Fields("duedate").Value
-            If Trim(custrs.Fields("FSale").Value & "") = "" Then custrs.Fields("Fsale").Value = ps.Fields("duedate")
+            If Trim(custrs.Fields("FSale").Value & "") = "" Then custrs.Fields("Fsale").Value = ps.Fields("duedate").Value
             custrs.Fields("LastModified").Value = pbsrs.Fields("PbsDate").Value
             If UpdateRec(custrs) = False Then Throw New Exception("Error-Update " & custrs.Name & "-" & errorMessage)
 
@@ -146,9 +146,11 @@ Partial Public Class PeachDB
         ' number and the bill-to code must match. Single quotes are doubled so an apostrophe in
         ' either value stays inside the SQL literal.
         sqlcommand = "Select * from Pbstrans where id= 'IE" & Replace(ps.Fields("InvNo").Value & "", "'", "''") & "' and Billto='" & Replace(ps.Fields("CustSupp").Value & "", "'", "''") & "'"
+        pbst.Close()
         pbst = pbsdb.OpenRecordset(sqlcommand)
         If pbst.RecordCount = 0 Then
             sqlcommand = "Select * from Pbstrans where id= 'JN" & Replace(ps.Fields("InvNo").Value & "", "'", "''") & "' and Billto='" & Replace(ps.Fields("CustSupp").Value & "", "'", "''") & "'"
+            pbst.Close()
             pbst = pbsdb.OpenRecordset(sqlcommand)
         End If
         Try
@@ -162,13 +164,13 @@ Partial Public Class PeachDB
                 ' changed at this point.
                 Return ":No Matching Invoice:" & s & " for Receipt"
             End If
-            EditRec(pbst)
+            If EditRec(pbst) = False Then Throw New Exception("Error-Edit " & pbst.Name & "-" & errorMessage)
             pbst.Fields("Paid").Value = Val(pbst.Fields("Paid").Value & "") + Val(ps.Fields("Amount").Value & "")
             ' UnPaid is derived from Total less the running Paid. With Total 100 and Paid 40, a
             ' receipt of 25 gives Paid 65 and UnPaid 35. An overpayment gives a negative UnPaid.
             pbst.Fields("UnPaid").Value = Val(pbst.Fields("Total").Value & "") - Val(pbst.Fields("Paid").Value & "")
             pbst.Fields("LastPaid").Value = ps.Fields("TrnDate").Value
-            UpdateRec(pbst)
+            If UpdateRec(pbst) = False Then Throw New Exception("Error-Update " & pbst.Name & "-" & errorMessage)
 
             Dim t As String = Trim(ps.Fields("CustSupp").Value & "")
             custrs.Seek("=", t)
@@ -204,7 +206,7 @@ Partial Public Class PeachDB
             custrs.Fields("Total").Value = Val(custrs.Fields("Current").Value & "") + Val(custrs.Fields("ThirtyDays").Value & "") + Val(custrs.Fields("SixtyDays").Value & "") + Val(custrs.Fields("NinetyDays").Value & "")
             custrs.Fields("LastModified").Value = pbsrs.Fields("PbsDate").Value
 
-            UpdateRec(custrs)
+            If UpdateRec(custrs) = False Then Throw New Exception("Error-Update " & custrs.Name & "-" & errorMessage)
 
             Dim y As Integer
             Dim m As Integer
