@@ -30,18 +30,23 @@ Partial Public Class PeachDB
                 sps.Close()
                 spsg.Close()
                 qs.Close()
+                qd.Close()
                 Return (":No Matching Invoice: " & ps.Fields("InvNo").Value & " for Supplier Payment ")
 
             End If
             ' Only the first matching invoice row takes the payment.
-            EditRec(qs)
+            If EditRec(qs) = False Then
+                Throw New Exception("Error-Edit " & qs.Name & "-" & errorMessage)
+            End If
             ' Appending "" turns Null into an empty string, which Val reads as 0. UnPaid must be
             ' worked out after Paid changes: Total 100, Paid 40 and a payment of 25 give Paid 65
             ' and UnPaid 35.
             qs.Fields("Paid").Value = Val(qs.Fields("Paid").Value & "") + Val(ps.Fields("Amount").Value & "")
             qs.Fields("UnPaid").Value = Val(qs.Fields("Total").Value & "") - Val(qs.Fields("Paid").Value & "")
             qs.Fields("LastPaid").Value = ps.Fields("TrnDate").Value
-            UpdateRec(qs)
+            If UpdateRec(qs) = False Then
+                Throw New Exception("Error-Update " & qs.Name & "-" & errorMessage)
+            End If
 
             Dim SuppCode As String = Trim(ps.Fields("CustSupp").Value & "")
             Dim MonthNum As Integer
@@ -88,7 +93,9 @@ Partial Public Class PeachDB
                                          Val(sps.Fields("SixtyDays").Value & "") + _
                                          Val(sps.Fields("NinetyDays").Value & "")
             sps.Fields("LastModified").Value = Inf.Fields("PbsDate").Value
-            UpdateRec(sps)
+            If UpdateRec(sps) = False Then
+                Throw New Exception("Error-Update " & sps.Name & "-" & errorMessage)
+            End If
 
             ' The Seek values must follow the index's field order: supplier, year, month.
             YearNum = Year(ps.Fields("trndate").Value & "")
@@ -113,12 +120,14 @@ Partial Public Class PeachDB
             Inf.Close()
             sps.Close()
             qs.Close()
+            qd.Close()
             spsg.Close()
             Return "Success"
         Catch exp As Exception
             Inf.Close()
             sps.Close()
             qs.Close()
+            qd.Close()
             spsg.Close()
             Return "!" & exp.Message()
         End Try
@@ -156,17 +165,17 @@ Partial Public Class PeachDB
                     Throw New Exception("Error-AddNew " & sps.Name & "-" & errorMessage)
                 End If
                 sps.Fields("SuppCode").Value = Trim(ps.Fields("Suppcode").Value & "")
-                If IsDBNull(ps.Fields("Name")) Then
+                If Not IsDBNull(ps.Fields("Name").Value) Then
                     sps.Fields("name").Value = Trim(ps.Fields("name").Value & "")
                 End If
 
-                If IsDBNull(ps.Fields("address1")) Then
+                If Not IsDBNull(ps.Fields("address1").Value) Then
                     sps.Fields("address1").Value = Trim(ps.Fields("address1").Value & "")
                 End If
-                If IsDBNull(ps.Fields("address2")) Then
+                If Not IsDBNull(ps.Fields("address2").Value) Then
                     sps.Fields("address2").Value = Trim(ps.Fields("address2").Value & "")
                 End If
-                If IsDBNull(ps.Fields("address3")) Then
+                If Not IsDBNull(ps.Fields("address3").Value) Then
                     sps.Fields("address3").Value = Trim(ps.Fields("address3").Value & "")
                 End If
 
@@ -230,6 +239,9 @@ Partial Public Class PeachDB
             Return "Success"
 
         Catch exp As Exception
+            If Inf IsNot Nothing Then Inf.Close()
+            If sps IsNot Nothing Then sps.Close()
+            If spsg IsNot Nothing Then spsg.Close()
             Return "!" & exp.Message()
         End Try
 
