@@ -19,7 +19,7 @@ Partial Public Class PeachDB
         Dim SG As DAO.Recordset = pbsdb.OpenRecordset("CsgnGrph")
         PG.Index = "Part"
         SG.Index = "Part"
-        Dim PC As DAO.Recordset
+        Dim PC As DAO.Recordset = Nothing
 
         Try
             ' The flag is read from the current Info record. OK gates the store stock update.
@@ -75,7 +75,7 @@ Partial Public Class PeachDB
 
             P.Fields("LSaleDate").Value = ps.Fields("duedate").Value
             ' The first sale date is set once and kept afterwards.
-            If Not IsDate(P.Fields("FSaleDate").Value & "") Then P.Fields("FSaleDate").Value = ps.Fields("duedate")
+            If Not IsDate(P.Fields("FSaleDate").Value & "") Then P.Fields("FSaleDate").Value = ps.Fields("duedate").Value
             P.Fields("LastModified").Value = Info.Fields("PbsDate").Value
 
             If OK = True Then
@@ -134,6 +134,7 @@ Partial Public Class PeachDB
                 ps.Fields("WHQty").Value = InStkElseQy
 
                 PC.Close()
+                PC = Nothing
             End If
             ' Product is saved only after the consignment block, so the stock figures set there go
             ' out in the same update.
@@ -190,6 +191,7 @@ Partial Public Class PeachDB
             P.Close()
             PG.Close()
             SG.Close()
+            If PC IsNot Nothing Then PC.Close()
 
             Return "!" & ex.Message
         End Try
