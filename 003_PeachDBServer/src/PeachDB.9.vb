@@ -75,7 +75,7 @@ Partial Public Class PeachDB
             dbprod.Fields("PurValYtd").Value = Val(dbprod.Fields("PurValYtd").Value & "") + Val(ps.Fields("Nett").Value & "")
             dbprod.Fields("LPurDate").Value = ps.Fields("duedate").Value  ' purchase date
             ' FPurDate is only set while it holds no date, so it keeps the first purchase.
-            If Not IsDate(dbprod.Fields("FPurDate").Value & "") Then dbprod.Fields("FPurDate").Value = ps.Fields("duedate")
+            If Not IsDate(dbprod.Fields("FPurDate").Value & "") Then dbprod.Fields("FPurDate").Value = ps.Fields("duedate").Value
             ' The date comes from Info.PbsDate rather than the system clock.
             dbprod.Fields("LastModified").Value = dbinfo.Fields("PbsDate").Value ' today
 
@@ -104,7 +104,7 @@ Partial Public Class PeachDB
                 dbprodcsgn.Fields("LocalQty").Value = Val(dbprodcsgn.Fields("InStkQty").Value & "") - Val(dbprodcsgn.Fields("CustOrdQty").Value & "")
                 dbprodcsgn.Fields("LocalVal").Value = Val(dbprodcsgn.Fields("LocalQty").Value & "") * Val(dbprodcsgn.Fields("AveCost").Value & "")
                 dbprodcsgn.Fields("LPurDate").Value = ps.Fields("duedate").Value  ' add to csgn store purchase date
-                If Not IsDate(dbprodcsgn.Fields("FPurDate").Value & "") Then dbprodcsgn.Fields("FPurDate").Value = ps.Fields("duedate") ' use first purchase date in x/x for csgn store
+                If Not IsDate(dbprodcsgn.Fields("FPurDate").Value & "") Then dbprodcsgn.Fields("FPurDate").Value = ps.Fields("duedate").Value ' use first purchase date in x/x for csgn store
                 If UpdateRec(dbprodcsgn) = False Then Throw New System.Exception("Error-Update " & dbprodcsgn.Name & "-" & errorMessage)
 
                 ' get current whqty from prodcsgn instkqty in old x/x csgn store only else instkqty in prod if prod has no old csgn store
@@ -227,6 +227,7 @@ Partial Public Class PeachDB
         Catch ex As Exception
             ' A leading "!" marks failure. Any record already saved before the error stays saved.
             Status = "!" & ex.Message
+            CloseQuietly(dbprodcsgn, dbcsgngrph, dbprodgrph, dbprod, dbinfo)
         End Try
 
         Return Status
@@ -356,6 +357,7 @@ Partial Public Class PeachDB
             Status = "Success"
         Catch ex As Exception
             Status = "!" & ex.Message
+            CloseQuietly(dbprodcsgn, dbprodgrph, dbprod, dbinfo)
         End Try
 
         Return Status
