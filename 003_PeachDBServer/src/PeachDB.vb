@@ -66,6 +66,9 @@ Partial Public Class PeachDB
                 rec.Close()
                 custrec.Close()
                 prodrec.Close()
+                pbsInfo.Close()
+                sinvrec.Close()
+                custQuery.Close()
                 pDB.Close()
                 oDB.Close()
                 ds.DataSetName = "!CustomerNotFound"
@@ -81,13 +84,13 @@ Partial Public Class PeachDB
                     OrderBy = "ASC"
                 End If
                 GetRecs = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice," _
-                & "StartDate,EndDate FROM CustPrce WHERE (CustCode = '" & Trim(custrec.Fields("Custcode").Value & "") _
+                & "StartDate,EndDate FROM CustPrce WHERE (CustCode = '" & Replace(Trim(custrec.Fields("Custcode").Value & ""), "'", "''") _
                 & "'"
-                GetRecs = GetRecs & " or CustCode = '" & custrec.Fields("PriceAs").Value & "')"
+                GetRecs = GetRecs & " or CustCode = '" & Replace(custrec.Fields("PriceAs").Value & "", "'", "''") & "')"
 
             Else
                 GetRecs = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice," _
-                & "StartDate,EndDate FROM CustPrce WHERE CustCode = '" & Trim(custrec.Fields("Custcode").Value & "") _
+                & "StartDate,EndDate FROM CustPrce WHERE CustCode = '" & Replace(Trim(custrec.Fields("Custcode").Value & ""), "'", "''") _
                 & "'"
             End If
             GetRecs = GetRecs & " ORDER BY CustCode " & OrderBy & " ," _
@@ -124,7 +127,7 @@ Partial Public Class PeachDB
                         prodrec.Index = "Part"
                         prodrec.Seek("=", StkPart)
                     End If
-                    If prodrec.NoMatch = False Then
+                    If StkPart > "" AndAlso prodrec.NoMatch = False Then
                         FoundOK = True
                     End If
                 End If
@@ -173,10 +176,13 @@ Partial Public Class PeachDB
             custrec.Close()
             prodrec.Close()
             pricerec.Close()
+            sinvrec.Close()
+            custQuery.Close()
             pDB.Close()
             oDB.Close()
             Return ds
         Catch ex As Exception
+            CloseQuietly(oDB, pDB)
             ds.DataSetName = "!" & Mid(ex.Message, 1, 49)
             Return ds
         End Try

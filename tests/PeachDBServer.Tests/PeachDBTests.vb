@@ -33,13 +33,17 @@ Public Class PeachDBTests
     <Fact>
     Public Sub GetProductStatusDS_PricesBarcodeForCustomerWithAndWithoutSpecialPrice()
         Dim dir = MakePricedCompany()
-        Dim special = New PeachDBServer.PeachDB().GetProductStatusDS(StatusRequest(), "", "C1", Location(dir))
+        Dim withBlankRow = StatusRequest()
+        withBlankRow.Tables(0).Rows.Add("", "", "1")
+        Dim special = New PeachDBServer.PeachDB().GetProductStatusDS(withBlankRow, "", "C1", Location(dir))
         Dim level = New PeachDBServer.PeachDB().GetProductStatusDS(StatusRequest(), "", "C2", Location(dir))
         Assert.Equal("7.50", special.Tables(0).Rows(0)("Price"))
         Assert.Equal("P1", special.Tables(0).Rows(0)("Part"))
         Assert.Equal("8.50", level.Tables(0).Rows(0)("Price"))
         Assert.Equal("9.00", level.Tables(0).Rows(0)("RefPrice"))
         Assert.Equal("10", level.Tables(0).Rows(0)("Available"))
+        ' a row with neither barcode nor part is not the product sought on the row before
+        Assert.Equal("Not Found", special.Tables(0).Rows(1)("Description"))
     End Sub
 
     <Fact>
