@@ -90,7 +90,7 @@ Partial Public Class PeachDB
                 End If
             Next
             xmlStore = ds.GetXml
-            StoreOrder(xmlStore, DBLocation & "\Store\" & dsPbsTrans.Rows(0)("CustCode") & ".XCO")
+            StoreOrder(xmlStore, DBLocation & "\Store\" & Replace(Replace(dsPbsTrans.Rows(0)("CustCode") & "", "\", "_"), "/", "_") & ".XCO")
             dbOnline = ws.OpenDatabase(DBLocation & "\PBS.Mdb", False, False)
             OnlineDB = ws.OpenDatabase(DBLocation & "\PBO.Mdb", False, False)
             rstPBSInfo = dbOnline.OpenRecordset("PBSInfo")
@@ -152,6 +152,7 @@ Partial Public Class PeachDB
             If rstCustomer.NoMatch = True Then
                 ws.Rollback()
                 ErrorString = "Error - No Matching Customer - " & Reference
+                CloseQuietly(dbOnline, OnlineDB, dbOrders)
                 Return ErrorString
             End If
             If Val(PackSlip) > 0 Then
@@ -160,6 +161,7 @@ Partial Public Class PeachDB
                 If rstPBSTrans.NoMatch = True Then
                     ws.Rollback()
                     ErrorString = "Error - No Matching Packing Slip - " & Trim(PackSlip)
+                    CloseQuietly(dbOnline, OnlineDB, dbOrders)
                     Return ErrorString
                 End If
                 AutoNo = Val(rstPBSTrans.Fields("BatchNo").Value & "")
@@ -198,7 +200,6 @@ Partial Public Class PeachDB
                                         rstProdCsgn.Fields("Part").Value = varitem
                                         rstProdCsgn.Fields("Area").Value = Area
                                     End If
-                                    If EditRec(rstProdCsgn) = False Then Throw New Exception("Error-Edit " & rstProdCsgn.Name & "-" & errorMessage)
                                     If Val(rstProdCsgn.Fields("AveCost").Value & "") = 0 And Val(rstProduct.Fields("AveCost").Value & "") > 0 Then rstProdCsgn.Fields("AveCost").Value = Val(rstProduct.Fields("AveCost").Value & "")
                                     If Val(rstProdCsgn.Fields("LastCost").Value & "") = 0 And Val(rstProduct.Fields("LastCost").Value & "") > 0 Then rstProdCsgn.Fields("LastCost").Value = Val(rstProduct.Fields("LastCost").Value & "")
                                     rstProdCsgn.Fields("CustOrdQty").Value = Val(rstProdCsgn.Fields("CustOrdQty").Value & "") - varSupp
@@ -210,13 +211,14 @@ Partial Public Class PeachDB
                             End If
                         End If
 
-                        EditRec(rstStkTabs)
+                        If EditRec(rstStkTabs) = False Then Throw New Exception("Error-Edit " & rstStkTabs.Name & "-" & errorMessage)
                         rstStkTabs.Fields("BatchNo").Value = 0
-                        UpdateRec(rstStkTabs)
+                        If UpdateRec(rstStkTabs) = False Then Throw New Exception("Error-Update " & rstStkTabs.Name & "-" & errorMessage)
                         rstStkTabs.MoveNext()
                     Loop
                 End If
                 rstStkTabs.Close()
+                qdfStk.Close()
 
             End If
             rstPBSTrans.Fields("CustCode").Value = Reference
@@ -304,6 +306,7 @@ Partial Public Class PeachDB
                         If rstStkTrans.NoMatch = True Then
                             ws.Rollback()
                             ErrorString = "Error - No Matching Packing Slip UID - " & Trim(Val(dsStkTrans.Rows(counter)("UID")))
+                            CloseQuietly(dbOnline, OnlineDB, dbOrders)
                             Return ErrorString
                         Else
                             If EditRec(rstStkTrans) = False Then Throw New Exception("Error-EditRec " & rstStkTrans.Name & "-" & errorMessage)
@@ -333,13 +336,11 @@ Partial Public Class PeachDB
                         rstStkTrans.Fields("PreTaxPrice").Value = Val(dsStkTrans.Rows(counter)("Price"))
                         webGST = rstStkTrans.Fields("Nett").Value
                         pbslineTotal = pbslineTotal + Val(rstStkTrans.Fields("Nett").Value & "")
-                        curTaxTotal = curTaxTotal + rstStkTrans.Fields("Nett").Value * pickItemGST / 100
                     Else
                         rstStkTrans.Fields("TaxPrice").Value = Val(dsStkTrans.Rows(counter)("Price"))
                         rstStkTrans.Fields("PreTaxPrice").Value = (Val(dsStkTrans.Rows(counter)("Price"))) / ((100 + TaxRateG) / 100)
                         webGST = rstStkTrans.Fields("Nett").Value / ((100 + TaxRateG) / 100)
                         pbslineTotal = pbslineTotal + rstStkTrans.Fields("Nett").Value / ((100 + TaxRateG) / 100)
-                        curTaxTotal = curTaxTotal + rstStkTrans.Fields("Nett").Value / ((100 + pickItemGST) / 100) * pickItemGST / 100
                     End If
                     rstStkTrans.Fields("DueDate").Value = dsPbsTrans.Rows(0)("DueDate")
                     rstStkTrans.Fields("ShipDate").Value = dsPbsTrans.Rows(0)("DueDate")
@@ -390,6 +391,11 @@ Partial Public Class PeachDB
                             End If
                         End If
                     End If
+                    If rstPBSInfo.Fields("GSTIncPrice").Value = False Then
+                        curTaxTotal = curTaxTotal + rstStkTrans.Fields("Nett").Value * pickItemGST / 100
+                    Else
+                        curTaxTotal = curTaxTotal + rstStkTrans.Fields("Nett").Value / ((100 + pickItemGST) / 100) * pickItemGST / 100
+                    End If
                     VATCode = Trim(rstStkTrans.Fields("TaxCode").Value)
                     If VATCode < "A" Or VATCode > "H" Then VATCode = "G"
                     If VATCode = "A" Then varPartsA = varPartsA + webGST
@@ -404,10 +410,12 @@ Partial Public Class PeachDB
 
                     rstStkTrans.Fields("PartsLabour").Value = "P"
                     varProfit = varProfit + Val(rstStkTrans.Fields("Profit").Value & "")
-                    If rstPBSInfo.Fields("GSTIncPrice").Value = False Then
-                        curTaxTotal = curTaxTotal + curFreight * pickItemGST / 100
-                    Else
-                        curTaxTotal = curTaxTotal + curFreight / ((100 + pickItemGST) / 100) * pickItemGST / 100
+                    If linitems = 1 Then
+                        If rstPBSInfo.Fields("GSTIncPrice").Value = False Then
+                            curTaxTotal = curTaxTotal + curFreight * pickItemGST / 100
+                        Else
+                            curTaxTotal = curTaxTotal + curFreight / ((100 + pickItemGST) / 100) * pickItemGST / 100
+                        End If
                     End If
                     priceinc = pbslineTotal + curTaxTotal + curFreight
                     rstStkTrans.Fields("ID").Value = "CO" & Trim(Str(PbsTransNo))
@@ -436,12 +444,12 @@ Partial Public Class PeachDB
                     If Val(dsStkTrans.Rows(counter)("UID")) > 0 And Val(dsPbsTrans.Rows(0)("PackSlip")) > 0 Then
                         rstCOInv.Seek("=", Reference, Val(dsPbsTrans.Rows(0)("PackSlip")), ProdStatus)
                         If rstCOInv.NoMatch = True Then
-                            AddNewRec(rstCOInv)
+                            If AddNewRec(rstCOInv) = False Then Throw New Exception("Error-AddNew " & rstCOInv.Name & "-" & errorMessage)
                         Else
-                            EditRec(rstCOInv)
+                            If EditRec(rstCOInv) = False Then Throw New Exception("Error-Edit " & rstCOInv.Name & "-" & errorMessage)
                         End If
                     Else
-                        AddNewRec(rstCOInv)
+                        If AddNewRec(rstCOInv) = False Then Throw New Exception("Error-AddNew " & rstCOInv.Name & "-" & errorMessage)
                     End If
                     If dsPbsTrans.Rows(0)("CustCode") > "" Then rstCOInv.Fields("CustCode").Value = dsPbsTrans.Rows(0)("CustCode")
                     rstCOInv.Fields("PackSlip").Value = Trim(Str(PbsTransNo))
@@ -454,7 +462,7 @@ Partial Public Class PeachDB
                     rstCOInv.Fields("QtyOrdered").Value = Val(dsStkTrans.Rows(counter)("Supp") & "")
                     rstCOInv.Fields("PriceOrdered").Value = Val(dsStkTrans.Rows(counter)("Price") & "")
                     rstCOInv.Fields("Lne").Value = counter
-                    UpdateRec(rstCOInv)
+                    If UpdateRec(rstCOInv) = False Then Throw New Exception("Error-Update " & rstCOInv.Name & "-" & errorMessage)
                 End If
             Next
 
@@ -471,6 +479,7 @@ Partial Public Class PeachDB
                     Loop
                 End If
                 rstStkTemp.Close()
+                qdfStk.Close()
 
             End If
 
@@ -545,6 +554,7 @@ Partial Public Class PeachDB
         Catch ex As Exception
 
             If InError = True Then ws.Rollback()
+            CloseQuietly(dbOnline, OnlineDB, dbOrders)
             ErrorString = "!" & ex.Message
         End Try
 

@@ -53,9 +53,8 @@ Public Class PeachDBTests
         Assert.True(IsDBNull(ds.Tables(0).Rows(0)("Price")))
     End Sub
 
-    <Fact>
-    Public Sub UpdateCustomerOrderDS_WritesOrderWithTwoLines()
-        Dim dir = MakePricedCompany()
+    ''' <summary>An order for C1 as the importers hand it over (Total 0: the server works out GST and total).</summary>
+    Private Shared Function OrderRequest(freight As String, ParamArray lines()() As String) As DataSet
         Dim ds As New DataSet
         Dim p = ds.Tables.Add("Pbstrans")
         For Each c In {"CustCode", "BillTo", "OrderNo", "PackSlip", "Status", "DueDate", "Area", "Name", "Address1", "Address2", "Address3", "DelName", "DelAd1", "DelAd2", "DelAd3",
@@ -64,14 +63,22 @@ Public Class PeachDBTests
             p.Columns.Add(c).DefaultValue = ""
         Next
         Dim r = p.NewRow()
-        r("CustCode") = "C1" : r("OrderNo") = "555" : r("PackSlip") = "0" : r("Status") = "F" : r("DueDate") = "31/01/2024"
+        r("CustCode") = "C1" : r("OrderNo") = "555" : r("PackSlip") = "0" : r("Status") = "F" : r("DueDate") = "31/01/2024" : r("Freight") = freight
         p.Rows.Add(r)
         Dim s = ds.Tables.Add("Stktrans")
         For Each c In {"UID", "Part", "Ord", "Supp", "Description", "RefPart", "Price", "RefPrice", "Disc"}
             s.Columns.Add(c)
         Next
-        s.Rows.Add("0", "P1", "2", "2", "Brake pad", "", "9", "9", "")
-        s.Rows.Add("0", "P2", "1", "1", "Air filter", "", "12", "12", "")
+        For Each line In lines
+            s.Rows.Add(line)
+        Next
+        Return ds
+    End Function
+
+    <Fact>
+    Public Sub UpdateCustomerOrderDS_WritesOrderWithTwoLines()
+        Dim dir = MakePricedCompany()
+        Dim ds = OrderRequest("", {"0", "P1", "2", "2", "Brake pad", "", "9", "9", ""}, {"0", "P2", "1", "1", "Air filter", "", "12", "12", ""})
 
         Dim pdb As New PeachDBServer.PeachDB
         Assert.Equal("101", pdb.UpdateCustomerOrderDS(ds, Location(dir)))
@@ -91,5 +98,20 @@ Public Class PeachDBTests
         Assert.Equal({"C1|101|P1|18", "C1|101|P2|12"}, orders.Rows.Cast(Of DataRow).Select(Function(x) String.Join("|", x.ItemArray)).ToArray())
         Assert.Equal("101", pdb.GetDS("Select PackSlipNo from Info", dir & "/PBS.Mdb", "I").Tables("I").Rows(0)(0).ToString())
         Assert.True(File.Exists(Path.Combine(dir, "Store", "C1.XCO")))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateCustomerOrderDS_TaxesEachLineAtItsCodesRate_AndFreightOnce()
+        Dim dir = MakePricedCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE PBSInfo SET TaxRateF = 5; UPDATE Product SET TaxCode = 'F' WHERE Part = 'P2';")
+        Dim ds = OrderRequest("5", {"0", "P1", "2", "2", "Brake pad", "", "9", "9", ""}, {"0", "P2", "1", "1", "Air filter", "", "12", "12", ""})
+
+        Dim pdb As New PeachDBServer.PeachDB
+        Assert.Equal("101", pdb.UpdateCustomerOrderDS(ds, Location(dir)))
+
+        ' 18 at 10% and 12 at code F's 5%, and freight of 5 taxed once: 1.80 + 0.60 + 0.50
+        Dim trn = pdb.GetDS("Select GST, Total from PbsTrans", dir & "/PBO.Mdb", "T").Tables("T").Rows(0)
+        Assert.Equal(2.9, CDbl(trn("GST")), 6)
+        Assert.Equal(37.9, CDbl(trn("Total")), 6)
     End Sub
 End Class
