@@ -76,7 +76,7 @@ Partial Public Class PeachDB
                                 If Trim(custprceset(CustSubGroup, I) & "") = "" Or Trim(custprceset(CustSubGroup, I) & "") = Trim(PDateF) Then
                                     ' Each break above 1 is recorded once, in the form "n , ". For
                                     ' example, breaks 5 and 10 give "5 , 10 , ".
-                                    If InStr(Me.QtyPriceLevels, Trim(Val(custprceset(custQty, I) & "")) & " , ") = 0 Then Me.QtyPriceLevels = Me.QtyPriceLevels & Trim(Val(custprceset(custQty, I) & "")) & " , "
+                                    If InStr(" " & Me.QtyPriceLevels, " " & Trim(Val(custprceset(custQty, I) & "")) & " , ") = 0 Then Me.QtyPriceLevels = Me.QtyPriceLevels & Trim(Val(custprceset(custQty, I) & "")) & " , "
                                 End If
                             End If
                         End If
@@ -134,7 +134,7 @@ Partial Public Class PeachDB
                     If DateEligible = False Then
                         If Trim(custprceset(CustStockCode, I) & "") > "" And Trim(custprceset(CustStockCode, I) & "") = Trim(ps.Fields("Part").Value & "") Then
                             If Val(custprceset(custQty, I) & "") > 1 Then
-                                If InStr(Me.QtyPriceLevels, Trim(Val(custprceset(custQty, I) & "")) & " , ") = 0 Then Me.QtyPriceLevels = Me.QtyPriceLevels & Trim(Val(custprceset(custQty, I) & "")) & " , "
+                                If InStr(" " & Me.QtyPriceLevels, " " & Trim(Val(custprceset(custQty, I) & "")) & " , ") = 0 Then Me.QtyPriceLevels = Me.QtyPriceLevels & Trim(Val(custprceset(custQty, I) & "")) & " , "
                             End If
                         End If
                         If CQty >= Val(custprceset(custQty, I) & "") Or Val(custprceset(custQty, I) & "") <= 1 Then
