@@ -20,6 +20,8 @@ Partial Public Class PeachDB
         ProdGrph.Index = "Part"
         Dim CsgnGrph As DAO.Recordset = pbsdb.OpenRecordset("CsgnGrph")
         CsgnGrph.Index = "Part"
+        Dim KitQuery As DAO.QueryDef = Nothing
+        Dim Kit As DAO.Recordset = Nothing
         Try
             ' The ProdCsgn Part index takes part and area, so one row exists per part per store.
             Csgn.Index = "Part"
@@ -51,9 +53,9 @@ Partial Public Class PeachDB
             ' The kit code is passed as a query parameter, so quotes in a part code cannot alter
             ' the SQL.
             Dim sql As String = "PARAMETERS pKitCode Text ( 255 ); SELECT * FROM Kit Where KitCode = [pKitCode]"
-            Dim KitQuery As DAO.QueryDef = pbsdb.CreateQueryDef("", sql)
+            KitQuery = pbsdb.CreateQueryDef("", sql)
             KitQuery.Parameters("pKitCode").Value = Part
-            Dim Kit As DAO.Recordset = KitQuery.OpenRecordset()
+            Kit = KitQuery.OpenRecordset()
             Qty = 0
             Cost = 0
             ' A kit code with no component rows changes nothing and still returns "Success".
@@ -168,7 +170,7 @@ Partial Public Class PeachDB
                         ' When SupressKitTrn is set, no stock transactions are logged for the
                         ' components or the kit. All other updates still happen.
                         If PBSInfo.Fields("SupressKitTrn").Value = False Then
-                            AddNewRec(Stktrans)
+                            If AddNewRec(Stktrans) = False Then Throw New Exception("Error-AddNew Kit " & Stktrans.Name & "-" & errorMessage)
                             Stktrans.Fields("ID").Value = "KM" & Trim(ps.Fields("InvNo").Value & "")
                             Stktrans.Fields("Reference").Value = Trim(ps.Fields("Reference").Value & "")
                             Stktrans.Fields("FromArea").Value = StoreCode
@@ -185,7 +187,7 @@ Partial Public Class PeachDB
                             Stktrans.Fields("WHQty").Value = WHQty
                             Stktrans.Fields("BatchNo").Value = Trim(ps.Fields("BatchNo").Value & "")
                             Stktrans.Fields("Source").Value = Trim(ps.Fields("Source").Value & "")
-                            UpdateRec(Stktrans)
+                            If UpdateRec(Stktrans) = False Then Throw New Exception("Error-UpdateRec Kit " & Stktrans.Name & "-" & errorMessage)
                         End If
                     End If
                     Kit.MoveNext()
@@ -199,9 +201,9 @@ Partial Public Class PeachDB
                     If Product.Fields("ZeroStock").Value = False Then
                         If EditRec(Product) = False Then Throw New Exception("Error-EditRec Kit " & Product.Name & "-" & errorMessage)
                         WkCost1 = Val(Product.Fields("AveCost").Value & "")
-                        ' WkQty1 is the kit's stock less the quantity built, and WkQty2 adds it
-                        ' back, so WkQty2 equals the stock read before the increment at 207.
-                        WkQty1 = Val(Product.Fields("InStkQty").Value & "") - (Supp * KitMult)
+                        ' WkQty1 is the kit's stock read before the increment, and WkQty2 adds
+                        ' the quantity built.
+                        WkQty1 = Val(Product.Fields("InStkQty").Value & "")
                         WkQty2 = WkQty1 + (Supp * KitMult)
                         WkVal2 = Qty
 
@@ -213,7 +215,7 @@ Partial Public Class PeachDB
                             Product.Fields("AveCost").Value = Qty
                         Else
                             ' This is a weighted average of old stock at the old cost and the
-                            ' built quantity at Qty. For example, with AveCost 10, stock 8 and
+                            ' built quantity at Qty. For example, with AveCost 10, stock 6 and
                             ' Supp 2: WkQty1 = 6, WkQty2 = 8, Qty 12, so (6×10 + 2×12) / 8 = 10.5.
                             Product.Fields("AveCost").Value = ((WkQty1 * WkCost1) + (Supp * KitMult * Qty)) / WkQty2
                         End If
@@ -230,7 +232,7 @@ Partial Public Class PeachDB
                             Dim PurchVal As Double = Val(Csgn.Fields("AveCost").Value & "")
                             Dim PurQty As Single = Val(Csgn.Fields("InStkQty").Value & "")
                             Dim WkQtySt2 As Single
-                            WkQtySt2 = WkQty1 + (Supp * KitMult)
+                            WkQtySt2 = PurQty + (Supp * KitMult)
                             Csgn.Fields("InStkQty").Value = Val(Csgn.Fields("InStkQty").Value & "") + (Supp * KitMult)
                             Csgn.Fields("LastCost").Value = Qty
                             ' The store row averages its own prior cost and quantity with the
@@ -269,7 +271,7 @@ Partial Public Class PeachDB
                     ' The kit transaction is logged even when the kit is ZeroStock. In that case
                     ' Cost1 is still 0.
                     If PBSInfo.Fields("SupressKitTrn").Value = False Then
-                        AddNewRec(Stktrans)
+                        If AddNewRec(Stktrans) = False Then Throw New Exception("Error-AddNew Kit " & Stktrans.Name & "-" & errorMessage)
                         Stktrans.Fields("ID").Value = "KM" & Trim(ps.Fields("InvNo").Value & "")
                         Stktrans.Fields("Reference").Value = Trim(ps.Fields("Reference").Value & "")
                         Stktrans.Fields("FromArea").Value = StoreCode
@@ -283,7 +285,7 @@ Partial Public Class PeachDB
                         Stktrans.Fields("WHQty").Value = WHQty
                         Stktrans.Fields("BatchNo").Value = Trim(ps.Fields("BatchNo").Value & "")
                         Stktrans.Fields("Source").Value = Trim(ps.Fields("Source").Value & "")
-                        UpdateRec(Stktrans)
+                        If UpdateRec(Stktrans) = False Then Throw New Exception("Error-UpdateRec Kit " & Stktrans.Name & "-" & errorMessage)
                     End If
                 End If
             End If
@@ -294,14 +296,19 @@ Partial Public Class PeachDB
             CsgnGrph.Close()
             Csgn.Close()
             Stktrans.Close()
+            Kit.Close()
+            KitQuery.Close()
             Return "Success"
         Catch myerror As Exception
             Info.Close()
             PBSInfo.Close()
             Product.Close()
             ProdGrph.Close()
+            CsgnGrph.Close()
             Csgn.Close()
             Stktrans.Close()
+            If Not Kit Is Nothing Then Kit.Close()
+            If Not KitQuery Is Nothing Then KitQuery.Close()
             ' The "!" prefix is how callers tell failure from "Success".
             Return "!" & myerror.Message
         End Try
