@@ -147,107 +147,111 @@ Public Class Form1
             Dim barH As Integer
             Dim fntH As Double
             Dim outerLabel As String         ' layout to print name
-            While printReader.Peek() >= 0
-                ' The whole line is upper-cased before splitting, so descriptions, locations and
-                ' outer-label text print in capitals.
-                line = UCase(printReader.ReadLine())
-                fields = line.Split("^")
-                ' create array from txt data; fields a line leaves out stay empty, not the line before's
-                arr = New String(9) {}
-                For i = 0 To fields.Length - 1
-                    arr(i) = xTrim(fields(i))
-                Next
-                If arr.Length > 0 Then
-                    cmd = LCase(xTrim(arr(0)))      ' get command part of file prodlbl~, prodinv~, Lcnlbl~ 
-                    If cmd = "trans" Then
-                        dir = xTrim(arr(1))          ' the folder where all executables are
-                        dat = xTrim(arr(2))          ' data file ( product file for prodlbl, Location file for Lcnlbl and Trn file for Prodinv )
-                        pf = xTrim(arr(3))           ' printer friendly name for directing output
-                    ElseIf cmd = "prodlbl" Then
-                        dir = xTrim(arr(1))          ' the folder where all executables are
-                        part = xTrim(arr(2))         ' part number
-                        descr = xTrim(arr(3))        ' product description
-                        dat = xTrim(arr(4))          ' barcode number
-                        loc = xTrim(arr(5))          ' location
-                        ' Val always reads "." as the decimal point, whatever the regional
-                        ' settings, and gives 0 for non-numeric text.
-                        price1 = Val(arr(6) & "")           ' price1
-                        fld1 = xTrim(arr(7))            ' outer label
-                        fld2 = xTrim(arr(8))            ' outer label
-                        fld3 = xTrim(arr(9))            ' outer label
+            Try
+                While printReader.Peek() >= 0
+                    ' The whole line is upper-cased before splitting, so descriptions, locations and
+                    ' outer-label text print in capitals.
+                    line = UCase(printReader.ReadLine())
+                    fields = line.Split("^")
+                    ' create array from txt data; fields a line leaves out stay empty, not the line before's
+                    arr = New String(9) {}
+                    For i = 0 To fields.Length - 1
+                        arr(i) = xTrim(fields(i))
+                    Next
+                    If arr.Length > 0 Then
+                        cmd = LCase(xTrim(arr(0)))      ' get command part of file prodlbl~, prodinv~, Lcnlbl~ 
+                        If cmd = "trans" Then
+                            dir = xTrim(arr(1))          ' the folder where all executables are
+                            dat = xTrim(arr(2))          ' data file ( product file for prodlbl, Location file for Lcnlbl and Trn file for Prodinv )
+                            pf = xTrim(arr(3))           ' printer friendly name for directing output
+                        ElseIf cmd = "prodlbl" Then
+                            dir = xTrim(arr(1))          ' the folder where all executables are
+                            part = xTrim(arr(2))         ' part number
+                            descr = xTrim(arr(3))        ' product description
+                            dat = xTrim(arr(4))          ' barcode number
+                            loc = xTrim(arr(5))          ' location
+                            ' Val always reads "." as the decimal point, whatever the regional
+                            ' settings, and gives 0 for non-numeric text.
+                            price1 = Val(arr(6) & "")           ' price1
+                            fld1 = xTrim(arr(7))            ' outer label
+                            fld2 = xTrim(arr(8))            ' outer label
+                            fld3 = xTrim(arr(9))            ' outer label
 
-                        Dim ds As New DataSet
-                        Dim dt As New DataTable
-                        ' printReport names each ReportDataSource after its table, so this name
-                        ' has to match the data set name inside the layout.
-                        dt.TableName = "pdalabel"
-                        W = Type.GetType("System.String")
-                        D = Type.GetType("System.Double")
-                        dt.Columns.Add("Part", W)
-                        dt.Columns.Add("Descr", W)
-                        dt.Columns.Add("Barcode", Type.GetType("System.Byte[]")) ' picture data type
-                        dt.Columns.Add("Location", W)
-                        dt.Columns.Add("Price1", D)
-                        dt.Columns.Add("fld1", W)
-                        dt.Columns.Add("fld2", W)
-                        dt.Columns.Add("fld3", W)
+                            Dim ds As New DataSet
+                            Dim dt As New DataTable
+                            ' printReport names each ReportDataSource after its table, so this name
+                            ' has to match the data set name inside the layout.
+                            dt.TableName = "pdalabel"
+                            W = Type.GetType("System.String")
+                            D = Type.GetType("System.Double")
+                            dt.Columns.Add("Part", W)
+                            dt.Columns.Add("Descr", W)
+                            dt.Columns.Add("Barcode", Type.GetType("System.Byte[]")) ' picture data type
+                            dt.Columns.Add("Location", W)
+                            dt.Columns.Add("Price1", D)
+                            dt.Columns.Add("fld1", W)
+                            dt.Columns.Add("fld2", W)
+                            dt.Columns.Add("fld3", W)
 
-                        Dim bcd As Limilabs.Barcode.BaseBarcode
-                        bcd = BarcodeFactory.GetBarcode(Limilabs.Barcode.Symbology.Code39)
-                        ' Symbology follows the barcode length: 8 characters gives EAN8, 13 gives
-                        ' EAN13, and any other length stays Code39.
-                        If Len(dat) = 8 Then bcd = BarcodeFactory.GetBarcode(Limilabs.Barcode.Symbology.EAN8)
-                        If Len(dat) = 13 Then bcd = BarcodeFactory.GetBarcode(Limilabs.Barcode.Symbology.EAN13)
-                        bcd.Number = dat
-                        bcd.ChecksumAdd = chkAddCheckDigit.Checked
-                        bcd.IsNumberVisible = chkNumbersVis.Checked
-                        bcd.ForeColor = Color.Black
-                        ' will get these values from interface settings - 11/07/15
-                        barH = Val(txtBarHeight.Text)
-                        If Val(barH) = 0 Then barH = 30
-                        bcd.Height = barH             ' height in points
-                        fntH = Val(txtFontHeight.Text)
-                        If Val(fntH) = 0 Then fntH = 0.25
-                        bcd.FontHeight = fntH
-                        tmp = Val(txtBarWidth.Text)              ' ok to add borders
-                        If Val(tmp) = 0 Then tmp = 1
-                        bcd.NarrowBarWidth = tmp
+                            Dim bcd As Limilabs.Barcode.BaseBarcode
+                            bcd = BarcodeFactory.GetBarcode(Limilabs.Barcode.Symbology.Code39)
+                            ' Symbology follows the barcode length: 8 characters gives EAN8, 13 gives
+                            ' EAN13, and any other length stays Code39.
+                            If Len(dat) = 8 Then bcd = BarcodeFactory.GetBarcode(Limilabs.Barcode.Symbology.EAN8)
+                            If Len(dat) = 13 Then bcd = BarcodeFactory.GetBarcode(Limilabs.Barcode.Symbology.EAN13)
+                            bcd.Number = dat
+                            bcd.ChecksumAdd = chkAddCheckDigit.Checked
+                            bcd.IsNumberVisible = chkNumbersVis.Checked
+                            bcd.ForeColor = Color.Black
+                            ' will get these values from interface settings - 11/07/15
+                            barH = Val(txtBarHeight.Text)
+                            If Val(barH) = 0 Then barH = 30
+                            bcd.Height = barH             ' height in points
+                            fntH = Val(txtFontHeight.Text)
+                            If Val(fntH) = 0 Then fntH = 0.25
+                            bcd.FontHeight = fntH
+                            tmp = Val(txtBarWidth.Text)              ' ok to add borders
+                            If Val(tmp) = 0 Then tmp = 1
+                            bcd.NarrowBarWidth = tmp
 
-                        Dim drw As DataRow = dt.NewRow
-                        drw("Part") = part
-                        drw("Descr") = descr
-                        ' Rendered as EMF bytes because the Barcode column is Byte[], for an image
-                        ' item in the layout.
-                        drw("Barcode") = bcd.Render(Limilabs.Barcode.ImageType.Emf, 10, 10)
-                        drw("Location") = loc
-                        drw("Price1") = price1
-                        ' The file's fields 7 and 8 are replaced here by the on-screen left and
-                        ' right vertical texts. Only field 9 reaches Fld3 from the file.
-                        fld1 = txtLeftVT.Text
-                        fld2 = txtRightVT.Text
-                        drw("Fld1") = fld1
-                        drw("Fld2") = fld2
-                        drw("Fld3") = fld3
+                            Dim drw As DataRow = dt.NewRow
+                            drw("Part") = part
+                            drw("Descr") = descr
+                            ' Rendered as EMF bytes because the Barcode column is Byte[], for an image
+                            ' item in the layout.
+                            drw("Barcode") = bcd.Render(Limilabs.Barcode.ImageType.Emf, 10, 10)
+                            drw("Location") = loc
+                            drw("Price1") = price1
+                            ' The file's fields 7 and 8 are replaced here by the on-screen left and
+                            ' right vertical texts. Only field 9 reaches Fld3 from the file.
+                            fld1 = txtLeftVT.Text
+                            fld2 = txtRightVT.Text
+                            drw("Fld1") = fld1
+                            drw("Fld2") = fld2
+                            drw("Fld3") = fld3
 
-                        dt.Rows.Add(drw)
-                        ds.Tables.Add(dt)
+                            dt.Rows.Add(drw)
+                            ds.Tables.Add(dt)
 
-                        outerLabel = Trim(txtProdLab.Text & "")
-                        If outerLabel = "" Then outerLabel = "pdaLabel.rdl"
-                        If System.IO.File.Exists(Application.StartupPath & "\" & outerLabel) Then
-                            printReport(ds, outerLabel)
-                        Else
-                            MsgBox(outerLabel & " not found...", vbExclamation)
+                            outerLabel = Trim(txtProdLab.Text & "")
+                            If outerLabel = "" Then outerLabel = "pdaLabel.rdl"
+                            If System.IO.File.Exists(Application.StartupPath & "\" & outerLabel) Then
+                                printReport(ds, Application.StartupPath & "\" & outerLabel)
+                            Else
+                                MsgBox(outerLabel & " not found...", vbExclamation)
+                            End If
+
+                        ElseIf cmd = "Lcnlbl" Then
+                        ElseIf cmd = "OrdPrg" Then
+                            ' print orders
                         End If
-
-                    ElseIf cmd = "Lcnlbl" Then
-                    ElseIf cmd = "OrdPrg" Then
-                        ' print orders
+                    Else
+                        fileErr = True
                     End If
-                Else
-                    fileErr = True
-                End If
-            End While
+                End While
+            Catch ex As Exception
+                tlblStatus.Text = "### " + ex.Message
+            End Try
             printReader.Close()             ' close file
             printfile.Close()
 
@@ -359,6 +363,7 @@ Public Class Form1
         ' In Report a few pages
         Dim pageImage As New Metafile(m_streams.Item(m_currentPageIndex))
         ev.Graphics.DrawImage(pageImage, ev.PageBounds)
+        pageImage.Dispose()
         m_currentPageIndex = m_currentPageIndex + 1
         ' Print keeps raising PrintPage, one page per call, until this is False.
         ev.HasMorePages = (m_currentPageIndex < m_streams.Count)
@@ -717,7 +722,7 @@ Public Class Form1
                     pf = pf & Trim(dr("Location") & "") & del
                     ' "#.#0" gives two decimals: 12.5 becomes "12.50" and 0 becomes ".00", which
                     ' Val reads back as 0.
-                    pf = pf & Format(Val(dr("Price1") & ""), "#.#0") & del
+                    pf = pf & Val(Convert.ToString(dr("Price1"), Globalization.CultureInfo.InvariantCulture)).ToString("#.#0", Globalization.CultureInfo.InvariantCulture) & del
                     pf = pf & "1"
                     If radQtyLab.Checked = True Then
                         q = Val(dr("Qty") & "")

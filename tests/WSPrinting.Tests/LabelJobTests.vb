@@ -47,7 +47,7 @@ Public Class LabelJobTests
         Directory.CreateDirectory(Path.Combine(printFolder, "Processed"))
         Dim f As New Global.WSPrinting.Form1
         Ctl(Of TextBox)(f, "txtPrintFolder").Text = printFolder
-        ' The layout is looked for beside the running executable (here the test host) and read from the current folder.
+        ' The layout is looked for and read beside the running executable (here the test host).
         Dim host = Application.StartupPath & "/"
         Directory.SetCurrentDirectory(host)
         Dim layout = New Uri(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "pdaLabel.rdl"))
