@@ -373,7 +373,7 @@ Partial Public Class DraleRex
                         If Rs0.Fields("PriceLastInvoiced").Value = True Then
 
 
-                            Rs3 = Db.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Trim(Rs0.Fields("CustCode").Value & "") & "' and Part ='" & Rs.Fields("Part").Value & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, Rs2.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc ", , , )
+                            Rs3 = Db.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Replace(Trim(Rs0.Fields("CustCode").Value & ""), "'", "''") & "' and Part ='" & Rs.Fields("Part").Value & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, Rs2.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc ", , , )
 
 
                             If Rs3.RecordCount > 0 Then
@@ -398,14 +398,14 @@ Partial Public Class DraleRex
                         End If
 
                         sql = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate FROM CustPrce "
-                        sql = sql & "WHERE ((CustCode = '" & Trim(Rs0.Fields("Custcode").Value & "") & "'"
+                        sql = sql & "WHERE ((CustCode = '" & Replace(Trim(Rs0.Fields("Custcode").Value & ""), "'", "''") & "'"
 
                         If Trim(Rs0.Fields("PriceAs").Value & "") > "" Then
-                            sql = sql & " or CustCode = '" & Rs0.Fields("PriceAs").Value & "'"
+                            sql = sql & " or CustCode = '" & Replace(Rs0.Fields("PriceAs").Value & "", "'", "''") & "'"
                         End If
 
                         If Trim(Rs0.Fields("PriceAs2").Value & "") > "" Then
-                            sql = sql & " or CustCode = '" & Rs0.Fields("PriceAs2").Value & "'"
+                            sql = sql & " or CustCode = '" & Replace(Rs0.Fields("PriceAs2").Value & "", "'", "''") & "'"
                         End If
 
                         sql = sql & ")"
