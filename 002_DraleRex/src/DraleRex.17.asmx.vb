@@ -176,6 +176,8 @@ Partial Public Class DraleRex
             If rsCust.NoMatch = True Then
                 Wa.Rollback()
                 UpdateCustomerOrder = "!Error - No Matching Customer - " & CustCode
+                closeQuietly(dbMain)
+                closeQuietly(dbTrans)
                 Exit Function
 
             End If
@@ -190,7 +192,8 @@ Partial Public Class DraleRex
                 If rsPbsTrn.NoMatch = True Then
                     Wa.Rollback()
                     UpdateCustomerOrder = "!Error - No Matching Packing Slip - " & Trim(PackSlip)
-
+                    closeQuietly(dbMain)
+                    closeQuietly(dbTrans)
                     Exit Function
                 End If
 
@@ -241,8 +244,6 @@ Partial Public Class DraleRex
                                         rsCsgn.Fields("Area").Value = Area
                                     End If
 
-                                    If EditRec(rsCsgn) = False Then Throw New Exception("Error-Edit " & rsCsgn.Name & "-" & errorMessage)
-
                                     If Val(rsCsgn.Fields("AveCost").Value & "") = 0 And Val(rsProd.Fields("AveCost").Value & "") > 0 Then rsCsgn.Fields("AveCost").Value = Val(rsProd.Fields("AveCost").Value & "")
                                     If Val(rsCsgn.Fields("LastCost").Value & "") = 0 And Val(rsProd.Fields("LastCost").Value & "") > 0 Then rsCsgn.Fields("LastCost").Value = Val(rsProd.Fields("LastCost").Value & "")
 
@@ -258,9 +259,9 @@ Partial Public Class DraleRex
                         End If
 
 
-                        EditRec(rsUPdt)
+                        If EditRec(rsUPdt) = False Then Throw New Exception("Error-Edit " & rsUPdt.Name & "-" & errorMessage)
                         rsUPdt.Fields("BatchNo").Value = 0
-                        UpdateRec(rsUPdt)
+                        If UpdateRec(rsUPdt) = False Then Throw New Exception("Error-Update " & rsUPdt.Name & "-" & errorMessage)
 
                         rsUPdt.MoveNext()
                     End While
@@ -383,7 +384,8 @@ Partial Public Class DraleRex
                         If rsStkTrn.NoMatch = True Then
                             Wa.Rollback()
                             UpdateCustomerOrder = "!Error - No Matching Packing Slip UID - " & Trim(Val(tbs.Rows(icnt).Item("UID")))
-
+                            closeQuietly(dbMain)
+                            closeQuietly(dbTrans)
                             Exit Function
                         Else
                             If EditRec(rsStkTrn) = False Then Throw New Exception("Error-EditRec " & rsStkTrn.Name & "-" & errorMessage)
@@ -412,14 +414,12 @@ Partial Public Class DraleRex
                         TaxEx = rsStkTrn.Fields("Nett").Value
 
                         SubTotal += Val(rsStkTrn.Fields("Nett").Value & "")
-                        TotalGST += rsStkTrn.Fields("Nett").Value * TaxRate / 100
                     Else
                         rsStkTrn.Fields("TaxPrice").Value = Val(tbs.Rows(icnt).Item("Price"))
                         rsStkTrn.Fields("PreTaxPrice").Value = Val(tbs.Rows(icnt).Item("Price")) / ((100 + TaxRateG) / 100)
                         TaxEx = rsStkTrn.Fields("Nett").Value / ((100 + TaxRateG) / 100)
 
                         SubTotal += rsStkTrn.Fields("Nett").Value / ((100 + TaxRateG) / 100)
-                        TotalGST += (rsStkTrn.Fields("Nett").Value / ((100 + TaxRate) / 100)) * TaxRate / 100
                     End If
 
                     rsStkTrn.Fields("DueDate").Value = DueDate
@@ -502,6 +502,11 @@ Partial Public Class DraleRex
                         End If
                     End If
 
+                    If rsPbs.Fields("GSTIncPrice").Value = False Then
+                        TotalGST += rsStkTrn.Fields("Nett").Value * TaxRate / 100
+                    Else
+                        TotalGST += (rsStkTrn.Fields("Nett").Value / ((100 + TaxRate) / 100)) * TaxRate / 100
+                    End If
                     taxCode = Trim(rsStkTrn.Fields("TaxCode").Value)
                     If taxCode < "A" Or taxCode > "H" Then taxCode = "G"
                     If taxCode = "A" Then TaxRA += TaxEx
@@ -534,12 +539,12 @@ Partial Public Class DraleRex
 
                         rsStkTrnW.Seek("=", Val(tbs.Rows(icnt).Item("UID")))
                         If rsStkTrnW.NoMatch = True Then
-                            AddNewRec(rsCoInv)
+                            If AddNewRec(rsCoInv) = False Then Throw New Exception("Error-AddNew " & rsCoInv.Name & "-" & errorMessage)
                         Else
-                            EditRec(rsCoInv)
+                            If EditRec(rsCoInv) = False Then Throw New Exception("Error-Edit " & rsCoInv.Name & "-" & errorMessage)
                         End If
                     Else
-                        AddNewRec(rsCoInv)
+                        If AddNewRec(rsCoInv) = False Then Throw New Exception("Error-AddNew " & rsCoInv.Name & "-" & errorMessage)
                     End If
 
                     'write to coinvoice
@@ -556,7 +561,7 @@ Partial Public Class DraleRex
                     rsCoInv.Fields("Lne").Value = icnt
                     rsCoInv.Fields("Status").Value = Trim(Left(tbc.Rows(0).Item("UserID"), 9)) & "*"
 
-                    UpdateRec(rsCoInv)
+                    If UpdateRec(rsCoInv) = False Then Throw New Exception("Error-Update " & rsCoInv.Name & "-" & errorMessage)
 
                 End If
 
@@ -680,6 +685,8 @@ Partial Public Class DraleRex
 
         Catch myerror As Exception
             If e = -1 Then Wa.Rollback()
+            closeQuietly(dbMain)
+            closeQuietly(dbTrans)
             Dim errMsg As String = "!" & myerror.Message & "dbLocation=" & DBLocation
             PBS.logError("Function:UpdateCustomerOrder dbLocation=" & DBLocation, myerror.Message)
             'log err with my own err handler no popup panel

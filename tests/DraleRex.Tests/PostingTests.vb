@@ -352,7 +352,7 @@ Public Class PostingTests
     End Sub
 
     <Fact>
-    Public Sub UpdateCustomerOrderDX_TaxesFreightOnce_AndKeepsTheAreaOrderValue()
+    Public Sub UpdateCustomerOrderDX_TaxesFreightOnceAndEachLineAtItsCodesRate_AndKeepsTheAreaOrderValue()
         Dim dir = MakePostingCompany()
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Info SET CsgnYN = -1, CsgnWH = 'A1'; UPDATE Product SET TaxCode = 'G';")
         Dim head = "UID=0;CustCode=C1;BillTo=C1;PackSlip=;OrderNo=77;Status=O;UserID=tester;SalesMan=;Freight=5;Area=A1;DueDate=" & D & ";Reference=;Courier=;ConNote=;Cartons=;Weight=;Message=;DelName=;DelAd1=;DelAd2=;DelAd3=;" &
@@ -367,6 +367,10 @@ Public Class PostingTests
         Dim uid = Function(p As String) Num(dir, "Select UID from StkTrans where ID = 'CO301' and Part = '" & p & "'", "PBO.Mdb").ToString()
         Assert.Equal("301", order("301", uid("P1"), uid("P2")))
         Assert.Equal(80.0, Num(dir, "Select CustOrdVal from ProdCsgn where Part = 'P1' and Area = 'A1'"))
+        ' a line of tax code F is taxed at that code's rate: 80 at 5%, 80 at 10% and freight of 5 at 10%
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE PBSInfo SET TaxRateF = 5; UPDATE Product SET TaxCode = 'F' WHERE Part = 'P1';")
+        Assert.Equal("302", order("", "", ""))
+        Assert.Equal(12.5, Num(dir, "Select GST from PbsTrans where ID = 'CO302'", "PBO.Mdb"), 6)
     End Sub
 
     <Fact>
