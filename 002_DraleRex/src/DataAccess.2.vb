@@ -338,12 +338,7 @@ Partial Public Module DataAccess
             End If
             Return "Success"
         Catch ex As Exception
-            If mDb IsNot Nothing Then
-                Try
-                    mDb.Close()
-                Catch
-                End Try
-            End If
+            PBS.CloseAll(mDb)
             Dim emsg As String = ex.Message
             ' Both codes are logged. The message is returned with the "!" failure prefix.
             PBS.logError("Function:ChangePartNumber Part=" & partFrom & ":" & partTo, ex.Message)

@@ -146,14 +146,7 @@ Partial Public Module DataAccess
             Dim msg As String
             msg = ex1.Message
             logError("Function:GetPBSData sql=" & SrchSQL, ex1.Message)
-            Try
-                If rs IsNot Nothing Then rs.Close()
-            Catch
-            End Try
-            Try
-                If dbCur IsNot Nothing Then dbCur.Close()
-            Catch
-            End Try
+            PBS.CloseAll(rs, dbCur)
             Try
                 If path > "" Then
                     ChDir(path)
@@ -235,11 +228,8 @@ Partial Public Module DataAccess
             Return (trxId)
         Catch ex
             logError("Function:InsertDataSQL updsql=" & updSQL & " getSQL=" & getSQL, ex.Message)
+            PBS.CloseAll(dbCur)
             errorMessage = "!" & ex.Message
-            Try
-                If dbCur IsNot Nothing Then dbCur.Close()
-            Catch ex2 As Exception
-            End Try
             Try
                 ChDir(path)
                 If Mid(path, 2, 1) = ":" Then
@@ -310,11 +300,8 @@ Partial Public Module DataAccess
                 UpdateSQL = Trim("Success")
             Catch ex
                 logError("Function:UpdateSQL sql=" & SQL, ex.Message)
+                PBS.CloseAll(dbCur)
                 errorMessage = "!" & ex.Message
-                Try
-                    If dbCur IsNot Nothing Then dbCur.Close()
-                Catch ex2 As Exception
-                End Try
                 Try
                     ChDir(path)
                     If Mid(path, 2, 1) = ":" Then

@@ -198,14 +198,7 @@ Partial Public Module DataAccess
                 Return DXData
 
             Catch ex As Exception
-                Try
-                    If recordsetPbs IsNot Nothing Then recordsetPbs.Close()
-                Catch
-                End Try
-                Try
-                    If dbPbs IsNot Nothing Then dbPbs.Close()
-                Catch
-                End Try
+                PBS.CloseAll(recordsetPbs, dbPbs)
                 Try
                     ChDir(dbOriginalDir)
                     If Mid(dbOriginalDir, 2, 1) = ":" Then ChDrive(Mid(dbOriginalDir, 1, 1))

@@ -216,14 +216,7 @@ Partial Public Module DataAccess
             Return Trim("Success")
         Catch ex As Exception
             If tempresult = -1 Then dbEngine.Rollback()
-            Try
-                If Pbo IsNot Nothing Then Pbo.Close()
-            Catch
-            End Try
-            Try
-                If PbsDb IsNot Nothing Then PbsDb.Close()
-            Catch
-            End Try
+            PBS.CloseAll(Pbo, PbsDb)
             ChDir(CurPath)
             If Mid(CurPath, 2, 1) = ":" Then ChDrive(Mid(CurPath, 1, 1))
             Return "!" & ex.Message

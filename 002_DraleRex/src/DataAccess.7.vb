@@ -165,14 +165,7 @@ Partial Public Module DataAccess
             If useTransactions = -1 Then
                 wksEng.Rollback()
             End If
-            Try
-                rs.Close()
-            Catch
-            End Try
-            Try
-                wks.Close()
-            Catch
-            End Try
+            PBS.CloseAll(rs, wks)
             tmpUpdateReportDX = "!" & ex.Message
         End Try
 
@@ -286,14 +279,7 @@ Partial Public Module DataAccess
 
         Catch ex As System.Exception
             tmpRefreshPBSDate = "!" & ex.Message
-            Try
-                rs.Close()
-            Catch
-            End Try
-            Try
-                wks.Close()
-            Catch
-            End Try
+            PBS.CloseAll(rs, wks)
             If pbsDriveID > "" Then
                 ChDir(pbsDriveID)
                 If Mid(pbsDriveID, 2, 1) = ":" Then

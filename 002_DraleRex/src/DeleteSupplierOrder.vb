@@ -372,8 +372,7 @@ Public Class DeleteSupplierOrder
             End If
             ' CloseRecordsets catches its own errors, so the original message still reaches
             ' Status.
-            CloseQuietly(SOSet)
-            CloseQuietly(LaybySet)
+            PBS.CloseAll(SOSet, LaybySet)
             CloseRecordsets()
             Status = "!" & ex.Message
         End Try
@@ -511,21 +510,11 @@ Public Class DeleteSupplierOrder
             Pbodb.Close()
             Return True
         Catch ex As Exception
+            PBS.CloseAll(Pbsdb, Pbodb)
             PBS.errorMessage = ex.Message
-            CloseQuietly(Pbsdb)
-            CloseQuietly(Pbodb)
             Return False
         End Try
     End Function
-
-    Private Sub CloseQuietly(ByVal item As Object)
-        Try
-            If item IsNot Nothing Then
-                item.Close()
-            End If
-        Catch
-        End Try
-    End Sub
 
     ''' <summary>
     ''' Writes only when ReplaceToDate in pbsO parses as a date, and it changes whichever Supplier

@@ -333,15 +333,7 @@ Partial Public Class DraleRex
             If Mid(crnt, 2, 1) = ":" Then ChDrive(Mid(crnt, 1, 1))
             Return areaInfo
         Catch ex As Exception
-            closeQuietly(dbo)
-            closeQuietly(dbTrans)
-            closeQuietly(palt)
-            closeQuietly(pcsn)
-            closeQuietly(db4)
-            closeQuietly(db3)
-            closeQuietly(dbz)
-            closeQuietly(db2)
-            closeQuietly(db1)
+            PBS.CloseAll(dbo, dbTrans, palt, pcsn, db4, db3, dbz, db2, db1)
             If crnt > "" Then
                 ChDir(crnt)
                 If Mid(crnt, 2, 1) = ":" Then ChDrive(Mid(crnt, 1, 1))
@@ -352,23 +344,6 @@ Partial Public Class DraleRex
     End Function
 
     Private Shared ReadOnly dirLockDX As New Object
-
-    Private Sub closeQuietly(ByVal ParamArray rsts() As DAO.Recordset)
-        For Each rs As DAO.Recordset In rsts
-            Try
-                If rs IsNot Nothing Then rs.Close()
-            Catch
-            End Try
-        Next
-    End Sub
-
-    Private Sub closeQuietly(ByVal db As DAO.Database)
-        If db Is Nothing Then Return
-        Try
-            db.Close()
-        Catch
-        End Try
-    End Sub
 
 #End Region
 End Class

@@ -273,14 +273,7 @@ Partial Public Class DraleRex
 
             Return dtProduct
         Catch ex As Exception
-            Try
-                If rs_prod IsNot Nothing Then rs_prod.Close()
-            Catch
-            End Try
-            Try
-                If db IsNot Nothing Then db.Close()
-            Catch
-            End Try
+            PBS.CloseAll(rs_prod, db)
             If SaveDir > "" Then
                 Try
                     ChDir(SaveDir)

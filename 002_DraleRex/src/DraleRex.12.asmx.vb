@@ -196,16 +196,7 @@ Partial Public Class DraleRex
             groupRS.Close()  ' Add on 18 Aug Ver 1.7.7.7
             cDB.Close()
         Catch ex As Exception
-            For Each openRS As DAO.Recordset In New DAO.Recordset() {infoRS, pbsinfoRS, busRS, custRS, prodRS, suppRS, custPriceRS, markupRS, groupRS}
-                Try
-                    If openRS IsNot Nothing Then openRS.Close()
-                Catch
-                End Try
-            Next
-            Try
-                If cDB IsNot Nothing Then cDB.Close()
-            Catch
-            End Try
+            PBS.CloseAll(infoRS, pbsinfoRS, busRS, custRS, prodRS, suppRS, custPriceRS, markupRS, groupRS, cDB)
             Return "!" & ex.Message
         End Try
 

@@ -301,8 +301,7 @@ Partial Public Class DraleRex
 
         Catch ex As Exception
 
-            closeQuietly(rstInfo, BusInfo, rstBusInfo, rstCustomer, rstProduct, rstSupplier, rstCustPrce, rstMarkup, rstGroup, rstPriceLvl)
-            closeQuietly(db)
+            PBS.CloseAll(rstInfo, BusInfo, rstBusInfo, rstCustomer, rstProduct, rstSupplier, rstCustPrce, rstMarkup, rstGroup, rstPriceLvl, db)
 
             getCalculatedPricesDX = "!" & ex.Message
 

@@ -412,16 +412,7 @@ Partial Public Class DraleRex
             GenerateReplaceSales = results
         Catch e As Exception
             GenerateReplaceSales = "!" & e.Message
-            For Each rsOpen As DAO.Recordset In New DAO.Recordset() {Info, PBSInfo, BusInfo, Product, ProdCsgn, prodsupp, rs2}
-                Try
-                    If rsOpen IsNot Nothing Then rsOpen.Close()
-                Catch
-                End Try
-            Next
-            Try
-                If PBSdb IsNot Nothing Then PBSdb.Close()
-            Catch
-            End Try
+            PBS.CloseAll(Info, PBSInfo, BusInfo, Product, ProdCsgn, prodsupp, rs2, PBSdb)
             Try
                 If PrevPath > "" Then
                     ChDir(PrevPath)

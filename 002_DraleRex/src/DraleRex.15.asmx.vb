@@ -212,8 +212,7 @@ Partial Public Class DraleRex
             Return "Success"
 
         Catch ex As Exception
-            closeQuietly(DB1)
-            closeQuietly(DB2)
+            PBS.CloseAll(DB1, DB2)
             Return "!" & ex.Message
         End Try
     End Function

@@ -311,10 +311,7 @@ Partial Public Class DraleRex
             fnR = outputString
         Catch ex As Exception
             fnR = "!" & ex.Message
-            Try
-                If prodTlocal IsNot Nothing Then prodTlocal.Close()
-            Catch
-            End Try
+            PBS.CloseAll(prodTlocal)
             If oldPath > "" Then
                 ChDir(oldPath)
                 If Mid(oldPath, 2, 1) = ":" Then ChDrive(Mid(oldPath, 1, 1))

@@ -176,8 +176,7 @@ Partial Public Class DraleRex
             If rsCust.NoMatch = True Then
                 Wa.Rollback()
                 UpdateCustomerOrder = "!Error - No Matching Customer - " & CustCode
-                closeQuietly(dbMain)
-                closeQuietly(dbTrans)
+                PBS.CloseAll(dbMain, dbTrans)
                 Exit Function
 
             End If
@@ -192,8 +191,7 @@ Partial Public Class DraleRex
                 If rsPbsTrn.NoMatch = True Then
                     Wa.Rollback()
                     UpdateCustomerOrder = "!Error - No Matching Packing Slip - " & Trim(PackSlip)
-                    closeQuietly(dbMain)
-                    closeQuietly(dbTrans)
+                    PBS.CloseAll(dbMain, dbTrans)
                     Exit Function
                 End If
 
@@ -384,8 +382,7 @@ Partial Public Class DraleRex
                         If rsStkTrn.NoMatch = True Then
                             Wa.Rollback()
                             UpdateCustomerOrder = "!Error - No Matching Packing Slip UID - " & Trim(Val(tbs.Rows(icnt).Item("UID")))
-                            closeQuietly(dbMain)
-                            closeQuietly(dbTrans)
+                            PBS.CloseAll(dbMain, dbTrans)
                             Exit Function
                         Else
                             If EditRec(rsStkTrn) = False Then Throw New Exception("Error-EditRec " & rsStkTrn.Name & "-" & errorMessage)
@@ -685,8 +682,7 @@ Partial Public Class DraleRex
 
         Catch myerror As Exception
             If e = -1 Then Wa.Rollback()
-            closeQuietly(dbMain)
-            closeQuietly(dbTrans)
+            PBS.CloseAll(dbMain, dbTrans)
             Dim errMsg As String = "!" & myerror.Message & "dbLocation=" & DBLocation
             PBS.logError("Function:UpdateCustomerOrder dbLocation=" & DBLocation, myerror.Message)
             'log err with my own err handler no popup panel

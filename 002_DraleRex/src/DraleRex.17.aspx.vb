@@ -276,10 +276,7 @@ Partial Public Class DraleRex
             GenerateMinMaxLevels = ErrMsg
         Catch ex As Exception
             GenerateMinMaxLevels = "!" & ex.Message
-            Try
-                If dbs IsNot Nothing Then dbs.Close()
-            Catch
-            End Try
+            PBS.CloseAll(dbs)
             Try
                 If newdir > "" Then
                     ChDir(newdir)

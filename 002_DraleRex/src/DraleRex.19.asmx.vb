@@ -251,10 +251,7 @@ Public Function GetProductPriceDS(ByVal SrchSQL As String, ByVal SrchTbl As Stri
             Return oDS
         Catch e As Exception
             logError("Function=GetProductPriceDS SrchSQL=" + SrchSQL, e.Message)
-            Try
-                If PBSdb IsNot Nothing Then PBSdb.Close()
-            Catch
-            End Try
+            PBS.CloseAll(PBSdb)
             Try
                 If currdir IsNot Nothing Then
                     ChDir(currdir)

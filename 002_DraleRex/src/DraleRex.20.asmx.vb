@@ -143,14 +143,7 @@ Partial Public Class DraleRex
             dbPC.Close()
             GetFieldsDX = ReturnStr
         Catch ex As Exception
-            Try
-                If rs IsNot Nothing Then rs.Close()
-            Catch
-            End Try
-            Try
-                If dbPC IsNot Nothing Then dbPC.Close()
-            Catch
-            End Try
+            PBS.CloseAll(rs, dbPC)
             Dim emsg As String = "!" & ex.Message
             GetFieldsDX = emsg
         End Try
@@ -238,10 +231,7 @@ Partial Public Class DraleRex
             db_path.Close()
             GetTableFieldsDX = CompleteReturnStr
         Catch ex As Exception
-            Try
-                If db_path IsNot Nothing Then db_path.Close()
-            Catch
-            End Try
+            PBS.CloseAll(db_path)
             Dim emsg As String = "!" & ex.Message
             GetTableFieldsDX = emsg
         End Try
@@ -436,14 +426,7 @@ Partial Public Class DraleRex
             End If
             assignNextBarcode = BarCode
         Catch ex As Exception
-            Try
-                If rs IsNot Nothing Then rs.Close()
-            Catch
-            End Try
-            Try
-                db_path.Close()
-            Catch
-            End Try
+            PBS.CloseAll(rs, db_path)
             Try
                 ChDir(savedDir)
                 If Mid(savedDir, 2, 1) = ":" Then

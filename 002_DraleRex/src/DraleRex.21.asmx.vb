@@ -329,12 +329,7 @@ Partial Public Class DraleRex
             MyDB.Close()
             Return (MyResults)
         Catch ex As Exception
-            If MyDB IsNot Nothing Then
-                Try
-                    MyDB.Close()
-                Catch
-                End Try
-            End If
+            PBS.CloseAll(MyDB)
             Dim result As String
             result = "!" & ex.Message
             Return result

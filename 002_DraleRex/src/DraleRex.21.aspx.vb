@@ -334,12 +334,7 @@ Partial Public Class DraleRex
             dbPbz.Close()
             Return "Success"
         Catch ex As Exception
-            If Not IsNothing(dbPbz) Then
-                Try
-                    dbPbz.Close()
-                Catch
-                End Try
-            End If
+            PBS.CloseAll(dbPbz)
             Return "!" & ex.Message
         End Try
     End Function

@@ -473,18 +473,7 @@ Partial Public Class DraleRex
 
         Catch ex As Exception
             Dim a As String = "!" & ex.Message
-            Try
-                If rs IsNot Nothing Then rs.Close()
-            Catch
-            End Try
-            Try
-                If rs2 IsNot Nothing Then rs2.Close()
-            Catch
-            End Try
-            Try
-                If Database IsNot Nothing Then Database.Close()
-            Catch
-            End Try
+            PBS.CloseAll(rs, rs2, Database)
             Return a
 
         End Try

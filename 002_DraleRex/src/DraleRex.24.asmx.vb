@@ -276,8 +276,7 @@ Partial Public Class DraleRex
 
 
     Private Sub CloseDaoQuietly(ByVal rs As Recordset, ByVal dbs As Database, ByVal oldDir As String)
-        closeQuietly(rs)
-        closeQuietly(dbs)
+        PBS.CloseAll(rs, dbs)
         Try
             ChDir(oldDir)
             If Mid(oldDir, 2, 1) = ":" Then ChDrive(Mid(oldDir, 1, 1))

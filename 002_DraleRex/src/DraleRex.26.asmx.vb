@@ -523,14 +523,7 @@ Partial Public Class DraleRex
             GetProductDetailsDX = dx
         Catch ex As Exception
             GetProductDetailsDX = "! " & ex.Message
-            Try
-                If pbo IsNot Nothing Then pbo.Close()
-            Catch
-            End Try
-            Try
-                If db IsNot Nothing Then db.Close()
-            Catch
-            End Try
+            PBS.CloseAll(pbo, db)
         End Try
 
     End Function

@@ -312,8 +312,7 @@ Partial Public Class DraleRex
             End If
             statusMessage = Trim("Success")
         Catch ex As Exception
-            closeQuietly(daoInfo, daoBusInfo, daoTempStkTrans, daoStkTrans, daoProduct)
-            closeQuietly(daoDBLocation)
+            PBS.CloseAll(daoInfo, daoBusInfo, daoTempStkTrans, daoStkTrans, daoProduct, daoDBLocation)
 
             statusMessage = "!" & ex.Message
         Finally

@@ -226,7 +226,7 @@ Partial Public Class DraleRex
             rsProduct.Close() : db.Close() : ChDir(oldDir) : If Mid(oldDir, 2, 1) = ":" Then ChDrive(Mid(oldDir, 1, 1))
             Return retS
         Catch e As Exception
-            closeQuietly(rsInfo, rsPBSInfo, rsBusInfo, rsProdCsgn, rsProdAlt, rsProduct) : closeQuietly(db)
+            PBS.CloseAll(rsInfo, rsPBSInfo, rsBusInfo, rsProdCsgn, rsProdAlt, rsProduct, db)
             Try
                 If oldDir > "" Then ChDir(oldDir) : If Mid(oldDir, 2, 1) = ":" Then ChDrive(Mid(oldDir, 1, 1))
             Catch

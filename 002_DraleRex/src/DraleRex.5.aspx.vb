@@ -190,12 +190,7 @@ Partial Public Class DraleRex
             sRefProduct = CreateDXFromDataTable(dtPA, 0)
             GetRefProductPADX = sRefProduct
         Catch ex As Exception
-            If db_ReadOnly IsNot Nothing Then
-                Try
-                    db_ReadOnly.Close()
-                Catch
-                End Try
-            End If
+            PBS.CloseAll(db_ReadOnly)
             Return "!" + Mid(ex.Message, 1, 100)
         End Try
 

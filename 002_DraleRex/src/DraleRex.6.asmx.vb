@@ -231,18 +231,7 @@ Partial Public Class DraleRex
             Return retStr
 
         Catch ex As Exception
-            Try
-                If rs2 IsNot Nothing Then rs2.Close()
-            Catch
-            End Try
-            Try
-                If rs IsNot Nothing Then rs.Close()
-            Catch
-            End Try
-            Try
-                If db IsNot Nothing Then db.Close()
-            Catch
-            End Try
+            PBS.CloseAll(rs2, rs, db)
             Return "!" + ex.Message
 
         End Try

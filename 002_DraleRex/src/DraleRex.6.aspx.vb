@@ -188,12 +188,7 @@ Partial Public Class DraleRex
             GetSpecificProductPriceDX = xmlData
         Catch ex As Exception
             GetSpecificProductPriceDX = "!" & ex.Message
-            If wsdb IsNot Nothing Then
-                Try
-                    wsdb.Close()
-                Catch
-                End Try
-            End If
+            PBS.CloseAll(wsdb)
         End Try
     End Function
 End Class

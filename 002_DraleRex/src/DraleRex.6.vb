@@ -498,14 +498,7 @@ Partial Public Class DraleRex
             ' query failed, since the caller only receives a data set.
             PBS.logError("Function:getDS sql=" & SrchSQL, ex.Message)
 
-            Try
-                If rs IsNot Nothing Then rs.Close()
-            Catch
-            End Try
-            Try
-                If tDB IsNot Nothing Then tDB.Close()
-            Catch
-            End Try
+            PBS.CloseAll(rs, tDB)
 
             ' On failure the caller gets whatever was built so far. A check of Tables.Count is the
             ' only way to tell an early failure from a result.

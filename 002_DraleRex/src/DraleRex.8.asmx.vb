@@ -444,12 +444,7 @@ Partial Public Class DraleRex
             GetSpecificProductDX = ProductResult
         Catch ex As Exception
             GetSpecificProductDX = "!" & ex.Message
-            If DBase IsNot Nothing Then
-                Try
-                    DBase.Close()
-                Catch
-                End Try
-            End If
+            PBS.CloseAll(DBase)
         End Try
 
     End Function

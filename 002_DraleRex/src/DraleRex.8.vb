@@ -225,8 +225,7 @@ Partial Public Class DraleRex
 
             Return ReturnString
         Catch ex As Exception
-            closeQuietly(InfoTbl, mystkTbl, PrefSuppTbl, RefTbl, MyTbl)
-            closeQuietly(CurrDB)
+            PBS.CloseAll(InfoTbl, mystkTbl, PrefSuppTbl, RefTbl, MyTbl, CurrDB)
             Try
                 If savDir <> "" Then
                     ChDir(savDir)

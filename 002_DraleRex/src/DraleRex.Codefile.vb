@@ -85,10 +85,7 @@ Partial Public Class DraleRex : Inherits System.Web.UI.Page
          db.Close()
          Return "Success"
       Catch EX As Exception
-         Try
-            If db IsNot Nothing Then db.Close()
-         Catch
-         End Try
+         PBS.CloseAll(db)
          Return "!" & EX.Message
       End Try
    End Function
@@ -169,10 +166,7 @@ Partial Public Class DraleRex : Inherits System.Web.UI.Page
          db.Close()
          Return "Success"
       Catch EX As Exception
-         Try
-            If db IsNot Nothing Then db.Close()
-         Catch
-         End Try
+         PBS.CloseAll(db)
          Return "!" & EX.Message
       End Try
    End Function
@@ -253,10 +247,7 @@ Partial Public Class DraleRex : Inherits System.Web.UI.Page
          db.Close()
          Return "Success"
       Catch EX As Exception
-         Try
-            If db IsNot Nothing Then db.Close()
-         Catch
-         End Try
+         PBS.CloseAll(db)
          Return "!" & EX.Message
       End Try
    End Function

@@ -135,12 +135,7 @@ Partial Public Class GenerateStatistics
             End If
             Return "Success"
         Catch ex As Exception
-            If pw IsNot Nothing Then
-                Try
-                    pw.Close()
-                Catch
-                End Try
-            End If
+            PBS.CloseAll(pw)
             If sStart <> "" Then
                 ChDir(sStart)
                 If Mid$(sStart, 2, 1) = ":" Then
@@ -187,12 +182,7 @@ Partial Public Class GenerateStatistics
             pw.Close()
             Return "Success"
         Catch ex As Exception
-            If pw IsNot Nothing Then
-                Try
-                    pw.Close()
-                Catch
-                End Try
-            End If
+            PBS.CloseAll(pw)
             Return "!" & ex.Message
         Finally
             ChDir(sStart)

@@ -248,16 +248,8 @@ Partial Public Class GenerateStatistics
     ''' back to the folder and drive of before (none when origDir is empty).
     ''' </summary>
     Private Sub releaseQuietly(ByVal db As DAO.Database, ByVal origDir As String, ByVal ParamArray rsts() As DAO.Recordset)
-        For Each rs As DAO.Recordset In rsts
-            Try
-                If rs IsNot Nothing Then rs.Close()
-            Catch
-            End Try
-        Next
-        Try
-            If db IsNot Nothing Then db.Close()
-        Catch
-        End Try
+        PBS.CloseAll(rsts)
+        PBS.CloseAll(db)
         Try
             If origDir > "" Then
                 ChDir(origDir)

@@ -347,8 +347,7 @@ Partial Public Class DraleRex
         Catch ex As Exception
             PBS.logError("Function:GetProductStatus dx=" & dx, ex.Message)
             ' Closing a database also closes the recordsets opened from it
-            closeQuietly(dbO)
-            closeQuietly(db)
+            PBS.CloseAll(dbO, db)
             Return "! " & ex.Message
 
         End Try

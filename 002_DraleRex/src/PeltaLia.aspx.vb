@@ -751,7 +751,7 @@ Partial Public Class DraleRex
 
         Catch ex As Exception
             GetProductPriceDX = "!" & ex.Message
-            closeQuietly(Db)
+            PBS.CloseAll(Db)
         End Try
 
     End Function

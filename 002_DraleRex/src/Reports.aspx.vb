@@ -447,14 +447,7 @@ Public Class Reports
         Catch ex As Exception
             Dim strError As String
             strError = ex.Message()
-            Try
-                If rs IsNot Nothing Then rs.Close()
-            Catch
-            End Try
-            Try
-                If Db1 IsNot Nothing Then Db1.Close()
-            Catch
-            End Try
+            PBS.CloseAll(rs, Db1)
             Throw
         End Try
 

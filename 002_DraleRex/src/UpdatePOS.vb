@@ -549,20 +549,12 @@ Partial Public Class UpdatePOS
 
             Return True
         Catch ex As Exception
+            PBS.CloseAll(Pbsdb, Pbodb)
             errorMessage = ex.Message
-            CloseQuietly(Pbsdb)
-            CloseQuietly(Pbodb)
             Return False
         End Try
 
     End Function
-
-    Private Sub CloseQuietly(obj As Object)
-        Try
-            If obj IsNot Nothing Then obj.Close()
-        Catch
-        End Try
-    End Sub
 
 
 #End Region

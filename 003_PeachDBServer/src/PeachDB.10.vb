@@ -117,14 +117,7 @@ Partial Public Class PeachDB
             msg = "Success"
         Catch ex As Exception
             msg = "!" & ex.Message
-            For Each rs As DAO.Recordset In New DAO.Recordset() {pbsinfo, rsPROD, rsPG, psc}
-                If rs IsNot Nothing Then
-                    Try
-                        rs.Close()
-                    Catch
-                    End Try
-                End If
-            Next
+            CloseQuietly(pbsinfo, rsPROD, rsPG, psc)
         End Try
         Return msg
     End Function
