@@ -147,15 +147,7 @@ Partial Public Module DataAccess
             msg = ex1.Message
             logError("Function:GetPBSData sql=" & SrchSQL, ex1.Message)
             PBS.CloseAll(rs, dbCur)
-            Try
-                If path > "" Then
-                    ChDir(path)
-                    If Mid(path, 2, 1) = ":" Then
-                        ChDrive(Mid(path, 1, 1))
-                    End If
-                End If
-            Catch
-            End Try
+            PBS.RestoreDirQuiet(path)
             dsPBS.DataSetName = "!" & Mid(msg, 1, 250)
             Return dsPBS
         End Try
@@ -230,13 +222,7 @@ Partial Public Module DataAccess
             logError("Function:InsertDataSQL updsql=" & updSQL & " getSQL=" & getSQL, ex.Message)
             PBS.CloseAll(dbCur)
             errorMessage = "!" & ex.Message
-            Try
-                ChDir(path)
-                If Mid(path, 2, 1) = ":" Then
-                    ChDrive(Mid(path, 1, 1))
-                End If
-            Catch ex3 As Exception
-            End Try
+            PBS.RestoreDirQuiet(path)
             Return "!" & ex.Message
         End Try
     End Function
@@ -302,13 +288,7 @@ Partial Public Module DataAccess
                 logError("Function:UpdateSQL sql=" & SQL, ex.Message)
                 PBS.CloseAll(dbCur)
                 errorMessage = "!" & ex.Message
-                Try
-                    ChDir(path)
-                    If Mid(path, 2, 1) = ":" Then
-                        ChDrive(Mid(path, 1, 1))
-                    End If
-                Catch ex3 As Exception
-                End Try
+                PBS.RestoreDirQuiet(path)
                 UpdateSQL = "!" & ex.Message
             End Try
         End If

@@ -199,11 +199,7 @@ Partial Public Module DataAccess
 
             Catch ex As Exception
                 PBS.CloseAll(recordsetPbs, dbPbs)
-                Try
-                    ChDir(dbOriginalDir)
-                    If Mid(dbOriginalDir, 2, 1) = ":" Then ChDrive(Mid(dbOriginalDir, 1, 1))
-                Catch
-                End Try
+                PBS.RestoreDirQuiet(dbOriginalDir)
                 Dim errmsg = "!" & ex.Message
                 PBS.logError("Function:GetPBSDataDX sql=" & sqlCmd, ex.Message)
                 Return errmsg

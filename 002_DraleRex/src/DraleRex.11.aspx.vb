@@ -274,13 +274,7 @@ Partial Public Class DraleRex
             Return dtProduct
         Catch ex As Exception
             PBS.CloseAll(rs_prod, db)
-            If SaveDir > "" Then
-                Try
-                    ChDir(SaveDir)
-                    If Mid(SaveDir, 2, 1) = ":" Then ChDrive(Mid(SaveDir, 1, 1))
-                Catch
-                End Try
-            End If
+            PBS.RestoreDirQuiet(SaveDir)
             Dim err As String = ex.Message
             dtProduct.TableName = "!" & Mid(err, 1, 200)
             Return dtProduct

@@ -413,13 +413,7 @@ Partial Public Class DraleRex
         Catch e As Exception
             GenerateReplaceSales = "!" & e.Message
             PBS.CloseAll(Info, PBSInfo, BusInfo, Product, ProdCsgn, prodsupp, rs2, PBSdb)
-            Try
-                If PrevPath > "" Then
-                    ChDir(PrevPath)
-                    If Mid(PrevPath, 2, 1) = ":" Then ChDrive(Mid(PrevPath, 1, 1))
-                End If
-            Catch
-            End Try
+            PBS.RestoreDirQuiet(PrevPath)
         End Try
 
     End Function

@@ -277,13 +277,7 @@ Partial Public Class DraleRex
         Catch ex As Exception
             GenerateMinMaxLevels = "!" & ex.Message
             PBS.CloseAll(dbs)
-            Try
-                If newdir > "" Then
-                    ChDir(newdir)
-                    If Mid(newdir, 2, 1) = ":" Then ChDrive(Mid(newdir, 1, 1))
-                End If
-            Catch
-            End Try
+            PBS.RestoreDirQuiet(newdir)
         End Try
     End Function
 

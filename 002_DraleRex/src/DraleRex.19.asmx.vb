@@ -252,15 +252,7 @@ Public Function GetProductPriceDS(ByVal SrchSQL As String, ByVal SrchTbl As Stri
         Catch e As Exception
             logError("Function=GetProductPriceDS SrchSQL=" + SrchSQL, e.Message)
             PBS.CloseAll(PBSdb)
-            Try
-                If currdir IsNot Nothing Then
-                    ChDir(currdir)
-                    If Mid(currdir, 2, 1) = ":" Then
-                        ChDrive(Mid(currdir, 1, 1))
-                    End If
-                End If
-            Catch
-            End Try
+            PBS.RestoreDirQuiet(currdir)
             oDS.DataSetName = "!" + Mid(e.Message, 1, 200)
             Return oDS
         End Try

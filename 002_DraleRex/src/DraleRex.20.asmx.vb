@@ -427,13 +427,7 @@ Partial Public Class DraleRex
             assignNextBarcode = BarCode
         Catch ex As Exception
             PBS.CloseAll(rs, db_path)
-            Try
-                ChDir(savedDir)
-                If Mid(savedDir, 2, 1) = ":" Then
-                    ChDrive(Mid(savedDir, 1, 1))
-                End If
-            Catch
-            End Try
+            PBS.RestoreDirQuiet(savedDir)
             assignNextBarcode = "!" & ex.Message
         End Try
     End Function

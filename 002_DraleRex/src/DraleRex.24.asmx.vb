@@ -277,11 +277,7 @@ Partial Public Class DraleRex
 
     Private Sub CloseDaoQuietly(ByVal rs As Recordset, ByVal dbs As Database, ByVal oldDir As String)
         PBS.CloseAll(rs, dbs)
-        Try
-            ChDir(oldDir)
-            If Mid(oldDir, 2, 1) = ":" Then ChDrive(Mid(oldDir, 1, 1))
-        Catch
-        End Try
+        PBS.RestoreDirQuiet(oldDir)
     End Sub
 
 End Class

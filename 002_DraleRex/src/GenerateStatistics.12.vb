@@ -250,13 +250,7 @@ Partial Public Class GenerateStatistics
     Private Sub releaseQuietly(ByVal db As DAO.Database, ByVal origDir As String, ByVal ParamArray rsts() As DAO.Recordset)
         PBS.CloseAll(rsts)
         PBS.CloseAll(db)
-        Try
-            If origDir > "" Then
-                ChDir(origDir)
-                If Mid(origDir, 2, 1) = ":" Then ChDrive(Mid(origDir, 1, 1))
-            End If
-        Catch
-        End Try
+        PBS.RestoreDirQuiet(origDir)
     End Sub
 
     ''' <summary>

@@ -193,6 +193,18 @@ Module PBS
         Next
         Return ok
     End Function
+    ''' <summary>
+    ''' Goes back to the folder (and drive) given, for the error paths: an empty folder does
+    ''' nothing and a failure is let pass.
+    ''' </summary>
+    Public Sub RestoreDirQuiet(ByVal dirPath As String)
+        If Not dirPath > "" Then Return
+        Try
+            ChDir(dirPath)
+            If Mid(dirPath, 2, 1) = ":" Then ChDrive(Mid(dirPath, 1, 1))
+        Catch
+        End Try
+    End Sub
     Private Sub Delay()
         Call wait(2)
     End Sub
