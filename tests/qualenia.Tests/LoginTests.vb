@@ -7,7 +7,7 @@ Public Class LoginTests
         RunSqlite(IO.Path.Combine(dir, "PBS.Mdb"), "INSERT INTO Info (Name) VALUES ('Harbour Spares');
             INSERT INTO PBSInfo (GSTIncPrice, POSFreightIncGST, TaxRateG) VALUES (-1, 0, 10);
             INSERT INTO BusInfo (Activated999) VALUES (0); INSERT INTO GLInfo (SalesCtrl) VALUES ('1-1100');")
-        ' The login looks for PBS.MDB (qualenia.3.vb:21), and Linux file names keep their case.
+        ' The login looks for PBS.MDB (qualenia.LoginAndSettings.vb:21), and Linux file names keep their case.
         IO.File.Move(IO.Path.Combine(dir, "PBS.Mdb"), IO.Path.Combine(dir, "PBS.MDB"))
         Using f As New Global.qualenia.qualenia
             f.Show()
