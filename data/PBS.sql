@@ -105,9 +105,9 @@ CREATE TABLE "PBSInfo" (
   "TaxRateF" DOUBLE,
   "TaxRateG" DOUBLE,
   "TaxRateH" DOUBLE,
-  "MarkupCurrentCost" BOOLEAN DEFAULT 0, -- joined SELECT, frmMain.aspx.vb:287
-  "POSFreightIncGST" BOOLEAN DEFAULT 0, -- joined SELECT, qualenia.3.vb:36
-  "RFCNo" DOUBLE -- DraleRex.7.vb:389
+  "MarkupCurrentCost" BOOLEAN DEFAULT 0, -- joined SELECT, DraleRex.RepriceProducts.vb:287
+  "POSFreightIncGST" BOOLEAN DEFAULT 0, -- joined SELECT, qualenia.LoginAndSettings.vb:36
+  "RFCNo" DOUBLE -- DraleRex.OrderHelpers.vb:389
 );
 
 CREATE TABLE "BusInfo" (
@@ -139,17 +139,17 @@ CREATE TABLE "BusInfo" (
   "TIUsage" BOOLEAN DEFAULT 0,
   "TrackSerialNumbers" BOOLEAN DEFAULT 0,
   "UseLowestPriceAS" BOOLEAN DEFAULT 0,
-  "EmailHost" TEXT(255) COLLATE NOCASE, -- joined SELECT, DraleRex.18.asmx.vb:32
-  "EmailUserID" TEXT(255) COLLATE NOCASE, -- joined SELECT, DraleRex.18.asmx.vb:32
-  "EmailPassword" TEXT(255) COLLATE NOCASE, -- joined SELECT, DraleRex.18.asmx.vb:32
-  "EmailFrom" TEXT(255) COLLATE NOCASE, -- joined SELECT, DraleRex.18.asmx.vb:32
-  "EmailName" TEXT(255) COLLATE NOCASE, -- joined SELECT, DraleRex.18.asmx.vb:32
-  "EmailBCC" TEXT(255) COLLATE NOCASE, -- joined SELECT, DraleRex.18.asmx.vb:32
-  "BOMonths" LONG, -- joined SELECT, GenerateStatistics.10.vb:37
-  "COMonths" LONG, -- joined SELECT, GenerateStatistics.10.vb:37
-  "SOMonths" LONG, -- joined SELECT, GenerateStatistics.10.vb:37
-  "ConsolidateMinMax" BOOLEAN DEFAULT 0, -- joined SELECT, GenerateStatistics.6.vb:46
-  "LastGenerated" DATETIME -- joined SELECT, GenerateStatistics.2.vb:33
+  "EmailHost" TEXT(255) COLLATE NOCASE, -- joined SELECT, DraleRex.EmailAndReportFiles.vb:32
+  "EmailUserID" TEXT(255) COLLATE NOCASE, -- joined SELECT, DraleRex.EmailAndReportFiles.vb:32
+  "EmailPassword" TEXT(255) COLLATE NOCASE, -- joined SELECT, DraleRex.EmailAndReportFiles.vb:32
+  "EmailFrom" TEXT(255) COLLATE NOCASE, -- joined SELECT, DraleRex.EmailAndReportFiles.vb:32
+  "EmailName" TEXT(255) COLLATE NOCASE, -- joined SELECT, DraleRex.EmailAndReportFiles.vb:32
+  "EmailBCC" TEXT(255) COLLATE NOCASE, -- joined SELECT, DraleRex.EmailAndReportFiles.vb:32
+  "BOMonths" LONG, -- joined SELECT, GenerateStatistics.BranchTransfers.vb:37
+  "COMonths" LONG, -- joined SELECT, GenerateStatistics.BranchTransfers.vb:37
+  "SOMonths" LONG, -- joined SELECT, GenerateStatistics.BranchTransfers.vb:37
+  "ConsolidateMinMax" BOOLEAN DEFAULT 0, -- joined SELECT, GenerateStatistics.CustomerBalances.vb:46
+  "LastGenerated" DATETIME -- joined SELECT, GenerateStatistics.ProductStatistics.vb:33
 );
 
 CREATE TABLE "GLInfo" (
@@ -158,7 +158,7 @@ CREATE TABLE "GLInfo" (
   "DiscAllCtrl" TEXT(255) COLLATE NOCASE,
   "DiscRecCtrl" TEXT(255) COLLATE NOCASE,
   "GLDate" DATETIME,
-  "SalesCtrl" TEXT(255) COLLATE NOCASE -- joined SELECT, qualenia.3.vb:36
+  "SalesCtrl" TEXT(255) COLLATE NOCASE -- joined SELECT, qualenia.LoginAndSettings.vb:36
 );
 
 CREATE TABLE "Product" (
@@ -307,8 +307,8 @@ CREATE TABLE "Product" (
   "Volume" DOUBLE,
   "Weight" DOUBLE,
   "ZeroStock" BOOLEAN DEFAULT 0,
-  "CompressedPart" TEXT(255) COLLATE NOCASE, -- index CompressedPart, DraleRex.2.asmx.vb:169
-  "PriceList" BOOLEAN DEFAULT 0, -- qualenia.4.vb:44
+  "CompressedPart" TEXT(255) COLLATE NOCASE, -- index CompressedPart, DraleRex.ProductPA.vb:169
+  "PriceList" BOOLEAN DEFAULT 0, -- qualenia.Exports.vb:44
   "futstartdt" DATETIME,
   "labprint" BOOLEAN DEFAULT 0,
   "labprice" DOUBLE,
@@ -317,7 +317,7 @@ CREATE TABLE "Product" (
   "future3" DOUBLE,
   "future4" DOUBLE,
   "future5" DOUBLE,
-  "future6" DOUBLE -- field list, DraleRex.21.asmx.vb:56
+  "future6" DOUBLE -- field list, DraleRex.ProductData.vb:56
 );
 CREATE UNIQUE INDEX "Product.UID" ON "Product" ("UID");
 CREATE INDEX "Product.Part" ON "Product" ("Part");
@@ -668,7 +668,7 @@ CREATE INDEX "CsgnStat.Part" ON "CsgnStat" ("part", "area");
 CREATE TABLE "ProdSpec" (
   "UID" INTEGER PRIMARY KEY AUTOINCREMENT,
   "Specs" MEMO COLLATE NOCASE,
-  "Part" TEXT(255) COLLATE NOCASE -- index Part, DraleRex.3.asmx.vb:354
+  "Part" TEXT(255) COLLATE NOCASE -- index Part, DraleRex.CatalogC.vb:354
 );
 CREATE UNIQUE INDEX "ProdSpec.UID" ON "ProdSpec" ("UID");
 CREATE INDEX "ProdSpec.Part" ON "ProdSpec" ("Part");
@@ -685,8 +685,8 @@ CREATE TABLE "Catalog" (
   "Features" MEMO COLLATE NOCASE,
   "Part" TEXT(255) COLLATE NOCASE,
   "PictureFile" TEXT(255) COLLATE NOCASE,
-  "Catalog" TEXT(255) COLLATE NOCASE, -- DraleRex.14.asmx.vb:75
-  "SubCatalog" TEXT(255) COLLATE NOCASE -- DraleRex.14.asmx.vb:76
+  "Catalog" TEXT(255) COLLATE NOCASE, -- DraleRex.CatProductPrice.vb:75
+  "SubCatalog" TEXT(255) COLLATE NOCASE -- DraleRex.CatProductPrice.vb:76
 );
 CREATE UNIQUE INDEX "Catalog.UID" ON "Catalog" ("UID");
 CREATE INDEX "Catalog.Part" ON "Catalog" ("Part");
@@ -798,7 +798,7 @@ CREATE TABLE "Customer" (
   "emailinvoiceyn" BOOLEAN DEFAULT 0,
   "pricedisk" BOOLEAN DEFAULT 0,
   "primarysupplierpricef" BOOLEAN DEFAULT 0,
-  "nostatement" BOOLEAN DEFAULT 0 -- field list, DraleRex.22.asmx.vb:330
+  "nostatement" BOOLEAN DEFAULT 0 -- field list, DraleRex.ProductDataSQL.vb:330
 );
 CREATE UNIQUE INDEX "Customer.UID" ON "Customer" ("UID");
 CREATE INDEX "Customer.CustCode" ON "Customer" ("custcode");
@@ -971,7 +971,7 @@ CREATE TABLE "Supplier" (
   "discount" DOUBLE,
   "bank" TEXT(30) COLLATE NOCASE,
   "notes" MEMO COLLATE NOCASE,
-  "terms" TEXT(255) COLLATE NOCASE -- field list, DraleRex.23.asmx.vb:186
+  "terms" TEXT(255) COLLATE NOCASE -- field list, DraleRex.CustomerSupplierData.vb:186
 );
 CREATE UNIQUE INDEX "Supplier.UID" ON "Supplier" ("UID");
 CREATE INDEX "Supplier.SuppCode" ON "Supplier" ("suppcode");
@@ -1278,7 +1278,7 @@ CREATE TABLE "CsgnArea" (
   "SuppOrdNo" LONG,
   "TransferNo" LONG,
   "UseTransitArea" BOOLEAN DEFAULT 0,
-  "DisableArea" BOOLEAN DEFAULT 0 -- DraleRex.2.asmx.vb:273
+  "DisableArea" BOOLEAN DEFAULT 0 -- DraleRex.ProductPA.vb:273
 );
 CREATE UNIQUE INDEX "CsgnArea.UID" ON "CsgnArea" ("UID");
 CREATE INDEX "CsgnArea.Area" ON "CsgnArea" ("Area");
@@ -1292,7 +1292,7 @@ CREATE TABLE "Markup" (
   "Pc5" DOUBLE,
   "Pc6" DOUBLE,
   "Roundto" TEXT(255) COLLATE NOCASE,
-  "Code" TEXT(255) COLLATE NOCASE -- index Code, DraleRex.12.asmx.vb:124
+  "Code" TEXT(255) COLLATE NOCASE -- index Code, DraleRex.GIPrices.vb:124
 );
 CREATE UNIQUE INDEX "Markup.UID" ON "Markup" ("UID");
 CREATE INDEX "Markup.Code" ON "Markup" ("Code");
@@ -1318,8 +1318,8 @@ CREATE TABLE "PriceLvl" (
   "PriceDisc3" TEXT(255) COLLATE NOCASE,
   "PriceDisc4" TEXT(255) COLLATE NOCASE,
   "PriceDisc5" TEXT(255) COLLATE NOCASE,
-  "Code" TEXT(255) COLLATE NOCASE, -- index Code, DraleRex.13.asmx.vb:208
-  "SuppCode" TEXT(255) COLLATE NOCASE -- index SuppCode, DraleRex.13.asmx.vb:206
+  "Code" TEXT(255) COLLATE NOCASE, -- index Code, DraleRex.CalculatedPrices.vb:208
+  "SuppCode" TEXT(255) COLLATE NOCASE -- index SuppCode, DraleRex.CalculatedPrices.vb:206
 );
 CREATE UNIQUE INDEX "PriceLvl.UID" ON "PriceLvl" ("UID");
 CREATE INDEX "PriceLvl.Code" ON "PriceLvl" ("Code");
