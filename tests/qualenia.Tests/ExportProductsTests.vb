@@ -1,4 +1,4 @@
-' Export products (Q3) from the main window: Product.txt holds the header and a line for each product
+' Export products from the main window: Product.txt holds the header and a line for each product
 ' the filters let through, its stock capped by the quantity mask.
 Imports System.IO
 

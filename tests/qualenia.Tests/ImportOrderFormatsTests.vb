@@ -1,4 +1,4 @@
-' Import web orders (Q6) in the eBay, FSWeb, NetoMan and ChannelAdvisor formats from the main
+' Import web orders in the eBay, FSWeb, NetoMan and ChannelAdvisor formats from the main
 ' window: the file a shop exports, dropped in the import folder, ends in its customer orders or
 ' invoices.
 Imports System.IO

@@ -1,4 +1,4 @@
-' Import web orders (Q6) from the main window: an order file of each parser family (quoted CSV,
+' Import web orders from the main window: an order file of each parser family (quoted CSV,
 ' pipe separated) ends in a customer order in PBO with its lines and the file in History; an invoice
 ' file ends in an invoice in PBS with the stock moved; an order imported before is filed away.
 Imports System.IO

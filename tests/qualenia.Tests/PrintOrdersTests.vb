@@ -1,4 +1,4 @@
-' Print orders (Q11) from the print window: the ticked orders are printed to PDF and marked printed,
+' Print orders from the print window: the ticked orders are printed to PDF and marked printed,
 ' whatever order the list is sorted in.
 Imports System.ComponentModel
 Imports System.IO
