@@ -1,5 +1,5 @@
-' WSPrinting's label jobs run in this process on the main form: W7 writes the job file for a posted invoice's parts,
-' reading them from the DraleRex RPC page at the ServerIP setting; W4 prints a job file, the barcode kind following
+' WSPrinting's label jobs run in this process on the main form: the transaction labels job writes the job file for a posted invoice's parts,
+' reading them from the DraleRex RPC page at the ServerIP setting; the print job prints a job file, the barcode kind following
 ' the barcode's length. Both change the current folder, so they share one class and run one after the other.
 Imports System.Drawing.Imaging
 Imports System.Reflection
