@@ -4,13 +4,13 @@ Imports System.IO
 Public Class JetEngineTests
     Private ReadOnly dir As String = MakeCompany("PBS", "PBO")
 
-    Private Sub Rows(sql As String, Optional file As String = "PBS.Mdb")
+    Private Sub RunSql(sql As String, Optional file As String = "PBS.Mdb")
         RunSqlite(Path.Combine(dir, file), sql)
     End Sub
 
     <Fact>
     Public Sub Seek_FindsKeysInIndexOrderAndWalksOn()
-        Rows("INSERT INTO ProdCsgn (Part, Area, InStkQty) VALUES ('P1','B',2),('P2','A',5),('P1',NULL,1),('p1','A',3);" &
+        RunSql("INSERT INTO ProdCsgn (Part, Area, InStkQty) VALUES ('P1','B',2),('P2','A',5),('P1',NULL,1),('p1','A',3);" &
              "INSERT INTO ProdGrph (Part, Year, Month, SalesQty) VALUES ('P1',2024,2,7),('P1',2024,1,4);")
         Dim db = New DAO.DBEngine().OpenDatabase(dir & "\pbs.mdb", False, False, ";pwd=x")
         Dim rs = db.OpenRecordset("ProdCsgn")
@@ -41,8 +41,8 @@ Public Class JetEngineTests
         g.Seek("=", "P1", 2024, 1)
         Assert.Equal(4.0, g!SalesQty)
         Assert.Equal(3, g.Indexes("Part").Fields.Count)
-        Dim sql = db.OpenRecordset("Select * from Product")
-        Assert.False(sql.NoMatch)
+        Dim dynaset = db.OpenRecordset("Select * from Product")
+        Assert.False(dynaset.NoMatch)
     End Sub
 
     <Fact>
@@ -100,8 +100,8 @@ Public Class JetEngineTests
 
     <Fact>
     Public Sub JetSql_IsTranslated()
-        Rows("INSERT INTO Product (Part, Descr, Price1, Active, LPurDate, GrpCode) VALUES ('A1','Red cap',2,-1,'2021-01-05 00:00:00','G1'),('B2','Blue cap',3,0,'2021-02-01 00:00:00',NULL),('C3','Bolt',4,-1,'2020-12-01 00:00:00','G2');")
-        Rows("INSERT INTO StkTrans (ID, Part, Supp, TrnType) VALUES ('CO1','A1',2,'CO'),('IE1','A1',5,'IE');", "PBO.Mdb")
+        RunSql("INSERT INTO Product (Part, Descr, Price1, Active, LPurDate, GrpCode) VALUES ('A1','Red cap',2,-1,'2021-01-05 00:00:00','G1'),('B2','Blue cap',3,0,'2021-02-01 00:00:00',NULL),('C3','Bolt',4,-1,'2020-12-01 00:00:00','G2');")
+        RunSql("INSERT INTO StkTrans (ID, Part, Supp, TrnType) VALUES ('CO1','A1',2,'CO'),('IE1','A1',5,'IE');", "PBO.Mdb")
         Directory.SetCurrentDirectory(dir)
         Dim db = New DAO.DBEngine().OpenDatabase("pbs.mdb")
         Dim one = Function(sql As String) db.OpenRecordset(sql).Fields(0).Value
@@ -125,7 +125,7 @@ Public Class JetEngineTests
 
     <Fact>
     Public Sub UpdateLeftToRight_AggregateRecordCount_AddedCounter_AndDamagedFile()
-        Rows("INSERT INTO Product (Part, InStkQty, AveCost) VALUES ('A1', 4, 84.2), ('B2', NULL, 1);" &
+        RunSql("INSERT INTO Product (Part, InStkQty, AveCost) VALUES ('A1', 4, 84.2), ('B2', NULL, 1);" &
              "CREATE TABLE Notes (Code TEXT(20)); INSERT INTO Notes VALUES ('N1'), ('N2');")
         Dim db = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb")
         ' A later SET item reads the value an earlier one has just set.
@@ -141,7 +141,7 @@ Public Class JetEngineTests
         rs.Update()
         db.Execute("Insert into Notes (Code) Values ('N4')")
         Assert.Equal({1, 2, 3, 4}, Enumerable.Range(1, 4).Select(Function(n) CInt(db.OpenRecordset("Select UID from Notes where Code = 'N" & n & "'").Fields(0).Value)).ToArray())
-        Rows("PRAGMA writable_schema = ON; UPDATE sqlite_master SET sql = 'CREATE INDEX ""Product.Part"" ON ""Product"" (""Descr"")' WHERE name = 'Product.Part';")
+        RunSql("PRAGMA writable_schema = ON; UPDATE sqlite_master SET sql = 'CREATE INDEX ""Product.Part"" ON ""Product"" (""Descr"")' WHERE name = 'Product.Part';")
         Assert.Throws(Of DAO.DAOException)(Sub() Call New DAO.DBEngine().RepairDatabase(dir & "\PBS.Mdb"))
     End Sub
 End Class
