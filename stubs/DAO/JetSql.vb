@@ -14,7 +14,7 @@ Friend Class TranslateResult
 End Class
 
 Friend Module JetSql
-    Private Enum K
+    Private Enum TokKind
         Str
         Word
         Brk
@@ -24,14 +24,14 @@ Friend Module JetSql
     End Enum
 
     Private Class Tok
-        Public Kind As K
+        Public Kind As TokKind
         Public Text As String
         Public Space As Boolean
         Public Function Is_(word As String) As Boolean
-            Return Kind = K.Word AndAlso String.Equals(Text, word, StringComparison.OrdinalIgnoreCase)
+            Return Kind = TokKind.Word AndAlso String.Equals(Text, word, StringComparison.OrdinalIgnoreCase)
         End Function
         Public Function IsSym(s As String) As Boolean
-            Return Kind = K.Sym AndAlso Text = s
+            Return Kind = TokKind.Sym AndAlso Text = s
         End Function
     End Class
 
@@ -65,7 +65,7 @@ Friend Module JetSql
             If t.IsSym(";") Then Exit For
             If t.IsSym("(") Then depth += 1
             If t.IsSym(")") Then depth -= 1
-            If expectName AndAlso (t.Kind = K.Word OrElse t.Kind = K.Brk) Then
+            If expectName AndAlso (t.Kind = TokKind.Word OrElse t.Kind = TokKind.Brk) Then
                 names.Add(t.Text)
                 expectName = False
             ElseIf t.IsSym(",") AndAlso depth = 0 Then
@@ -139,7 +139,7 @@ Friend Module JetSql
         res.Tables.AddRange(ctx.Tables)
         Dim simple = forRecordset AndAlso ctx.Tables.Count = 1 AndAlso from > 0 AndAlso
             Not toks.Any(Function(t) t.Is_("JOIN") OrElse t.Is_("GROUP") OrElse t.Is_("DISTINCT") OrElse t.Is_("UNION")) AndAlso
-            Not toks.Where(Function(t, i) i + 1 < toks.Count AndAlso toks(i + 1).IsSym("(") AndAlso Aggregates.Contains(t.Text) AndAlso t.Kind = K.Word).Any()
+            Not toks.Where(Function(t, i) i + 1 < toks.Count AndAlso toks(i + 1).IsSym("(") AndAlso Aggregates.Contains(t.Text) AndAlso t.Kind = TokKind.Word).Any()
         If simple Then
             res.BaseAlias = ctx.Tables(0)(0)
             res.BaseTable = ctx.Tables(0)(1)
@@ -201,16 +201,16 @@ Friend Module JetSql
             For i = a(1) + 1 To a(2) - 1
                 Dim t = toks(i)
                 Dim qualifier = If(i - 2 > a(1) AndAlso toks(i - 1).IsSym("."), toks(i - 2).Text, Nothing)
-                Dim j = Enumerable.Range(0, values.Count).Where(Function(x) (t.Kind = K.Word OrElse t.Kind = K.Brk) AndAlso
+                Dim j = Enumerable.Range(0, values.Count).Where(Function(x) (t.Kind = TokKind.Word OrElse t.Kind = TokKind.Brk) AndAlso
                     String.Equals(t.Text, Target(toks, assigns(x)).Text, StringComparison.OrdinalIgnoreCase) AndAlso
                     (qualifier Is Nothing OrElse TargetQualifier(toks, assigns(x)) Is Nothing OrElse String.Equals(qualifier, TargetQualifier(toks, assigns(x)), StringComparison.OrdinalIgnoreCase))).DefaultIfEmpty(-1).Last()
                 If j < 0 Then
                     v.Add(t)
                 Else
                     If qualifier IsNot Nothing Then v.RemoveRange(v.Count - 2, 2)
-                    v.Add(New Tok With {.Kind = K.Sym, .Text = "("})
+                    v.Add(New Tok With {.Kind = TokKind.Sym, .Text = "("})
                     v.AddRange(values(j))
-                    v.Add(New Tok With {.Kind = K.Sym, .Text = ")"})
+                    v.Add(New Tok With {.Kind = TokKind.Sym, .Text = ")"})
                 End If
             Next
             values.Add(v)
@@ -221,7 +221,7 @@ Friend Module JetSql
     Private Function TranslateDelete(toks As List(Of Tok), ctx As Ctx) As String
         Dim fromAt = FindTop(toks, "FROM", 0)
         Dim qualifier As String = Nothing
-        If fromAt > 2 AndAlso (toks(1).Kind = K.Word OrElse toks(1).Kind = K.Brk) Then qualifier = toks(1).Text
+        If fromAt > 2 AndAlso (toks(1).Kind = TokKind.Word OrElse toks(1).Kind = TokKind.Brk) Then qualifier = toks(1).Text
         Dim whereAt = FindTop(toks, "WHERE", fromAt)
         If whereAt < 0 Then whereAt = toks.Count
         ctx.Tables.Clear()
@@ -285,7 +285,7 @@ Friend Module JetSql
             Else
                 Dim open = toks.FindIndex(onAt, Function(t) t.IsSym("("))
                 Dim close = toks.FindIndex(open, Function(t) t.IsSym(")"))
-                Dim cols = toks.Skip(open + 1).Take(close - open - 1).Where(Function(t) t.Kind = K.Word OrElse t.Kind = K.Brk).Where(Function(t) Not t.Is_("ASC") AndAlso Not t.Is_("DESC")).Select(Function(t) """" & t.Text & """")
+                Dim cols = toks.Skip(open + 1).Take(close - open - 1).Where(Function(t) t.Kind = TokKind.Word OrElse t.Kind = TokKind.Brk).Where(Function(t) Not t.Is_("ASC") AndAlso Not t.Is_("DESC")).Select(Function(t) """" & t.Text & """")
                 Dim primary = toks.Skip(close).Any(Function(t) t.Is_("PRIMARY"))
                 out.Add("CREATE " & If(unique OrElse primary, "UNIQUE ", "") & "INDEX """ & own & """.""" & table & "." & name & """ ON """ & table & """ (" & String.Join(", ", cols) & ")")
             End If
@@ -295,7 +295,7 @@ Friend Module JetSql
 
     Private Function JetDeclared(typeToks As List(Of Tok)) As String
         If typeToks.Count = 0 Then Return "TEXT(255) COLLATE NOCASE"
-        Dim size = typeToks.FirstOrDefault(Function(t) t.Kind = K.Num)
+        Dim size = typeToks.FirstOrDefault(Function(t) t.Kind = TokKind.Num)
         Dim c As New ColumnInfo
         JetTypes.FromDeclared(typeToks(0).Text & If(size Is Nothing, "", "(" & size.Text & ")"), c)
         Return DeclaredType(c.JetType, c.Size)
@@ -377,11 +377,11 @@ Friend Module JetSql
                 i += 1
                 Continue While
             End If
-            If expectTable AndAlso (t.Kind = K.Word AndAlso Not Keywords.Contains(t.Text) OrElse t.Kind = K.Brk) Then
+            If expectTable AndAlso (t.Kind = TokKind.Word AndAlso Not Keywords.Contains(t.Text) OrElse t.Kind = TokKind.Brk) Then
                 Dim schemaName As String = Nothing
                 Dim table = t.Text
                 i += 1
-                If i + 1 < [to] AndAlso toks(i).IsSym(".") AndAlso (toks(i + 1).Kind = K.Word OrElse toks(i + 1).Kind = K.Brk) Then
+                If i + 1 < [to] AndAlso toks(i).IsSym(".") AndAlso (toks(i + 1).Kind = TokKind.Word OrElse toks(i + 1).Kind = TokKind.Brk) Then
                     schemaName = table
                     table = toks(i + 1).Text
                     i += 2
@@ -389,13 +389,13 @@ Friend Module JetSql
                 Dim file As String = Nothing
                 If i < [to] AndAlso toks(i).Is_("IN") AndAlso i + 1 < [to] AndAlso Not toks(i + 1).IsSym("(") Then
                     i += 1
-                    If toks(i).Kind = K.Str OrElse toks(i).Kind = K.Brk Then
+                    If toks(i).Kind = TokKind.Str OrElse toks(i).Kind = TokKind.Brk Then
                         file = toks(i).Text
                         i += 1
                     Else
                         Dim sb As New StringBuilder(toks(i).Text)
                         i += 1
-                        While i < [to] AndAlso Not toks(i).Space AndAlso (toks(i).Kind = K.Word OrElse toks(i).IsSym(".") OrElse toks(i).IsSym("\") OrElse toks(i).IsSym("/") OrElse toks(i).IsSym(":") OrElse toks(i).Kind = K.Num)
+                        While i < [to] AndAlso Not toks(i).Space AndAlso (toks(i).Kind = TokKind.Word OrElse toks(i).IsSym(".") OrElse toks(i).IsSym("\") OrElse toks(i).IsSym("/") OrElse toks(i).IsSym(":") OrElse toks(i).Kind = TokKind.Num)
                             sb.Append(toks(i).Text)
                             i += 1
                         End While
@@ -406,7 +406,7 @@ Friend Module JetSql
                 Dim refName = table
                 If i < [to] AndAlso toks(i).Is_("AS") Then i += 1
                 Dim aliasText As String = Nothing
-                If i < [to] AndAlso (toks(i).Kind = K.Word AndAlso Not Keywords.Contains(toks(i).Text) AndAlso Not ClauseEnd.Contains(toks(i).Text) OrElse toks(i).Kind = K.Brk) Then
+                If i < [to] AndAlso (toks(i).Kind = TokKind.Word AndAlso Not Keywords.Contains(toks(i).Text) AndAlso Not ClauseEnd.Contains(toks(i).Text) OrElse toks(i).Kind = TokKind.Brk) Then
                     refName = toks(i).Text
                     aliasText = " AS """ & refName & """"
                     i += 1
@@ -418,17 +418,17 @@ Friend Module JetSql
             End If
             expectTable = False
             Select Case t.Kind
-                Case K.Str
+                Case TokKind.Str
                     Dim s = t.Text
                     If i > from AndAlso toks(i - 1).Is_("LIKE") Then s = s.Replace("*", "%").Replace("?", "_")
                     out.Add("'" & s.Replace("'", "''") & "'")
-                Case K.DateLit
+                Case TokKind.DateLit
                     out.Add("'" & JetDate(t.Text) & "'")
-                Case K.Num
+                Case TokKind.Num
                     out.Add(t.Text)
-                Case K.Brk
+                Case TokKind.Brk
                     out.Add(If(ctx.Params.Contains(t.Text), "@" & t.Text, "[" & t.Text & "]"))
-                Case K.Sym
+                Case TokKind.Sym
                     If t.Text = "&" Then
                         out.Add("||")
                     ElseIf t.Text = "," AndAlso inFrom Then
@@ -437,9 +437,9 @@ Friend Module JetSql
                     Else
                         out.Add(t.Text)
                     End If
-                Case K.Word
+                Case TokKind.Word
                     Dim u = t.Text.ToUpperInvariant()
-                    If u = "TOP" AndAlso nextTok IsNot Nothing AndAlso nextTok.Kind = K.Num Then
+                    If u = "TOP" AndAlso nextTok IsNot Nothing AndAlso nextTok.Kind = TokKind.Num Then
                         ctx.Limit = nextTok.Text
                         i += 2
                         Continue While
@@ -527,20 +527,20 @@ Friend Module JetSql
                     i += 1
                 End While
                 i += 1
-                t.Kind = K.Str
+                t.Kind = TokKind.Str
                 t.Text = sb.ToString()
             ElseIf c = "["c Then
                 Dim e = sql.IndexOf("]"c, i)
                 If e < 0 Then e = sql.Length
-                t.Kind = K.Brk
+                t.Kind = TokKind.Brk
                 t.Text = sql.Substring(i + 1, e - i - 1)
                 i = e + 1
             ElseIf c = "#"c AndAlso sql.IndexOf("#"c, i + 1) > i Then
                 Dim e = sql.IndexOf("#"c, i + 1)
-                t.Kind = K.DateLit
+                t.Kind = TokKind.DateLit
                 t.Text = sql.Substring(i + 1, e - i - 1)
                 i = e + 1
-            ElseIf Char.IsDigit(c) OrElse (c = "."c AndAlso i + 1 < sql.Length AndAlso Char.IsDigit(sql(i + 1)) AndAlso (toks.Count = 0 OrElse toks(toks.Count - 1).Kind <> K.Word)) Then
+            ElseIf Char.IsDigit(c) OrElse (c = "."c AndAlso i + 1 < sql.Length AndAlso Char.IsDigit(sql(i + 1)) AndAlso (toks.Count = 0 OrElse toks(toks.Count - 1).Kind <> TokKind.Word)) Then
                 Dim st = i
                 While i < sql.Length AndAlso (Char.IsDigit(sql(i)) OrElse sql(i) = "."c)
                     i += 1
@@ -549,9 +549,9 @@ Friend Module JetSql
                     While i < sql.Length AndAlso (Char.IsLetterOrDigit(sql(i)) OrElse sql(i) = "_"c)
                         i += 1
                     End While
-                    t.Kind = K.Word
+                    t.Kind = TokKind.Word
                 Else
-                    t.Kind = K.Num
+                    t.Kind = TokKind.Num
                 End If
                 t.Text = sql.Substring(st, i - st)
             ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "$"c Then
@@ -559,11 +559,11 @@ Friend Module JetSql
                 While i < sql.Length AndAlso (Char.IsLetterOrDigit(sql(i)) OrElse sql(i) = "_"c OrElse sql(i) = "$"c)
                     i += 1
                 End While
-                t.Kind = K.Word
+                t.Kind = TokKind.Word
                 t.Text = sql.Substring(st, i - st)
             Else
                 Dim two = If(i + 1 < sql.Length, sql.Substring(i, 2), "")
-                t.Kind = K.Sym
+                t.Kind = TokKind.Sym
                 If two = "<>" OrElse two = "<=" OrElse two = ">=" OrElse two = "!=" OrElse two = "||" Then
                     t.Text = two
                     i += 2
