@@ -627,7 +627,7 @@ Public Class Field
         Return CompilerServices.Operators.CompareObjectGreater(a.Value, b, False)
     End Operator
 
-    Private Function V() As Object
+    Private Function ValueOrNothing() As Object
         Dim x = Value
         Return If(IsDBNull(x), Nothing, x)
     End Function
@@ -638,51 +638,51 @@ Public Class Field
         Return Convert.GetTypeCode(x)
     End Function
     Public Function ToBoolean(p As IFormatProvider) As Boolean Implements IConvertible.ToBoolean
-        Return Convert.ToBoolean(V(), p)
+        Return Convert.ToBoolean(ValueOrNothing(), p)
     End Function
     Public Function ToChar(p As IFormatProvider) As Char Implements IConvertible.ToChar
-        Return Convert.ToChar(V(), p)
+        Return Convert.ToChar(ValueOrNothing(), p)
     End Function
     Public Function ToSByte(p As IFormatProvider) As SByte Implements IConvertible.ToSByte
-        Return Convert.ToSByte(V(), p)
+        Return Convert.ToSByte(ValueOrNothing(), p)
     End Function
     Public Function ToByte(p As IFormatProvider) As Byte Implements IConvertible.ToByte
-        Return Convert.ToByte(V(), p)
+        Return Convert.ToByte(ValueOrNothing(), p)
     End Function
     Public Function ToInt16(p As IFormatProvider) As Short Implements IConvertible.ToInt16
-        Return Convert.ToInt16(V(), p)
+        Return Convert.ToInt16(ValueOrNothing(), p)
     End Function
     Public Function ToUInt16(p As IFormatProvider) As UShort Implements IConvertible.ToUInt16
-        Return Convert.ToUInt16(V(), p)
+        Return Convert.ToUInt16(ValueOrNothing(), p)
     End Function
     Public Function ToInt32(p As IFormatProvider) As Integer Implements IConvertible.ToInt32
-        Return Convert.ToInt32(V(), p)
+        Return Convert.ToInt32(ValueOrNothing(), p)
     End Function
     Public Function ToUInt32(p As IFormatProvider) As UInteger Implements IConvertible.ToUInt32
-        Return Convert.ToUInt32(V(), p)
+        Return Convert.ToUInt32(ValueOrNothing(), p)
     End Function
     Public Function ToInt64(p As IFormatProvider) As Long Implements IConvertible.ToInt64
-        Return Convert.ToInt64(V(), p)
+        Return Convert.ToInt64(ValueOrNothing(), p)
     End Function
     Public Function ToUInt64(p As IFormatProvider) As ULong Implements IConvertible.ToUInt64
-        Return Convert.ToUInt64(V(), p)
+        Return Convert.ToUInt64(ValueOrNothing(), p)
     End Function
     Public Function ToSingle(p As IFormatProvider) As Single Implements IConvertible.ToSingle
-        Return Convert.ToSingle(V(), p)
+        Return Convert.ToSingle(ValueOrNothing(), p)
     End Function
     Public Function ToDouble(p As IFormatProvider) As Double Implements IConvertible.ToDouble
-        Return Convert.ToDouble(V(), p)
+        Return Convert.ToDouble(ValueOrNothing(), p)
     End Function
     Public Function ToDecimal(p As IFormatProvider) As Decimal Implements IConvertible.ToDecimal
-        Return Convert.ToDecimal(V(), p)
+        Return Convert.ToDecimal(ValueOrNothing(), p)
     End Function
     Public Function ToDateTime(p As IFormatProvider) As Date Implements IConvertible.ToDateTime
-        Return Convert.ToDateTime(V(), p)
+        Return Convert.ToDateTime(ValueOrNothing(), p)
     End Function
     Public Function ToString1(p As IFormatProvider) As String Implements IConvertible.ToString
-        Return Convert.ToString(V(), p)
+        Return Convert.ToString(ValueOrNothing(), p)
     End Function
     Public Function ToType(t As Type, p As IFormatProvider) As Object Implements IConvertible.ToType
-        Return Convert.ChangeType(V(), t, p)
+        Return Convert.ChangeType(ValueOrNothing(), t, p)
     End Function
 End Class
