@@ -143,8 +143,7 @@ Friend Module JetSql
         If simple Then
             res.BaseAlias = ctx.Tables(0)(0)
             res.BaseTable = ctx.Tables(0)(1)
-            Dim afterSelect = "SELECT "
-            sql = "SELECT """ & ctx.Tables(0)(2) & """.rowid AS ""__rowid"", " & sql.Substring(afterSelect.Length)
+            sql = "SELECT """ & ctx.Tables(0)(2) & """.rowid AS ""__rowid"", " & sql.Substring("SELECT ".Length)
         End If
         res.Statements.Add(sql)
     End Sub
@@ -173,8 +172,7 @@ Friend Module JetSql
         If Not hasJoin Then
             Dim sb As New StringBuilder("UPDATE ")
             ctx.Tables.Clear()
-            Dim tablePart = EmitTables(toks, 1, setAt, ctx)
-            sb.Append(tablePart).Append(" SET ")
+            sb.Append(EmitTables(toks, 1, setAt, ctx)).Append(" SET ")
             sb.Append(String.Join(", ", assigns.Select(Function(a, k) """" & Target(toks, a).Text & """ = " & Emit(values(k), 0, values(k).Count, ctx))))
             If whereAt < toks.Count Then sb.Append(" ").Append(Emit(toks, whereAt, toks.Count, ctx))
             Return sb.ToString()

@@ -21,13 +21,12 @@ Public Class TableDefs
 
     Default Public ReadOnly Property Item(Index As Object) As TableDef
         Get
-            Dim names = db.TableNames()
             If TypeOf Index Is String Then
                 Dim n = db.FindTable(CStr(Index))
                 If n Is Nothing Then Throw New DAOException("Item not found in this collection.", 3265)
                 Return New TableDef(db, n)
             End If
-            Return New TableDef(db, names(CInt(Index)))
+            Return New TableDef(db, db.TableNames()(CInt(Index)))
         End Get
     End Property
 
