@@ -6,7 +6,7 @@ Imports System.IO
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Module PostingData
-    Public ReadOnly D As String = Format(Today, "dd/MM/yyyy")
+    Public ReadOnly TodayText As String = Format(Today, "dd/MM/yyyy")
 
     Public Function MakePostingCompany() As String
         Dim dir = MakeTradingCompany()
@@ -55,22 +55,22 @@ Public Module PostingData
     End Function
 
     Public Function GoodsInDX(Optional extra As String = "") As String
-        Return Dx("SuppCode=S1;BillTo=S1;Name=First Supplier;InvNo=INV77;DueDate=" & D & ";PbsDate=" & D & ";BatchID=0;PBSUser=tester;SubTotal=50;SalesTax=5;Total=55" & extra,
+        Return Dx("SuppCode=S1;BillTo=S1;Name=First Supplier;InvNo=INV77;DueDate=" & TodayText & ";PbsDate=" & TodayText & ";BatchID=0;PBSUser=tester;SubTotal=50;SalesTax=5;Total=55" & extra,
                   "Lne=1;UID=0;Part=P1;StoredPart=P1;Desc=Brake pad;Ord=10;Supp=10;BOrd=0;TaxCode=G;PreTax=5;Nett=50")
     End Function
 
     Public Function OrderDX(qoType As String) As String
-        Return Dx("ID=;CustCode=C1;BillTo=C1;Name=First Customer;QOType=" & qoType & ";UserID=tester;PbsDate=" & D & ";DueDate=" & D & ";BatchID=0;UID=0;SubTotal=50;SalesTax=5;Total=55;OrderNo=PO1;Account=1",
+        Return Dx("ID=;CustCode=C1;BillTo=C1;Name=First Customer;QOType=" & qoType & ";UserID=tester;PbsDate=" & TodayText & ";DueDate=" & TodayText & ";BatchID=0;UID=0;SubTotal=50;SalesTax=5;Total=55;OrderNo=PO1;Account=1",
                   "UID=0;Lne=1;Part=P2;Desc=Disc rotor;Ord=2;Supp=0;BOrd=0;Price=25;RefPrice=25;Disc=0;Nett=50;UnitCost=10;TaxCode=G")
     End Function
 
     Public Function SupplierOrderDX() As String
-        Return Dx("ID=;SuppCode=S1;BillTo=S1;Name=First Supplier;PBSUser=tester;UserID=tester;PbsDate=" & D & ";ShipDate=" & D & ";BatchID=0;UID=0;Reference=R1;SubTotal=40;SalesTax=4;Total=44",
+        Return Dx("ID=;SuppCode=S1;BillTo=S1;Name=First Supplier;PBSUser=tester;UserID=tester;PbsDate=" & TodayText & ";ShipDate=" & TodayText & ";BatchID=0;UID=0;Reference=R1;SubTotal=40;SalesTax=4;Total=44",
                   "UID=0;Lne=1;Part=P1;StoredPart=P1;Desc=Brake pad;Ord=8;Supp=0;BOrd=0;Price=5;RefPrice=5;Nett=40;UnitCost=5;TaxCode=G")
     End Function
 
     Public Function TransferDX(kind As String) As String
-        Return Dx("UID=0;FromArea=A1;ToArea=A2;Status=" & kind & ";OrderNo=T1;DueDate=" & D & ";Reference=move;UserID=tester;DeletedRows=;BatchID=0",
+        Return Dx("UID=0;FromArea=A1;ToArea=A2;Status=" & kind & ";OrderNo=T1;DueDate=" & TodayText & ";Reference=move;UserID=tester;DeletedRows=;BatchID=0",
                   "UID=0;Lne=1;Part=P1;Qty=2;Desc=Brake pad")
     End Function
 End Module

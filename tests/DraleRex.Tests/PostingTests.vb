@@ -46,7 +46,7 @@ Public Class PostingTests
     <Fact>
     Public Sub GoodsImport_AddsStockAtLandedCost()
         Dim dir = MakePostingCompany()
-        Dim dx = PostingData.Dx("SuppCode=S1;BillTo=S1;Name=First Supplier;InvNo=IMP9;DueDate=" & D & ";PbsDate=" & D & ";BatchID=0;Total=80;Duty=5;FOBTotal=70;ExRate=1",
+        Dim dx = PostingData.Dx("SuppCode=S1;BillTo=S1;Name=First Supplier;InvNo=IMP9;DueDate=" & TodayText & ";PbsDate=" & TodayText & ";BatchID=0;Total=80;Duty=5;FOBTotal=70;ExRate=1",
                                "UID=0;Part=P2;StoredPart=P2;Supp=5;Price=16;FOB=14;Duty=1;Nett=80;Desc=Disc rotor")
         Assert.Equal("GI201", Post(dx, "GIM", dir))
         Assert.Equal(25.0, Num(dir, "Select InStkQty from Product where Part = 'P2'"))
@@ -57,7 +57,7 @@ Public Class PostingTests
     <Fact>
     Public Sub ReturnToSupplier_TakesStockAndCreditsSupplier()
         Dim dir = MakePostingCompany()
-        Dim dx = PostingData.Dx("SuppCode=S1;BillTo=S1;Name=First Supplier;InvNo=RET1;RFCNo=;DueDate=" & D & ";BatchID=0;PBSUser=tester;SubTotal=-20;SalesTax=-2;Total=-22",
+        Dim dx = PostingData.Dx("SuppCode=S1;BillTo=S1;Name=First Supplier;InvNo=RET1;RFCNo=;DueDate=" & TodayText & ";BatchID=0;PBSUser=tester;SubTotal=-20;SalesTax=-2;Total=-22",
                                "UID=0;Part=P1;Desc=Brake pad;Ord=-4;Supp=-4;PreTax=5;Nett=-20")
         Assert.Equal("GI201", Post(dx, "RFC", dir))
         Assert.Equal(6.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
@@ -76,7 +76,7 @@ Public Class PostingTests
         Assert.Equal(80.0, Num(dir, "Select LoyaltyPoints from Customer where CustCode = 'C1'"))
 
         UseBranches(dir)
-        Dim transfer = PostingData.Dx("ID=IE;CustCode=A2;BillTo=A2;Name=Branch two;InvType=X;CsgnFrom=A1;CsgnIE=A1;CsgnList=A2;PbsDate=" & D & ";DueDate=" & D & ";EntryDate=" & D & ";Paymethod=0;Account=1;AdjustStock=1;BatchID=0;Total=0",
+        Dim transfer = PostingData.Dx("ID=IE;CustCode=A2;BillTo=A2;Name=Branch two;InvType=X;CsgnFrom=A1;CsgnIE=A1;CsgnList=A2;PbsDate=" & TodayText & ";DueDate=" & TodayText & ";EntryDate=" & TodayText & ";Paymethod=0;Account=1;AdjustStock=1;BatchID=0;Total=0",
                                      "Lne=1;UID=0;ApplyUID=0;Part=P1;Desc=Brake pad;Ord=3;Supp=3;BOrd=0;RefPrice=9;Price=9;Nett=27;TaxCode=G;UnitCost=4")
         Assert.Equal("CG701", Post(transfer, "IE", dir))
         Assert.Equal(3.0, Num(dir, "Select InStkQty from ProdCsgn where Part = 'P1' and Area = 'A1'"))
@@ -90,7 +90,7 @@ Public Class PostingTests
 
         ' A sale in an area that holds no row for the part records no area stock.
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "INSERT INTO CsgnArea (Area, Name) VALUES ('A15', 'Branch new');")
-        Dim areaSale = PostingData.Dx("ID=IE;CustCode=C1;BillTo=C1;Name=First Customer;InvType=I;CsgnIE=A15;CsgnList=A15;PbsDate=" & D & ";DueDate=" & D & ";EntryDate=" & D & ";Paymethod=0;Account=1;AdjustStock=0;BatchID=0;Total=9.9",
+        Dim areaSale = PostingData.Dx("ID=IE;CustCode=C1;BillTo=C1;Name=First Customer;InvType=I;CsgnIE=A15;CsgnList=A15;PbsDate=" & TodayText & ";DueDate=" & TodayText & ";EntryDate=" & TodayText & ";Paymethod=0;Account=1;AdjustStock=0;BatchID=0;Total=9.9",
                                      "Lne=1;UID=0;ApplyUID=0;Part=P1;Desc=Brake pad;Ord=1;Supp=1;BOrd=0;RefPrice=9;Price=9;Nett=9;TaxCode=G;UnitCost=4")
         Assert.Equal("IE1001", Post(areaSale, "IE", dir))
         Assert.Equal(0.0, Num(dir, "Select WHQty from StkTrans where ID = 'IE1001'"))
@@ -109,7 +109,7 @@ Public Class PostingTests
     <Fact>
     Public Sub BatchCustomerInvoice_ChargesCustomer()
         Dim dir = MakePostingCompany()
-        Dim dx = PostingData.Dx("CustCode=C1;BillTo=C1;Name=First Customer;Date=" & D & ";DueDate=" & D & ";PbsDate=" & D & ";PBSUser=tester;Parts=100;Labour=50;SubTotal=150;GST=15;Total=165")
+        Dim dx = PostingData.Dx("CustCode=C1;BillTo=C1;Name=First Customer;Date=" & TodayText & ";DueDate=" & TodayText & ";PbsDate=" & TodayText & ";PBSUser=tester;Parts=100;Labour=50;SubTotal=150;GST=15;Total=165")
         Assert.Equal("IE1001", Post(dx, "CI", dir))
         Assert.Equal("BCI", Cell(dir, "PBS.Mdb", "Select EnteredFrom from PbsTrans where ID = 'IE1001'"))
         Assert.Equal(165.0, Num(dir, "Select Total from Customer where CustCode = 'C1'"))
@@ -122,7 +122,7 @@ Public Class PostingTests
     <Fact>
     Public Sub PointOfSale_InvoiceSuspendAndQuote()
         Dim dir = MakePostingCompany()
-        Dim head = "InvType=I;CustCode=C1;BillTo=C1;Name=First Customer;BatchID=0;PbsDate=" & D & ";DueDate=" & D & ";EntryDate=" & D & ";UserID=tester;SubTotal=25;SalesTax=2.5;Total=27.5;InvPaid=27.5;PayMethod=1;Deposit=0;QOIType="
+        Dim head = "InvType=I;CustCode=C1;BillTo=C1;Name=First Customer;BatchID=0;PbsDate=" & TodayText & ";DueDate=" & TodayText & ";EntryDate=" & TodayText & ";UserID=tester;SubTotal=25;SalesTax=2.5;Total=27.5;InvPaid=27.5;PayMethod=1;Deposit=0;QOIType="
         Dim line = "Part=P2;Desc=Disc rotor;Disc=0;Ord=1;Supp=1;UnitCost=10;Price=25;RefPrice=25;Nett=25;TaxCode=G"
         Assert.Equal("IE1001", Post(PostingData.Dx(head & "I", line), "POS", dir))
         Assert.Equal(19.0, Num(dir, "Select InStkQty from Product where Part = 'P2'"))
@@ -139,7 +139,7 @@ Public Class PostingTests
         Assert.Equal("QT401", Post(OrderDX("Q"), "CO", dir))
 
         Dim lineUID = Num(dir, "Select UID from StkTrans where ID = 'CO301'", "PBO.Mdb")
-        Dim recall = PostingData.Dx("ID=CO301;PackSlipNo=301;Recall=R;QOType=O;CustCode=C1;BillTo=C1;UserID=tester;PbsDate=" & D & ";DueDate=" & D & ";BatchID=0;DeletedRows=" & lineUID) & "~~UID~_Part"
+        Dim recall = PostingData.Dx("ID=CO301;PackSlipNo=301;Recall=R;QOType=O;CustCode=C1;BillTo=C1;UserID=tester;PbsDate=" & TodayText & ";DueDate=" & TodayText & ";BatchID=0;DeletedRows=" & lineUID) & "~~UID~_Part"
         Assert.Equal("CO301", Post(recall, "CO", dir))
         Assert.Equal(0.0, Num(dir, "Select CustOrdQty from Product where Part = 'P2'"))
         Assert.Null(Cell(dir, "PBO.Mdb", "Select ID from PbsTrans where ID = 'CO301'"))
@@ -148,7 +148,7 @@ Public Class PostingTests
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE ProdCsgn SET CustOrdQty = 3;")
         RunSqlite(Path.Combine(dir, "PBO.Mdb"), "INSERT INTO PbsTrans (ID, CustCode) VALUES ('CO9', 'C1');" &
             "INSERT INTO StkTrans (UID, ID, TrnType, Part, Ord, Price, FromArea) VALUES (71, 'CO9', 'CO', 'P1', 1, 9, 'A1'), (72, 'CO9', 'CO', 'P1', 2, 9, '');")
-        Post(PostingData.Dx("ID=CO9;PackSlipNo=9;Recall=R;QOType=O;CustCode=C1;BillTo=C1;UserID=tester;PbsDate=" & D & ";DueDate=" & D & ";BatchID=0;CsgnList=A2;DeletedRows=71,72") & "~~UID~_Part", "CO", dir)
+        Post(PostingData.Dx("ID=CO9;PackSlipNo=9;Recall=R;QOType=O;CustCode=C1;BillTo=C1;UserID=tester;PbsDate=" & TodayText & ";DueDate=" & TodayText & ";BatchID=0;CsgnList=A2;DeletedRows=71,72") & "~~UID~_Part", "CO", dir)
         Assert.Equal(1.0, Num(dir, "Select CustOrdQty from ProdCsgn where Part = 'P1' and Area = 'A2'"))
     End Sub
 
@@ -170,12 +170,12 @@ Public Class PostingTests
         Assert.Equal(8.0, Num(dir, "Select SuppOrdQty from Product where Part = 'P1'"))
 
         Dim lineUID = Num(dir, "Select UID from StkTrans where ID = 'SO601'", "PBO.Mdb")
-        Dim recall = PostingData.Dx("ID=SO601;SupplierOrdNo=601;Recall=R;SuppCode=S1;BillTo=S1;PBSUser=tester;PbsDate=" & D & ";ShipDate=" & D & ";BatchID=0;DeletedRows=" & lineUID) & "~~UID~_Part"
+        Dim recall = PostingData.Dx("ID=SO601;SupplierOrdNo=601;Recall=R;SuppCode=S1;BillTo=S1;PBSUser=tester;PbsDate=" & TodayText & ";ShipDate=" & TodayText & ";BatchID=0;DeletedRows=" & lineUID) & "~~UID~_Part"
         Assert.Equal("SO601", Post(recall, "SO", dir))
         Assert.Equal(0.0, Num(dir, "Select SuppOrdQty from Product where Part = 'P1'"))
         Assert.Null(Cell(dir, "PBO.Mdb", "Select ID from PbsTrans where ID = 'SO601'"))
         ' A part not on file and a misc line are ordered; a recalled misc line takes its new quantity.
-        Dim head = "SuppCode=S1;BillTo=S1;PBSUser=tester;PbsDate=" & D & ";ShipDate=" & D & ";BatchID=0;"
+        Dim head = "SuppCode=S1;BillTo=S1;PBSUser=tester;PbsDate=" & TodayText & ";ShipDate=" & TodayText & ";BatchID=0;"
         Assert.Equal("SO602", Post(PostingData.Dx(head & "ID=;UID=0", "UID=0;Part=P9;Desc=Not on file;Ord=3;Price=5;Nett=15", "UID=0;Part=;Desc=Courier;Ord=1;Price=5;Nett=5"), "SO", dir))
         Assert.Equal(3.0, Num(dir, "Select Ord from StkTrans where ID = 'SO602' and Part = 'P9'", "PBO.Mdb"))
         Dim misc = Num(dir, "Select UID from StkTrans where ID = 'SO602' and [Desc] = 'Courier'", "PBO.Mdb")
@@ -204,7 +204,7 @@ Public Class PostingTests
         Dim dir = MakePostingCompany()
         Post(InvoiceDX("P1", 3, 9), "IE", dir)
         Dim uid = Num(dir, "Select UID from PbsTrans where ID = 'IE1001'")
-        Dim dx = PostingData.Dx("CustCode=C1;BillTo=C1;Name=First Customer;Date=" & D & ";DueDate=" & D & ";PbsDate=" & D & ";PBSUser=tester;BatchID=0;Discount=0;Received=29.7;Reference=chq 5;PmtType=Q",
+        Dim dx = PostingData.Dx("CustCode=C1;BillTo=C1;Name=First Customer;Date=" & TodayText & ";DueDate=" & TodayText & ";PbsDate=" & TodayText & ";PBSUser=tester;BatchID=0;Discount=0;Received=29.7;Reference=chq 5;PmtType=Q",
                                "UID=" & uid & ";Amount=29.7;Apply=29.7")
         Assert.Equal("CR202", Post(dx, "CR", dir))
         Assert.Equal(0.0, Num(dir, "Select Unpaid from PbsTrans where ID = 'IE1001'"))
@@ -214,7 +214,7 @@ Public Class PostingTests
         Post(InvoiceDX("P1", 1, 9), "IE", dir)
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Customer SET GSTExempt = -1 WHERE CustCode = 'C1';")
         uid = Num(dir, "Select UID from PbsTrans where ID = 'IE1002'")
-        Post(PostingData.Dx("CustCode=C1;BillTo=C1;Name=First Customer;Date=" & D & ";DueDate=" & D & ";PbsDate=" & D & ";PBSUser=tester;BatchID=0;Discount=0;Received=9.9;Reference=chq 6;PmtType=Q",
+        Post(PostingData.Dx("CustCode=C1;BillTo=C1;Name=First Customer;Date=" & TodayText & ";DueDate=" & TodayText & ";PbsDate=" & TodayText & ";PBSUser=tester;BatchID=0;Discount=0;Received=9.9;Reference=chq 6;PmtType=Q",
                             "UID=" & uid & ";Amount=9.9;Apply=9.9", "UID=0;Amount=5;Apply=5"), "CR", dir)
         Assert.Equal(9.9, Num(dir, "Select Apply0 from PbsTrans where TrnType = 'CR' order by UID desc"), 6)
         Assert.Equal(5.0, Num(dir, "Select TaxF from PbsTrans where ID = 'IE501'"))
@@ -225,7 +225,7 @@ Public Class PostingTests
         Dim dir = MakePostingCompany()
         Post(GoodsInDX(), "GI", dir)
         Dim uid = Num(dir, "Select UID from PbsTrans where ID = 'GI201'")
-        Dim pay = "SuppCode=S1;BillTo=S1;Name=First Supplier;Date=" & D & ";PbsDate=" & D & ";PbsUser=tester;BatchID=0;Discount=0;Received=55;Reference=chq 9;Presented=0"
+        Dim pay = "SuppCode=S1;BillTo=S1;Name=First Supplier;Date=" & TodayText & ";PbsDate=" & TodayText & ";PbsUser=tester;BatchID=0;Discount=0;Received=55;Reference=chq 9;Presented=0"
         Dim dx = PostingData.Dx(pay, "UID=" & uid & ";Amount=55;InvNo=INV77;Apply=55")
         Assert.Equal("SP202", Post(dx, "SP", dir))
         Assert.Equal(0.0, Num(dir, "Select Unpaid from PbsTrans where ID = 'GI201'"))
@@ -243,15 +243,15 @@ Public Class PostingTests
     <Fact>
     Public Sub BatchSupplierInvoices_OneRowPerLine()
         Dim dir = MakePostingCompany()
-        Dim dx = PostingData.Dx("SuppCode=S1;BillTo=S1;Name=First Supplier;PbsDate=" & D & ";PbsUser=tester",
-                               "UID=0;Amount=110;InvNo=B1;Date=" & D & ";DueDate=" & D & ";GST=10;Details=Rent",
-                               "UID=0;Amount=55;InvNo=B2;Date=" & D & ";DueDate=" & D & ";GST=5;Details=Power")
+        Dim dx = PostingData.Dx("SuppCode=S1;BillTo=S1;Name=First Supplier;PbsDate=" & TodayText & ";PbsUser=tester",
+                               "UID=0;Amount=110;InvNo=B1;Date=" & TodayText & ";DueDate=" & TodayText & ";GST=10;Details=Rent",
+                               "UID=0;Amount=55;InvNo=B2;Date=" & TodayText & ";DueDate=" & TodayText & ";GST=5;Details=Power")
         Assert.Equal("GI201", Post(dx, "SI", dir))
         Assert.Equal(2.0, Num(dir, "Select Count(*) from PbsTrans where ID = 'GI201'"))
         Assert.Equal(165.0, Num(dir, "Select Total from Supplier where SuppCode = 'S1'"))
         ' A line due four or more months back is aged with the ninety days and the 120 days.
         Dim old = Format(Today.AddMonths(-5), "dd/MM/yyyy")
-        Assert.Equal("GI202", Post(PostingData.Dx("SuppCode=S1;BillTo=S1;Name=First Supplier;PbsDate=" & D & ";PbsUser=tester",
+        Assert.Equal("GI202", Post(PostingData.Dx("SuppCode=S1;BillTo=S1;Name=First Supplier;PbsDate=" & TodayText & ";PbsUser=tester",
                                                  "UID=0;Amount=22;InvNo=B3;Date=" & old & ";DueDate=" & old & ";GST=2;Details=Old"), "SI", dir))
         Assert.Equal(22.0, Num(dir, "Select NinetyDays from Supplier where SuppCode = 'S1'"))
         Assert.Equal(22.0, Num(dir, "Select [120Days] from Supplier where SuppCode = 'S1'"))
@@ -260,14 +260,14 @@ Public Class PostingTests
     <Fact>
     Public Sub Stocktake_SetsCountedQuantities()
         Dim dir = MakePostingCompany()
-        Dim dx = PostingData.Dx("PbsDate=" & D & ";Comment=Count;Status=;PbsUser=tester", "Part=P1;Qty=7", "Part=P2;Qty=22")
+        Dim dx = PostingData.Dx("PbsDate=" & TodayText & ";Comment=Count;Status=;PbsUser=tester", "Part=P1;Qty=7", "Part=P2;Qty=22")
         Assert.Equal("201", Post(dx, "ST", dir))
         Assert.Equal(7.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
         Assert.Equal(2.0, Num(dir, "Select Supp from StkTrans where TrnType = 'ST' and Part = 'P2'"))
         ' An add-to-stock batch with location syncing adds the counted qty to the location too.
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE BusInfo SET SyncLocationQty = -1; UPDATE Product SET Location = 'L1';" &
             "INSERT INTO ProdLcn (Part, CsgnArea, Location, InStkQty) VALUES ('P1', '', 'L1', 7);")
-        Assert.Equal("202", Post(PostingData.Dx("PbsDate=" & D & ";Comment=Count;Status=T;PbsUser=tester", "Part=P1;Qty=3"), "ST", dir))
+        Assert.Equal("202", Post(PostingData.Dx("PbsDate=" & TodayText & ";Comment=Count;Status=T;PbsUser=tester", "Part=P1;Qty=3"), "ST", dir))
         Assert.Equal(10.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
         Assert.Equal(10.0, Num(dir, "Select Sum(InStkQty) from ProdLcn where Part = 'P1' and Location = 'L1'"))
     End Sub
@@ -275,7 +275,7 @@ Public Class PostingTests
     <Fact>
     Public Sub KitManufactureAndJobCosting()
         Dim dir = MakePostingCompany()
-        Dim head = "KitPart=;JobNo=;DueDate=" & D & ";PbsDate=" & D & ";PBSUser=tester;CustCode=C1;TransactionType="
+        Dim head = "KitPart=;JobNo=;DueDate=" & TodayText & ";PbsDate=" & TodayText & ";PBSUser=tester;CustCode=C1;TransactionType="
         Assert.Equal("KM201", Post(PostingData.Dx(head & "KM", "Part=K1;Qty=2;Lne=1"), "KM", dir))
         Assert.Equal(2.0, Num(dir, "Select InStkQty from Product where Part = 'K1'"))
         Assert.Equal(18.0, Num(dir, "Select InStkQty from Product where Part = 'P2'"))
@@ -283,7 +283,7 @@ Public Class PostingTests
         Assert.Equal(6.0, Num(dir, "Select JCOrdQty from Product where Part = 'P1'"))
         Assert.Equal(6.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
         ' A job card of one kit's components commits them without taking stock; reposting a line backs out its stored quantity.
-        Dim jc = "KitPart=K1;KitQty=1;UID=0;DueDate=" & D & ";PbsDate=" & D & ";PBSUser=tester;CustCode=C1;TransactionType=JC"
+        Dim jc = "KitPart=K1;KitQty=1;UID=0;DueDate=" & TodayText & ";PbsDate=" & TodayText & ";PBSUser=tester;CustCode=C1;TransactionType=JC"
         Assert.Equal("JC802", Post(PostingData.Dx(jc, "Part=P2;Qty=2;UID=0"), "JC", dir))
         Assert.Equal(18.0, Num(dir, "Select InStkQty from Product where Part = 'P2'"))
         Dim kitRow = Num(dir, "Select UID from StkTrans where ID = 'JC802' and Part = 'K1'")
@@ -347,7 +347,7 @@ Public Class PostingTests
         Assert.StartsWith("!Duplicate", Post(batch, "IE", dir))
 
         Dim past = Format(Today.AddMonths(-2), "dd/MM/yyyy")
-        Assert.StartsWith("!Server Date", Post(InvoiceDX("P1", 1, 9).Replace(D, past), "IE", dir))
+        Assert.StartsWith("!Server Date", Post(InvoiceDX("P1", 1, 9).Replace(TodayText, past), "IE", dir))
         Assert.Equal(9.0, Num(dir, "Select InStkQty from Product where Part = 'P1'"))
     End Sub
 
@@ -355,7 +355,7 @@ Public Class PostingTests
     Public Sub UpdateCustomerOrderDX_TaxesFreightOnceAndEachLineAtItsCodesRate_AndKeepsTheAreaOrderValue()
         Dim dir = MakePostingCompany()
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Info SET CsgnYN = -1, CsgnWH = 'A1'; UPDATE Product SET TaxCode = 'G';")
-        Dim head = "UID=0;CustCode=C1;BillTo=C1;PackSlip=;OrderNo=77;Status=O;UserID=tester;SalesMan=;Freight=5;Area=A1;DueDate=" & D & ";Reference=;Courier=;ConNote=;Cartons=;Weight=;Message=;DelName=;DelAd1=;DelAd2=;DelAd3=;" &
+        Dim head = "UID=0;CustCode=C1;BillTo=C1;PackSlip=;OrderNo=77;Status=O;UserID=tester;SalesMan=;Freight=5;Area=A1;DueDate=" & TodayText & ";Reference=;Courier=;ConNote=;Cartons=;Weight=;Message=;DelName=;DelAd1=;DelAd2=;DelAd3=;" &
             "Paid=0;Tendered=0;Change=0;InvoicedBy=;PackedBy=;CheckedBy=;CashDiscRate=;CashDiscAmount=;CommRate=;CommAmount=;PayDays=;PayDate=;DeptCode=;GLCode="
         Dim line = "RecordCount=0;Part=P1;RefPart=;Description=Brake pad;Status=ORD;Ord=2;Supp=2;RefPrice=40;Disc=;Price=40;UID="
         Dim order = Function(slip As String, uid1 As String, uid2 As String) New DraleRex.DraleRex().getFunction({"updatecustomerorderdx",
