@@ -107,7 +107,7 @@ CREATE TABLE "PBSInfo" (
   "TaxRateH" DOUBLE,
   "MarkupCurrentCost" BOOLEAN DEFAULT 0, -- joined SELECT, DraleRex.RepriceProducts.vb:287
   "POSFreightIncGST" BOOLEAN DEFAULT 0, -- joined SELECT, qualenia.LoginAndSettings.vb:36
-  "RFCNo" DOUBLE -- DraleRex.OrderHelpers.vb:389
+  "RFCNo" DOUBLE -- DraleRex.OrderHelpers.vb:393
 );
 
 CREATE TABLE "BusInfo" (
@@ -307,7 +307,7 @@ CREATE TABLE "Product" (
   "Volume" DOUBLE,
   "Weight" DOUBLE,
   "ZeroStock" BOOLEAN DEFAULT 0,
-  "CompressedPart" TEXT(255) COLLATE NOCASE, -- index CompressedPart, DraleRex.ProductPA.vb:169
+  "CompressedPart" TEXT(255) COLLATE NOCASE, -- index CompressedPart, DraleRex.ProductPA.vb:168
   "PriceList" BOOLEAN DEFAULT 0, -- qualenia.Exports.vb:44
   "futstartdt" DATETIME,
   "labprint" BOOLEAN DEFAULT 0,
@@ -317,7 +317,7 @@ CREATE TABLE "Product" (
   "future3" DOUBLE,
   "future4" DOUBLE,
   "future5" DOUBLE,
-  "future6" DOUBLE -- field list, DraleRex.ProductData.vb:56
+  "future6" DOUBLE -- field list, DraleRex.ProductData.vb:63
 );
 CREATE UNIQUE INDEX "Product.UID" ON "Product" ("UID");
 CREATE INDEX "Product.Part" ON "Product" ("Part");
@@ -668,7 +668,7 @@ CREATE INDEX "CsgnStat.Part" ON "CsgnStat" ("part", "area");
 CREATE TABLE "ProdSpec" (
   "UID" INTEGER PRIMARY KEY AUTOINCREMENT,
   "Specs" MEMO COLLATE NOCASE,
-  "Part" TEXT(255) COLLATE NOCASE -- index Part, DraleRex.CatalogC.vb:354
+  "Part" TEXT(255) COLLATE NOCASE -- index Part, DraleRex.CatalogC.vb:358
 );
 CREATE UNIQUE INDEX "ProdSpec.UID" ON "ProdSpec" ("UID");
 CREATE INDEX "ProdSpec.Part" ON "ProdSpec" ("Part");
@@ -798,7 +798,7 @@ CREATE TABLE "Customer" (
   "emailinvoiceyn" BOOLEAN DEFAULT 0,
   "pricedisk" BOOLEAN DEFAULT 0,
   "primarysupplierpricef" BOOLEAN DEFAULT 0,
-  "nostatement" BOOLEAN DEFAULT 0 -- field list, DraleRex.ProductDataSQL.vb:330
+  "nostatement" BOOLEAN DEFAULT 0 -- field list, DraleRex.ProductDataSQL.vb:339
 );
 CREATE UNIQUE INDEX "Customer.UID" ON "Customer" ("UID");
 CREATE INDEX "Customer.CustCode" ON "Customer" ("custcode");
@@ -971,7 +971,7 @@ CREATE TABLE "Supplier" (
   "discount" DOUBLE,
   "bank" TEXT(30) COLLATE NOCASE,
   "notes" MEMO COLLATE NOCASE,
-  "terms" TEXT(255) COLLATE NOCASE -- field list, DraleRex.CustomerSupplierData.vb:186
+  "terms" TEXT(255) COLLATE NOCASE -- field list, DraleRex.CustomerSupplierData.vb:189
 );
 CREATE UNIQUE INDEX "Supplier.UID" ON "Supplier" ("UID");
 CREATE INDEX "Supplier.SuppCode" ON "Supplier" ("suppcode");
@@ -1278,7 +1278,7 @@ CREATE TABLE "CsgnArea" (
   "SuppOrdNo" LONG,
   "TransferNo" LONG,
   "UseTransitArea" BOOLEAN DEFAULT 0,
-  "DisableArea" BOOLEAN DEFAULT 0 -- DraleRex.ProductPA.vb:273
+  "DisableArea" BOOLEAN DEFAULT 0 -- DraleRex.ProductPA.vb:274
 );
 CREATE UNIQUE INDEX "CsgnArea.UID" ON "CsgnArea" ("UID");
 CREATE INDEX "CsgnArea.Area" ON "CsgnArea" ("Area");
@@ -1292,7 +1292,7 @@ CREATE TABLE "Markup" (
   "Pc5" DOUBLE,
   "Pc6" DOUBLE,
   "Roundto" TEXT(255) COLLATE NOCASE,
-  "Code" TEXT(255) COLLATE NOCASE -- index Code, DraleRex.GIPrices.vb:124
+  "Code" TEXT(255) COLLATE NOCASE -- index Code, DraleRex.GIPrices.vb:65
 );
 CREATE UNIQUE INDEX "Markup.UID" ON "Markup" ("UID");
 CREATE INDEX "Markup.Code" ON "Markup" ("Code");
@@ -1318,8 +1318,8 @@ CREATE TABLE "PriceLvl" (
   "PriceDisc3" TEXT(255) COLLATE NOCASE,
   "PriceDisc4" TEXT(255) COLLATE NOCASE,
   "PriceDisc5" TEXT(255) COLLATE NOCASE,
-  "Code" TEXT(255) COLLATE NOCASE, -- index Code, DraleRex.CalculatedPrices.vb:208
-  "SuppCode" TEXT(255) COLLATE NOCASE -- index SuppCode, DraleRex.CalculatedPrices.vb:206
+  "Code" TEXT(255) COLLATE NOCASE, -- index Code, DraleRex.CalculatedPrices.vb:203
+  "SuppCode" TEXT(255) COLLATE NOCASE -- index SuppCode, DraleRex.CalculatedPrices.vb:201
 );
 CREATE UNIQUE INDEX "PriceLvl.UID" ON "PriceLvl" ("UID");
 CREATE INDEX "PriceLvl.Code" ON "PriceLvl" ("Code");
@@ -1427,8 +1427,8 @@ CREATE UNIQUE INDEX "Summary.UID" ON "Summary" ("UID");
 CREATE TABLE "Brand" (
   "UID" INTEGER PRIMARY KEY AUTOINCREMENT,
   "Code" TEXT(255) COLLATE NOCASE,
-  "Name" TEXT(255) COLLATE NOCASE, -- DraleRex_Oscar.vb:89
-  "DisplayOnline" BOOLEAN DEFAULT 0 -- DraleRex_Oscar.vb:97
+  "Name" TEXT(255) COLLATE NOCASE, -- DraleRex_Oscar.vb:94
+  "DisplayOnline" BOOLEAN DEFAULT 0 -- DraleRex_Oscar.vb:102
 );
 CREATE UNIQUE INDEX "Brand.UID" ON "Brand" ("UID");
 
@@ -1436,9 +1436,9 @@ CREATE TABLE "Category" (
   "UID" INTEGER PRIMARY KEY AUTOINCREMENT,
   "SubCategory" TEXT(255) COLLATE NOCASE,
   "Category" TEXT(255) COLLATE NOCASE, -- DraleRex_Oscar.vb:283
-  "PriceLvl01" TEXT(255) COLLATE NOCASE, -- DraleRex_Oscar.vb:300
-  "PriceLvl02" TEXT(255) COLLATE NOCASE, -- DraleRex_Oscar.vb:302
-  "PriceLvl03" TEXT(255) COLLATE NOCASE -- DraleRex_Oscar.vb:305
+  "PriceLvl01" TEXT(255) COLLATE NOCASE, -- DraleRex_Oscar.vb:305
+  "PriceLvl02" TEXT(255) COLLATE NOCASE, -- DraleRex_Oscar.vb:307
+  "PriceLvl03" TEXT(255) COLLATE NOCASE -- DraleRex_Oscar.vb:310
 );
 CREATE UNIQUE INDEX "Category.UID" ON "Category" ("UID");
 
