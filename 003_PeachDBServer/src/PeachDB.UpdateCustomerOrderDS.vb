@@ -19,11 +19,11 @@ Partial Public Class PeachDB
     End Function
 
 
-    Private Function f(ByVal s As String) As String
-        f = Chr(34) & s & Chr(34) & ":"
+    Private Function JsonKey(ByVal s As String) As String
+        JsonKey = Chr(34) & s & Chr(34) & ":"
     End Function
-    Private Function v(ByVal s As String) As String
-        v = Chr(34) & s & Chr(34)
+    Private Function JsonValue(ByVal s As String) As String
+        JsonValue = Chr(34) & s & Chr(34)
     End Function
     ''' <summary>
     ''' Empty or blank input yields a single space; other input comes back trimmed.
