@@ -18,8 +18,8 @@ Partial Public Class PeachDB
         Dim dbprod, dbprodgrph As DAO.Recordset
         Dim Status As String
         Dim ProdPart As String
-        Dim currmonth As Integer
         Dim curryear As Integer
+        Dim currmonth As Integer
         Dim nCost As Double
         Dim currStock As Single
         Dim nQty As Single
@@ -181,18 +181,18 @@ Partial Public Class PeachDB
 
             'update graph
             ' this is for a historical year totals summary by x/x,csgn,inst stores
-            currmonth = Year(ps.Fields("duedate").Value & "")
-            curryear = Month(ps.Fields("duedate").Value)
+            curryear = Year(ps.Fields("duedate").Value & "")
+            currmonth = Month(ps.Fields("duedate").Value)
             ' x/x graph
-            dbprodgrph.Seek("=", ProdPart, currmonth, curryear)
+            dbprodgrph.Seek("=", ProdPart, curryear, currmonth)
             If Not dbprodgrph.NoMatch Then
                 'edit
                 If EditRec(dbprodgrph) = False Then Throw New System.Exception("Error-Edit " & dbprodgrph.Name & "-" & errorMessage)
             Else
                 If AddNewRec(dbprodgrph) = False Then Throw New System.Exception("Error-Edit " & dbprodgrph.Name & "-" & errorMessage)
                 dbprodgrph.Fields("Part").Value = ProdPart
-                dbprodgrph.Fields("Year").Value = currmonth
-                dbprodgrph.Fields("Month").Value = curryear
+                dbprodgrph.Fields("Year").Value = curryear
+                dbprodgrph.Fields("Month").Value = currmonth
             End If
             dbprodgrph.Fields("PurchQty").Value = Val(dbprodgrph.Fields("PurchQty").Value & "") + Val(ps.Fields("Supp").Value & "")
             ' Graph values exclude sales tax: Nett 115 less SalesTax 15 adds 100.
@@ -200,10 +200,10 @@ Partial Public Class PeachDB
             If UpdateRec(dbprodgrph) = False Then Throw New System.Exception("Error-Edit " & dbprodgrph.Name & "-" & errorMessage)
 
             ' csgn instore(gis) graph
-            currmonth = Year(ps.Fields("duedate").Value & "")
-            curryear = Month(ps.Fields("duedate").Value)
+            curryear = Year(ps.Fields("duedate").Value & "")
+            currmonth = Month(ps.Fields("duedate").Value)
             ' The per-store graph is written even when consignment is off.
-            dbcsgngrph.Seek("=", ProdPart, StoreCode, currmonth, curryear)
+            dbcsgngrph.Seek("=", ProdPart, StoreCode, curryear, currmonth)
             If Not dbcsgngrph.NoMatch Then
                 'edit
                 If EditRec(dbcsgngrph) = False Then Throw New System.Exception("Error-Edit " & dbcsgngrph.Name & "-" & errorMessage)
@@ -211,8 +211,8 @@ Partial Public Class PeachDB
                 If AddNewRec(dbcsgngrph) = False Then Throw New System.Exception("Error-AddNew" & dbcsgngrph.Name & "-" & errorMessage)
                 dbcsgngrph.Fields("Part").Value = ProdPart
                 dbcsgngrph.Fields("Area").Value = StoreCode
-                dbcsgngrph.Fields("Year").Value = currmonth
-                dbcsgngrph.Fields("Month").Value = curryear
+                dbcsgngrph.Fields("Year").Value = curryear
+                dbcsgngrph.Fields("Month").Value = currmonth
             End If
             dbcsgngrph.Fields("PurchQty").Value = Val(dbcsgngrph.Fields("PurchQty").Value & "") + Val(ps.Fields("Supp").Value & "")
             dbcsgngrph.Fields("PurchVal").Value = Val(dbcsgngrph.Fields("PurchVal").Value & "") + (Val(ps.Fields("Nett").Value & "") - Val(ps.Fields("SalesTax").Value & ""))
