@@ -257,7 +257,7 @@ Partial Public Class PeachDB
         Dim sError As String
         Dim rsPBS, rsPbsInfo, rsCustomer, rsProduct, rsSearch, rsCustPrce As Recordset
         Dim UnitPrice As Double
-        Dim TableName As String
+        Dim OrderBy As String
         Dim CustPrceSQL As String
         Dim SpecPrice As Double
         Dim RebateBool As Boolean
@@ -316,19 +316,19 @@ Partial Public Class PeachDB
                 Return DataSetOut
             End If
 
-            TableName = "ASC"
+            OrderBy = "ASC"
             If Trim(rsCustomer.Fields("PriceAs").Value & "") > "" Then
                 If Trim(rsCustomer.Fields("PriceAs").Value & "") > Trim(rsCustomer.Fields("Custcode").Value & "") Then
-                    TableName = "DESC"
+                    OrderBy = "DESC"
                 Else
-                    TableName = "ASC"
+                    OrderBy = "ASC"
                 End If
                 CustPrceSQL = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate FROM CustPrce WHERE (CustCode = '" & Replace(Trim(rsCustomer.Fields("Custcode").Value & ""), "'", "''") & "'"
                 CustPrceSQL = CustPrceSQL & " or CustCode = '" & Replace(rsCustomer.Fields("PriceAs").Value & "", "'", "''") & "')"
             Else
                 CustPrceSQL = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate FROM CustPrce WHERE CustCode = '" & Replace(Trim(rsCustomer.Fields("Custcode").Value & ""), "'", "''") & "'"
             End If
-            CustPrceSQL = CustPrceSQL & " ORDER BY CustCode " & TableName & " , [Group] ASC, QtyPrice ASC"
+            CustPrceSQL = CustPrceSQL & " ORDER BY CustCode " & OrderBy & " , [Group] ASC, QtyPrice ASC"
             rsCustPrce = dbPBS.OpenRecordset(CustPrceSQL)
             If rsCustPrce.RecordCount > 0 Then
                 rsCustPrce.MoveLast()
