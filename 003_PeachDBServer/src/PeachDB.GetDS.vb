@@ -203,7 +203,7 @@ Partial Public Class PeachDB
         Dim dbs As DAO.Database = Nothing
         Dim rst As DAO.Recordset = Nothing
         Try
-            Dim tblJokeX As DataTable
+            Dim tblData As DataTable
 
             dbs = DBEngine.OpenDatabase(db, , True, "")
             rst = dbs.OpenRecordset(SrchSQL)
@@ -216,7 +216,7 @@ Partial Public Class PeachDB
             str_dsname = "dsPBS" & rst.RecordCount.ToString
             ds = New DataSet(str_dsname)
 
-            tblJokeX = New DataTable(SrchTbl)
+            tblData = New DataTable(SrchTbl)
 
             For Each fld As DAO.Field In rst.Fields
                 Dim fldType As Integer
@@ -238,22 +238,22 @@ Partial Public Class PeachDB
                 End If
 
                 dctmp.ColumnName = fldName
-                tblJokeX.Columns.Add(dctmp)
+                tblData.Columns.Add(dctmp)
 
             Next
-            ds.Tables.Add(tblJokeX)
+            ds.Tables.Add(tblData)
             Dim cnt As Integer = 0
             If rst.RecordCount > 0 Then
                 rst.MoveFirst()
                 Do While Not rst.EOF
                     cnt += 1
-                    Dim drr As DataRow = tblJokeX.NewRow()
+                    Dim drr As DataRow = tblData.NewRow()
                     For Each fld As DAO.Field In rst.Fields
                         Dim fldName As String
                         fldName = fld.Name
                         drr(fldName) = rst.Fields(fldName).Value
                     Next
-                    tblJokeX.Rows.Add(drr)
+                    tblData.Rows.Add(drr)
                     rst.MoveNext()
                 Loop
             Else
@@ -290,7 +290,7 @@ Partial Public Class PeachDB
         Dim rst As DAO.Recordset = Nothing
         Dim rstIdx As DAO.Recordset = Nothing
         Try
-            Dim tblJoke As DataTable
+            Dim tblData As DataTable
 
             dbs = DBEngine.OpenDatabase(db, , True, "")
             rst = dbs.OpenRecordset(SrchSQL)
@@ -305,7 +305,7 @@ Partial Public Class PeachDB
             str_dsname = "dsPBS" & rst.RecordCount.ToString
             ds = New DataSet(str_dsname)
 
-            tblJoke = New DataTable(SrchTbl)
+            tblData = New DataTable(SrchTbl)
 
             For Each fld As DAO.Field In rst.Fields
                 Dim fldType As Integer
@@ -327,10 +327,10 @@ Partial Public Class PeachDB
                 End If
 
                 dctmp.ColumnName = fldName
-                tblJoke.Columns.Add(dctmp)
+                tblData.Columns.Add(dctmp)
 
             Next
-            ds.Tables.Add(tblJoke)
+            ds.Tables.Add(tblData)
             Dim cnt As Integer = 0
             If rst.RecordCount > 0 Then
                 rst.MoveFirst()
@@ -340,13 +340,13 @@ Partial Public Class PeachDB
                     If Not rstIdx.NoMatch Then
                         If UCase(Trim(rstIdx.Fields(PBSField).Value & "")) = UCase(Trim(PBSValue)) Then
                             cnt += 1
-                            Dim drr As DataRow = tblJoke.NewRow()
+                            Dim drr As DataRow = tblData.NewRow()
                             For Each fld As DAO.Field In rst.Fields
                                 Dim fldName As String
                                 fldName = fld.Name
                                 drr(fldName) = rst.Fields(fldName).Value
                             Next
-                            tblJoke.Rows.Add(drr)
+                            tblData.Rows.Add(drr)
                         End If
                     End If
                     rst.MoveNext()
