@@ -6,9 +6,9 @@ Partial Public Class PeachDB
     ''' </summary>
     Private Function UpdateProductStats(ByVal StoreCode As String, ByVal pbsdb As DAO.Database, ByVal ps As DAO.Recordset) As String
         Dim SalVal As Double, PftVal As Double, PftPc As Double
-        Dim InStkElseQy As Double
+        Dim WHQty As Double
         Dim WHCode As String = ""
-        Dim OK As Boolean
+        Dim HasCsgn As Boolean
 
         Dim ar As String = StoreCode
 
@@ -22,13 +22,13 @@ Partial Public Class PeachDB
         Dim PC As DAO.Recordset = Nothing
 
         Try
-            ' The flag is read from the current Info record. OK gates the store stock update.
+            ' The flag is read from the current Info record. HasCsgn gates the store stock update.
             ' WHCode is blank when the flag is off, which also skips the store history.
             If Info.Fields("CsgnYN").Value = True Then
-                OK = True
+                HasCsgn = True
                 WHCode = Trim(Info.Fields("CsgnWH").Value & "")
             Else
-                OK = False
+                HasCsgn = False
                 WHCode = ""
             End If
             Dim Part As String = Trim(ps.Fields("Part").Value & "")
@@ -78,7 +78,7 @@ Partial Public Class PeachDB
             If Not IsDate(P.Fields("FSaleDate").Value & "") Then P.Fields("FSaleDate").Value = ps.Fields("duedate").Value
             P.Fields("LastModified").Value = Info.Fields("PbsDate").Value
 
-            If OK = True Then
+            If HasCsgn = True Then
                 PC = pbsdb.OpenRecordset("ProdCsgn")
                 PC.Index = "Part"
                 PC.Seek("=", Part, StoreCode)
@@ -120,18 +120,18 @@ Partial Public Class PeachDB
                 ' decremented.
                 PC.Seek("=", Part, WHCode)
                 If Not PC.NoMatch Then
-                    InStkElseQy = Val(PC.Fields("InstkQty").Value & "")
+                    WHQty = Val(PC.Fields("InstkQty").Value & "")
                 Else
-                    InStkElseQy = 0
+                    WHQty = 0
                 End If
-                P.Fields("LocalQty").Value = InStkElseQy - Val(P.Fields("CustOrdQty").Value & "")
+                P.Fields("LocalQty").Value = WHQty - Val(P.Fields("CustOrdQty").Value & "")
                 P.Fields("InStkQty").Value = addCsgn(Part, pbsdb) 'overall quantity for IA display only
                 P.Fields("LocalVal").Value = Val(P.Fields("LocalQty").Value & "") * Val(P.Fields("AveCost").Value & "")
                 P.Fields("InStkVal").Value = Val(P.Fields("InStkQty").Value & "") * Val(P.Fields("AveCost").Value & "")
                 ' These write to the caller's sale record. This function never calls Update on ps,
                 ' so the caller must have it in edit mode and save it.
                 ps.Fields("InStkQty").Value = Val(P.Fields("InStkQty").Value & "")
-                ps.Fields("WHQty").Value = InStkElseQy
+                ps.Fields("WHQty").Value = WHQty
 
                 PC.Close()
                 PC = Nothing
