@@ -10,8 +10,6 @@ Partial Public Class PeachDB
         Dim WHCode As String = ""
         Dim HasCsgn As Boolean
 
-        Dim ar As String = StoreCode
-
         Dim Info As DAO.Recordset = pbsdb.OpenRecordset("Info")
         Dim P As DAO.Recordset = pbsdb.OpenRecordset("Product")
         P.Index = "Part"
@@ -164,13 +162,13 @@ Partial Public Class PeachDB
                 saleYear = Year(ps.Fields("duedate").Value & "")
                 saleMonth = Month(ps.Fields("duedate").Value & "")
                 ' As above, but keyed also by store, giving one row per product, store and month.
-                SG.Seek("=", Part, ar, saleYear, saleMonth)
+                SG.Seek("=", Part, StoreCode, saleYear, saleMonth)
                 If Not SG.NoMatch Then 'Part already in file
                     If EditRec(SG) = False Then Throw New Exception("Error-Edit " & SG.Name & "-" & errorMessage)
                 Else
                     If AddNewRec(SG) = False Then Throw New Exception("Error-AddNew " & SG.Name & "-" & errorMessage)
                     SG.Fields("Part").Value = Part
-                    SG.Fields("Area").Value = ar
+                    SG.Fields("Area").Value = StoreCode
                     SG.Fields("Year").Value = saleYear
                     SG.Fields("Month").Value = saleMonth
                 End If
