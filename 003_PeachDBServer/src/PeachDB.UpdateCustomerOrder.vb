@@ -27,7 +27,7 @@ Partial Public Class PeachDB
         Dim linitems As Integer
         Dim TotalParts As Double
         Dim pbslineTotal As Double
-        Dim OnlineDB As DAO.Database, dbOnline As DAO.Database
+        Dim dbPBO As DAO.Database, dbPBS As DAO.Database
         Dim dbOrders As DAO.Database
         Dim OrderNo As String
         Dim VATCode As String
@@ -91,19 +91,19 @@ Partial Public Class PeachDB
             Next
             xmlStore = ds.GetXml
             StoreOrder(xmlStore, DBLocation & "\Store\" & Replace(Replace(dsPbsTrans.Rows(0)("CustCode") & "", "\", "_"), "/", "_") & ".XCO")
-            dbOnline = ws.OpenDatabase(DBLocation & "\PBS.Mdb", False, False)
-            OnlineDB = ws.OpenDatabase(DBLocation & "\PBO.Mdb", False, False)
-            rstPBSInfo = dbOnline.OpenRecordset("PBSInfo")
-            rstINfo = dbOnline.OpenRecordset("Info")
-            rstCustomer = dbOnline.OpenRecordset("customer")
-            rstProduct = dbOnline.OpenRecordset("Product")
-            rstPBSTrans = OnlineDB.OpenRecordset("PbsTrans")
-            rstStkTrans = OnlineDB.OpenRecordset("StkTrans")
-            rstCustgrph = dbOnline.OpenRecordset("CustGrph")
-            rstProdgrph = dbOnline.OpenRecordset("ProdGrph")
-            rstProdCsgn = dbOnline.OpenRecordset("ProdCsgn")
-            rstCOInv = dbOnline.OpenRecordset("COInv")
-            rstStkTrans2 = OnlineDB.OpenRecordset("StkTrans")
+            dbPBS = ws.OpenDatabase(DBLocation & "\PBS.Mdb", False, False)
+            dbPBO = ws.OpenDatabase(DBLocation & "\PBO.Mdb", False, False)
+            rstPBSInfo = dbPBS.OpenRecordset("PBSInfo")
+            rstINfo = dbPBS.OpenRecordset("Info")
+            rstCustomer = dbPBS.OpenRecordset("customer")
+            rstProduct = dbPBS.OpenRecordset("Product")
+            rstPBSTrans = dbPBO.OpenRecordset("PbsTrans")
+            rstStkTrans = dbPBO.OpenRecordset("StkTrans")
+            rstCustgrph = dbPBS.OpenRecordset("CustGrph")
+            rstProdgrph = dbPBS.OpenRecordset("ProdGrph")
+            rstProdCsgn = dbPBS.OpenRecordset("ProdCsgn")
+            rstCOInv = dbPBS.OpenRecordset("COInv")
+            rstStkTrans2 = dbPBO.OpenRecordset("StkTrans")
             rstProdCsgn.Index = "Part"
             rstCustomer.Index = "CustCode"
             rstProduct.Index = "Part"
@@ -152,7 +152,7 @@ Partial Public Class PeachDB
             If rstCustomer.NoMatch = True Then
                 ws.Rollback()
                 ErrorString = "Error - No Matching Customer - " & Reference
-                CloseQuietly(dbOnline, OnlineDB, dbOrders)
+                CloseQuietly(dbPBS, dbPBO, dbOrders)
                 Return ErrorString
             End If
             If Val(PackSlip) > 0 Then
@@ -161,7 +161,7 @@ Partial Public Class PeachDB
                 If rstPBSTrans.NoMatch = True Then
                     ws.Rollback()
                     ErrorString = "Error - No Matching Packing Slip - " & Trim(PackSlip)
-                    CloseQuietly(dbOnline, OnlineDB, dbOrders)
+                    CloseQuietly(dbPBS, dbPBO, dbOrders)
                     Return ErrorString
                 End If
                 AutoNo = Val(rstPBSTrans.Fields("BatchNo").Value & "")
@@ -173,7 +173,7 @@ Partial Public Class PeachDB
             'Get orginal invoice to update stktrans recs to start merge
             If Val(PackSlip) > 0 Then
                 strStkSelect = "PARAMETERS pID Text; Select * from Stktrans where  ID=[pID]"
-                qdfStk = OnlineDB.CreateQueryDef("", strStkSelect)
+                qdfStk = dbPBO.CreateQueryDef("", strStkSelect)
                 qdfStk.Parameters("pID").Value = "CO" & Trim(PackSlip)
                 rstStkTabs = qdfStk.OpenRecordset()
                 If rstStkTabs.RecordCount > 0 Then
@@ -306,7 +306,7 @@ Partial Public Class PeachDB
                         If rstStkTrans.NoMatch = True Then
                             ws.Rollback()
                             ErrorString = "Error - No Matching Packing Slip UID - " & Trim(Val(dsStkTrans.Rows(counter)("UID")))
-                            CloseQuietly(dbOnline, OnlineDB, dbOrders)
+                            CloseQuietly(dbPBS, dbPBO, dbOrders)
                             Return ErrorString
                         Else
                             If EditRec(rstStkTrans) = False Then Throw New Exception("Error-EditRec " & rstStkTrans.Name & "-" & errorMessage)
@@ -468,7 +468,7 @@ Partial Public Class PeachDB
 
             If Val(PackSlip) > 0 Then
                 strSQL = "PARAMETERS pID Text; Select * from Stktrans where  ID=[pID] and BatchNo=0 "
-                qdfStk = OnlineDB.CreateQueryDef("", strSQL)
+                qdfStk = dbPBO.CreateQueryDef("", strSQL)
                 qdfStk.Parameters("pID").Value = "CO" & Trim(PackSlip)
                 rstStkTemp = qdfStk.OpenRecordset()
                 If rstStkTemp.RecordCount > 0 Then
@@ -543,8 +543,8 @@ Partial Public Class PeachDB
             rstProdCsgn.Close()
             rstCOInv.Close()
             rstStkTrans2.Close()
-            dbOnline.Close()
-            OnlineDB.Close()
+            dbPBS.Close()
+            dbPBO.Close()
             rstOrders.Close()
             dbOrders.Close()
 
@@ -554,7 +554,7 @@ Partial Public Class PeachDB
         Catch ex As Exception
 
             If InError = True Then ws.Rollback()
-            CloseQuietly(dbOnline, OnlineDB, dbOrders)
+            CloseQuietly(dbPBS, dbPBO, dbOrders)
             ErrorString = "!" & ex.Message
         End Try
 
