@@ -39,7 +39,7 @@ Partial Public Class PeachDB
         Dim ItemUID As String
         Dim rstProduct As DAO.Recordset
         Dim rstProdgrph As DAO.Recordset
-        Dim ProdStatus As String
+        Dim ProdPart As String
         Dim rstStkTrans As DAO.Recordset
         Dim rstStkTrans2 As DAO.Recordset
         Dim rstStkTabs As DAO.Recordset
@@ -295,7 +295,7 @@ Partial Public Class PeachDB
             For counter = 0 To dsStkTrans.Rows.Count - 1
 
 
-                ProdStatus = Trim(dsStkTrans.Rows(counter)("Part") & "")
+                ProdPart = Trim(dsStkTrans.Rows(counter)("Part") & "")
 
                 If Val(dsStkTrans.Rows(counter)("Ord") & "") <> 0 Or Val(dsStkTrans.Rows(counter)("Supp") & "") <> 0 Then
                     linitems = linitems + 1
@@ -318,7 +318,7 @@ Partial Public Class PeachDB
                     rstStkTrans.Fields("Source").Value = "ONLINE"
                     rstStkTrans.Fields("Status").Value = Left(Status, 1)
                     rstStkTrans.Fields("lne").Value = counter + 1
-                    rstStkTrans.Fields("Part").Value = ProdStatus
+                    rstStkTrans.Fields("Part").Value = ProdPart
                     rstStkTrans.Fields("Ord").Value = Val(dsStkTrans.Rows(counter)("Ord"))
                     rstStkTrans.Fields("Supp").Value = Val(dsStkTrans.Rows(counter)("Supp"))
                     If dsStkTrans.Rows(counter)("Description") > "0" Then rstStkTrans.Fields("Desc").Value = Left(dsStkTrans.Rows(counter)("Description"), rstStkTrans.Fields("Desc").Size)
@@ -346,8 +346,8 @@ Partial Public Class PeachDB
                     rstStkTrans.Fields("ShipDate").Value = dsPbsTrans.Rows(0)("DueDate")
                     rstStkTrans.Fields("BatchNo").Value = Trim(Str(AutoNo))
                     rstStkTrans.Fields("TaxCode").Value = "G"
-                    If Trim(ProdStatus) > "" Then
-                        rstProduct.Seek("=", ProdStatus)
+                    If Trim(ProdPart) > "" Then
+                        rstProduct.Seek("=", ProdPart)
                         If rstProduct.NoMatch = False Then
                             If rstProduct.Fields("TaxCode").Value > "" Then rstStkTrans.Fields("TaxCode").Value = Trim(rstProduct.Fields("TaxCode").Value & "")
                             If rstStkTrans.Fields("TaxCode").Value = "F" Then pickItemGST = Val(rstPBSInfo.Fields("TaxRateF").Value & "")
@@ -367,18 +367,18 @@ Partial Public Class PeachDB
                             If EditRec(rstProduct) = False Then Throw New Exception("Error-Edi " & rstProduct.Name & "-" & errorMessage)
                             rstProduct.Fields("CustOrdQty").Value = Val(rstProduct.Fields("CustOrdQty").Value & "") + Val(rstStkTrans.Fields("supp").Value & "")
                             rstProduct.Fields("CustOrdVal").Value = Val(rstProduct.Fields("CustOrdVal").Value & "") + (Val(rstStkTrans.Fields("Supp").Value & "") * Val(rstStkTrans.Fields("Price").Value & ""))
-                            rstProduct.Fields("LocalQty").Value = (calcLocalQty(ProdStatus, rstProduct, rstINfo, rstProdCsgn)) - (Val(rstProduct.Fields("CustOrdQty").Value & ""))
+                            rstProduct.Fields("LocalQty").Value = (calcLocalQty(ProdPart, rstProduct, rstINfo, rstProdCsgn)) - (Val(rstProduct.Fields("CustOrdQty").Value & ""))
                             rstProduct.Fields("LocalVal").Value = Val(rstProduct.Fields("InStkQty").Value & "") * Val(rstProduct.Fields("AveCost").Value & "")
                             rstStkTrans.Fields("InStkQty").Value = Val(rstProduct.Fields("LocalQty").Value & "")
                             If UpdateRec(rstProduct) = False Then Throw New Exception("Error-Update " & rstProduct.Name & "-" & errorMessage)
                             If Csgn > "" Then
                                 If Trim(Area) = "" Then Area = Csgn
-                                rstProdCsgn.Seek("=", ProdStatus, Area)
+                                rstProdCsgn.Seek("=", ProdPart, Area)
                                 If rstProdCsgn.NoMatch = False Then
                                     If EditRec(rstProdCsgn) = False Then Throw New Exception("Error-Edit " & rstProdCsgn.Name & "-" & errorMessage)
                                 Else
                                     If AddNewRec(rstProdCsgn) = False Then Throw New Exception("Error-AddNew " & rstProdCsgn.Name & "-" & errorMessage)
-                                    rstProdCsgn.Fields("Part").Value = ProdStatus
+                                    rstProdCsgn.Fields("Part").Value = ProdPart
                                     rstProdCsgn.Fields("Area").Value = Area
                                 End If
                                 If Val(rstProdCsgn.Fields("AveCost").Value & "") = 0 And Val(rstProduct.Fields("AveCost").Value & "") > 0 Then rstProdCsgn.Fields("AveCost").Value = Val(rstProduct.Fields("AveCost").Value & "")
@@ -433,7 +433,7 @@ Partial Public Class PeachDB
                         strCoNo = Trim(Str(PbsTransNo))
                         rstOrders.Fields("PackSlip").Value = strCoNo
                         rstOrders.Fields("Date").Value = Now.Date
-                        If ProdStatus > "" Then rstOrders.Fields("Part").Value = ProdStatus
+                        If ProdPart > "" Then rstOrders.Fields("Part").Value = ProdPart
                         If Trim(rstStkTrans.Fields("Desc").Value & " ") >= "!" Then rstOrders.Fields("Description").Value = Left(Trim(rstStkTrans.Fields("Desc").Value & " "), 120)
                         rstOrders.Fields("Ord").Value = Val(rstStkTrans.Fields("Ord").Value & "")
                         rstOrders.Fields("Price").Value = Val(rstStkTrans.Fields("Price").Value & "")
@@ -442,7 +442,7 @@ Partial Public Class PeachDB
                     End If
                     If UpdateRec(rstStkTrans) = False Then Throw New Exception("Error-Update " & rstStkTrans.Name & "-" & errorMessage)
                     If Val(dsStkTrans.Rows(counter)("UID")) > 0 And Val(dsPbsTrans.Rows(0)("PackSlip")) > 0 Then
-                        rstCOInv.Seek("=", Reference, Val(dsPbsTrans.Rows(0)("PackSlip")), ProdStatus)
+                        rstCOInv.Seek("=", Reference, Val(dsPbsTrans.Rows(0)("PackSlip")), ProdPart)
                         If rstCOInv.NoMatch = True Then
                             If AddNewRec(rstCOInv) = False Then Throw New Exception("Error-AddNew " & rstCOInv.Name & "-" & errorMessage)
                         Else
