@@ -7,7 +7,7 @@ Partial Public Class PeachDB
     ''' </summary>
     Private Function SpecPriceArray(ByVal PriceLvl As String, ByVal Cprice As String, ByVal Infoset As DAO.Recordset, ByVal ps As DAO.Recordset, ByVal custset As DAO.Recordset, ByVal pbsinfoset As DAO.Recordset, ByVal custprceset As Object(,), ByVal CQty As Integer, ByVal cRows As Integer) As Double
         Dim ADisc As Double
-        Dim Custdisc As Integer = 1
+        Dim CustGroup As Integer = 1
         Dim CustSubGroup As Integer = 2
         Dim Custpriclvl As Integer = 3
         Dim CustGrpPrice As Integer = 4
@@ -57,7 +57,7 @@ Partial Public Class PeachDB
         eDate = Infoset.Fields("pbsdate").Value
         If cRows > 0 Then 'Customer has Specials
             For I = 0 To cRows - 1
-                If Trim(custprceset(Custdisc, I) & "") > "" And Trim(custprceset(Custdisc, I) & "") = Trim(DiscProduct) Then 'Need to look for product code
+                If Trim(custprceset(CustGroup, I) & "") > "" And Trim(custprceset(CustGroup, I) & "") = Trim(DiscProduct) Then 'Need to look for product code
                     ' Despite its name, True here means the row is excluded, because the pricing
                     ' date falls before its start or after its end. A blank date leaves that side
                     ' open.
@@ -72,7 +72,7 @@ Partial Public Class PeachDB
                     End If
                     If DateEligible = False Then 'Within date range
                         If Val(custprceset(custQty, I) & "") > 1 Then
-                            If Trim(custprceset(Custdisc, I) & "") > "" And Trim(custprceset(Custdisc, I) & "") = Trim(DiscProduct) Then
+                            If Trim(custprceset(CustGroup, I) & "") > "" And Trim(custprceset(CustGroup, I) & "") = Trim(DiscProduct) Then
                                 If Trim(custprceset(CustSubGroup, I) & "") = "" Or Trim(custprceset(CustSubGroup, I) & "") = Trim(PDateF) Then
                                     ' Each break above 1 is recorded once, in the form "n , ". For
                                     ' example, breaks 5 and 10 give "5 , 10 , ".
@@ -83,7 +83,7 @@ Partial Public Class PeachDB
                         ' A row applies once the ordered quantity reaches its break. A break of 1
                         ' or less always applies.
                         If CQty >= Val(custprceset(custQty, I) & "") Or Val(custprceset(custQty, I) & "") <= 1 Then
-                            If Trim(custprceset(Custdisc, I) & "") > "" And Trim(custprceset(Custpriclvl, I) & "") > "" And Trim(custprceset(Custdisc, I) & "") = Trim(DiscProduct) Then
+                            If Trim(custprceset(CustGroup, I) & "") > "" And Trim(custprceset(Custpriclvl, I) & "") > "" And Trim(custprceset(CustGroup, I) & "") = Trim(DiscProduct) Then
                                 If Trim(custprceset(CustSubGroup, I) & "") = "" Or Trim(custprceset(CustSubGroup, I) & "") = Trim(PDateF) Then
                                     ' Price1 is loaded here so that Cuspice becomes non-zero and
                                     ' the level pricing below runs. If Price1 is 0, the row has no
@@ -100,7 +100,7 @@ Partial Public Class PeachDB
                                     CPriceCode = Trim(custprceset(CustPriceCode, I) & "")
                                 End If
                             End If
-                            If Trim(custprceset(Custdisc, I) & "") > "" And Val(custprceset(CustGrpPrice, I) & "") > 0 And Trim(custprceset(Custdisc, I) & "") = DiscProduct Then
+                            If Trim(custprceset(CustGroup, I) & "") > "" And Val(custprceset(CustGrpPrice, I) & "") > 0 And Trim(custprceset(CustGroup, I) & "") = DiscProduct Then
                                 If Trim(custprceset(CustSubGroup, I) & "") = "" Or Trim(custprceset(CustSubGroup, I) & "") = PDateF Then
                                     ' A group fixed price replaces what is held only when it is
                                     ' lower, or when nothing is held yet.
