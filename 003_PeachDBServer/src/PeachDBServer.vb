@@ -17,7 +17,7 @@ Partial Public Class PeachDB
         Dim CustPriceCode As Integer = 8
         Dim CustEndDate As Integer = 9
         Dim CustStartDate As Integer = 10
-        Dim CustomerNumber As String = ""
+        Dim CustDisc As String = ""
         Dim StartDate As Date
         Dim DateEligible As Boolean
         Dim CPriceCode As String = ""
@@ -96,7 +96,7 @@ Partial Public Class PeachDB
                                     ' Price1 less 15%.
                                     ADisc = Val(Mid(custprceset(Custpriclvl, I) & "", 2, 5))
                                     If Val(Mid(custprceset(Custpriclvl, I) & "", 1, 1)) > 0 Then ADisc = Val(Mid(custprceset(Custpriclvl, I) & "", 1, 5))
-                                    CustomerNumber = ADisc
+                                    CustDisc = ADisc
                                     CPriceCode = Trim(custprceset(CustPriceCode, I) & "")
                                 End If
                             End If
@@ -108,7 +108,7 @@ Partial Public Class PeachDB
                                         Cuspice = Val(custprceset(CustGrpPrice, I) & "")
                                         PriceLevel = ""
                                         ADisc = 0
-                                        CustomerNumber = 0
+                                        CustDisc = 0
                                         CPriceCode = Trim(custprceset(CustPriceCode, I) & "")
                                     End If
                                 End If
@@ -144,7 +144,7 @@ Partial Public Class PeachDB
                                     PriceLevel = Mid(custprceset(Custpriclvl, I) & "", 1, 1)
                                     ADisc = Val(Mid(custprceset(Custpriclvl, I) & "", 2, 5))
                                     If Val(Mid(custprceset(Custpriclvl, I) & "", 1, 1)) > 0 Then ADisc = Val(Mid(custprceset(Custpriclvl, I) & "", 1, 5))
-                                    CustomerNumber = ADisc
+                                    CustDisc = ADisc
                                 End If
                                 ' On the same row, a fixed price takes precedence over the level
                                 ' code.
@@ -152,7 +152,7 @@ Partial Public Class PeachDB
                                     Cuspice = Val(custprceset(CustPrice, I) & "")
                                     PriceLevel = ""
                                     ADisc = 0
-                                    CustomerNumber = 0
+                                    CustDisc = 0
                                 End If
                                 CPriceCode = Trim(custprceset(CustPriceCode, I) & "")
                             End If
@@ -170,7 +170,7 @@ Partial Public Class PeachDB
                 ' For example, Price2 = 20 with "B10" gives 20 * 90 / 100 = 18. A fixed price has
                 ' level "" and discount 0, so it passes through unchanged.
                 Cprice = Cuspice * (100 - ADisc) / 100
-                CustomerNumber = ADisc
+                CustDisc = ADisc
                 ' Cost-plus: here the percentage is a markup. For example, a cost of 10 with "X25"
                 ' gives 12.50. The higher of current and last cost is used, unless current cost is
                 ' configured as the base.
@@ -187,15 +187,15 @@ Partial Public Class PeachDB
                         If Val(ps.Fields("Price4").Value & "") < Cprice Or Cprice = 0 Then Cprice = Val(ps.Fields("Price4").Value & "") '(1.1.24.12)
                     End If
                     ' Cost-based prices report a blank discount.
-                    CustomerNumber = ""
+                    CustDisc = ""
                 End If
                 If PriceLevel = "V" Then
                     Cprice = Val(ps.Fields("AveCost").Value & "") * (100 + ADisc) / 100
-                    CustomerNumber = ""
+                    CustDisc = ""
                 End If
                 If PriceLevel = "L" Or PriceLevel = "M" Then
                     Cprice = Val(ps.Fields("LastCost").Value & "") * (100 + ADisc) / 100
-                    CustomerNumber = ""
+                    CustDisc = ""
                 End If
                 If pbsinfoset.Fields("GSTIncPrice").Value = True Then 'Need to add Tax.
                     If Trim(UCase(custset.Fields("GSTExempt").Value)) = False Then
@@ -266,12 +266,12 @@ Partial Public Class PeachDB
             ' It is applied without rounding or tax, and it clears the reported discount.
             If Promo > 0 And Promo < Cprice Then
                 Cprice = Promo
-                CustomerNumber = ""
+                CustDisc = ""
             End If
         End If
         ' This is the percentage as text. It is "0" for fixed prices and blank for cost-based or
         ' promotional prices.
-        CustomerDisc = CustomerNumber
+        CustomerDisc = CustDisc
         Return Cprice
     End Function
 
