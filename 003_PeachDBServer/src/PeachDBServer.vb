@@ -28,7 +28,7 @@ Partial Public Class PeachDB
         Dim Cuspice As Double
         Dim I As Integer
         Dim EndDate As Date
-        Dim PDateF As String
+        Dim ProdSubGroup As String
         Dim Cpercent As Double
         Dim RefDisc As Object
         Dim RefLevel As Object
@@ -49,7 +49,7 @@ Partial Public Class PeachDB
         Else
             DiscProduct = Trim(ps.Fields("GrpCode").Value & "")
         End If
-        PDateF = Trim(ps.Fields("SubGroup").Value & "")
+        ProdSubGroup = Trim(ps.Fields("SubGroup").Value & "")
         'Need to find whether the Stock Code is listed on the Customer Special Prices File.
         Cuspice = 0
         DateEligible = False
@@ -73,7 +73,7 @@ Partial Public Class PeachDB
                     If DateEligible = False Then 'Within date range
                         If Val(custprceset(custQty, I) & "") > 1 Then
                             If Trim(custprceset(CustGroup, I) & "") > "" And Trim(custprceset(CustGroup, I) & "") = Trim(DiscProduct) Then
-                                If Trim(custprceset(CustSubGroup, I) & "") = "" Or Trim(custprceset(CustSubGroup, I) & "") = Trim(PDateF) Then
+                                If Trim(custprceset(CustSubGroup, I) & "") = "" Or Trim(custprceset(CustSubGroup, I) & "") = Trim(ProdSubGroup) Then
                                     ' Each break above 1 is recorded once, in the form "n , ". For
                                     ' example, breaks 5 and 10 give "5 , 10 , ".
                                     If InStr(" " & Me.QtyPriceLevels, " " & Trim(Val(custprceset(custQty, I) & "")) & " , ") = 0 Then Me.QtyPriceLevels = Me.QtyPriceLevels & Trim(Val(custprceset(custQty, I) & "")) & " , "
@@ -84,7 +84,7 @@ Partial Public Class PeachDB
                         ' or less always applies.
                         If CQty >= Val(custprceset(custQty, I) & "") Or Val(custprceset(custQty, I) & "") <= 1 Then
                             If Trim(custprceset(CustGroup, I) & "") > "" And Trim(custprceset(Custpriclvl, I) & "") > "" And Trim(custprceset(CustGroup, I) & "") = Trim(DiscProduct) Then
-                                If Trim(custprceset(CustSubGroup, I) & "") = "" Or Trim(custprceset(CustSubGroup, I) & "") = Trim(PDateF) Then
+                                If Trim(custprceset(CustSubGroup, I) & "") = "" Or Trim(custprceset(CustSubGroup, I) & "") = Trim(ProdSubGroup) Then
                                     ' Price1 is loaded here so that Cuspice becomes non-zero and
                                     ' the level pricing below runs. If Price1 is 0, the row has no
                                     ' effect.
@@ -101,7 +101,7 @@ Partial Public Class PeachDB
                                 End If
                             End If
                             If Trim(custprceset(CustGroup, I) & "") > "" And Val(custprceset(CustGrpPrice, I) & "") > 0 And Trim(custprceset(CustGroup, I) & "") = DiscProduct Then
-                                If Trim(custprceset(CustSubGroup, I) & "") = "" Or Trim(custprceset(CustSubGroup, I) & "") = PDateF Then
+                                If Trim(custprceset(CustSubGroup, I) & "") = "" Or Trim(custprceset(CustSubGroup, I) & "") = ProdSubGroup Then
                                     ' A group fixed price replaces what is held only when it is
                                     ' lower, or when nothing is held yet.
                                     If Cuspice = 0 Or Val(custprceset(CustGrpPrice, I) & "") < Cuspice Then
