@@ -19,7 +19,7 @@ Partial Public Class PeachDB
         Dim CustStartDate As Integer = 10
         Dim CustDisc As String = ""
         Dim StartDate As Date
-        Dim DateEligible As Boolean
+        Dim DateExcluded As Boolean
         Dim CPriceCode As String = ""
         Dim DiscProduct As String
         Dim eDate As Date
@@ -52,25 +52,25 @@ Partial Public Class PeachDB
         ProdSubGroup = Trim(ps.Fields("SubGroup").Value & "")
         'Need to find whether the Stock Code is listed on the Customer Special Prices File.
         Cuspice = 0
-        DateEligible = False
+        DateExcluded = False
         ' Every date window in this function is tested against this pricing date.
         eDate = Infoset.Fields("pbsdate").Value
         If cRows > 0 Then 'Customer has Specials
             For I = 0 To cRows - 1
                 If Trim(custprceset(CustGroup, I) & "") > "" And Trim(custprceset(CustGroup, I) & "") = Trim(DiscProduct) Then 'Need to look for product code
-                    ' Despite its name, True here means the row is excluded, because the pricing
+                    ' True here means the row is excluded, because the pricing
                     ' date falls before its start or after its end. A blank date leaves that side
                     ' open.
-                    DateEligible = False
+                    DateExcluded = False
                     If IsDate(custprceset(CustStartDate, I) & "") Then
                         StartDate = custprceset(CustStartDate, I)
-                        If DateDiff("d", StartDate, eDate) < 0 Then DateEligible = True
+                        If DateDiff("d", StartDate, eDate) < 0 Then DateExcluded = True
                     End If
                     If IsDate(custprceset(CustEndDate, I) & "") Then
                         EndDate = custprceset(CustEndDate, I)
-                        If DateDiff("d", EndDate, eDate) > 0 Then DateEligible = True
+                        If DateDiff("d", EndDate, eDate) > 0 Then DateExcluded = True
                     End If
-                    If DateEligible = False Then 'Within date range
+                    If DateExcluded = False Then 'Within date range
                         If Val(custprceset(custQty, I) & "") > 1 Then
                             If Trim(custprceset(CustGroup, I) & "") > "" And Trim(custprceset(CustGroup, I) & "") = Trim(DiscProduct) Then
                                 If Trim(custprceset(CustSubGroup, I) & "") = "" Or Trim(custprceset(CustSubGroup, I) & "") = Trim(ProdSubGroup) Then
@@ -122,16 +122,16 @@ Partial Public Class PeachDB
             ' earlier one.
             For I = 0 To cRows - 1
                 If Trim(custprceset(CustStockCode, I) & "") > "" Then
-                    DateEligible = False
+                    DateExcluded = False
                     If IsDate(custprceset(CustStartDate, I) & "") Then
                         StartDate = custprceset(CustStartDate, I)
-                        If DateDiff("d", StartDate, eDate) < 0 Then DateEligible = True
+                        If DateDiff("d", StartDate, eDate) < 0 Then DateExcluded = True
                     End If
                     If IsDate(custprceset(CustEndDate, I) & "") Then
                         EndDate = custprceset(CustEndDate, I)
-                        If DateDiff("d", EndDate, eDate) > 0 Then DateEligible = True
+                        If DateDiff("d", EndDate, eDate) > 0 Then DateExcluded = True
                     End If
-                    If DateEligible = False Then
+                    If DateExcluded = False Then
                         If Trim(custprceset(CustStockCode, I) & "") > "" And Trim(custprceset(CustStockCode, I) & "") = Trim(ps.Fields("Part").Value & "") Then
                             If Val(custprceset(custQty, I) & "") > 1 Then
                                 If InStr(" " & Me.QtyPriceLevels, " " & Trim(Val(custprceset(custQty, I) & "")) & " , ") = 0 Then Me.QtyPriceLevels = Me.QtyPriceLevels & Trim(Val(custprceset(custQty, I) & "")) & " , "
