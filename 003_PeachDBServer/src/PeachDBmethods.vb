@@ -43,7 +43,7 @@ Partial Public Class PeachDB
             ' Supp for the kit.
             Dim KitMult As Single = 1
             Dim WkQty2 As Single
-            Dim Qty As Single
+            Dim KitCost As Single
             Dim Cost As Single
             Dim InStkQty As Single
             Dim WHQty As Double
@@ -56,7 +56,7 @@ Partial Public Class PeachDB
             KitQuery = pbsdb.CreateQueryDef("", sql)
             KitQuery.Parameters("pKitCode").Value = Part
             Kit = KitQuery.OpenRecordset()
-            Qty = 0
+            KitCost = 0
             Cost = 0
             ' A kit code with no component rows changes nothing and still returns "Success".
             If Kit.RecordCount > 0 Then
@@ -123,12 +123,12 @@ Partial Public Class PeachDB
                             Product.Fields("LocalQty").Value = WHQty - Val(Product.Fields("CustOrdQty").Value & "")
                             Product.Fields("LocalVal").Value = Val(Product.Fields("LocalQty").Value & "") * Val(Product.Fields("AveCost").Value & "")
                             Product.Fields("InStkVal").Value = Val(Product.Fields("InStkQty").Value & "") * Val(Product.Fields("AveCost").Value & "")
-                            ' Qty accumulates cost, not quantity: the sum of AveCost × KitQty over
+                            ' KitCost accumulates cost: the sum of AveCost × KitQty over
                             ' components not flagged ZeroStock gives the cost of one kit. For
-                            ' example, 2 × 3.50 plus 1 × 4.00 gives Qty = 11.00, which becomes the
+                            ' example, 2 × 3.50 plus 1 × 4.00 gives KitCost = 11.00, which becomes the
                             ' kit's LastCost and feeds its average cost.
                             Cost = Val(Product.Fields("AveCost").Value & "") * KitQty
-                            Qty = Qty + Cost
+                            KitCost = KitCost + Cost
                             InStkQty = Val(Product.Fields("InStkQty").Value & "")
                             Product.Fields("LastModified").Value = Info.Fields("PbsDate").Value
                             If UpdateRec(Product) = False Then Throw New Exception("Error-UpdateRec Kit" & Product.Name & "-" & errorMessage)
@@ -205,19 +205,19 @@ Partial Public Class PeachDB
                         ' the quantity built.
                         WkQty1 = Val(Product.Fields("InStkQty").Value & "")
                         WkQty2 = WkQty1 + (Supp * KitMult)
-                        WkVal2 = Qty
+                        WkVal2 = KitCost
 
-                        Product.Fields("LastCost").Value = Qty
+                        Product.Fields("LastCost").Value = KitCost
                         ' With no prior cost, WkQty1 of 1 or less, or WkQty2 below 1, the new
                         ' average is just the kit cost. This also keeps WkQty2 away from zero in
                         ' the division.
                         If WkCost1 = 0 Or WkQty1 <= 1 Or WkQty2 < 1 Then
-                            Product.Fields("AveCost").Value = Qty
+                            Product.Fields("AveCost").Value = KitCost
                         Else
                             ' This is a weighted average of old stock at the old cost and the
-                            ' built quantity at Qty. For example, with AveCost 10, stock 6 and
-                            ' Supp 2: WkQty1 = 6, WkQty2 = 8, Qty 12, so (6×10 + 2×12) / 8 = 10.5.
-                            Product.Fields("AveCost").Value = ((WkQty1 * WkCost1) + (Supp * KitMult * Qty)) / WkQty2
+                            ' built quantity at KitCost. For example, with AveCost 10, stock 6 and
+                            ' Supp 2: WkQty1 = 6, WkQty2 = 8, KitCost 12, so (6×10 + 2×12) / 8 = 10.5.
+                            Product.Fields("AveCost").Value = ((WkQty1 * WkCost1) + (Supp * KitMult * KitCost)) / WkQty2
                         End If
                         Product.Fields("InstkVal").Value = Val(Product.Fields("InStkqty").Value & "") * Val(Product.Fields("AveCost").Value & "")
                         If CsgnYN Then
@@ -234,14 +234,14 @@ Partial Public Class PeachDB
                             Dim WkQtySt2 As Single
                             WkQtySt2 = PurQty + (Supp * KitMult)
                             Csgn.Fields("InStkQty").Value = Val(Csgn.Fields("InStkQty").Value & "") + (Supp * KitMult)
-                            Csgn.Fields("LastCost").Value = Qty
+                            Csgn.Fields("LastCost").Value = KitCost
                             ' The store row averages its own prior cost and quantity with the
-                            ' built quantity at Qty. It falls back to Qty when the store has no
+                            ' built quantity at KitCost. It falls back to KitCost when the store has no
                             ' cost, holds 1 or fewer, or WkQtySt2 is below 1.
                             If PurchVal = 0 Or PurQty <= 1 Or WkQtySt2 < 1 Then
-                                Csgn.Fields("AveCost").Value = Qty
+                                Csgn.Fields("AveCost").Value = KitCost
                             Else
-                                Csgn.Fields("AveCost").Value = ((PurQty * PurchVal) + ((Supp * KitMult * Qty))) / WkQtySt2
+                                Csgn.Fields("AveCost").Value = ((PurQty * PurchVal) + ((Supp * KitMult * KitCost))) / WkQtySt2
                             End If
                             Csgn.Fields("InStkVal").Value = Val(Csgn.Fields("InStkQty").Value & "") * Val(Csgn.Fields("AveCost").Value & "")
 
