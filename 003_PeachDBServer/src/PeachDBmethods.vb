@@ -229,19 +229,19 @@ Partial Public Class PeachDB
                                 Csgn.Fields("Part").Value = Part
                                 Csgn.Fields("Area").Value = StoreCode
                             End If
-                            Dim PurchVal As Double = Val(Csgn.Fields("AveCost").Value & "")
-                            Dim PurQty As Single = Val(Csgn.Fields("InStkQty").Value & "")
+                            Dim StoreCost As Double = Val(Csgn.Fields("AveCost").Value & "")
+                            Dim StoreQty As Single = Val(Csgn.Fields("InStkQty").Value & "")
                             Dim WkQtySt2 As Single
-                            WkQtySt2 = PurQty + (Supp * KitMult)
+                            WkQtySt2 = StoreQty + (Supp * KitMult)
                             Csgn.Fields("InStkQty").Value = Val(Csgn.Fields("InStkQty").Value & "") + (Supp * KitMult)
                             Csgn.Fields("LastCost").Value = KitCost
                             ' The store row averages its own prior cost and quantity with the
                             ' built quantity at KitCost. It falls back to KitCost when the store has no
                             ' cost, holds 1 or fewer, or WkQtySt2 is below 1.
-                            If PurchVal = 0 Or PurQty <= 1 Or WkQtySt2 < 1 Then
+                            If StoreCost = 0 Or StoreQty <= 1 Or WkQtySt2 < 1 Then
                                 Csgn.Fields("AveCost").Value = KitCost
                             Else
-                                Csgn.Fields("AveCost").Value = ((PurQty * PurchVal) + ((Supp * KitMult * KitCost))) / WkQtySt2
+                                Csgn.Fields("AveCost").Value = ((StoreQty * StoreCost) + ((Supp * KitMult * KitCost))) / WkQtySt2
                             End If
                             Csgn.Fields("InStkVal").Value = Val(Csgn.Fields("InStkQty").Value & "") * Val(Csgn.Fields("AveCost").Value & "")
 
