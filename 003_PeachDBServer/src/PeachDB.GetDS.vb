@@ -146,7 +146,7 @@ Partial Public Class PeachDB
                     Dim dr As DataRow = dt.NewRow()
                     dr("TableName") = "Info"
                     dr("FieldName") = fld.Name
-                    If fld.Type = 1 Then
+                    If fld.Type = DAO.DataTypeEnum.dbBoolean Then
                         dr("Boolean") = True
                         dr("BooleanValue") = fld.Value
                         dr("TextValue") = DBNull.Value
@@ -228,12 +228,12 @@ Partial Public Class PeachDB
                 dctmp.DataType = Type.GetType("System.String")
 
                 ''' 8 is a date field type in Access
-                If rst.Fields(fldName).Type = 8 Then
+                If rst.Fields(fldName).Type = DAO.DataTypeEnum.dbDate Then
                     dctmp.DataType = Type.GetType("System.DateTime")
                     '''    4 is single, 5 is Double, 6 is Currency, 7 is Floating Point (JET 4.0)
                 ElseIf rst.Fields(fldName).Type = 4 Or rst.Fields(fldName).Type = 5 Or rst.Fields(fldName).Type = 6 Or rst.Fields(fldName).Type = 7 Then
                     dctmp.DataType = Type.GetType("System.Double")
-                ElseIf rst.Fields(fldName).Type = 1 Then
+                ElseIf rst.Fields(fldName).Type = DAO.DataTypeEnum.dbBoolean Then
                     dctmp.DataType = Type.GetType("System.Boolean")
                 End If
 
@@ -317,12 +317,12 @@ Partial Public Class PeachDB
                 dctmp.DataType = Type.GetType("System.String")
 
                 ''' 8 is a date field type in Access
-                If rst.Fields(fldName).Type = 8 Then
+                If rst.Fields(fldName).Type = DAO.DataTypeEnum.dbDate Then
                     dctmp.DataType = Type.GetType("System.DateTime")
                     '''    4 is single, 5 is Double, 6 is Currency, 7 is Floating Point (JET 4.0)
                 ElseIf rst.Fields(fldName).Type = 4 Or rst.Fields(fldName).Type = 5 Or rst.Fields(fldName).Type = 6 Or rst.Fields(fldName).Type = 7 Then
                     dctmp.DataType = Type.GetType("System.Double")
-                ElseIf rst.Fields(fldName).Type = 1 Then
+                ElseIf rst.Fields(fldName).Type = DAO.DataTypeEnum.dbBoolean Then
                     dctmp.DataType = Type.GetType("System.Boolean")
                 End If
 

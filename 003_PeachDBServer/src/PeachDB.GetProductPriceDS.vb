@@ -87,7 +87,7 @@ Partial Public Class PeachDB
                         dxset.Fields(FldName).Value = False
                     End If
                 Else
-                    If dxset.Fields(FldName).Type < 10 Then
+                    If dxset.Fields(FldName).Type < DataTypeEnum.dbText Then
                         dxset.Fields(FldName).Value = Val(NewValue)
                     Else
                         dxset.Fields(FldName).Value = Trim(NewValue)
@@ -176,13 +176,13 @@ Partial Public Class PeachDB
                 FName = TheField.Name
                 clsColumn = New DataColumn(FName)
                 clsColumn.DataType = System.Type.GetType("System.String")
-                If rset.Fields(FName).Type = 8 Then
+                If rset.Fields(FName).Type = DataTypeEnum.dbDate Then
                     clsColumn.DataType = System.Type.GetType("System.DateTime")
                 Else
                     If rset.Fields(FName).Type = 4 Or rset.Fields(FName).Type = 5 Or rset.Fields(FName).Type = 6 Or rset.Fields(FName).Type = 7 Then
                         clsColumn.DataType = System.Type.GetType("System.Double")
                     Else
-                        If rset.Fields(FName).Type = 1 Then
+                        If rset.Fields(FName).Type = DataTypeEnum.dbBoolean Then
                             clsColumn.DataType = System.Type.GetType("System.Boolean")
                         End If
                     End If
@@ -354,13 +354,13 @@ Partial Public Class PeachDB
                 End If
                 clsColumn = New DataColumn(FName)
                 clsColumn.DataType = System.Type.GetType("System.String")
-                If rsSearch.Fields(FName).Type = 8 Then
+                If rsSearch.Fields(FName).Type = DataTypeEnum.dbDate Then
                     clsColumn.DataType = System.Type.GetType("System.DateTime")
                 Else
                     If rsSearch.Fields(FName).Type = 4 Or rsSearch.Fields(FName).Type = 5 Or rsSearch.Fields(FName).Type = 6 Or rsSearch.Fields(FName).Type = 7 Then
                         clsColumn.DataType = System.Type.GetType("System.Double")
                     Else
-                        If rsSearch.Fields(FName).Type = 1 Then
+                        If rsSearch.Fields(FName).Type = DataTypeEnum.dbBoolean Then
                             clsColumn.DataType = System.Type.GetType("System.Boolean")
                         End If
                     End If
