@@ -19,8 +19,8 @@ Partial Public Class PeachDB
         Dim custcode As String
         Dim billcode As String
         Dim t As String
-        Dim f As Double
-        Dim s As Double
+        Dim PftVal As Double
+        Dim SalVal As Double
         Try
             ' Appending "" turns a DBNull into an empty string, so Trim and Val see "" and Val
             ' gives 0 instead of failing.
@@ -57,22 +57,22 @@ Partial Public Class PeachDB
             custrs.Fields("PftValYtd").Value = Val(custrs.Fields("PftValYtd").Value & "") + Val(ps.Fields("profit").Value & "")
             custrs.Fields("TransMtd").Value = Val(custrs.Fields("TransMtd").Value & "") + 1.0
             custrs.Fields("TransYtd").Value = Val(custrs.Fields("TransYtd").Value & "") + 1.0
-            s = Val(custrs.Fields("SalValMtd").Value & "")
-            f = Val(custrs.Fields("PftValMtd").Value & "")
-            Dim v As Double = 0.0
+            SalVal = Val(custrs.Fields("SalValMtd").Value & "")
+            PftVal = Val(custrs.Fields("PftValMtd").Value & "")
+            Dim PftPc As Double = 0.0
             ' The zero-sales guard stores 0 instead of dividing by zero. Profit 25 on sales 200
             ' gives 12.5.
-            If s <> 0.0 Then
-                v = f * 100.0 / s
+            If SalVal <> 0.0 Then
+                PftPc = PftVal * 100.0 / SalVal
             End If
-            custrs.Fields("PftPcMtd").Value = v
-            s = Val(custrs.Fields("SalValYtd").Value & "")
-            f = Val(custrs.Fields("PftValYtd").Value & "")
-            v = 0.0
-            If s <> 0.0 Then
-                v = f * 100.0 / s
+            custrs.Fields("PftPcMtd").Value = PftPc
+            SalVal = Val(custrs.Fields("SalValYtd").Value & "")
+            PftVal = Val(custrs.Fields("PftValYtd").Value & "")
+            PftPc = 0.0
+            If SalVal <> 0.0 Then
+                PftPc = PftVal * 100.0 / SalVal
             End If
-            custrs.Fields("PftPcYtd").Value = v
+            custrs.Fields("PftPcYtd").Value = PftPc
             custrs.Fields("LSale").Value = ps.Fields("duedate").Value
             If Trim(custrs.Fields("FSale").Value & "") = "" Then custrs.Fields("Fsale").Value = ps.Fields("duedate").Value
             custrs.Fields("LastModified").Value = pbsrs.Fields("PbsDate").Value
