@@ -206,25 +206,25 @@ Partial Public Class PeachDB
             If Val(TRefPrice) > 0 Then
                 CRefPrice = Val(TRefPrice)
             Else
-                Dim ta, tb
-                ta = Mid(TRefPrice, 1, 1)
-                tb = Val(Mid(TRefPrice, 2, 5))
-                If ta = "P" Then CRefPrice = (Cprice * (100 + tb)) / 100
-                If ta = "X" Then
+                Dim RefLevel, RefDisc
+                RefLevel = Mid(TRefPrice, 1, 1)
+                RefDisc = Val(Mid(TRefPrice, 2, 5))
+                If RefLevel = "P" Then CRefPrice = (Cprice * (100 + RefDisc)) / 100
+                If RefLevel = "X" Then
                     ' Unlike X pricing above, current cost is chosen here only when the POS flag
                     ' is also set.
                     If (pbsinfoset.Fields("POS").Value = True And Val(ps.Fields("CurrCost").Value & "") >= Val(ps.Fields("LastCost").Value & "")) Or pbsinfoset.Fields("CurrentCostAsBase").Value = True Then
-                        CRefPrice = (Val(ps.Fields("CurrCost").Value & "") * (100 + tb)) / 100
+                        CRefPrice = (Val(ps.Fields("CurrCost").Value & "") * (100 + RefDisc)) / 100
                     Else
-                        CRefPrice = (Val(ps.Fields("LastCost").Value & "") * (100 + tb)) / 100
+                        CRefPrice = (Val(ps.Fields("LastCost").Value & "") * (100 + RefDisc)) / 100
                     End If
                 End If
-                If ta = "A" Then CRefPrice = (Val(ps.Fields("Price1").Value & "") * (100 - tb)) / 100
-                If ta = "B" Then CRefPrice = (Val(ps.Fields("Price2").Value & "") * (100 - tb)) / 100
-                If ta = "C" Then CRefPrice = (Val(ps.Fields("Price3").Value & "") * (100 - tb)) / 100
-                If ta = "D" Then CRefPrice = (Val(ps.Fields("Price4").Value & "") * (100 - tb)) / 100
-                If ta = "E" Then CRefPrice = (Val(ps.Fields("Price5").Value & "") * (100 - tb)) / 100
-                If ta = "F" Then CRefPrice = (Val(ps.Fields("Price6").Value & "") * (100 - tb)) / 100
+                If RefLevel = "A" Then CRefPrice = (Val(ps.Fields("Price1").Value & "") * (100 - RefDisc)) / 100
+                If RefLevel = "B" Then CRefPrice = (Val(ps.Fields("Price2").Value & "") * (100 - RefDisc)) / 100
+                If RefLevel = "C" Then CRefPrice = (Val(ps.Fields("Price3").Value & "") * (100 - RefDisc)) / 100
+                If RefLevel = "D" Then CRefPrice = (Val(ps.Fields("Price4").Value & "") * (100 - RefDisc)) / 100
+                If RefLevel = "E" Then CRefPrice = (Val(ps.Fields("Price5").Value & "") * (100 - RefDisc)) / 100
+                If RefLevel = "F" Then CRefPrice = (Val(ps.Fields("Price6").Value & "") * (100 - RefDisc)) / 100
             End If
         End If
 
