@@ -112,7 +112,7 @@ Partial Public Class PeachDB
         dxtrim = fld
     End Function
 
-#Region "DB letiables descriptions"
+#Region "DB variables descriptions"
     Public Function GetInfoFields(ByVal db As String) As DataSet
         Dim DBEngine As New DAO.DBEngine
         Dim ds As New DataSet
