@@ -139,7 +139,7 @@ Public Class Form1
             Dim descr As String        ' product description
             Dim pf As String
             Dim loc As String          ' location
-            Dim tmp As Integer
+            Dim barW As Integer
             Dim W As Type
             Dim D As Type
             Dim price1 As Double
@@ -210,9 +210,9 @@ Public Class Form1
                             fntH = Val(txtFontHeight.Text)
                             If Val(fntH) = 0 Then fntH = 0.25
                             bcd.FontHeight = fntH
-                            tmp = Val(txtBarWidth.Text)              ' ok to add borders
-                            If Val(tmp) = 0 Then tmp = 1
-                            bcd.NarrowBarWidth = tmp
+                            barW = Val(txtBarWidth.Text)              ' ok to add borders
+                            If Val(barW) = 0 Then barW = 1
+                            bcd.NarrowBarWidth = barW
 
                             Dim drw As DataRow = dt.NewRow
                             drw("Part") = part
