@@ -140,8 +140,8 @@ Public Class Form1
             Dim pf As String
             Dim loc As String          ' location
             Dim barW As Integer
-            Dim W As Type
-            Dim D As Type
+            Dim strType As Type
+            Dim dblType As Type
             Dim price1 As Double
             Dim fld1, fld2, fld3 As String   ' outer label text
             Dim barH As Integer
@@ -182,16 +182,16 @@ Public Class Form1
                             ' printReport names each ReportDataSource after its table, so this name
                             ' has to match the data set name inside the layout.
                             dt.TableName = "pdalabel"
-                            W = Type.GetType("System.String")
-                            D = Type.GetType("System.Double")
-                            dt.Columns.Add("Part", W)
-                            dt.Columns.Add("Descr", W)
+                            strType = Type.GetType("System.String")
+                            dblType = Type.GetType("System.Double")
+                            dt.Columns.Add("Part", strType)
+                            dt.Columns.Add("Descr", strType)
                             dt.Columns.Add("Barcode", Type.GetType("System.Byte[]")) ' picture data type
-                            dt.Columns.Add("Location", W)
-                            dt.Columns.Add("Price1", D)
-                            dt.Columns.Add("fld1", W)
-                            dt.Columns.Add("fld2", W)
-                            dt.Columns.Add("fld3", W)
+                            dt.Columns.Add("Location", strType)
+                            dt.Columns.Add("Price1", dblType)
+                            dt.Columns.Add("fld1", strType)
+                            dt.Columns.Add("fld2", strType)
+                            dt.Columns.Add("fld3", strType)
 
                             Dim bcd As Limilabs.Barcode.BaseBarcode
                             bcd = BarcodeFactory.GetBarcode(Limilabs.Barcode.Symbology.Code39)
