@@ -205,13 +205,13 @@ Public Class Form1
                             bcd.ForeColor = Color.Black
                             ' will get these values from interface settings - 11/07/15
                             barH = Val(txtBarHeight.Text)
-                            If Val(barH) = 0 Then barH = 30
+                            If barH = 0 Then barH = 30
                             bcd.Height = barH             ' height in points
                             fntH = Val(txtFontHeight.Text)
-                            If Val(fntH) = 0 Then fntH = 0.25
+                            If fntH = 0 Then fntH = 0.25
                             bcd.FontHeight = fntH
                             barW = Val(txtBarWidth.Text)              ' ok to add borders
-                            If Val(barW) = 0 Then barW = 1
+                            If barW = 0 Then barW = 1
                             bcd.NarrowBarWidth = barW
 
                             Dim drw As DataRow = dt.NewRow
