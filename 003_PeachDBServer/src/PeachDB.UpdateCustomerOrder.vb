@@ -53,7 +53,7 @@ Partial Public Class PeachDB
         Dim rstOrders As DAO.Recordset
         Dim strCoNo As String
 
-        Dim webGST As Double
+        Dim webNettExGST As Double
         Dim pickItemGST As Single
         Dim rstStkTemp As DAO.Recordset
         Dim priceinc As Double
@@ -334,12 +334,12 @@ Partial Public Class PeachDB
                     If rstPBSInfo.Fields("GSTIncPrice").Value = False Then
                         rstStkTrans.Fields("TaxPrice").Value = (Val(dsStkTrans.Rows(counter)("Price"))) * ((100 + TaxRateG) / 100)
                         rstStkTrans.Fields("PreTaxPrice").Value = Val(dsStkTrans.Rows(counter)("Price"))
-                        webGST = rstStkTrans.Fields("Nett").Value
+                        webNettExGST = rstStkTrans.Fields("Nett").Value
                         pbslineTotal = pbslineTotal + Val(rstStkTrans.Fields("Nett").Value & "")
                     Else
                         rstStkTrans.Fields("TaxPrice").Value = Val(dsStkTrans.Rows(counter)("Price"))
                         rstStkTrans.Fields("PreTaxPrice").Value = (Val(dsStkTrans.Rows(counter)("Price"))) / ((100 + TaxRateG) / 100)
-                        webGST = rstStkTrans.Fields("Nett").Value / ((100 + TaxRateG) / 100)
+                        webNettExGST = rstStkTrans.Fields("Nett").Value / ((100 + TaxRateG) / 100)
                         pbslineTotal = pbslineTotal + rstStkTrans.Fields("Nett").Value / ((100 + TaxRateG) / 100)
                     End If
                     rstStkTrans.Fields("DueDate").Value = dsPbsTrans.Rows(0)("DueDate")
@@ -398,15 +398,15 @@ Partial Public Class PeachDB
                     End If
                     VATCode = Trim(rstStkTrans.Fields("TaxCode").Value)
                     If VATCode < "A" Or VATCode > "H" Then VATCode = "G"
-                    If VATCode = "A" Then varPartsA = varPartsA + webGST
-                    If VATCode = "B" Then varPartsB = varPartsB + webGST
-                    If VATCode = "C" Then varPartsC = varPartsC + webGST
-                    If VATCode = "D" Then varPartsD = varPartsD + webGST
-                    If VATCode = "E" Then varPartsE = varPartsE + webGST
-                    If VATCode = "F" Then varPartsF = varPartsF + webGST
-                    If VATCode = "G" Then varPartsG = varPartsG + webGST
-                    If VATCode = "H" Then varPartsH = varPartsH + webGST
-                    TotalParts = TotalParts + webGST
+                    If VATCode = "A" Then varPartsA = varPartsA + webNettExGST
+                    If VATCode = "B" Then varPartsB = varPartsB + webNettExGST
+                    If VATCode = "C" Then varPartsC = varPartsC + webNettExGST
+                    If VATCode = "D" Then varPartsD = varPartsD + webNettExGST
+                    If VATCode = "E" Then varPartsE = varPartsE + webNettExGST
+                    If VATCode = "F" Then varPartsF = varPartsF + webNettExGST
+                    If VATCode = "G" Then varPartsG = varPartsG + webNettExGST
+                    If VATCode = "H" Then varPartsH = varPartsH + webNettExGST
+                    TotalParts = TotalParts + webNettExGST
 
                     rstStkTrans.Fields("PartsLabour").Value = "P"
                     varProfit = varProfit + Val(rstStkTrans.Fields("Profit").Value & "")
