@@ -255,7 +255,7 @@ Partial Public Class PeachDB
         Dim clsColumn As DataColumn
         Dim Ex As Exception
         Dim sError As String
-        Dim rsPBS, rsPbsInfo, rsCustomer, rsProduct, rsSearch, rsCustPrce As Recordset
+        Dim rsPbsInfo, rsInfo, rsCustomer, rsProduct, rsSearch, rsCustPrce As Recordset
         Dim UnitPrice As Double
         Dim OrderBy As String
         Dim CustPrceSQL As String
@@ -291,8 +291,8 @@ Partial Public Class PeachDB
             End If
 
             dbPBS = dbs.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & pwd)
-            rsPbsInfo = dbPBS.OpenRecordset("Info")
-            rsPBS = dbPBS.OpenRecordset("PbsInfo")
+            rsInfo = dbPBS.OpenRecordset("Info")
+            rsPbsInfo = dbPBS.OpenRecordset("PbsInfo")
             rsCustomer = dbPBS.OpenRecordset("Customer")
             rsCustomer.Index = "CustCode"
             rsProduct = dbPBS.OpenRecordset("Product")
@@ -306,8 +306,8 @@ Partial Public Class PeachDB
             rsCustomer.Seek("=", CustCode)
             If rsCustomer.NoMatch Then
                 rsSearch.Close()
+                rsInfo.Close()
                 rsPbsInfo.Close()
-                rsPBS.Close()
                 rsCustomer.Close()
                 rsProduct.Close()
                 dbPBS.Close()
@@ -394,9 +394,9 @@ Partial Public Class PeachDB
                             RebateBool = True
                             CustomerDisc = ""
                             QtyPriceLevels = ""
-                            UnitPrice = CalcPrice(rsCustomer.Fields("PriceLvl").Value & "", UnitPrice, rsPbsInfo, rsProduct, rsCustomer, rsPBS, rsCustPrce, 0)
+                            UnitPrice = CalcPrice(rsCustomer.Fields("PriceLvl").Value & "", UnitPrice, rsInfo, rsProduct, rsCustomer, rsPbsInfo, rsCustPrce, 0)
                             If CustPrceCount > 0 Then
-                                SpecPrice = SpecPriceArray(rsCustomer.Fields("PriceLvl").Value & "", UnitPrice, rsPbsInfo, rsProduct, rsCustomer, rsPBS, CustPrceRows, 0, CustPrceCount)
+                                SpecPrice = SpecPriceArray(rsCustomer.Fields("PriceLvl").Value & "", UnitPrice, rsInfo, rsProduct, rsCustomer, rsPbsInfo, CustPrceRows, 0, CustPrceCount)
                                 If SpecPrice < UnitPrice Then UnitPrice = SpecPrice
                             End If
                             If RebateBool = True And (Val(rsCustomer.Fields("Rebate").Value & "") <> 0 And Trim(rsProduct.Fields("PriceLvl").Value & "") <> "N") Then
@@ -416,8 +416,8 @@ Partial Public Class PeachDB
             End If
 
             rsSearch.Close()
+            rsInfo.Close()
             rsPbsInfo.Close()
-            rsPBS.Close()
             rsCustomer.Close()
             rsProduct.Close()
             dbPBS.Close()
@@ -427,7 +427,7 @@ Partial Public Class PeachDB
             End If
             DataSetOut = dtsDataSet
         Catch Ex
-            CloseQuietly(rsSearch, rsPbsInfo, rsPBS, rsCustomer, rsProduct, rsCustPrce, dbPBS)
+            CloseQuietly(rsSearch, rsInfo, rsPbsInfo, rsCustomer, rsProduct, rsCustPrce, dbPBS)
             RestoreDirQuiet(saveDir)
             sError = Ex.Message
             dtsDataSet.DataSetName = "!" & Mid(sError, 1, 200)
