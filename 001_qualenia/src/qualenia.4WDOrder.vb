@@ -30,7 +30,7 @@ Partial Public Class qualenia
             customerOK = False
             ' The quote-comma-quote sequence between quoted fields becomes the "|" separator, so
             ' commas inside a value do not split it.
-            dtrans = """,""".ToString
+            dtrans = ""","""
             freightGST = "False"
 
             While SReader.Peek() >= 0

@@ -73,13 +73,13 @@ Partial Public Class qualenia
 
                     Dim ordLineToParse As String = ""
 
-                    Dim ordquotecommaquote As String = ","",".ToString
-                    Dim ordquotecommameetquote As String = """,""".ToString
-                    Dim ordquotecommaqu As String = """,".ToString
-                    Dim ordquotecommameetqu As String = ",""".ToString
-                    Dim ordqucommaspace As String = ", ".ToString
-                    Dim ordsqcommaspace As String = " ,".ToString
-                    Dim ordqucomma As String = ",".ToString
+                    Dim ordquotecommaquote As String = ","","
+                    Dim ordquotecommameetquote As String = ""","""
+                    Dim ordquotecommaqu As String = ""","
+                    Dim ordquotecommameetqu As String = ","""
+                    Dim ordqucommaspace As String = ", "
+                    Dim ordsqcommaspace As String = " ,"
+                    Dim ordqucomma As String = ","
 
 
                     ' process each line and add to the dt

@@ -13,7 +13,7 @@ Partial Public Class qualenia
             Dim CustCode As String = ""
             Dim Customer() As String
             Dim CustExists As Boolean = False
-            Dim TempStr As String = """,""".ToString
+            Dim TempStr As String = ""","""
             While sr.Peek() >= 0
                 Dim PbsTransRow As DataRow
                 Dim StktransRow As DataRow
@@ -224,7 +224,7 @@ Partial Public Class qualenia
             Dim CustCode As String = ""
             Dim Customer() As String
             Dim CustExists As Boolean = False
-            Dim TempStr As String = """,""".ToString
+            Dim TempStr As String = ""","""
             Dim transCreate As String
             Dim IsAus As String
             IsAus = "False"

@@ -398,13 +398,13 @@ Partial Public Class qualenia
                     cvtDT = Me.CreateMultiChannelAdvisorOrdersDT()
 
                     Dim LineData As String = ""
-                    Dim dblTabComma As String = ","",".ToString
-                    Dim dblCommaTab As String = """,""".ToString
-                    Dim dblCommaDblTab As String = """,".ToString
-                    Dim dblTabDblComma As String = ",""".ToString
-                    Dim spaceCommaSpace As String = ", ".ToString
-                    Dim spaceCommaSpace2 As String = " ,".ToString
-                    Dim xcomma As String = ",".ToString
+                    Dim dblTabComma As String = ","","
+                    Dim dblCommaTab As String = ""","""
+                    Dim dblCommaDblTab As String = ""","
+                    Dim dblTabDblComma As String = ","""
+                    Dim spaceCommaSpace As String = ", "
+                    Dim spaceCommaSpace2 As String = " ,"
+                    Dim xcomma As String = ","
 
                     ' Convert each Array line into the correct field column
                     For i1 As Integer = 0 To LineArr.Count - 1                      'Loop through the whole LineArr Record

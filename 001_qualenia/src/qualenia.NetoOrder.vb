@@ -87,9 +87,9 @@ Partial Public Class qualenia
 
                     strValue = ""
                     r = 0
-                    Dim nStr As String = """|""".ToString
+                    Dim nStr As String = """|"""
                     If LCase(cboOrderDef.Text) = "netoman" Then
-                        nStr = """,""".ToString
+                        nStr = ""","""
                     End If
 
                     For r = 0 To possStrings.Count - 1
