@@ -127,14 +127,14 @@ Partial Public Class qualenia
             For i = 0 To PbstransDT.Rows.Count - 1
                 With PbstransDT.Rows(i)
                     ' Values must follow pdbArr's name order; 64 entries, indexes 0 to 63.
-                    pdbArr = {CStr(0), "IE", "", xtrim(.Item("CustCode")), xtrim(.Item("BillTo")), xtrim(.Item("Name")), xtrim(.Item("Address1")),
+                    pdbArr = {"0", "IE", "", xtrim(.Item("CustCode")), xtrim(.Item("BillTo")), xtrim(.Item("Name")), xtrim(.Item("Address1")),
                     xtrim(.Item("Address2")), xtrim(.Item("Address3")), xtrim(.Item("DelName")), xtrim(.Item("DelAd1")), xtrim(.Item("DelAd2")), xtrim(.Item("DelAd3")),
                     xtrim(.Item("Orderno")), xtrim(.Item("PackSlip")), xtrim(.Item("TaxNumber")), xtrim(.Item("Salesman")), xtrim(.Item("DueDate")), xtrim(.Item("Courier")),
                     xtrim(.Item("ConNote")), xtrim(.Item("Cartons")), xtrim(.Item("PackedBy")), xtrim(.Item("Weight")), "", CStr(Val(.Item("SubTotal") & "")),
                     CStr(Val(.Item("Freight") & "")), "", CStr(Val(.Item("GST") & "")), CStr(Val(.Item("Total") & "")), xtrim(.Item("Message")), "", xtrim(.Item("DueDate")),
                     "0", "0", "0", xtrim(.Item("UserID")), "", xtrim(.Item("Area")), "", "",
                     "CHLWEB", "", "", "", "", "", "", xtrim(.Item("PmtMethod")), "", "1", "0",
-                    "0", "I", "", "1", GLSalesCtrl, "", "", "", "", "", "", "", CStr(0)}
+                    "0", "I", "", "1", GLSalesCtrl, "", "", "", "", "", "", "", "0"}
 
                     ' Index 50 is Tendered.
                     If xtrim(.Item("PmtMethod")) = "1" Then pdbArr(50) = CStr(Val(.Item("Total") & "")) 'Cash

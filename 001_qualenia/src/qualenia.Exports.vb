@@ -169,7 +169,7 @@ Partial Public Class qualenia
                             ' This runs after the cap, so zeroing applies to the capped value. Kit
                             ' stock is never negative.
                             If chkNegStkAsZero.Checked = True And Val(intStkQty) < 0 Then
-                                intStkQty = CInt("0")
+                                intStkQty = 0
                             End If
 
                             ' Free-text fields have their commas removed so each line keeps the same
