@@ -240,7 +240,7 @@ Partial Public Class qualenia
                         ' is written the current order is already set to the new row.
                         If ordCurrentOrderNum = xtrim(ordDR.Item(0)) Or ordCurrentOrderNum = "" Then
 
-                            ordOrderFileString &= convDataRowToString(ordDR, Chr(124)) & Chr(13) & Chr(10)
+                            ordOrderFileString &= convDataRowToString(ordDR, Chr(124)) & vbCrLf
 
                             ordCurrentOrderNum = xtrim(ordDR.Item(0))
                         Else

@@ -496,7 +496,7 @@ Partial Public Class qualenia
                         strDetails = strDetails + "C:\Pbsvb\PeltaLia\Pics\" + Trim(ln("Part") & "") + ".jpg"
 
                         ' CR and LF are removed so each record stays on a single line of the CSV.
-                        strDetails = strDetails.Replace(Chr(10), "").Replace(Chr(13), "")
+                        strDetails = strDetails.Replace(vbLf, "").Replace(vbCr, "")
 
                         streamToPrint.WriteLine(strDetails)
                         strDetails = ""

@@ -67,7 +67,7 @@ Partial Public Class qualenia
                         For grow As Integer = 0 To rows.Length - 1
                             If Trim(rows(grow)).Length > 5 Then
                                 rStr = UCase(rows(grow))
-                                rStr = rStr.Replace(Chr(10), "").Replace(Chr(13), "")
+                                rStr = rStr.Replace(vbLf, "").Replace(vbCr, "")
                                 possStrings.Add(rStr)
 
                             End If
