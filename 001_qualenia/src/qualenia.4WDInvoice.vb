@@ -319,8 +319,7 @@ Partial Public Class qualenia
             ' returns on success.
             IE.TransactionID = "IE"
 
-            Dim trans As String = "f=updatetransactiondx&ds=" & dsText
-            IE.dxTransaction = trans
+            IE.dxTransaction = "f=updatetransactiondx&ds=" & dsText
 
             IE.ProcessTransaction()
             If Mid(IE.Status, 1, 1) = "!" Then Return IE.Status

@@ -159,8 +159,7 @@ Partial Public Class qualenia
             IE.dbLocation = share.pbsvbLcn
             IE.TransactionID = "IE"
 
-            tmpStr = "f=updatetransactiondx&ds=" & SaveString
-            IE.dxTransaction = tmpStr
+            IE.dxTransaction = "f=updatetransactiondx&ds=" & SaveString
             IE.ProcessTransaction()
 
             If Mid(IE.Status, 1, 1) = "!" Then

@@ -289,11 +289,9 @@ Partial Public Class qualenia
             newlinestr = newlinestr.Replace(">", ")")
             newlinestr = newlinestr.Replace("&", "^")
 
-            Dim sds As String
             CO.dbLocation = pbsvbLcn
             CO.TransactionID = "CO"
-            sds = "f=updatetransactiondx&ds=" & newlinestr
-            CO.dxTransaction = sds
+            CO.dxTransaction = "f=updatetransactiondx&ds=" & newlinestr
             CO.ProcessTransaction()
 
             If Mid(CO.Status, 1, 1) = "!" Then Return CO.Status

@@ -316,8 +316,7 @@ Partial Public Class qualenia
             ' TransactionID is set to "IE" going in and read back as the result, so the id is only
             ' meaningful after a status without "!".
             IE.TransactionID = "IE"
-            Dim dxcmd As String = "f=updatetransactiondx&ds=" & transdata
-            IE.dxTransaction = dxcmd
+            IE.dxTransaction = "f=updatetransactiondx&ds=" & transdata
             IE.ProcessTransaction()
             If Mid(IE.Status, 1, 1) = "!" Then
                 importISWInvoice = IE.Status

@@ -318,7 +318,7 @@ Partial Public Class qualenia
             'Correct any tags placed in by users
             xmlString = xmlString.Replace("<", "(")
             xmlString = xmlString.Replace(">", ")")
-            ' Without this, "&" in user text would split the ds= value in Mstr into a separate
+            ' Without this, "&" in user text would split the command's ds= value into a separate
             ' parameter. These replacements also alter names, addresses and notes as sent.
             xmlString = xmlString.Replace("&", "^")
 
@@ -326,8 +326,7 @@ Partial Public Class qualenia
             IE.TransactionID = "IE"
 
 
-            Dim Mstr As String = "f=updatetransactiondx&ds=" & xmlString
-            IE.dxTransaction = Mstr
+            IE.dxTransaction = "f=updatetransactiondx&ds=" & xmlString
             IE.ProcessTransaction()
             If Mid(IE.Status, 1, 1) = "!" Then      'Error creating the record
                 Return IE.Status

@@ -311,19 +311,17 @@ Partial Public Class qualenia
 
             ' "~~" separates the header block from the item-line block.
             Dim strarr As String = headerstr & "~~" & transstrArr
-            ' menuoption uses "&" to separate its parameters, so an "&" inside the data would cut
+            ' The command uses "&" to separate its parameters, so an "&" inside the data would cut
             ' the ds value short. The substitution loses information: "A&B <x>" is sent as "A^B
             ' (x)".
             strarr = strarr.Replace("<", "(")
             strarr = strarr.Replace(">", ")")
             strarr = strarr.Replace("&", "^")
-            Dim menuoption As String
 
             IE.dbLocation = pbsvbLcn
             IE.TransactionID = "IE"
 
-            menuoption = "f=updatetransactiondx" & "&ds=" & strarr
-            IE.dxTransaction = menuoption
+            IE.dxTransaction = "f=updatetransactiondx" & "&ds=" & strarr
 
             IE.ProcessTransaction()
 
