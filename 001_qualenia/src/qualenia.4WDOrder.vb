@@ -9,7 +9,7 @@ Partial Public Class qualenia
         Dim NewOrder As Boolean = False
         Dim FsOwner As String
         Dim AddStk, fields() As String
-        Dim S, CCa, CCb, freightGST As String
+        Dim S, CCa, CCb, gstExempt As String
         Dim DatesOK, customerOK As Boolean
 
         Dim dtrans As String
@@ -31,7 +31,7 @@ Partial Public Class qualenia
             ' The quote-comma-quote sequence between quoted fields becomes the "|" separator, so
             ' commas inside a value do not split it.
             dtrans = ""","""
-            freightGST = "False"
+            gstExempt = "False"
 
             While SReader.Peek() >= 0
                 drOnTheFile = UCase(SReader.ReadLine())
@@ -91,11 +91,11 @@ Partial Public Class qualenia
 
                     ' The customer is looked up or created only once, from the first data row.
                     If customerOK = False Then
-                        Dim Aus As String = UCase(Pcode).Replace("(", "").Replace(")", "") 'FreightGST handling
+                        Dim Aus As String = UCase(Pcode).Replace("(", "").Replace(")", "") 'gstExempt handling
                         ' Parentheses are stripped so "(AU)" also counts as domestic. Any other
                         ' value makes the order GST-exempt.
-                        If Aus <> "AUS" And Aus <> "AU" Then freightGST = "True"
-                        CustCode = CheckCustomerExists(fields, freightGST)
+                        If Aus <> "AUS" And Aus <> "AU" Then gstExempt = "True"
+                        CustCode = CheckCustomerExists(fields, gstExempt)
                         customerOK = True
                         If Mid(CustCode, 1, 1) = "!" Then
                             MsgBox("Error checking CustCode: " & CustCode)
@@ -240,9 +240,9 @@ Partial Public Class qualenia
                 Pbstrn("gst") = Val(Pbstrn("Total") & "") - Val(Pbstrn("Subtotal") & "")
             End If
 
-            ' freightGST holds "True" or "False" and converts to Boolean here. For exempt orders
+            ' gstExempt holds "True" or "False" and converts to Boolean here. For exempt orders
             ' this replaces the GST split above.
-            If freightGST Then
+            If gstExempt Then
                 Pbstrn("Subtotal") = Val(Pbstrn("Total") & "")
                 Pbstrn("gst") = 0
                 Pbstrn("Taxnumber") = "EXEMPT"
@@ -253,7 +253,7 @@ Partial Public Class qualenia
             ' orders when freight includes GST, e.g. freight of 11 adds 1 to GST.
             If Val(Pbstrn("freight") & "") > 0 Then
                 newGST = 0
-                If Not CBool(freightGST) And FreightGstInc Then
+                If Not CBool(gstExempt) And FreightGstInc Then
                     newGST = Val(Pbstrn("freight") & "") - Val(Pbstrn("freight") & "") / 1.1
                     Pbstrn("gst") = Val(Pbstrn("gst") & "") + newGST
                     Pbstrn("Total") = Val(Pbstrn("Total") & "") + Val(Pbstrn("freight") & "")
@@ -261,7 +261,7 @@ Partial Public Class qualenia
                     Pbstrn("Total") = Val(Pbstrn("Total") & "") + Val(Pbstrn("freight") & "")
                 End If
             End If
-            If freightGST Then Pbstrn("gst") = 0
+            If gstExempt Then Pbstrn("gst") = 0
             ' Rounding happens only here, so earlier sums keep full precision. Math.Round uses
             ' round-half-to-even by default.
             Pbstrn("Total") = System.Math.Round(Val(Pbstrn("Total") & ""), 2)

@@ -26,7 +26,7 @@ Partial Public Class qualenia
             Dim custCode As String = ""
             Dim custCodeFound As Boolean = False
 
-            Dim autPostCode As String = "False"
+            Dim gstExempt As String = "False"
 
             Do While sr.Peek() >= 0
 
@@ -80,10 +80,10 @@ Partial Public Class qualenia
 
                         If Not custCodeFound Then
                             If UCase(delCountry) <> "(AUS)" Then
-                                autPostCode = "True"
+                                gstExempt = "True"
                             End If
 
-                            custCode = CheckCustomerExistseBayMethod(fields, autPostCode)
+                            custCode = CheckCustomerExistseBayMethod(fields, gstExempt)
                             custCodeFound = True
 
                             If Mid(custCode, 1, 1) = "!" Then
@@ -248,7 +248,7 @@ Partial Public Class qualenia
 
             sr.Close()
 
-            CalcPbstransTotals(PbstransDT, StktransDT, autPostCode)
+            CalcPbstransTotals(PbstransDT, StktransDT, gstExempt)
 
         Catch ex As Exception
             If fs IsNot Nothing Then fs.Close()

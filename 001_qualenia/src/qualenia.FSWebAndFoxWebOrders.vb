@@ -226,8 +226,8 @@ Partial Public Class qualenia
             Dim CustExists As Boolean = False
             Dim TempStr As String = ""","""
             Dim transCreate As String
-            Dim IsAus As String
-            IsAus = "False"
+            Dim gstExempt As String
+            gstExempt = "False"
             While sr.Peek() >= 0
                 Dim PbsTransRow As DataRow
                 Dim StktransRow As DataRow
@@ -275,11 +275,11 @@ Partial Public Class qualenia
                         Exit While
                     End If
                     If CustExists = False Then
-                        ' This is decided from the first order line only: IsAus becomes "True"
+                        ' This is decided from the first order line only: gstExempt becomes "True"
                         ' when the postcode, after AbvCity, is anything but "(AUS)". The value
                         ' goes to both CheckCustomerExists and CalcPbstransTotals.
-                        If Not UCase(Pcode) = "(AUS)" Then IsAus = "True"
-                        CustCode = CheckCustomerExists(Customer, IsAus)
+                        If Not UCase(Pcode) = "(AUS)" Then gstExempt = "True"
+                        CustCode = CheckCustomerExists(Customer, gstExempt)
                         CustExists = True
 
                         ' A customer error aborts the import with the message as TableName, and
@@ -372,7 +372,7 @@ Partial Public Class qualenia
             sr.Close()
             ' Format, date and duplicate stops leave the loop by Exit While, so totals still run
             ' over whatever was imported before the stop.
-            CalcPbstransTotals(PbstransDT, StktransDT, IsAus)
+            CalcPbstransTotals(PbstransDT, StktransDT, gstExempt)
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)

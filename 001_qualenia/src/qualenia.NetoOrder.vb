@@ -191,7 +191,7 @@ Partial Public Class qualenia
             Dim xFS As FileStream
             Dim newRow As DataRow
             Dim insert As Boolean
-            Dim tempStringAdd As String
+            Dim gstExempt As String
             Dim altCountry As String
 
             xFS = New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
@@ -200,7 +200,7 @@ Partial Public Class qualenia
             line = ""
             chID = ""
             insert = False
-            tempStringAdd = "False"
+            gstExempt = "False"
             Do While xSR.Peek >= 0
                 line = UCase(xSR.ReadLine)
                 If line > Nothing And InStr(UCase(line), "ORDERID|TRANSACTIONID|ORDERCREATEDDATE|BUYERID") = 0 Then
@@ -235,9 +235,9 @@ Partial Public Class qualenia
                     End If
                     If insert = False Then
                         If UCase(tmpState) <> "(AUS)" Then
-                            tempStringAdd = "True"
+                            gstExempt = "True"
                         End If
-                        chID = CheckCustomerExistsNetoMethod(justFields, tempStringAdd)
+                        chID = CheckCustomerExistsNetoMethod(justFields, gstExempt)
                         insert = True
                         If Mid(chID, 1, 1) = "!" Then
                             MsgBox(chID)
@@ -335,7 +335,7 @@ Partial Public Class qualenia
 
             '########################### Complete transaction calculations ####################
 
-            CalcPbstransTotals(PbstransDT, StktransDT, tempStringAdd)
+            CalcPbstransTotals(PbstransDT, StktransDT, gstExempt)
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)

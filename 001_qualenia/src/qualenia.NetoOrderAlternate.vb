@@ -20,7 +20,7 @@ Partial Public Class qualenia
         Dim AccountCode2 As String
         Dim colarray() As String
         Dim Val_Mgmt As Boolean
-        Dim accountCode As String
+        Dim gstExempt As String
         Dim VelvatixImportInput As String
         Dim OrderLabel As String
         Dim headSuburb As String
@@ -49,7 +49,7 @@ Partial Public Class qualenia
             Dim firstline = ""
             AccountCode2 = ""
             Val_Mgmt = False
-            accountCode = "False"
+            gstExempt = "False"
 
             Do While StreamPbsimport.Peek() >= 0
 
@@ -96,13 +96,13 @@ Partial Public Class qualenia
                     '''''''check debtor exists''''''''''''
 
                     If Val_Mgmt = False Then
-                        ' Any country other than "(AUS)" sets accountCode to "True". The same flag
+                        ' Any country other than "(AUS)" sets gstExempt to "True". The same flag
                         ' is later passed to CalcPbstransTotals.
                         If UCase(headCountry) <> "(AUS)" Then
-                            accountCode = "True"
+                            gstExempt = "True"
                         End If
 
-                        AccountCode2 = CheckCustomerExistsNetoMethod(colarray, accountCode)
+                        AccountCode2 = CheckCustomerExistsNetoMethod(colarray, gstExempt)
 
                         Val_Mgmt = True
                         ' A result starting with "!" is an error text. The import returns here
@@ -322,7 +322,7 @@ Partial Public Class qualenia
 
             StreamPbsimport.Close()
             ' Totals are computed only after the loop ends normally.
-            Call CalcPbstransTotals(PbstransDT, StktransDT, accountCode)
+            Call CalcPbstransTotals(PbstransDT, StktransDT, gstExempt)
 
         Catch ex As Exception
 
