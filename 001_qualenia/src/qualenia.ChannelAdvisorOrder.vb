@@ -16,7 +16,7 @@ Partial Public Class qualenia
             Dim tc, FilterWrite, custN, GstEx As String
             tc = ""
             custN = ""
-            Dim deconv As Boolean = False
+            Dim customerChecked As Boolean = False
             FilterWrite = "|"
             GstEx = "False"
             Dim cantread As Boolean = False
@@ -67,12 +67,12 @@ Partial Public Class qualenia
                     Dim CEX As String = "false"
                     ' The customer is looked up from the first data line only, and later lines
                     ' reuse custN.
-                    If deconv = False Then
+                    If customerChecked = False Then
                         If LCase(CEX) = "true" Or CEX = "1" Then
                             GstEx = "True"
                         End If
                         custN = CheckCustomerExistsChannelAdvisorMethod(itm, GstEx)
-                        deconv = True
+                        customerChecked = True
                         If Mid(custN, 1, 1) = "!" Then
                             MsgBox(custN)
                             PbstransDT.TableName = custN

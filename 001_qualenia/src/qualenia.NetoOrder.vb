@@ -190,7 +190,7 @@ Partial Public Class qualenia
             Dim line As String
             Dim xFS As FileStream
             Dim newRow As DataRow
-            Dim insert As Boolean
+            Dim customerChecked As Boolean
             Dim gstExempt As String
             Dim altCountry As String
 
@@ -199,7 +199,7 @@ Partial Public Class qualenia
 
             line = ""
             chID = ""
-            insert = False
+            customerChecked = False
             gstExempt = "False"
             Do While xSR.Peek >= 0
                 line = UCase(xSR.ReadLine)
@@ -233,12 +233,12 @@ Partial Public Class qualenia
                         PbstransDT.TableName = "!Order Exists"
                         Exit Do
                     End If
-                    If insert = False Then
+                    If customerChecked = False Then
                         If UCase(tmpState) <> "(AUS)" Then
                             gstExempt = "True"
                         End If
                         chID = CheckCustomerExistsNetoMethod(justFields, gstExempt)
-                        insert = True
+                        customerChecked = True
                         If Mid(chID, 1, 1) = "!" Then
                             MsgBox(chID)
                             PbstransDT.TableName = chID

@@ -19,7 +19,7 @@ Partial Public Class qualenia
         Dim allowH As Boolean = False
         Dim AccountCode2 As String
         Dim colarray() As String
-        Dim Val_Mgmt As Boolean
+        Dim customerChecked As Boolean
         Dim gstExempt As String
         Dim VelvatixImportInput As String
         Dim OrderLabel As String
@@ -48,7 +48,7 @@ Partial Public Class qualenia
             Dim StreamPbsimport As StreamReader = New StreamReader(filestreamPbsimport)
             Dim firstline = ""
             AccountCode2 = ""
-            Val_Mgmt = False
+            customerChecked = False
             gstExempt = "False"
 
             Do While StreamPbsimport.Peek() >= 0
@@ -95,7 +95,7 @@ Partial Public Class qualenia
 
                     '''''''check debtor exists''''''''''''
 
-                    If Val_Mgmt = False Then
+                    If customerChecked = False Then
                         ' Any country other than "(AUS)" sets gstExempt to "True". The same flag
                         ' is later passed to CalcPbstransTotals.
                         If UCase(headCountry) <> "(AUS)" Then
@@ -104,7 +104,7 @@ Partial Public Class qualenia
 
                         AccountCode2 = CheckCustomerExistsNetoMethod(colarray, gstExempt)
 
-                        Val_Mgmt = True
+                        customerChecked = True
                         ' A result starting with "!" is an error text. The import returns here
                         ' without computing totals.
                         If Mid(AccountCode2, 1, 1) = "!" Then
