@@ -6,7 +6,7 @@ Partial Public Class qualenia
     Inherits System.Windows.Forms.Form
 
     Sub import4WDOrder(ByVal OrderFilename)
-        Dim NewOrder As Boolean = False
+        Dim postalAdded As Boolean = False
         Dim FsOwner As String
         Dim AddStk, fields() As String
         Dim S, CCa, CCb, gstExempt As String
@@ -106,7 +106,7 @@ Partial Public Class qualenia
 
                     ' The two courier booking rows are added once per file, from the first data
                     ' row.
-                    If NewOrder = False Then
+                    If postalAdded = False Then
                         Dim cnote As String
                         Dim somm As DataRow
                         somm = postalDT_AP.NewRow
@@ -145,7 +145,7 @@ Partial Public Class qualenia
                         somm("Special_Instructions_2") = ""
                         somm("Special_Instructions_3") = ""
                         postalDT_FW.Rows.Add(somm)
-                        NewOrder = True
+                        postalAdded = True
                     End If
                     ' Every data row writes into the same header row 0, so header values come from
                     ' the last row read. Totals add up across rows.

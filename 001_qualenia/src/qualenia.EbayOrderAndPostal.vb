@@ -14,7 +14,7 @@ Partial Public Class qualenia
 #Region "eBay Order Import"
     Public Sub importeBayOrder(ByVal OrderFilename)
 
-        Dim noAddress = False
+        Dim postalAdded = False
         Dim fs As FileStream = Nothing
 
         Try
@@ -96,7 +96,7 @@ Partial Public Class qualenia
 
                         'Record in Australia Post CSV
 
-                        If Not noAddress Then
+                        If Not postalAdded Then
                             Dim tmpRow = postalDT_AP.NewRow
 
                             Dim tmpCustCode = custCode
@@ -144,7 +144,7 @@ Partial Public Class qualenia
 
                             postalDT_FW.Rows.Add(tmpRow)
 
-                            noAddress = True
+                            postalAdded = True
                         End If
 
                         'Record in PBS Order Header

@@ -16,7 +16,7 @@ Partial Public Class qualenia
     ''' </summary>
     Sub importNetoOrderAlternateMethod(OrderFilename)
 
-        Dim allowH As Boolean = False
+        Dim postalAdded As Boolean = False
         Dim AccountCode2 As String
         Dim colarray() As String
         Dim customerChecked As Boolean
@@ -117,7 +117,7 @@ Partial Public Class qualenia
 
 
                     ' Consignee rows are added once per file, from the first data line only.
-                    If allowH = False Then
+                    If postalAdded = False Then
 
 
 
@@ -184,7 +184,7 @@ Partial Public Class qualenia
 
                         postalDT_FW.Rows.Add(postDR)
 
-                        allowH = True
+                        postalAdded = True
                     End If
 
                     ' Done after the consignee rows are built, so only the order address leaves
