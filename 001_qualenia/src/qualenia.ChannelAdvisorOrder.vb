@@ -20,7 +20,7 @@ Partial Public Class qualenia
             FilterWrite = "|"
             GstEx = "False"
             Dim cantread As Boolean = False
-            Dim UIDARRAy As New List(Of String)
+            Dim checkedOrders As New List(Of String)
             Do While streadin.Peek >= 0
                 tc = UCase(streadin.ReadLine())
                 ' An empty ",{}," field becomes an empty quoted field before the quotes are
@@ -52,15 +52,15 @@ Partial Public Class qualenia
                         End If
                     End If
                     Dim drSal As String = Trim(itm(0) & "")
-                    ' UIDARRAy holds order numbers already checked in this file, so
+                    ' checkedOrders holds order numbers already checked in this file, so
                     ' CheckIfOrderExists runs once per order and later lines of the same order are
                     ' not rejected as duplicates.
-                    If Not UIDARRAy.Contains(drSal) Then
+                    If Not checkedOrders.Contains(drSal) Then
                         If CheckIfOrderExists(drSal) Then
                             PbstransDT.TableName = "!Order Exists"
                             Exit Do
                         Else
-                            UIDARRAy.Add(drSal)
+                            checkedOrders.Add(drSal)
                         End If
                     End If
 

@@ -31,7 +31,7 @@ Partial Public Class qualenia
             Dim d As String = Chr(34) & "," & Chr(34)
             Dim gstExempt As String = "False"
             Dim FirstRun As Boolean = False
-            Dim partsLst As New List(Of String)
+            Dim checkedOrders As New List(Of String)
 
 
             ' The presence of FIRSTRUN.TXT in the startup folder switches on first-run mode. In
@@ -93,13 +93,13 @@ Partial Public Class qualenia
 
                     ' Each order number is checked against the database only once. Later item
                     ' lines of the same order skip the check.
-                    If partsLst.Contains(orderNo) = False Then
+                    If checkedOrders.Contains(orderNo) = False Then
                         If CheckIfOrderExists(orderNo) = True Then
                             PbstransDT.TableName = "!Order Exists"
                             Exit While
 
                         Else
-                            partsLst.Add(orderNo)
+                            checkedOrders.Add(orderNo)
                         End If
 
                     End If
