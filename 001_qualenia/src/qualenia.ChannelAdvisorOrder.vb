@@ -51,16 +51,16 @@ Partial Public Class qualenia
                             End If
                         End If
                     End If
-                    Dim drSal As String = Trim(itm(0) & "")
+                    Dim orderNo As String = Trim(itm(0) & "")
                     ' checkedOrders holds order numbers already checked in this file, so
                     ' CheckIfOrderExists runs once per order and later lines of the same order are
                     ' not rejected as duplicates.
-                    If Not checkedOrders.Contains(drSal) Then
-                        If CheckIfOrderExists(drSal) Then
+                    If Not checkedOrders.Contains(orderNo) Then
+                        If CheckIfOrderExists(orderNo) Then
                             PbstransDT.TableName = "!Order Exists"
                             Exit Do
                         Else
-                            checkedOrders.Add(drSal)
+                            checkedOrders.Add(orderNo)
                         End If
                     End If
 

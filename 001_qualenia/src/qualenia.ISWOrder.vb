@@ -10,7 +10,7 @@ Partial Public Class qualenia
     Public Sub importISWOrder(OrderFilename)
 
         Dim worder() As String
-        Dim CustomerId As String
+        Dim OrderID As String
         Dim existingcust As Boolean
         Dim pr As Double
         Dim resellerSW As String
@@ -74,10 +74,10 @@ Partial Public Class qualenia
                             End If
                         End If
                     End If
-                    CustomerId = Trim("" & worder(0))
+                    OrderID = Trim("" & worder(0))
                     ' Field 0 is the order ID and also becomes OrderNo. It is checked on every
                     ' line, and any match stops the import.
-                    If CheckIfOrderExists(CustomerId) Then
+                    If CheckIfOrderExists(OrderID) Then
                         PbstransDT.TableName = "!Order Exists"
                         Exit While
                     End If
