@@ -12,7 +12,7 @@ Partial Public Class qualenia
         Dim S, CCa, CCb, gstExempt As String
         Dim DatesOK, customerOK As Boolean
 
-        Dim dtrans As String
+        Dim quoteCommaQuote As String
 
         Dim drOnTheFile, CustCode, OrderID, PaidDate As String
         Dim DelName, address1, address2, address3, Suburb, State, Pcode, cntry As String
@@ -30,7 +30,7 @@ Partial Public Class qualenia
             customerOK = False
             ' The quote-comma-quote sequence between quoted fields becomes the "|" separator, so
             ' commas inside a value do not split it.
-            dtrans = ""","""
+            quoteCommaQuote = ""","""
             gstExempt = "False"
 
             While SReader.Peek() >= 0
@@ -41,7 +41,7 @@ Partial Public Class qualenia
                 ' An empty "{}" field becomes an empty quoted field, so it gets its own slot when
                 ' the separators are converted.
                 drOnTheFile = drOnTheFile.Replace(",{},", ","""",")
-                drOnTheFile = drOnTheFile.Replace(dtrans, "|")
+                drOnTheFile = drOnTheFile.Replace(quoteCommaQuote, "|")
                 drOnTheFile = drOnTheFile.Replace("""", "")
                 CCa = "ORDERID,ADDRESS1,ADDRESS2"
                 CCb = "ORDERID|ADDRESS1|ADDRESS2"

@@ -13,7 +13,7 @@ Partial Public Class qualenia
             Dim CustCode As String = ""
             Dim Customer() As String
             Dim CustExists As Boolean = False
-            Dim TempStr As String = ""","""
+            Dim quoteCommaQuote As String = ""","""
             While sr.Peek() >= 0
                 Dim PbsTransRow As DataRow
                 Dim StktransRow As DataRow
@@ -23,7 +23,7 @@ Partial Public Class qualenia
                 ' "A1","B,C",{},"D" gives A1|B,C||D.
                 ALine = UCase(sr.ReadLine())
                 ALine = ALine.Replace(",{},", ","""",")
-                ALine = ALine.Replace(TempStr, "|")
+                ALine = ALine.Replace(quoteCommaQuote, "|")
                 ALine = ALine.Replace("""", "")
 
                 ' Lines holding the header text in comma or pipe form are skipped. Empty lines are
@@ -224,7 +224,7 @@ Partial Public Class qualenia
             Dim CustCode As String = ""
             Dim Customer() As String
             Dim CustExists As Boolean = False
-            Dim TempStr As String = ""","""
+            Dim quoteCommaQuote As String = ""","""
             Dim transCreate As String
             Dim gstExempt As String
             gstExempt = "False"
@@ -234,7 +234,7 @@ Partial Public Class qualenia
                 Dim Orderdate As String
                 ALine = UCase(sr.ReadLine())
                 ALine = ALine.Replace(",{},", ","""",")
-                ALine = ALine.Replace(TempStr, "|")
+                ALine = ALine.Replace(quoteCommaQuote, "|")
                 ALine = ALine.Replace("""", "")
 
                 Dim ColHead As String = "ORDERID,ADDRESS1,ADDRESS2"

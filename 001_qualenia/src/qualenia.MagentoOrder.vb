@@ -28,7 +28,7 @@ Partial Public Class qualenia
             Dim fileIn As String = ""
             Dim CustCode As String = ""
             Dim CodeChk As Boolean = False
-            Dim d As String = Chr(34) & "," & Chr(34)
+            Dim quoteCommaQuote As String = Chr(34) & "," & Chr(34)
             Dim gstExempt As String = "False"
             Dim FirstRun As Boolean = False
             Dim checkedOrders As New List(Of String)
@@ -50,7 +50,7 @@ Partial Public Class qualenia
                 ' Any pipes in the data are removed first, so that only the "," separators become
                 ' field breaks.
                 fileIn = fileIn.Replace("|", "")
-                fileIn = fileIn.Replace(d, "|")
+                fileIn = fileIn.Replace(quoteCommaQuote, "|")
                 ' This drops the leading and trailing quotes of the line. For example, "A","B,C"
                 ' ends up as A|B,C at this point.
                 fileIn = fileIn.Replace(Chr(34), "")
