@@ -9,12 +9,12 @@ Partial Public Class qualenia
         Dim postalAdded As Boolean = False
         Dim FsOwner As String
         Dim AddStk, fields() As String
-        Dim S, CCa, CCb, gstExempt As String
+        Dim ColHead, ColHead2, gstExempt As String
         Dim DatesOK, customerOK As Boolean
 
         Dim quoteCommaQuote As String
 
-        Dim drOnTheFile, CustCode, OrderID, PaidDate As String
+        Dim line, CustCode, OrderID, PaidDate As String
         Dim DelName, address1, address2, address3, Suburb, State, Pcode, cntry As String
         Dim Sname, PromoCode, sTotal, pkDet, delDet As String
         Dim buyerAddress, payment, action, Pmt As String
@@ -25,7 +25,7 @@ Partial Public Class qualenia
         Try
             Dim FStream As New FileStream(CStr(OrderFilename), FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             SReader = New System.IO.StreamReader(FStream)
-            drOnTheFile = ""
+            line = ""
             CustCode = ""
             customerOK = False
             ' The quote-comma-quote sequence between quoted fields becomes the "|" separator, so
@@ -34,23 +34,23 @@ Partial Public Class qualenia
             gstExempt = "False"
 
             While SReader.Peek() >= 0
-                drOnTheFile = UCase(SReader.ReadLine())
+                line = UCase(SReader.ReadLine())
                 ' Pipes already in the data become spaces so they cannot be taken for field
                 ' separators.
-                drOnTheFile = drOnTheFile.Replace("|", " ")
+                line = line.Replace("|", " ")
                 ' An empty "{}" field becomes an empty quoted field, so it gets its own slot when
                 ' the separators are converted.
-                drOnTheFile = drOnTheFile.Replace(",{},", ","""",")
-                drOnTheFile = drOnTheFile.Replace(quoteCommaQuote, "|")
-                drOnTheFile = drOnTheFile.Replace("""", "")
-                CCa = "ORDERID,ADDRESS1,ADDRESS2"
-                CCb = "ORDERID|ADDRESS1|ADDRESS2"
+                line = line.Replace(",{},", ","""",")
+                line = line.Replace(quoteCommaQuote, "|")
+                line = line.Replace("""", "")
+                ColHead = "ORDERID,ADDRESS1,ADDRESS2"
+                ColHead2 = "ORDERID|ADDRESS1|ADDRESS2"
                 ' Blank lines and the header row are skipped. The header is recognised with either
                 ' separator.
-                If drOnTheFile > vbNullString And (InStr(UCase(drOnTheFile), CCa) = 0 And InStr(UCase(drOnTheFile), CCb) = 0) Then
+                If line > vbNullString And (InStr(UCase(line), ColHead) = 0 And InStr(UCase(line), ColHead2) = 0) Then
                     'fld(0)= order no,1=add1,2 = add2, 3 =suburb, 4=state, 6 = postcode, 8=name, 11 = stock, 12 = desc, 13 = ord, 16 = price 17 = freight 
-                    drOnTheFile = drOnTheFile.Replace(",", "")
-                    fields = drOnTheFile.Split(CChar("|"))
+                    line = line.Replace(",", "")
+                    fields = line.Split(CChar("|"))
                     ' Fields up to index 24 are read below, so a shorter row stops the whole file.
                     If fields.Length < 25 Then
                         PbstransDT.TableName = "!Format Incorrect"
@@ -82,7 +82,7 @@ Partial Public Class qualenia
                     address1 = Trim(Mid(fields(1), 1, 80) & "")
                     address2 = Trim(Mid(fields(2), 1, 80) & "")
                     address3 = Trim(Mid(fields(3), 1, 80) & "")
-                    S = Trim(Mid(fields(4), 1, 80) & "")
+                    State = Trim(Mid(fields(4), 1, 80) & "")
                     PromoCode = Trim(Mid(fields(5), 1, 80) & "")
                     Pcode = Trim(Mid(fields(6), 1, 80) & "")
                     ' The raw value is kept for the country code before AbvCity rewrites it.
@@ -107,44 +107,44 @@ Partial Public Class qualenia
                     ' The two courier booking rows are added once per file, from the first data
                     ' row.
                     If postalAdded = False Then
-                        Dim cnote As String
-                        Dim somm As DataRow
-                        somm = postalDT_AP.NewRow
-                        cnote = CustCode
-                        If chkCustCode.Checked Then cnote = OrderID
-                        somm("merchantCnsgneeCode") = cnote
-                        somm("cnsgneeName") = UCase(Trim(fields(8) & ""))
-                        somm("cnsgneeBusName") = ""
-                        somm("cnsgneeAddrLine1") = UCase(address1)
-                        somm("cnsgneeAddrLine2") = UCase(address2)
-                        somm("cnsgneeAddrLine3") = ""
-                        somm("cnsgneeAddrLine4") = ""
-                        somm("cnsgneeSuburb") = UCase(address3)
-                        somm("cnsgneeStateCode") = AbvCity(S)
-                        somm("cnsgneePcode") = UCase(PromoCode)
-                        somm("cnsgneeCntryCode") = UCase(countryCode(cntry))
-                        somm("cnsgneeFaxNbr") = ""
-                        somm("cnsgneePhoneNbr") = Trim(fields(23) & "")
-                        somm("cnsgneeMobile") = ""
-                        somm("cnsgneeEmail") = LCase(Trim(fields(14) & ""))
-                        somm("cnsgneeDelivyInstrn") = Trim(fields(22) & "") 'buyer
-                        somm("cnsgneeCmnts") = ""
-                        postalDT_AP.Rows.Add(somm)
-                        somm = postalDT_FW.NewRow
-                        somm("Account_Number") = cnote
-                        somm("Company_Name") = ""
-                        somm("Contact_Name") = UCase(Trim(fields(8) & ""))
-                        somm("Address_1") = UCase(address1)
-                        somm("Address_2") = UCase(address2)
-                        somm("Suburb") = UCase(address3)
-                        somm("City N/A") = AbvCity(S)
-                        somm("Phone") = ""
-                        somm("Mobile") = Trim(fields(23) & "")
-                        somm("Email_Address") = UCase(PromoCode)
-                        somm("Special_Instructions_1") = UCase(countryCode(cntry))
-                        somm("Special_Instructions_2") = ""
-                        somm("Special_Instructions_3") = ""
-                        postalDT_FW.Rows.Add(somm)
+                        Dim cnsgneeCode As String
+                        Dim postDR As DataRow
+                        postDR = postalDT_AP.NewRow
+                        cnsgneeCode = CustCode
+                        If chkCustCode.Checked Then cnsgneeCode = OrderID
+                        postDR("merchantCnsgneeCode") = cnsgneeCode
+                        postDR("cnsgneeName") = UCase(Trim(fields(8) & ""))
+                        postDR("cnsgneeBusName") = ""
+                        postDR("cnsgneeAddrLine1") = UCase(address1)
+                        postDR("cnsgneeAddrLine2") = UCase(address2)
+                        postDR("cnsgneeAddrLine3") = ""
+                        postDR("cnsgneeAddrLine4") = ""
+                        postDR("cnsgneeSuburb") = UCase(address3)
+                        postDR("cnsgneeStateCode") = AbvCity(State)
+                        postDR("cnsgneePcode") = UCase(PromoCode)
+                        postDR("cnsgneeCntryCode") = UCase(countryCode(cntry))
+                        postDR("cnsgneeFaxNbr") = ""
+                        postDR("cnsgneePhoneNbr") = Trim(fields(23) & "")
+                        postDR("cnsgneeMobile") = ""
+                        postDR("cnsgneeEmail") = LCase(Trim(fields(14) & ""))
+                        postDR("cnsgneeDelivyInstrn") = Trim(fields(22) & "") 'buyer
+                        postDR("cnsgneeCmnts") = ""
+                        postalDT_AP.Rows.Add(postDR)
+                        postDR = postalDT_FW.NewRow
+                        postDR("Account_Number") = cnsgneeCode
+                        postDR("Company_Name") = ""
+                        postDR("Contact_Name") = UCase(Trim(fields(8) & ""))
+                        postDR("Address_1") = UCase(address1)
+                        postDR("Address_2") = UCase(address2)
+                        postDR("Suburb") = UCase(address3)
+                        postDR("City N/A") = AbvCity(State)
+                        postDR("Phone") = ""
+                        postDR("Mobile") = Trim(fields(23) & "")
+                        postDR("Email_Address") = UCase(PromoCode)
+                        postDR("Special_Instructions_1") = UCase(countryCode(cntry))
+                        postDR("Special_Instructions_2") = ""
+                        postDR("Special_Instructions_3") = ""
+                        postalDT_FW.Rows.Add(postDR)
                         postalAdded = True
                     End If
                     ' Every data row writes into the same header row 0, so header values come from
@@ -156,10 +156,10 @@ Partial Public Class qualenia
                     Pbstrn("Name") = Trim(Mid(fields(8), 1, 40) & "")
                     Pbstrn("Address1") = Trim(StrConv(address1, VbStrConv.ProperCase) & "")
                     Pbstrn("Address2") = Trim(StrConv(address2 & " " & address3, VbStrConv.ProperCase) & "")
-                    Pbstrn("Address3") = Trim(AbvCity(S) & " " & PromoCode & " " & Pcode) & ""
+                    Pbstrn("Address3") = Trim(AbvCity(State) & " " & PromoCode & " " & Pcode) & ""
                     If Len(Pbstrn("Address2")) > 80 And Len(Pbstrn("Address3")) < 80 Then
                         Pbstrn("Address2") = StrConv(address2, VbStrConv.ProperCase)
-                        Pbstrn("Address3") = StrConv(address3, VbStrConv.ProperCase) & " " & AbvCity(S) & " " & PromoCode & " " & Pcode
+                        Pbstrn("Address3") = StrConv(address3, VbStrConv.ProperCase) & " " & AbvCity(State) & " " & PromoCode & " " & Pcode
                     End If
                     If Len(Pbstrn("Address2")) > 80 Then Pbstrn("Address2") = Mid(CStr(Pbstrn("Address2")), 1, 80)
                     If Len(Pbstrn("Address3")) > 80 Then Pbstrn("Address3") = Mid(CStr(Pbstrn("Address3")), 1, 80)
