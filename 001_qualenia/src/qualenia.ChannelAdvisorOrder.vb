@@ -143,15 +143,15 @@ Partial Public Class qualenia
                         .Item("Area") = ""
                         If csgnActive = True Then .Item("Area") = PrimaryArea
 
-                        Dim PrfNo As String = Trim(itm(29) & "")
-                        If PrfNo <> "" Then
-                            If Len(PrfNo) > 20 Then
+                        Dim partCode As String = Trim(itm(29) & "")
+                        If partCode <> "" Then
+                            If Len(partCode) > 20 Then
                                 ' Product numbers longer than 20 characters are replaced by their
                                 ' string hash with symbols removed, so the part code fits in 20
                                 ' characters.
-                                PrfNo = PrfNo.GetHashCode
-                                PrfNo = PrfNo.Replace("-", "").Replace("*", "").Replace("#", "").Replace(" ", "").Replace("&", "").Replace("'", "")
-                                itm(29) = PrfNo
+                                partCode = partCode.GetHashCode
+                                partCode = partCode.Replace("-", "").Replace("*", "").Replace("#", "").Replace(" ", "").Replace("&", "").Replace("'", "")
+                                itm(29) = partCode
                             End If
                         End If
                         ' A line with no product number adds no order line and adds nothing to

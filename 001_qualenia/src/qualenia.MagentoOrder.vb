@@ -266,15 +266,15 @@ Partial Public Class qualenia
                             .Item("PmtMethod") = paytxt
                         End If
 
-                        Dim pcode = Trim(fields(3) & "")
-                        If pcode <> "" Then
-                            If Len(pcode) > 20 Then
+                        Dim partCode = Trim(fields(3) & "")
+                        If partCode <> "" Then
+                            If Len(partCode) > 20 Then
                                 ' Part codes over 20 characters are replaced by the string's hash
                                 ' number. The Replace calls strip the minus sign of a negative
                                 ' hash.
-                                pcode = pcode.GetHashCode()
-                                pcode = pcode.Replace("-", "").Replace("*", "").Replace("#", "").Replace(" ", "").Replace("&", "").Replace("'", "")
-                                fields(3) = pcode
+                                partCode = partCode.GetHashCode()
+                                partCode = partCode.Replace("-", "").Replace("*", "").Replace("#", "").Replace(" ", "").Replace("&", "").Replace("'", "")
+                                fields(3) = partCode
                             End If
                         End If
 
