@@ -13,8 +13,8 @@ Partial Public Class qualenia
         Try
             fsc = New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             streadin = New StreamReader(fsc)
-            Dim tc, FilterWrite, custN, GstEx As String
-            tc = ""
+            Dim line, FilterWrite, custN, GstEx As String
+            line = ""
             custN = ""
             Dim customerChecked As Boolean = False
             FilterWrite = "|"
@@ -22,18 +22,18 @@ Partial Public Class qualenia
             Dim cantread As Boolean = False
             Dim checkedOrders As New List(Of String)
             Do While streadin.Peek >= 0
-                tc = UCase(streadin.ReadLine())
+                line = UCase(streadin.ReadLine())
                 ' An empty ",{}," field becomes an empty quoted field before the quotes are
                 ' stripped, so the braces do not reach the data.
-                tc = tc.Replace(",{},", ",""" & "" & """,")
-                tc = tc.Replace("""", "")
-                Dim prl As String = "CHANNELADVISOR ORDER ID"
+                line = line.Replace(",{},", ",""" & "" & """,")
+                line = line.Replace("""", "")
+                Dim ColHead As String = "CHANNELADVISOR ORDER ID"
                 ' Skips blank lines and the header line, which contains "CHANNELADVISOR ORDER ID".
-                If tc > Nothing And InStr(UCase(tc), prl) = 0 Then
+                If line > Nothing And InStr(UCase(line), ColHead) = 0 Then
                     ' All commas are removed, so commas inside values are lost. Only "|" separates
                     ' fields.
-                    tc = tc.Replace(",", "")
-                    Dim itm As String() = tc.Split("|")
+                    line = line.Replace(",", "")
+                    Dim itm As String() = line.Split("|")
                     ' A data line must split into exactly 33 fields. Any other count stops reading
                     ' the whole file.
                     If itm.Length <> 33 Then
@@ -41,11 +41,11 @@ Partial Public Class qualenia
                         Exit Do
                     End If
                     If IsDate(Trim(itm(1) & "")) Then
-                        Dim drTr As String = Trim(itm(1) & "")
-                        If IsDate(drTr) Then
+                        Dim ordDate As String = Trim(itm(1) & "")
+                        If IsDate(ordDate) Then
                             ' A line dated on or before the picker value stops the import. Lines
                             ' read before it keep their data.
-                            If CDate(drTr) <= dateOnlyAfter.Value Then
+                            If CDate(ordDate) <= dateOnlyAfter.Value Then
                                 PbstransDT.TableName = "!Before Date Range"
                                 Exit Do
                             End If
@@ -129,14 +129,14 @@ Partial Public Class qualenia
                         .Item("DueDate") = Format(Now.Date, "dd/MM/yyyy")
                         .Item("Reference") = "qualenia"
                         .Item("SalesMan") = "CHLWEB"
-                        Dim TcrTr As String = Trim(itm(1) & "")
-                        If TcrTr.Length > 10 Then TcrTr = Trim(Mid(itm(1), 1, 10) & "")
-                        .Item("Message") = "TransCreated: " & TcrTr & " | BuyerID: " & Trim(itm(16) & "") & " | TransID: " & Trim(Mid(itm(5), 1, 30) & "")
-                        Dim Tfr As Double = Val(itm(26).Replace("$", "") & "")
+                        Dim transCreated As String = Trim(itm(1) & "")
+                        If transCreated.Length > 10 Then transCreated = Trim(Mid(itm(1), 1, 10) & "")
+                        .Item("Message") = "TransCreated: " & transCreated & " | BuyerID: " & Trim(itm(16) & "") & " | TransID: " & Trim(Mid(itm(5), 1, 30) & "")
+                        Dim freight As Double = Val(itm(26).Replace("$", "") & "")
                         ' Freight is stored without tax, so 11.00 becomes 10.00. Zero or negative
                         ' values are kept as read.
-                        If Tfr > 0 Then Tfr = Tfr / 1.1
-                        .Item("Freight") = Tfr
+                        If freight > 0 Then freight = freight / 1.1
+                        .Item("Freight") = freight
                         .Item("Status") = "F"
                         .Item("UserID") = "qualenia"
                         .Item("PmtMethod") = ""
