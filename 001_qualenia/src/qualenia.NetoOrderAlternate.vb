@@ -35,7 +35,7 @@ Partial Public Class qualenia
         Dim delINstruction As String
         Dim courierCode As String
         Dim postDR As DataRow
-        Dim filterT As String
+        Dim rawCountry As String
         Dim textLine1 As String
         Dim amount As Double
         Dim stockDR As DataRow
@@ -46,7 +46,7 @@ Partial Public Class qualenia
             ' FileShare.ReadWrite lets the file open while another program still holds it open.
             filestreamPbsimport = New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Dim StreamPbsimport As StreamReader = New StreamReader(filestreamPbsimport)
-            Dim firstline = ""
+            Dim line = ""
             AccountCode2 = ""
             customerChecked = False
             gstExempt = "False"
@@ -55,14 +55,14 @@ Partial Public Class qualenia
 
                 ' The whole line is upper-cased here, so every field is already upper case. The
                 ' later LCase calls are what give email and order ID lower case.
-                firstline = UCase(StreamPbsimport.ReadLine)
+                line = UCase(StreamPbsimport.ReadLine)
 
 
                 VelvatixImportInput = "ORDER ID|SHIP FIRST NAME|SHIP LAST NAME"
 
                 ' Skips blank lines and the column-title line.
-                If firstline > Nothing And (InStr(UCase(firstline), VelvatixImportInput) = 0) Then
-                    colarray = firstline.Split("|")
+                If line > Nothing And (InStr(UCase(line), VelvatixImportInput) = 0) Then
+                    colarray = line.Split("|")
 
                     ' Every data line must have exactly 26 fields. The first one that does not
                     ' stops reading.
@@ -82,7 +82,7 @@ Partial Public Class qualenia
                     headCountry = Trim(Mid(colarray(9), 1, 40) + "")
                     ' The raw country text is kept for countryCode, because headCountry is
                     ' replaced by its AbvCity form.
-                    filterT = headCountry
+                    rawCountry = headCountry
                     headCountry = AbvCity(headCountry)
                     headCompany = Trim(Mid(colarray(1) + " " + colarray(2), 1, 40) + "")
                     If Trim(colarray(3)) > "" Then headCompany = Trim(Mid(colarray(3), 1, 40) + "")
@@ -144,8 +144,8 @@ Partial Public Class qualenia
                         postDR("cnsgneeStateCode") = AbvCity(headState)
                         postDR("cnsgneePcode") = UCase(headPcode)
 
-                        ' Uses the unconverted country text (filterT), not the AbvCity result.
-                        postDR("cnsgneeCntryCode") = UCase(countryCode(filterT))
+                        ' Uses the unconverted country text (rawCountry), not the AbvCity result.
+                        postDR("cnsgneeCntryCode") = UCase(countryCode(rawCountry))
 
 
                         postDR("cnsgneeFaxNbr") = ""
