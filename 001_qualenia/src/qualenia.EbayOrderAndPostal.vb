@@ -201,13 +201,13 @@ Partial Public Class qualenia
 
                         thisRow("PmtMethod") = xtrim(Mid(fields(21), 1, 10))
 
-                        Dim platform As String
-                        platform = LCase(xtrim(fields(27)))
-                        platform = platform.Replace("australia post parcel post parcel", "australia post parcel")
-                        platform = platform.Replace("australia", "aust")
-                        platform = UCase(Mid(platform, 1, 20))
+                        Dim FreightCarrier As String
+                        FreightCarrier = LCase(xtrim(fields(27)))
+                        FreightCarrier = FreightCarrier.Replace("australia post parcel post parcel", "australia post parcel")
+                        FreightCarrier = FreightCarrier.Replace("australia", "aust")
+                        FreightCarrier = UCase(Mid(FreightCarrier, 1, 20))
 
-                        thisRow("Courier") = platform
+                        thisRow("Courier") = FreightCarrier
                         thisRow("EDIPartnerAdd") = LCase(xtrim(fields(4)))
                         thisRow("Reference") = LCase(xtrim(fields(4)))
 
