@@ -275,8 +275,8 @@ Partial Public Class qualenia
             File.Move(resFile, reFilerename)
         End If
 
-        Dim msrbuy = New FileStream(resFile, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
-        Dim sw = New StreamWriter(msrbuy)
+        Dim fs = New FileStream(resFile, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
+        Dim sw = New StreamWriter(fs)
 
         Try
 
@@ -336,8 +336,8 @@ Partial Public Class qualenia
             File.Move(resFile, reFilerename)
         End If
 
-        Dim msrbuy = New FileStream(resFile, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
-        Dim sw = New StreamWriter(msrbuy)
+        Dim fs = New FileStream(resFile, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
+        Dim sw = New StreamWriter(fs)
 
         Try
 
@@ -455,8 +455,8 @@ Partial Public Class qualenia
 
                         'Save to File
 
-                        Dim msrbuy = New FileStream(localFile, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
-                        Dim sw = New StreamWriter(msrbuy)
+                        Dim fs = New FileStream(localFile, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
+                        Dim sw = New StreamWriter(fs)
 
                         sw.WriteLine(fileData)
 
