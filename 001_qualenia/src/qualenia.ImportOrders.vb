@@ -102,7 +102,7 @@ Partial Public Class qualenia
                 filearray = Directory.GetFiles(Trim(txtOrderImportLocation.Text))
                 lblFileCount.Text = "Total Files: " & filearray.Length
                 Application.DoEvents()
-                For Each dirInfo As String In filearray
+                For Each filePath As String In filearray
 
                     ' The DoEvents calls in this loop let the Stop button be handled. The flag is
                     ' checked once per file, so the current file always finishes.
@@ -112,7 +112,7 @@ Partial Public Class qualenia
                         GoTo ExitEarly2
                     End If
 
-                    Dim fileName As String = Path.GetFileName(dirInfo)
+                    Dim fileName As String = Path.GetFileName(filePath)
                     ' Files whose names start with "fileexchange_response_" are skipped entirely:
                     ' they are not counted, imported or moved.
                     If LCase(Mid(fileName, 1, 22)) <> "fileexchange_response_" Then 'eliminate output files
@@ -131,23 +131,23 @@ Partial Public Class qualenia
                         CustomerDT = CreateCustomerDT()
                         If LCase(cboOrderDef.SelectedIndex) > 0 Then
 
-                            If LCase(cboOrderDef.Text) = "ebay" Then importeBayOrder(dirInfo)
+                            If LCase(cboOrderDef.Text) = "ebay" Then importeBayOrder(filePath)
 
-                            If LCase(cboOrderDef.Text) = "neto" Then importNetoOrder(dirInfo)
-                            If LCase(cboOrderDef.Text) = "netoman" Then importNetoOrderAlternateMethod(dirInfo)
+                            If LCase(cboOrderDef.Text) = "neto" Then importNetoOrder(filePath)
+                            If LCase(cboOrderDef.Text) = "netoman" Then importNetoOrderAlternateMethod(filePath)
 
-                            If LCase(cboOrderDef.Text) = "4wdweb" Then import4WDOrder(dirInfo)
+                            If LCase(cboOrderDef.Text) = "4wdweb" Then import4WDOrder(filePath)
 
-                            If LCase(cboOrderDef.Text) = "fsweb" Then importFSWebOrder(dirInfo)
+                            If LCase(cboOrderDef.Text) = "fsweb" Then importFSWebOrder(filePath)
 
                             If LCase(cboOrderDef.Text) = "magneto" Or LCase(cboOrderDef.Text) = "magento" Then
-                                importMagnetoOrder(dirInfo)
+                                importMagnetoOrder(filePath)
                             End If
 
-                            If LCase(cboOrderDef.Text) = "foxweb" Then importFoxWebOrder(dirInfo)
+                            If LCase(cboOrderDef.Text) = "foxweb" Then importFoxWebOrder(filePath)
 
-                            If LCase(cboOrderDef.Text) = "oapweb" Then importISWOrder(dirInfo)
-                            If LCase(cboOrderDef.Text) = "channeladvisor" Then importChannelAdvisorOrder(dirInfo)
+                            If LCase(cboOrderDef.Text) = "oapweb" Then importISWOrder(filePath)
+                            If LCase(cboOrderDef.Text) = "channeladvisor" Then importChannelAdvisorOrder(filePath)
 
 
                             ' This counts every file handed to an importer, including rejected and
@@ -198,7 +198,7 @@ Partial Public Class qualenia
                                 moveToError = "#3"
                             End If
                             txtOrderStatus.AppendText("---------------------------------------------------------------------------------------------" & vbNewLine)
-                            fileOrderAway(dirInfo, moveToError)
+                            fileOrderAway(filePath, moveToError)
 
                         Else
                             ' UpdateOrderDS only ever holds the current file's two tables.
@@ -264,7 +264,7 @@ Partial Public Class qualenia
                                 txtOrderStatus.AppendText(" >>> Imported Successfully - " & orderType & updateResult & vbNewLine)
                                 txtOrderStatus.AppendText("---------------------------------------------------------------------------------------------" & vbNewLine)
                                 successOrder = successOrder + 1
-                                fileOrderAway(dirInfo, "#0")
+                                fileOrderAway(filePath, "#0")
                             End If
 
 
