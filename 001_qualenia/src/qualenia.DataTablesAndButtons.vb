@@ -403,8 +403,8 @@ Partial Public Class qualenia
 
     Private Sub lblViewOrders_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lblViewOrders.Click
         Dim folder As String = ""
-        Dim filename As String
-        Dim fileN As String
+        Dim filePath As String
+        Dim fileName As String
         Dim i As Integer = 0
         ' GetFiles lists only files directly in the import folder. Files already moved into
         ' History or Error are not counted.
@@ -415,9 +415,9 @@ Partial Public Class qualenia
         Application.DoEvents()
 
         ViewOrders.ListBox1.Items.Clear()
-        For Each filename In files
-            fileN = IO.Path.GetFileName(filename)
-            ViewOrders.ListBox1.Items.Add(fileN)
+        For Each filePath In files
+            fileName = IO.Path.GetFileName(filePath)
+            ViewOrders.ListBox1.Items.Add(fileName)
         Next
 
         ViewOrders.txtViewOrder.Clear()
