@@ -518,8 +518,8 @@ Partial Public Class qualenia
             pw = LCase(InputBox("Enter password to see the converted order in the datagrid...", "Testing"))
 
             If pw = "test" Then
-                TabControl1.Controls.Add(tb)
-                TabControl1.SelectTab(tb)
+                TabControl1.Controls.Add(hiddenTab)
+                TabControl1.SelectTab(hiddenTab)
                 tabMissing = False
             End If
 

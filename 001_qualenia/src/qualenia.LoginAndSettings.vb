@@ -23,9 +23,9 @@ Partial Public Class qualenia
             txtDBLcn.Text = Trim(txtLoginLcn.Text & "")
             TabControl1.Enabled = True
             pnlLoginBox.Visible = False
-            ' Each call removes whatever page is at index 2 and keeps it in tb. tabMissing marks
-            ' that it is out of the control.
-            tb = TabControl1.TabPages(2)
+            ' Each call removes whatever page is at index 2 and keeps it in hiddenTab. tabMissing
+            ' marks that it is out of the control.
+            hiddenTab = TabControl1.TabPages(2)
             TabControl1.Controls.Remove(TabControl1.TabPages(2))
             tabMissing = True
             If File.Exists(Trim(txtDBLcn.Text & "\PBS.MDB")) = True Then

@@ -76,7 +76,7 @@ Partial Public Class qualenia
     ''' a new instance.
     ''' </summary>
     Private StopOrderProcess As Boolean = False
-    Private tb As New TabPage
+    Private hiddenTab As New TabPage
     Private tabMissing As Boolean
     ''' <summary>
     ''' Starts as an empty string rather than Nothing, unlike postingID below.
