@@ -179,7 +179,7 @@ Partial Public Class qualenia
     Public Sub CalcPbstransTotals(ByVal dsPBST As DataTable, ByVal dsStkT As DataTable, ByVal OrdExGST As String)
         OrdExGST = LCase(OrdExGST)
         Dim calcTotal As Double, moduloDiff As Double
-        Dim rw As Integer = 0, linetotal As Double, rowTotal As Double = 0, rowGST As Double = 0, pbsTmp As String
+        Dim rw As Integer = 0, freight As Double, rowTotal As Double = 0, rowGST As Double = 0, pbsTmp As String
 
         With dsPBST
             pbsTmp = "SUB:" & Val(.Rows(0).Item("SubTotal") & "") & "  Total:" & Val(.Rows(0).Item("Total") & "") & "  GST:" & Val(.Rows(0).Item("GST") & "") & "  Frg:" & Val(.Rows(0).Item("Freight") & "")
@@ -210,18 +210,18 @@ Partial Public Class qualenia
         rowGST += Val(dsPBST.Rows(0).Item("Freight") & "") / ((100 + GSTRate) / GSTRate)
         ' This turns inclusive freight ex-GST: 22 becomes 20.00.
         If gstInc = False Then dsPBST.Rows(0).Item("Freight") = Math.Round(Val(dsPBST.Rows(0).Item("Freight") & "") / ((100 + GSTRate) / 100), 2)
-        linetotal = Val(dsPBST.Rows(0).Item("Freight") & "")
+        freight = Val(dsPBST.Rows(0).Item("Freight") & "")
         dsPBST.Rows(0).Item("Subtotal") = Math.Round(rowTotal, 2)
         If OrdExGST = "true" Then
             rowGST = 0
-            linetotal = linetotal * 1.1
+            freight = freight * 1.1
             rowTotal = rowTotal * 1.1
             dsPBST.Rows(0).Item("Subtotal") = Math.Round(rowTotal, 2)
         End If
         dsPBST.Rows(0).Item("GST") = Math.Round(rowGST, 2)
 
         ' Truncates rather than rounds to cents: 123.456 gives 123.45.
-        calcTotal = CDbl(Format(rowTotal + linetotal + rowGST, "0.00#"))
+        calcTotal = CDbl(Format(rowTotal + freight + rowGST, "0.00#"))
         calcTotal = Math.Truncate(Math.Round(calcTotal * 100, 4)) / 100
 
         ' A positive channel Total is compared with the calculated one. The difference goes into
@@ -234,7 +234,7 @@ Partial Public Class qualenia
             End If
         End If
         ' When gstInc is True, freight is divided by 1.1 because its GST is already in rowGST.
-        If gstInc = False Then dsPBST.Rows(0).Item("Total") = rowTotal + linetotal + rowGST Else dsPBST.Rows(0).Item("Total") = rowTotal + (linetotal / 1.1) + rowGST
+        If gstInc = False Then dsPBST.Rows(0).Item("Total") = rowTotal + freight + rowGST Else dsPBST.Rows(0).Item("Total") = rowTotal + (freight / 1.1) + rowGST
         dsPBST.Rows(0).Item("Total") = Math.Round(dsPBST.Rows(0).Item("Total"), 2)
         dsPBST.Rows(0).Item("Subtotal") = Math.Round(dsPBST.Rows(0).Item("Subtotal"), 2)
         dsPBST.Rows(0).Item("GST") = Math.Round(dsPBST.Rows(0).Item("GST"), 2)
