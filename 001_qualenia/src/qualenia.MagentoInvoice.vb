@@ -99,10 +99,10 @@ Partial Public Class qualenia
 
             If ProdDT.Rows.Count > 0 Then
                 'Save any New Parts to be created
-                Dim AEmailDS As New DataSet
+                Dim newPartsDS As New DataSet
                 ProdDT.TableName = "Product"
-                AEmailDS.Tables.Add(ProdDT.Copy)   ''Send PRODUCT Datatable to webservice
-                Dim retVal As String = pdb.UpdatePBSData(AEmailDS, pbsDB)    'Call webservice to update the pbs data
+                newPartsDS.Tables.Add(ProdDT.Copy)   ''Send PRODUCT Datatable to webservice
+                Dim retVal As String = pdb.UpdatePBSData(newPartsDS, pbsDB)    'Call webservice to update the pbs data
                 ' The Catch turns this into the return value, which still starts with "!", the
                 ' same form as a failing IE.Status. The invoice is not posted.
                 If Mid(retVal, 1, 1) = "!" Then Throw New ArgumentException("!Adding New Parts: " & retVal)
