@@ -350,23 +350,23 @@ Partial Public Class qualenia
             Dim nextCustOrder As String = ""
             Dim i As Integer
             Dim rowIdx As Integer
-            Dim fname, theCol() As String
+            Dim fname, files() As String
             Dim cvtDT As DataTable
             Dim nxtrowData As DataRow
 
             checkExportDirectories(Trim(Me.txtOrderImportLocation.Text & "\Original"))      'Check if required extra directories exist
-            theCol = Directory.GetFiles(Trim(Me.txtOrderImportLocation.Text))   'Get the list of files in the import directory
-            If theCol.Length = 0 Then Exit Sub 'If no files, exit the sub
+            files = Directory.GetFiles(Trim(Me.txtOrderImportLocation.Text))   'Get the list of files in the import directory
+            If files.Length = 0 Then Exit Sub 'If no files, exit the sub
 
             txtOrderStatus.AppendText("########### Start Conversion Process - " & Now().ToLongTimeString & vbCrLf)
-            lblFileCount.Text = "Checking files for conversion: " & theCol.Length & " Files"
+            lblFileCount.Text = "Checking files for conversion: " & files.Length & " Files"
             txtOrderStatus.AppendText(">>> " & Me.lblFileCount.Text & vbCrLf)
             txtOrderStatus.AppendText("---------------------------------------------------------------------------------------------" & vbCrLf)
             ' DoEvents lets the status box repaint during a long conversion.
             Application.DoEvents()
 
             i = 0
-            For Each fname In theCol
+            For Each fname In files
                 Dim fname1 As String = Path.GetFileName(fname)
                 'If the file exists, then convert it to a DataTable
                 If LCase(Mid(fname1, 1, 14)) = "channeladvisor" And InStr(LCase(fname1), ".csv") > 0 Then
