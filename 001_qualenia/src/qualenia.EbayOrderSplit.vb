@@ -13,10 +13,10 @@ Partial Public Class qualenia
             Dim ordImportFile As Integer
             Dim ordOriginalFileName As String
             Dim ordMergedString As String = ""
-            Dim ordDelimiter() As String
+            Dim ordFields() As String
             Dim ordRowCount As Integer
             Dim ordDR As DataRow
-            Dim ordColCount As Integer
+            Dim ordCharPos As Integer
             Dim dtRows As Integer
             '------------------------------------------------
             Dim strSourceFolder As String = Trim(txtOrderImportLocation.Text & "\Original")
@@ -87,29 +87,29 @@ Partial Public Class qualenia
 
                         ordLineToParse = UCase(ordAllDataLines.Item(ordRowCount))
                         '------------------------------------------------------------
-                        ordColCount = 1
+                        ordCharPos = 1
                         Dim ordQuotePos As New List(Of String)
 
                         ' Character positions are counted from 1 so they can be passed straight to
                         ' Mid.
                         For Each ordChar As Char In ordLineToParse
                             If ordChar = Chr(34) Then
-                                ordQuotePos.Add(ordColCount)
+                                ordQuotePos.Add(ordCharPos)
                             End If
-                            ordColCount += 1
+                            ordCharPos += 1
                         Next
 
                         '------------------------------------------------------------
 
                         Dim lineSeg As String = ""
-                        Dim lineRandEQ As String = ""
+                        Dim lineRebuilt As String = ""
 
                         Dim lineChangeCount As Integer = 0
 
                         If ordQuotePos.Count > 0 Then
 
                             ' Text before the first quote is kept as it is.
-                            lineRandEQ = Mid(ordLineToParse, 1, ordQuotePos.Item(0) - 1)
+                            lineRebuilt = Mid(ordLineToParse, 1, ordQuotePos.Item(0) - 1)
 
                             For lineChangeCount = 0 To ordQuotePos.Count - 2
 
@@ -120,19 +120,19 @@ Partial Public Class qualenia
                                 lineSeg = Mid(ordLineToParse, ordQuotePos.Item(lineChangeCount), ordQuotePos.Item(lineChangeCount + 1) - ordQuotePos.Item(lineChangeCount) + 1)
                                 lineSeg = lineSeg.Replace(",", " ").Replace(Chr(34), "")
 
-                                lineRandEQ &= lineSeg
+                                lineRebuilt &= lineSeg
 
                                 If lineChangeCount = ordQuotePos.Count - 2 Then
-                                    lineRandEQ &= Mid(ordLineToParse, ordQuotePos.Item(lineChangeCount + 1) + 1)
+                                    lineRebuilt &= Mid(ordLineToParse, ordQuotePos.Item(lineChangeCount + 1) + 1)
                                 Else
-                                    lineRandEQ &= Mid(ordLineToParse, ordQuotePos.Item(lineChangeCount + 1) + 1, ordQuotePos.Item(lineChangeCount + 2) - ordQuotePos.Item(lineChangeCount + 1) - 1)
+                                    lineRebuilt &= Mid(ordLineToParse, ordQuotePos.Item(lineChangeCount + 1) + 1, ordQuotePos.Item(lineChangeCount + 2) - ordQuotePos.Item(lineChangeCount + 1) - 1)
 
                                 End If
                                 lineChangeCount += 1
 
 
                             Next
-                            ordLineToParse = lineRandEQ
+                            ordLineToParse = lineRebuilt
 
                         End If
                         ' Any tilde in the data becomes a space first, because "~" is used below
@@ -158,14 +158,14 @@ Partial Public Class qualenia
                         '------------------------------------------------------------
 
                         If ordLineToParse > Nothing Then
-                            ordDelimiter = ordLineToParse.Split(Chr(124))
+                            ordFields = ordLineToParse.Split(Chr(124))
                             ordDR = ordDT.NewRow
                             dtRows = 0
-                            For dtRows = 0 To ordDelimiter.Length - 1
+                            For dtRows = 0 To ordFields.Length - 1
                                 ' Fields beyond the table's columns are dropped, and missing
                                 ' fields keep the row's defaults.
                                 If dtRows < ordDR.ItemArray.Length Then
-                                    ordDR(dtRows) = xtrim(ordDelimiter(dtRows))
+                                    ordDR(dtRows) = xtrim(ordFields(dtRows))
                                 End If
                             Next
                             ordDT.Rows.Add(ordDR)
