@@ -15,11 +15,11 @@ Partial Public Class qualenia
             ' Removing them from the collection being enumerated would throw.
             StktransExtract = StktransDT.Copy
             'does it exist, if not create a new part
-            Dim ctrlName As String = ""
+            Dim colname As String = ""
             For Each dc As DataColumn In StktransDT.Columns
                 ' Lower-cased, so "Part", "PART" and "part" are all kept.
-                ctrlName = LCase(StktransExtract.Columns(dc.ColumnName).ToString)
-                If (ctrlName <> "part" And ctrlName <> "uid") Then
+                colname = LCase(StktransExtract.Columns(dc.ColumnName).ToString)
+                If (colname <> "part" And colname <> "uid") Then
                     StktransExtract.Columns.Remove(dc.ColumnName)
                 End If
             Next
