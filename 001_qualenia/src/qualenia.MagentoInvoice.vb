@@ -313,20 +313,20 @@ Partial Public Class qualenia
             Next
 
             Dim smallDataStr As String = hdrData(0) & "~|" & hdrData(1)             'Combine the Header fields list and the data values into 1 array item
-            Dim xmlString As String = smallDataStr & "~~" & ItemStr ' Create an Array Pastable String for the Server to convert to a DataSet
+            Dim dsText As String = smallDataStr & "~~" & ItemStr ' Create an Array Pastable String for the Server to convert to a DataSet
 
             'Correct any tags placed in by users
-            xmlString = xmlString.Replace("<", "(")
-            xmlString = xmlString.Replace(">", ")")
+            dsText = dsText.Replace("<", "(")
+            dsText = dsText.Replace(">", ")")
             ' Without this, "&" in user text would split the command's ds= value into a separate
             ' parameter. These replacements also alter names, addresses and notes as sent.
-            xmlString = xmlString.Replace("&", "^")
+            dsText = dsText.Replace("&", "^")
 
             IE.dbLocation = pbsvbLcn
             IE.TransactionID = "IE"
 
 
-            IE.dxTransaction = "f=updatetransactiondx&ds=" & xmlString
+            IE.dxTransaction = "f=updatetransactiondx&ds=" & dsText
             IE.ProcessTransaction()
             If Mid(IE.Status, 1, 1) = "!" Then      'Error creating the record
                 Return IE.Status

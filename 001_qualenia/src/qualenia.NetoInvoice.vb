@@ -140,12 +140,12 @@ Partial Public Class qualenia
             Next
 
 
-            Dim transstrArr As String = ""
+            Dim stkTrans As String = ""
             For ctr = 0 To qNewITLst.Count - 1
-                If Trim(transstrArr & "") = "" Then
-                    transstrArr = qNewITLst(ctr)
+                If Trim(stkTrans & "") = "" Then
+                    stkTrans = qNewITLst(ctr)
                 Else
-                    transstrArr = transstrArr & "~|" & qNewITLst(ctr)
+                    stkTrans = stkTrans & "~|" & qNewITLst(ctr)
                 End If
             Next
             ' Declares 65 slots, 0 to 64. Each value goes at the same index as its field name, so
@@ -310,18 +310,18 @@ Partial Public Class qualenia
             Dim headerstr = qinvLst(0) & "~|" & qinvLst(1)
 
             ' "~~" separates the header block from the item-line block.
-            Dim strarr As String = headerstr & "~~" & transstrArr
+            Dim dsText As String = headerstr & "~~" & stkTrans
             ' The command uses "&" to separate its parameters, so an "&" inside the data would cut
             ' the ds value short. The substitution loses information: "A&B <x>" is sent as "A^B
             ' (x)".
-            strarr = strarr.Replace("<", "(")
-            strarr = strarr.Replace(">", ")")
-            strarr = strarr.Replace("&", "^")
+            dsText = dsText.Replace("<", "(")
+            dsText = dsText.Replace(">", ")")
+            dsText = dsText.Replace("&", "^")
 
             IE.dbLocation = pbsvbLcn
             IE.TransactionID = "IE"
 
-            IE.dxTransaction = "f=updatetransactiondx" & "&ds=" & strarr
+            IE.dxTransaction = "f=updatetransactiondx" & "&ds=" & dsText
 
             IE.ProcessTransaction()
 
