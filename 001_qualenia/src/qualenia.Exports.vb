@@ -9,11 +9,11 @@ Partial Public Class qualenia
     ''' </summary>
     Public Sub exportProducts()
         Try
-            Dim isWebOrderDef As Boolean = False
+            Dim is4WDWeb As Boolean = False
             ' The order definition is compared in lower case. "4wdweb" turns on kit stock and the
             ' KitYN column, and "foxweb" adds FixPrice. The two are independent of each other.
             If LCase(cboOrderDef.Text) = "4wdweb" Then
-                isWebOrderDef = True
+                is4WDWeb = True
             End If
             ' The button stays disabled while DoEvents runs, so a click during the export can't
             ' start a second one.
@@ -30,7 +30,7 @@ Partial Public Class qualenia
             If LCase(cboOrderDef.Text) = "foxweb" Then
                 strQueryString = strQueryString & ", FixPrice "
             End If
-            If isWebOrderDef Then
+            If is4WDWeb Then
                 strQueryString = strQueryString & ", 'FALSE' as KitYN "
             End If
             strQueryString = strQueryString & "from ((product left join [group] on product.grpcode = [group].code) "
@@ -53,20 +53,20 @@ Partial Public Class qualenia
             End If
             strQueryString = strQueryString & "Order by Part"
 
-            Dim myDataSet As New DataSet
-            Dim myDataSet1 As New DataSet
-            myDataSet1 = pdb.GetDS(strQueryString, pbsDB, "product")
+            Dim kitDataSet As New DataSet
+            Dim productDataSet As New DataSet
+            productDataSet = pdb.GetDS(strQueryString, pbsDB, "product")
 
-            If myDataSet1.Tables.Count > 0 Then
-                If myDataSet1.Tables(0).Rows.Count > 0 Then
+            If productDataSet.Tables.Count > 0 Then
+                If productDataSet.Tables(0).Rows.Count > 0 Then
                     Dim strKitQuery As String
-                    If isWebOrderDef Then
+                    If is4WDWeb Then
                         'get kit info
                         strKitQuery = "select kitcode, kitpart, kitqty, instkqty " & _
                             "from kit left join product on kit.kitpart = product.part where kit.kitqty > 0"
                         ' The kit query keeps only rows with kitqty > 0. A zero quantity would
                         ' always pass the stock test below, and the loop would never end.
-                        myDataSet = pdb.GetDS(strKitQuery, pbsDB, "Kit")
+                        kitDataSet = pdb.GetDS(strKitQuery, pbsDB, "Kit")
                     End If
                     Dim sr As FileStream
                     Dim strFileName As String
@@ -82,8 +82,8 @@ Partial Public Class qualenia
                         If chkExportProdHeaders.Checked Then
                             ' Header names come from the query's column aliases, such as Brand and
                             ' Cost, so renaming an alias changes the header.
-                            For intExportCount = 0 To myDataSet1.Tables(0).Columns.Count - 1
-                                strValue = strValue & myDataSet1.Tables(0).Columns(intExportCount).ColumnName & ","
+                            For intExportCount = 0 To productDataSet.Tables(0).Columns.Count - 1
+                                strValue = strValue & productDataSet.Tables(0).Columns(intExportCount).ColumnName & ","
                             Next
                             ' Removes the comma that the loop adds after the last column name.
                             If Mid(strValue, strValue.Length, 1) = "," Then
@@ -98,29 +98,29 @@ Partial Public Class qualenia
                         Dim row As DataRow
                         Dim intStkQty As Integer
                         Dim intMaxStkQty As Integer
-                        For intcount = 0 To myDataSet1.Tables(0).Rows.Count - 1
-                            row = myDataSet1.Tables(0).Rows(intcount)
+                        For intcount = 0 To productDataSet.Tables(0).Rows.Count - 1
+                            row = productDataSet.Tables(0).Rows(intcount)
                             If (intcount Mod 10) <> 0 Then
-                                lblProdStatus.Text = "Exporting Products: " & intcount & " of " & myDataSet1.Tables(0).Rows.Count & " - " & myDataSet1.Tables(0).Rows(intcount).Item("Part")
+                                lblProdStatus.Text = "Exporting Products: " & intcount & " of " & productDataSet.Tables(0).Rows.Count & " - " & productDataSet.Tables(0).Rows(intcount).Item("Part")
                                 Application.DoEvents()
                             End If
 
-                            If isWebOrderDef Then
+                            If is4WDWeb Then
                                 'this code turns off kit parts as standard stock parts - only will work if order in def is set to 4wdweb
                                 Dim intCountKit As Integer = 0
                                 Dim dvFindKit As New DataView
-                                For intCountKit = 0 To myDataSet.Tables(0).Rows.Count - 1
+                                For intCountKit = 0 To kitDataSet.Tables(0).Rows.Count - 1
                                     ' Linear scan of every kit row for each product. Both sides are
                                     ' trimmed, and the & "" turns a null into an empty string before
                                     ' comparing.
-                                    If Trim(CStr(row.Item("Part") & "")) = Trim(CStr(myDataSet.Tables(0).Rows(intCountKit).Item("KitCode") & "")) Then
+                                    If Trim(CStr(row.Item("Part") & "")) = Trim(CStr(kitDataSet.Tables(0).Rows(intCountKit).Item("KitCode") & "")) Then
                                         ' Rows that aren't kits keep the query's literal 'FALSE' in
                                         ' the KitYN column. Only kit rows get the value set here.
                                         row.Item("KitYn") = True
                                         ' The filter works on a copy, so deducting stock below never
                                         ' changes the kit table. Every kit that shares a component
                                         ' starts from that component's full stock.
-                                        dvFindKit.Table = myDataSet.Tables(0).Copy
+                                        dvFindKit.Table = kitDataSet.Tables(0).Copy
                                         dvFindKit.RowFilter = "KitCode = '" & Trim(CStr(row.Item("Part") & "")).Replace("'", "''") & "'"
                                         'Deduct from instkqty 
                                         Dim boolHasStock As Boolean = True
@@ -201,7 +201,7 @@ Partial Public Class qualenia
                             If LCase(cboOrderDef.Text) = "foxweb" Then
                                 strValue = strValue & "," & Trim(CStr(row.Item("FixPrice") & "")) 'fixed price for fox
                             End If
-                            If isWebOrderDef Then
+                            If is4WDWeb Then
                                 strValue = strValue & "," & Trim(CStr(row.Item("KitYN") & ""))
                             End If
 
@@ -212,7 +212,7 @@ Partial Public Class qualenia
                             strValue = ""
                         Next
                     End Using
-                    lblProdStatus.Text = "Completed Export...  Total Lines: " & myDataSet1.Tables(0).Rows.Count
+                    lblProdStatus.Text = "Completed Export...  Total Lines: " & productDataSet.Tables(0).Rows.Count
                     Application.DoEvents()
                 Else
                     MsgBox("No Products to Export...", MsgBoxStyle.Exclamation)
