@@ -68,14 +68,14 @@ Partial Public Class qualenia
                         ' always pass the stock test below, and the loop would never end.
                         kitDataSet = pdb.GetDS(strKitQuery, pbsDB, "Kit")
                     End If
-                    Dim sr As FileStream
+                    Dim fs As FileStream
                     Dim strFileName As String
                     Dim intcount As Integer
                     Dim intExportCount As Integer
                     strFileName = Trim(txtProdExportLocation.Text) & "\Product.txt"
                     ' FileMode.Create replaces any existing Product.txt.
-                    sr = New FileStream(strFileName, FileMode.Create, System.IO.FileAccess.ReadWrite, FileShare.ReadWrite)
-                    Using strOut As New StreamWriter(sr)
+                    fs = New FileStream(strFileName, FileMode.Create, System.IO.FileAccess.ReadWrite, FileShare.ReadWrite)
+                    Using strOut As New StreamWriter(fs)
                         Dim strValue As String
                         strValue = ""
                         intExportCount = 0
@@ -269,14 +269,14 @@ Partial Public Class qualenia
 
             If myDataSet.Tables.Count > 0 Then
                 If myDataSet.Tables(0).Rows.Count > 0 Then
-                    Dim sr As FileStream
+                    Dim fs As FileStream
                     Dim strFileName As String
                     Dim intcount As Integer
                     Dim intExportCount As Integer
                     strFileName = Trim(txtCustExportLocation.Text) & "\Customer.txt"
                     ' FileMode.Create replaces any existing Customer.txt.
-                    sr = New FileStream(strFileName, FileMode.Create, System.IO.FileAccess.ReadWrite, FileShare.ReadWrite)
-                    Dim strOut As New StreamWriter(sr)
+                    fs = New FileStream(strFileName, FileMode.Create, System.IO.FileAccess.ReadWrite, FileShare.ReadWrite)
+                    Dim strOut As New StreamWriter(fs)
                     Dim strValue As String
                     strValue = ""
                     intExportCount = 0
