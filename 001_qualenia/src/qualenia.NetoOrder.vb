@@ -12,13 +12,13 @@ Partial Public Class qualenia
     Sub SplitNetoOrderFile()
         Try
             Dim strFilename As String
-            Dim foundingFields() As String
+            Dim fields() As String
             Dim f As Integer
             Dim iRow As DataRow
 
             Dim r As Integer
             Dim strValue As String
-            Dim possStrings As List(Of String)
+            Dim lines As List(Of String)
             Dim ordersDT As DataTable
 
             Dim strSourceFilename, userDefName As String
@@ -59,7 +59,7 @@ Partial Public Class qualenia
                     '############## begin import solution for CSV files.
                     xFS = New FileStream(strSourceFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                     xSR = New StreamReader(xFS)
-                    possStrings = New List(Of String)
+                    lines = New List(Of String)
                     rStr = ""
 
                     If LCase(cboOrderDef.Text) = "netoman" Then
@@ -68,14 +68,14 @@ Partial Public Class qualenia
                             If Trim(rows(grow)).Length > 5 Then
                                 rStr = UCase(rows(grow))
                                 rStr = rStr.Replace(vbLf, "").Replace(vbCr, "")
-                                possStrings.Add(rStr)
+                                lines.Add(rStr)
 
                             End If
                         Next
                     Else
                         Do While xSR.Peek >= 0
                             rStr = UCase(xSR.ReadLine)
-                            possStrings.Add(rStr)
+                            lines.Add(rStr)
                         Loop
                     End If
 
@@ -92,9 +92,9 @@ Partial Public Class qualenia
                         nStr = ""","""
                     End If
 
-                    For r = 0 To possStrings.Count - 1
+                    For r = 0 To lines.Count - 1
 
-                        strValue = UCase(possStrings.Item(r))
+                        strValue = UCase(lines.Item(r))
                         strValue = strValue.Replace("^", " ")
                         strValue = strValue.Replace(nStr, "^")
                         strValue = strValue.Replace("|", "/")
@@ -103,10 +103,10 @@ Partial Public Class qualenia
                         strValue = strValue.Replace("""", "")
 
                         If strValue > Nothing Then
-                            foundingFields = strValue.Split("|")
+                            fields = strValue.Split("|")
                             iRow = ordersDT.NewRow()
-                            For rr As Integer = 0 To foundingFields.Length - 1
-                                iRow(rr) = xtrim(foundingFields(rr))
+                            For rr As Integer = 0 To fields.Length - 1
+                                iRow(rr) = xtrim(fields(rr))
                             Next
                             ordersDT.Rows.Add(iRow)
                         End If
