@@ -10,7 +10,7 @@ Partial Public Class qualenia
     ''' </summary>
     Public Function importChannelAdvisorInvoice() As String
         Try
-            Dim tmp As DataTable = New DataTable, StktransArr() As String, StkDS As DataSet, pdbtbl As DataTable, pdbArr() As String, pdbColList As List(Of String)
+            Dim tmp As DataTable = New DataTable, StktransArr() As String, StkDS As DataSet, pdbtbl As DataTable, pdbArr() As String, newPartsAdded As List(Of String)
             Dim SaveString As String, tmpStr As String, pdbTransList As List(Of String)
             Dim i As Integer, rowNo As Integer, pStr As String, finalString As String, StktransList As List(Of String)
 
@@ -42,7 +42,7 @@ Partial Public Class qualenia
             pdbtbl.Columns.Add("Codefield")
             pdbtbl.Columns.Add("CreateDate")
 
-            pdbColList = New List(Of String)
+            newPartsAdded = New List(Of String)
             i = 0
             While i <= StkDS.Tables(0).Rows.Count - 1
                 ' A blank or zero UID means the part is not in the product table.
@@ -51,7 +51,7 @@ Partial Public Class qualenia
                     ' is used only when its trimmed Part equals the order line's Part.
                     If Trim(StkDS.Tables(0).Rows(i).Item("Part") & "") = StktransDT.Rows(i).Item("Part") Then
                         ' A part on several order lines is added once.
-                        If Not (pdbColList.Contains(CStr(StktransDT.Rows(i).Item("Part")))) Then
+                        If Not (newPartsAdded.Contains(CStr(StktransDT.Rows(i).Item("Part")))) Then
                             Dim x As DataRow = pdbtbl.NewRow
                             x.Item("UID") = 0
                             x.Item("Part") = StktransDT.Rows(i).Item("Part")
@@ -69,7 +69,7 @@ Partial Public Class qualenia
                             ' this method, so it keeps growing across calls.
                             If addNewParts > "" Then addNewParts &= ", "
                             addNewParts &= StktransDT.Rows(i).Item("Part")
-                            pdbColList.Add(CStr(StktransDT.Rows(i).Item("Part")))
+                            newPartsAdded.Add(CStr(StktransDT.Rows(i).Item("Part")))
                         End If
                     End If
                 Else
