@@ -96,7 +96,7 @@ Partial Public Class qualenia
             End If
             '/////////////////////////////////////////////////////////////////////////////////////////////////////
             Dim FTLine(15) As String
-            Dim stkTransDS As New List(Of String)
+            Dim stkTransList As New List(Of String)
             FTLine(0) = "UID"
             FTLine(1) = "ApplyUID"
             FTLine(2) = "Lne"
@@ -115,7 +115,7 @@ Partial Public Class qualenia
             FTLine(15) = "CustomerPart" 'Line Product
             ' The first entry holds the field names. Fields are separated by "~_" and records by
             ' "~|", so neither sequence may appear inside a value.
-            stkTransDS.Add(Join(FTLine, "~_"))
+            stkTransList.Add(Join(FTLine, "~_"))
             Dim i As Integer = 0
             For i = 0 To StktransDT.Rows.Count - 1
                 Dim bDR As DataRow = StktransDT.Rows(i)
@@ -138,24 +138,24 @@ Partial Public Class qualenia
                 FTLine(14) = "" 'SerialNumber
                 FTLine(15) = "" 'Customer Line Product
 
-                stkTransDS.Add(Join(FTLine, "~_"))
+                stkTransList.Add(Join(FTLine, "~_"))
             Next
 
             Dim stkTrans As String = ""
 
             x = 0
-            For x = 0 To stkTransDS.Count - 1
+            For x = 0 To stkTransList.Count - 1
                 ' The header entry is never blank, so only the first entry is added without a
                 ' leading "~|".
                 If Trim(stkTrans & "") = "" Then
-                    stkTrans = stkTransDS(x)
+                    stkTrans = stkTransList(x)
                 Else
-                    stkTrans = stkTrans & "~|" & stkTransDS(x)
+                    stkTrans = stkTrans & "~|" & stkTransList(x)
                 End If
             Next
 
             Dim FTField(63) As String
-            Dim pbsTransDS As New List(Of String)
+            Dim pbsTransList As New List(Of String)
             FTField(0) = "UID"
             FTField(1) = "COQT"
             FTField(2) = "ID"
@@ -220,7 +220,7 @@ Partial Public Class qualenia
             FTField(61) = "CheckedBy"
             FTField(62) = "COUserID"
             FTField(63) = "InvPaid"
-            pbsTransDS.Add(Join(FTField, "~_"))
+            pbsTransList.Add(Join(FTField, "~_"))
 
             i = 0
             For i = 0 To PbstransDT.Rows.Count - 1
@@ -297,12 +297,12 @@ Partial Public Class qualenia
                 ' leaves InvPaid at 0.
                 If xtrim(bDR("PmtMethod")) <> "9" Then FTField(63) = Val(bDR("Total") & "") 'pay on arrival
 
-                pbsTransDS.Add(Join(FTField, "~_"))
+                pbsTransList.Add(Join(FTField, "~_"))
             Next
 
             ' Only the field-name row and the first header row are sent. Any further PbstransDT
             ' rows are ignored.
-            Dim fullTrans = pbsTransDS(0) & "~|" & pbsTransDS(1)
+            Dim fullTrans = pbsTransList(0) & "~|" & pbsTransList(1)
 
             ' "~~" separates the header block from the line block.
             Dim dsText As String = fullTrans & "~~" & stkTrans
