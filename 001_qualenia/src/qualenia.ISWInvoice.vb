@@ -303,9 +303,9 @@ Partial Public Class qualenia
                 recordGather.Add(Join(recordArray, "~_"))
             Next
             'separate the rows with "~|"
-            Dim transactionCode As String = recordGather.Item(0) & "~|" & recordGather.Item(1)
+            Dim headerstr As String = recordGather.Item(0) & "~|" & recordGather.Item(1)
             ' The record header and row come first, then "~~", then all stock lines.
-            transdata = transactionCode & "~~" & transdata
+            transdata = headerstr & "~~" & transdata
             ' The whole string is sent as the ds value of a command string, where a raw "&" would
             ' end that value. These replacements are one-way, so names and notes arrive with ( ) ^
             ' in place of < > &.
