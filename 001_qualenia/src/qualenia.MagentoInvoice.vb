@@ -109,50 +109,50 @@ Partial Public Class qualenia
             End If
 
 
-            Dim hdrArr(15) As String
+            Dim StktransArr(15) As String
             Dim itemArr As New List(Of String)
             'Create the Detail Rows first
-            hdrArr(0) = "UID"
-            hdrArr(1) = "ApplyUID"
-            hdrArr(2) = "Lne"
-            hdrArr(3) = "Part"
-            hdrArr(4) = "Desc"
-            hdrArr(5) = "TaxCode"
-            hdrArr(6) = "Ord"
-            hdrArr(7) = "Supp"
-            hdrArr(8) = "BOrd"
-            hdrArr(9) = "RefPrice"
-            hdrArr(10) = "Disc"
-            hdrArr(11) = "Price"
-            hdrArr(12) = "Nett"
-            hdrArr(13) = "UnitCost"
-            hdrArr(14) = "SerialNo"
-            hdrArr(15) = "CustomerPart"
+            StktransArr(0) = "UID"
+            StktransArr(1) = "ApplyUID"
+            StktransArr(2) = "Lne"
+            StktransArr(3) = "Part"
+            StktransArr(4) = "Desc"
+            StktransArr(5) = "TaxCode"
+            StktransArr(6) = "Ord"
+            StktransArr(7) = "Supp"
+            StktransArr(8) = "BOrd"
+            StktransArr(9) = "RefPrice"
+            StktransArr(10) = "Disc"
+            StktransArr(11) = "Price"
+            StktransArr(12) = "Nett"
+            StktransArr(13) = "UnitCost"
+            StktransArr(14) = "SerialNo"
+            StktransArr(15) = "CustomerPart"
             ' Fields are joined with "~_" and rows with "~|". The first row holds the field names,
             ' so each value must stay at the same one of the 16 positions as its name.
-            itemArr.Add(Join(hdrArr, "~_"))
+            itemArr.Add(Join(StktransArr, "~_"))
 
             For i = 0 To StktransDT.Rows.Count - 1
                 Dim DRow As DataRow = StktransDT.Rows(i)
-                ReDim hdrArr(15)
-                hdrArr(0) = Val(DRow("UID") & "")
-                hdrArr(1) = ""
+                ReDim StktransArr(15)
+                StktransArr(0) = Val(DRow("UID") & "")
+                StktransArr(1) = ""
                 ' Line numbers start at 1.
-                hdrArr(2) = i + 1
-                hdrArr(3) = Trim(DRow("part") & "")
-                hdrArr(4) = Trim(DRow("description") & "")
-                hdrArr(5) = "G"
-                hdrArr(6) = Val(DRow("Ord") & "")
-                hdrArr(7) = Val(DRow("Supp") & "")
-                hdrArr(8) = Val(DRow("B/O") & "")
-                hdrArr(9) = Val(DRow("refprice") & "")
-                hdrArr(10) = ""
-                hdrArr(11) = Val(DRow("price") & "")
-                hdrArr(12) = Val(DRow("nett") & "")
-                hdrArr(13) = Val(DRow("cost") & "")
-                hdrArr(14) = ""
-                hdrArr(15) = ""
-                itemArr.Add(Join(hdrArr, "~_"))
+                StktransArr(2) = i + 1
+                StktransArr(3) = Trim(DRow("part") & "")
+                StktransArr(4) = Trim(DRow("description") & "")
+                StktransArr(5) = "G"
+                StktransArr(6) = Val(DRow("Ord") & "")
+                StktransArr(7) = Val(DRow("Supp") & "")
+                StktransArr(8) = Val(DRow("B/O") & "")
+                StktransArr(9) = Val(DRow("refprice") & "")
+                StktransArr(10) = ""
+                StktransArr(11) = Val(DRow("price") & "")
+                StktransArr(12) = Val(DRow("nett") & "")
+                StktransArr(13) = Val(DRow("cost") & "")
+                StktransArr(14) = ""
+                StktransArr(15) = ""
+                itemArr.Add(Join(StktransArr, "~_"))
             Next
 
             Dim ItemStr As String = ""
