@@ -50,7 +50,7 @@ Partial Public Class qualenia
                 If line > vbNullString And (InStr(UCase(line), ColHead) = 0 And InStr(UCase(line), ColHead2) = 0) Then
                     'fld(0)= order no,1=add1,2 = add2, 3 =suburb, 4=state, 6 = postcode, 8=name, 11 = stock, 12 = desc, 13 = ord, 16 = price 17 = freight 
                     line = line.Replace(",", "")
-                    fields = line.Split(CChar("|"))
+                    fields = line.Split("|"c)
                     ' Fields up to index 24 are read below, so a shorter row stops the whole file.
                     If fields.Length < 25 Then
                         PbstransDT.TableName = "!Format Incorrect"

@@ -35,7 +35,7 @@ Partial Public Class qualenia
                     ' Commas still present sit inside values and are dropped, so "1,200.00" reads
                     ' as 1200.00 and addresses lose their commas.
                     ALine = ALine.Replace(",", "")
-                    Customer = ALine.Split(CChar("|"))
+                    Customer = ALine.Split("|"c)
                     ' Exactly 29 fields are required, and one malformed line ends the import.
                     ' Status travels in TableName, where a leading "!" marks a failure.
                     If Not Customer.Length = 29 Then
@@ -168,8 +168,8 @@ Partial Public Class qualenia
                         ' word makes the second index throw, which lands in the catch.
                         Dim [variant] As String = LCase(Trim(Customer(11) & ""))
                         If InStr([variant], "item") > 0 Then
-                            Part = UCase([variant].Split(CChar(" "))(0))
-                            RefPart = UCase([variant].Split(CChar(" "))(1))
+                            Part = UCase([variant].Split(" "c)(0))
+                            RefPart = UCase([variant].Split(" "c)(1))
                         Else
                             Part = UCase(Trim(Customer(11) & ""))
                             RefPart = UCase(Trim(Customer(11) & ""))
@@ -242,7 +242,7 @@ Partial Public Class qualenia
                 'skip over header line
                 If Not ALine = Nothing And Not (InStr(UCase(ALine), ColHead) > 0) And Not (InStr(UCase(ALine), ColHead2) > 0) Then
                     ALine = ALine.Replace(",", "")
-                    Customer = ALine.Split(CChar("|"))
+                    Customer = ALine.Split("|"c)
                     If Not Customer.Length = 20 Then
                         PbstransDT.TableName = "!Format Incorrect"
                         Exit While
