@@ -12,7 +12,6 @@ Public Class PrintOrders
     Sub SearchOrders()
         Try
             Dim strSQL As String, ix As Integer
-            Dim sval As String
             Dim strDayBefore As String
 
             Me.Cursor = Cursors.WaitCursor
@@ -56,12 +55,12 @@ Public Class PrintOrders
             ' Index 0 is the "(All Salesman)" entry. Only the first space-separated word of the
             ' entry is matched.
             If cboOrdSman.SelectedIndex > 0 Then
-                sval = cboOrdSman.Text : strSQL &= " and Salesman = '" & SqlLiteral(sval.Split(" "c)(0)) & "' "
+                strSQL &= " and Salesman = '" & SqlLiteral(cboOrdSman.Text.Split(" "c)(0)) & "' "
             End If
 
             ' Index 0 is "(All Areas)". Only the first word of the entry is compared with Area.
             If cboOrdArea.SelectedIndex > 0 Then
-                sval = cboOrdArea.Text : strSQL &= " and Area = '" & SqlLiteral(sval.Split(" "c)(0)) & "' "
+                strSQL &= " and Area = '" & SqlLiteral(cboOrdArea.Text.Split(" "c)(0)) & "' "
             End If
 
             If chkNotPrinted.Checked = True Then strSQL &= " and printed = False "

@@ -31,8 +31,7 @@ Public Class ViewOrders
     Private Sub btnDeleteSelected_Click(sender As Object, e As EventArgs) Handles btnDeleteSelected.Click
         Try
             If ListBox1.SelectedItem <> "" Then
-                Dim ans As Boolean = MsgBox("Delete Order: " & ListBox1.SelectedItem & "  ?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes
-                If ans = True Then
+                If MsgBox("Delete Order: " & ListBox1.SelectedItem & "  ?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                     Dim selectedIndex As Integer = 0
                     selectedIndex = ListBox1.SelectedIndex
                     qualenia.fileOrderAway(Trim(qualenia.txtOrderImportLocation.Text) & "\" & ListBox1.SelectedItem, "#4")
