@@ -12,7 +12,7 @@ Partial Public Class qualenia
         Dim worder() As String
         Dim OrderID As String
         Dim existingcust As Boolean
-        Dim pr As Double
+        Dim freightgst As Double
         Dim resellerSW As String
 
         Dim filetoOpen As FileStream
@@ -33,11 +33,11 @@ Partial Public Class qualenia
         Dim sstate As String
         Dim spostcode As String
         Dim scity As String
-        Dim a As String
+        Dim Orderdate As String
         Dim StktransRW As DataRow
         Dim Pmt As String
-        Dim bp As String
-        Dim FD As String
+        Dim transCreated As String
+        Dim area As String
         Try
             filetoOpen = New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             strmReader = New StreamReader(filetoOpen)
@@ -62,13 +62,13 @@ Partial Public Class qualenia
                         Exit While
                     End If
                     If IsDate(Trim("" & worder(9))) Then
-                        a = ""
+                        Orderdate = ""
                         ' Rebuilds a year-first date (characters 1-4 year, 6-7 month, 9-10 day) as
                         ' day/month/year before comparing it.
-                        a = Mid(worder(9), 9, 2) & "/" & Mid(worder(9), 6, 2) & "/" & Mid(worder(9), 1, 4)
-                        If IsDate(a) Then
+                        Orderdate = Mid(worder(9), 9, 2) & "/" & Mid(worder(9), 6, 2) & "/" & Mid(worder(9), 1, 4)
+                        If IsDate(Orderdate) Then
                             ' An order dated on or before the picker value stops the import.
-                            If CDate(a) <= dateOnlyAfter.Value Then
+                            If CDate(Orderdate) <= dateOnlyAfter.Value Then
                                 PbstransDT.TableName = "!Before Date Range"
                                 Exit While
                             End If
@@ -160,21 +160,21 @@ Partial Public Class qualenia
                         .Item("DueDate") = Format(Now.Date, "dd/MM/yyyy")
                         .Item("Reference") = "qualenia"
                         .Item("SalesMan") = UCase(cboOrderDef.SelectedItem)
-                        bp = Trim("" & worder(18))
-                        If bp.Length > 10 Then
-                            bp = Trim(Mid(worder(18), 1, 10) & "")
+                        transCreated = Trim("" & worder(18))
+                        If transCreated.Length > 10 Then
+                            transCreated = Trim(Mid(worder(18), 1, 10) & "")
                         End If
-                        .Item("Message") = "TransCreated: " & bp & " | BuyerID: " & Trim("" & worder(7)) & " | Payment: " & Trim(Mid(worder(19), 1, 10) & "")
+                        .Item("Message") = "TransCreated: " & transCreated & " | BuyerID: " & Trim("" & worder(7)) & " | Payment: " & Trim(Mid(worder(19), 1, 10) & "")
                         .Item("Freight") = Val("" & worder(26))
                         .Item("Status") = "F"
                         .Item("UserID") = "qualenia"
                         .Item("PmtMethod") = Trim(Mid(worder(19), 1, 10) & "")
                         .Item("Area") = ""
                         If csgnActive Then
-                            FD = (Trim(Mid(worder(28), 1, 10) & ""))
+                            area = (Trim(Mid(worder(28), 1, 10) & ""))
                             ' With consignment active, the area comes from field 28, and a blank
                             ' value falls back to PrimaryArea.
-                            If FD = "" Then .Item("Area") = PrimaryArea Else .Item("Area") = FD
+                            If area = "" Then .Item("Area") = PrimaryArea Else .Item("Area") = area
                         End If
                         Pmt = UCase(xtrim(worder(19)))
                         ' Payment names become numeric codes only for invoices. Checks run in
@@ -237,12 +237,12 @@ Partial Public Class qualenia
                     .Item("Taxnumber") = "EXEMPT"
                 End If
                 If Val(.Item("freight") & "") > 0 Then
-                    pr = 0
+                    freightgst = 0
                     ' Freight is always added to the total. Its GST share (one eleventh) is added
                     ' only for non-resellers with GST-inclusive freight: 22 freight adds 2 GST.
                     If CBool(resellerSW) = False And FreightGstInc Then
-                        pr = Val(.Item("freight") & "") - (Val(.Item("freight") & "") / 1.1)
-                        .Item("gst") = Val(.Item("gst") & "") + pr
+                        freightgst = Val(.Item("freight") & "") - (Val(.Item("freight") & "") / 1.1)
+                        .Item("gst") = Val(.Item("gst") & "") + freightgst
                         .Item("Total") = Val(.Item("Total") & "") + Val(.Item("freight") & "")
                     Else
                         .Item("Total") = Val(.Item("Total") & "") + Val(.Item("freight") & "")
