@@ -12,15 +12,15 @@ Partial Public Class qualenia
         Try
             Dim tmp As DataTable = New DataTable, StktransArr() As String, StkDS As DataSet, pdbtbl As DataTable, pdbArr() As String, newPartsAdded As List(Of String)
             Dim SaveString As String, tmpStr As String, pdbTransList As List(Of String)
-            Dim i As Integer, rowNo As Integer, pStr As String, finalString As String, StktransList As List(Of String)
+            Dim i As Integer, rowNo As Integer, colname As String, finalString As String, StktransList As List(Of String)
 
             ' Only Part and UID are kept as lookup keys. The empty Avecost column is added so the
             ' returned Product table carries the cost read back below.
             tmp = StktransDT.Copy
-            pStr = ""
+            colname = ""
             For Each dc As DataColumn In StktransDT.Columns
-                pStr = LCase(tmp.Columns(dc.ColumnName).ToString)
-                If pStr <> "part" And pStr <> "uid" Then tmp.Columns.Remove(dc.ColumnName)
+                colname = LCase(tmp.Columns(dc.ColumnName).ToString)
+                If colname <> "part" And colname <> "uid" Then tmp.Columns.Remove(dc.ColumnName)
             Next
 
             StkDS = New DataSet
