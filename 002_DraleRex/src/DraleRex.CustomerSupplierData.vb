@@ -408,18 +408,18 @@ Partial Public Class DraleRex
         Dim response As String = ""
         Dim responseDt As DataTable
         Dim returnString As String = ""
-        Dim dt0x7F As String = Chr(149)
-        Dim dt0x87 As String = Chr(151)
-        Dim dt0x8B As String = Chr(155)
+        Dim chr149 As String = Chr(149)
+        Dim chr151 As String = Chr(151)
+        Dim chr155 As String = Chr(155)
         Dim SQLStart As Integer
         Dim SQLEnd As Integer
         Dim recCount As Integer
 
-        sqlCmd = sqlCmd.Replace("~~", dt0x7F)
-        sqlCmd = sqlCmd.Replace("~_", dt0x87)
-        sqlCmd = sqlCmd.Replace("~|", dt0x8B)
+        sqlCmd = sqlCmd.Replace("~~", chr149)
+        sqlCmd = sqlCmd.Replace("~_", chr151)
+        sqlCmd = sqlCmd.Replace("~|", chr155)
 
-        sqlCmds = sqlCmd.Split(dt0x7F)
+        sqlCmds = sqlCmd.Split(chr149)
         Try
             Dim cmd As String = ""
             Dim sw As New Stopwatch
