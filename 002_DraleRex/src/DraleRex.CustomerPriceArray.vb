@@ -57,8 +57,8 @@ Partial Public Class DraleRex
         BasePrice = 0
         Dim FoundCPLVL As Boolean = False
         Dim SD As Date = Infoset("pbsdate").Value
-        Dim StartDate As Date
         Dim EndDate As Date
+        Dim StartDate As Date
         Dim CPrt As String = Trim(ps("Part").Value & "")
         Dim Price1 As Double = Val(ps("Price1").Value & "")
         Dim Found As Boolean = False
@@ -72,14 +72,14 @@ Partial Public Class DraleRex
             ' A row is skipped when its FP date falls before SD or its SP date falls after SD. A
             ' blank or non-date value sets no limit.
             If IsDate(custprceset(FP, Prow) & "") Then
-                StartDate = custprceset(FP, Prow)
-                If DateDiff("d", SD, StartDate) < 0 Then
+                EndDate = custprceset(FP, Prow)
+                If DateDiff("d", SD, EndDate) < 0 Then
                     FoundCPLVL = True
                 End If
             End If
             If IsDate(custprceset(SP, Prow) & "") Then
-                EndDate = custprceset(SP, Prow)
-                If DateDiff("d", SD, EndDate) > 0 Then
+                StartDate = custprceset(SP, Prow)
+                If DateDiff("d", SD, StartDate) > 0 Then
                     FoundCPLVL = True
                 End If
             End If

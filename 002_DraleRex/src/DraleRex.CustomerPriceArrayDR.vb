@@ -56,8 +56,8 @@ Partial Public Class DraleRex
         Dim PriceDisc As Double
         Dim BasePrice As Double
         Dim Lvlx As String = ""
-        Dim From As Date
-        Dim T As Date
+        Dim ToDate As Date
+        Dim FromDate As Date
 
         PriceL = Mid(dtCustomer.Rows(0)("PriceLVL") & "", 1, 1)
 
@@ -93,13 +93,13 @@ Partial Public Class DraleRex
             ' A rule is skipped when its end date is before pbsdate or its start date is after it.
             ' Rules without valid dates never expire.
             If IsDate(dvCustPrce(rowc)(PrcTo)) Then
-                From = CDate(dvCustPrce(rowc)(PrcTo))
-                If DateDiff("d", MyPBSDate, From) < 0 Then blnUpd = True
+                ToDate = CDate(dvCustPrce(rowc)(PrcTo))
+                If DateDiff("d", MyPBSDate, ToDate) < 0 Then blnUpd = True
             End If
 
             If IsDate(dvCustPrce(rowc)(PrcFrom)) Then
-                T = CDate(dvCustPrce(rowc)(PrcFrom))
-                If DateDiff("d", MyPBSDate, T) > 0 Then blnUpd = True
+                FromDate = CDate(dvCustPrce(rowc)(PrcFrom))
+                If DateDiff("d", MyPBSDate, FromDate) > 0 Then blnUpd = True
             End If
 
             If blnUpd = False And Trim(dvCustPrce(rowc)(CCode) & "") = CustomerCode Then

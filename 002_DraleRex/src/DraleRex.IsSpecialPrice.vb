@@ -61,8 +61,8 @@ Partial Public Class DraleRex
         i = 0.0#
         Dim CheckDate As Boolean = False
         Dim pbsdt As Date = Infoset.Fields("pbsdate").Value
-        Dim sdt As Date
         Dim edt As Date
+        Dim sdt As Date
         Dim partno, rtnmsg As String
         Dim pp1 As Double
         partno = Trim(ps.Fields("Part").Value & "")
@@ -76,14 +76,14 @@ Partial Public Class DraleRex
                 If (Trim(custprceset(e, k) & "") > "" And Trim(custprceset(e, k) & "") = Trim(g)) Then
                     CheckDate = False
                     If IsDate(custprceset(w, k) & "") Then
-                        sdt = custprceset(w, k)
-                        If DateDiff("d", pbsdt, sdt) < 0 Then
+                        edt = custprceset(w, k)
+                        If DateDiff("d", pbsdt, edt) < 0 Then
                             CheckDate = True
                         End If
                     End If
                     If IsDate(custprceset(v, k) & "") Then
-                        edt = custprceset(v, k)
-                        If DateDiff("d", pbsdt, edt) > 0 Then
+                        sdt = custprceset(v, k)
+                        If DateDiff("d", pbsdt, sdt) > 0 Then
                             CheckDate = True
                         End If
                     End If
@@ -104,14 +104,14 @@ Partial Public Class DraleRex
                 If (Trim(custprceset(r, j) & "") > "" And Trim(custprceset(r, j) & "") = partno) Then
                     CheckDate = False
                     If IsDate(custprceset(w, j) & "") Then
-                        sdt = custprceset(w, j)
-                        If DateDiff("d", pbsdt, sdt) < 0 Then
+                        edt = custprceset(w, j)
+                        If DateDiff("d", pbsdt, edt) < 0 Then
                             CheckDate = True
                         End If
                     End If
                     If IsDate(custprceset(v, j) & "") Then
-                        edt = custprceset(v, j)
-                        If DateDiff("d", pbsdt, edt) > 0 Then
+                        sdt = custprceset(v, j)
+                        If DateDiff("d", pbsdt, sdt) > 0 Then
                             CheckDate = True
                         End If
                     End If

@@ -49,7 +49,7 @@ Partial Public Class DraleRex
         dDisc = 0
         Dim IsOutSideDateRange As Boolean = False
         Dim Prodate As Date = dtInfo.Rows(0)("pbsdate")
-        Dim strasDate, strEndDate As Date
+        Dim endDate, startDate As Date
 
         strPart = Trim(dr("Part") & "")
         lPrice = Val(dr("Price1") & "")
@@ -63,14 +63,14 @@ Partial Public Class DraleRex
                     ' by whole days, so a row ending on the pricing date itself still applies
                     ' (DateDiff gives 0, not below 0).
                     If IsDate(dtCustPrce.Rows(lCnt)(colEndDate)) Then
-                        strasDate = dtCustPrce.Rows(lCnt)(colEndDate)
-                        If DateDiff("d", Prodate, strasDate) < 0 Then
+                        endDate = dtCustPrce.Rows(lCnt)(colEndDate)
+                        If DateDiff("d", Prodate, endDate) < 0 Then
                             IsOutSideDateRange = True
                         End If
                     End If
                     If IsDate(dtCustPrce.Rows(lCnt)(colStartDate)) Then
-                        strEndDate = dtCustPrce.Rows(lCnt)(colStartDate)
-                        If DateDiff("d", Prodate, strEndDate) > 0 Then
+                        startDate = dtCustPrce.Rows(lCnt)(colStartDate)
+                        If DateDiff("d", Prodate, startDate) > 0 Then
                             IsOutSideDateRange = True
                         End If
                     End If
@@ -100,14 +100,14 @@ Partial Public Class DraleRex
                     'check dated productio
                     IsOutSideDateRange = False
                     If IsDate(dtCustPrce.Rows(lCnt)(colEndDate)) Then
-                        strasDate = dtCustPrce.Rows(lCnt)(colEndDate)
-                        If DateDiff("d", Prodate, strasDate) < 0 Then
+                        endDate = dtCustPrce.Rows(lCnt)(colEndDate)
+                        If DateDiff("d", Prodate, endDate) < 0 Then
                             IsOutSideDateRange = True
                         End If
                     End If
                     If IsDate(dtCustPrce.Rows(lCnt)(colStartDate)) Then
-                        strEndDate = dtCustPrce.Rows(lCnt)(colStartDate)
-                        If DateDiff("d", Prodate, strEndDate) > 0 Then
+                        startDate = dtCustPrce.Rows(lCnt)(colStartDate)
+                        If DateDiff("d", Prodate, startDate) > 0 Then
                             IsOutSideDateRange = True
                         End If
                     End If
