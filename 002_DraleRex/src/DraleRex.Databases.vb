@@ -25,12 +25,12 @@ Partial Public Class DraleRex
     Public Function RefreshDB(fromDB As String, toDB As String) As String
 
         Dim TD As DAO.TableDef
-        Dim TDito As DAO.TableDef
+        Dim TDFrom As DAO.TableDef
 
         Dim F As DAO.Field
-        Dim Fto As DAO.Field
-        Dim ToDBIndexList As New List(Of String)
-        Dim FromDBIndexList As New List(Of String)
+        Dim FFrom As DAO.Field
+        Dim ToDBTableList As New List(Of String)
+        Dim IndexList As New List(Of String)
         Dim FieldList As New List(Of String)
         Dim Idx As DAO.Index
         Dim Idxto As DAO.Index
@@ -48,47 +48,47 @@ Partial Public Class DraleRex
             TDB = WS.OpenDatabase(toDB, False, False)
             dbopen = True
 
-            ToDBIndexList.Clear()
+            ToDBTableList.Clear()
 
             For Each TD In TDB.TableDefs
-                ToDBIndexList.Add(LCase(TD.Name))
+                ToDBTableList.Add(LCase(TD.Name))
             Next
 
-            For Each TDito In FDB.TableDefs
-                Dim TableName = LCase(TDito.Name)
+            For Each TDFrom In FDB.TableDefs
+                Dim TableName = LCase(TDFrom.Name)
                 If Mid(TableName, 1, 2) <> "ms" And (InStr(LCase(toDB), "pbs.mdb") > 0 Or TableName = "stktrans" Or TableName = "pbstrans") Then
 
-                    If Not ToDBIndexList.Contains(LCase(TDito.Name)) Then
-                        TDB.Execute("CREATE TABLE [" & TDito.Name & "] ( UID COUNTER, CONSTRAINT UID PRIMARY KEY(UID) ) ", Missing.Value)
+                    If Not ToDBTableList.Contains(LCase(TDFrom.Name)) Then
+                        TDB.Execute("CREATE TABLE [" & TDFrom.Name & "] ( UID COUNTER, CONSTRAINT UID PRIMARY KEY(UID) ) ", Missing.Value)
                         TDB.TableDefs.Refresh()
                     End If
 
-                    TD = TDB.TableDefs(TDito.Name)
+                    TD = TDB.TableDefs(TDFrom.Name)
                     FieldList.Clear()
                     For Each F In TD.Fields
                         FieldList.Add(LCase(F.Name))
                     Next
 
-                    For Each Fto In TDito.Fields
-                        If Not FieldList.Contains(LCase(Fto.Name)) Then
-                            If LCase(Fto.Name) <> "uid" Then
-                                TD.Fields.Append(TD.CreateField(Fto.Name, Fto.Type, Fto.Size))
+                    For Each FFrom In TDFrom.Fields
+                        If Not FieldList.Contains(LCase(FFrom.Name)) Then
+                            If LCase(FFrom.Name) <> "uid" Then
+                                TD.Fields.Append(TD.CreateField(FFrom.Name, FFrom.Type, FFrom.Size))
                             Else
-                                If InStr(LCase(TDito.Name), "info") = 0 Then
-                                    TDB.Execute("ALTER TABLE " & TDito.Name & " ADD COLUMN UID COUNTER ", Missing.Value)
+                                If InStr(LCase(TDFrom.Name), "info") = 0 Then
+                                    TDB.Execute("ALTER TABLE " & TDFrom.Name & " ADD COLUMN UID COUNTER ", Missing.Value)
                                     TDB.TableDefs.Refresh()
                                 End If
                             End If
                         End If
                     Next
 
-                    FromDBIndexList.Clear()
+                    IndexList.Clear()
                     For Each Idx In TD.Indexes
-                        FromDBIndexList.Add(LCase(Idx.Name))
+                        IndexList.Add(LCase(Idx.Name))
                     Next
 
-                    For Each Idx1 In TDito.Indexes
-                        If Not FromDBIndexList.Contains(LCase(Idx1.Name)) Then
+                    For Each Idx1 In TDFrom.Indexes
+                        If Not IndexList.Contains(LCase(Idx1.Name)) Then
                             If LCase(Idx1.Name) <> "uid" Then
                                 Idxto = TD.CreateIndex
                                 With Idxto
@@ -99,14 +99,14 @@ Partial Public Class DraleRex
                                     .Unique = Idx1.Unique
 
                                 End With
-                                For Each Fto In Idx1.Fields
-                                    Dim F1 As DAO.Field = Idxto.CreateField(Fto.Name, Missing.Value, Missing.Value)
+                                For Each FFrom In Idx1.Fields
+                                    Dim F1 As DAO.Field = Idxto.CreateField(FFrom.Name, Missing.Value, Missing.Value)
                                     Idxto.Fields.append(F1)
                                 Next
                                 TD.Indexes.Append(Idxto)
                             Else
-                                If InStr(LCase(TDito.Name), "info") = 0 Then
-                                    TDB.Execute("CREATE INDEX UID ON " & TDito.Name & " (UID)", Missing.Value)
+                                If InStr(LCase(TDFrom.Name), "info") = 0 Then
+                                    TDB.Execute("CREATE INDEX UID ON " & TDFrom.Name & " (UID)", Missing.Value)
                                     TDB.TableDefs.Refresh()
                                 End If
                             End If
