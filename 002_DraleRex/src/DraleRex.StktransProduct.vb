@@ -21,7 +21,7 @@ Partial Public Class DraleRex
         Dim dbEngine As New DAO.DBEngine
         Dim db1 As DAO.Database
         Dim db2, dbz, db3, db4, dbTrans, dbo, pcsn, palt As DAO.Recordset
-        Dim wnch As String = ""
+        Dim stkTrnSQL As String = ""
         Dim trnsdata As String = ""
         Dim recs As Integer = 0
         Dim picPath As String = AppDomain.CurrentDomain.BaseDirectory & "pics\"
@@ -139,15 +139,15 @@ Partial Public Class DraleRex
             mrec(73) = "duty"
             mrec(74) = "suspended"
 
-            wnch = "Select uid, id, trntype, lne, reference, part, ord,supp ,bkord, supppart, [desc], taxcode, refprice, disc, price, cost, nett, profit,"
-            wnch = wnch & "partslabour, orderno, status, serialno,serialnumbers,suspended"
+            stkTrnSQL = "Select uid, id, trntype, lne, reference, part, ord,supp ,bkord, supppart, [desc], taxcode, refprice, disc, price, cost, nett, profit,"
+            stkTrnSQL = stkTrnSQL & "partslabour, orderno, status, serialno,serialnumbers,suspended"
             If activated999YN = True Or UCase(Mid(srchID, 1, 2)) = "BO" Or UCase(Mid(srchID, 1, 2)) = "CO" Or UCase(Mid(srchID, 1, 2)) = "SO" Or UCase(Mid(srchID, 1, 2)) = "QT" Then
-                wnch = wnch & " from pbo.stktrans"
+                stkTrnSQL = stkTrnSQL & " from pbo.stktrans"
             Else
-                wnch = wnch & " from pbs.stktrans"
+                stkTrnSQL = stkTrnSQL & " from pbs.stktrans"
             End If
-            wnch = wnch & " where id = '" & Replace(srchID, "'", "''") & "' order by lne"
-            dbTrans = db1.OpenRecordset(wnch)
+            stkTrnSQL = stkTrnSQL & " where id = '" & Replace(srchID, "'", "''") & "' order by lne"
+            dbTrans = db1.OpenRecordset(stkTrnSQL)
 
             If dbTrans.RecordCount > 0 Then
                 dbTrans.MoveLast()
