@@ -45,8 +45,8 @@ Partial Public Class DraleRex
         Dim BaseDB As DAO.Database
         Dim rs1, rs, rsPB, rsPBS, rsBusInfo, rsTempCG, rsCSI As DAO.Recordset
         Dim rs3, RsIOC As DAO.Recordset
-        Dim CurrentCatalog As String = ""
-        Dim UsePriceBySupplier As Boolean
+        Dim CsgnWH As String = ""
+        Dim CsgnYN As Boolean
         Dim HasQtyPrices As Integer
 
         Dim ByPassCatalogDB As Boolean = False
@@ -95,10 +95,10 @@ Partial Public Class DraleRex
             rs = BaseDB.OpenRecordset("Catalog")
             rs.Index = "Part"
 
-            CurrentCatalog = Trim(rs1.Fields("CsgnWH").Value & "")
-            If Len(Trim(WHArea)) > 1 Then CurrentCatalog = WHArea
+            CsgnWH = Trim(rs1.Fields("CsgnWH").Value & "")
+            If Len(Trim(WHArea)) > 1 Then CsgnWH = WHArea
 
-            UsePriceBySupplier = Trim(rs1.Fields("CsgnYN").Value)
+            CsgnYN = Trim(rs1.Fields("CsgnYN").Value)
 
             If rsTempCG.RecordCount = 0 Then
                 rs1.Close()
@@ -248,8 +248,8 @@ Partial Public Class DraleRex
                     rstr(21) = Format(Val(rs3.Fields("CustOrdQty").Value & ""), "#####0")
                     rstr(22) = Format(Val(rs3.Fields("BkOrdQty").Value & ""), "#####0")
 
-                    If UsePriceBySupplier And CurrentCatalog > "" And UCase(CurrentCatalog) <> "ALL" Then
-                        RsIOC.Seek("=", rs3.Fields("Part").Value & "", CurrentCatalog)
+                    If CsgnYN And CsgnWH > "" And UCase(CsgnWH) <> "ALL" Then
+                        RsIOC.Seek("=", rs3.Fields("Part").Value & "", CsgnWH)
                         If Not RsIOC.NoMatch Then
                             rstr(10) = Format(Val(RsIOC.Fields("Instkqty").Value & ""), "#####0")
                             rstr(11) = Format(Val(RsIOC.Fields("Instkqty").Value & "") - Val(RsIOC.Fields("CustOrdQty").Value & "") - Val(RsIOC.Fields("JCOrdQty").Value & ""), "#####0")
@@ -263,7 +263,7 @@ Partial Public Class DraleRex
                         End If
                     End If
 
-                    If UsePriceBySupplier Then
+                    If CsgnYN Then
 
                         Dim tempInStk As Double = 0
                         Dim CsgnRs As DAO.Recordset
@@ -311,8 +311,8 @@ Partial Public Class DraleRex
                                 InStk = 0
                                 TotalInstk = 0
 
-                                If UsePriceBySupplier And CurrentCatalog > "" And UCase(CurrentCatalog) <> "ALL" Then
-                                    RsIOC.Seek("=", rs4.Fields("KitPart").Value & "", CurrentCatalog)
+                                If CsgnYN And CsgnWH > "" And UCase(CsgnWH) <> "ALL" Then
+                                    RsIOC.Seek("=", rs4.Fields("KitPart").Value & "", CsgnWH)
                                     If Not RsIOC.NoMatch Then
                                         InStk = Int(Val(RsIOC.Fields("Instkqty").Value & "") / kitqty)
                                         TotalInstk = Int((Val(RsIOC.Fields("Instkqty").Value & "") - Val(RsIOC.Fields("CustOrdQty").Value & "") - Val(RsIOC.Fields("JCOrdQty").Value & "")) / kitqty)

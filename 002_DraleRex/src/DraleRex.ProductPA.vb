@@ -28,8 +28,8 @@ Partial Public Class DraleRex
 
 
         dbs = New DAO.DBEngine
-        Dim s_c As String = ""
-        Dim r_c_s As Boolean
+        Dim CsgnWH As String = ""
+        Dim CsgnYN As Boolean
         Dim h As Integer
         Dim tblPrice As New DataTable
 
@@ -79,13 +79,13 @@ Partial Public Class DraleRex
 
         '** set the configured warehouse area for StkTakePendant
 
-        s_c = Trim(rstInfoDB("CsgnWH") & "")
+        CsgnWH = Trim(rstInfoDB("CsgnWH") & "")
 
         If Len(Trim(WHArea)) > 1 Then
-            s_c = WHArea
+            CsgnWH = WHArea
         End If
 
-        r_c_s = Trim(rstInfoDB("CsgnYN"))
+        CsgnYN = Trim(rstInfoDB("CsgnYN"))
 
         If Trim(CustCode) > "" Then
         End If
@@ -254,7 +254,7 @@ Partial Public Class DraleRex
                     tblPA.Rows(h)("RefPrice") = Val(rstProduct("Price1") & "")
                     tblPA.Rows(h)("Price") = ""
                     tblPA.Rows(h)("Cost") = Val(rstProduct("LastCost") & "")
-                    If r_c_s = True And WHArea > "" And UCase(WHArea) <> "ALL" Then
+                    If CsgnYN = True And WHArea > "" And UCase(WHArea) <> "ALL" Then
                         rstProdcsgn.Seek("=", rstProduct("Part") & "", WHArea)
                         If Not rstProdcsgn.NoMatch Then
                             tblPA.Rows(h)("Available") = Val(rstProdcsgn("InStkQty") & "")
@@ -266,7 +266,7 @@ Partial Public Class DraleRex
                         tblPA.Rows(h)("Available") = Val(rstProduct("InStkQty") & "")
                     End If
                     Dim blKit As Boolean
-                    If r_c_s = True Then
+                    If CsgnYN = True Then
                         Dim QtyTot As Double = 0
 
                         Dim QtyRs As DAO.Recordset
@@ -486,9 +486,9 @@ Partial Public Class DraleRex
                                 InStkPartA = 0
 
 
-                                If r_c_s = True And s_c > "" And UCase(s_c) <> "ALL" Then
+                                If CsgnYN = True And CsgnWH > "" And UCase(CsgnWH) <> "ALL" Then
 
-                                    rstProdcsgn.Seek("=", rsK("KitPart").Value & "", s_c)
+                                    rstProdcsgn.Seek("=", rsK("KitPart").Value & "", CsgnWH)
                                     If rstProdcsgn.NoMatch = False Then
                                         InStkKit = Int(Val(rstProdcsgn("Instkqty") & "") / CurKitHeld)
                                         InStkPartA = Int((Val(rstProdcsgn("Instkqty") & "") - Val(rstProdcsgn("CustOrdQty") & "") - Val(rstProdcsgn("JCOrdQty") & "")) / CurKitHeld)
