@@ -292,8 +292,8 @@ Partial Public Class DraleRex
         Dim rs2 As DAO.Recordset
 
         Dim PbsDate As Date
-        Dim CustWH As String
-        Dim Custyn As Boolean
+        Dim CsgnWH As String
+        Dim CsgnYN As Boolean
 
         Dim titleDX As String
         Dim custstr As String
@@ -316,7 +316,7 @@ Partial Public Class DraleRex
         dbe = New DAO.DBEngine
         Dim Database As DAO.Database = Nothing
 
-        CustWH = ""
+        CsgnWH = ""
         titleDX = ""
         custstr = ""
         firstCust = ""
@@ -360,8 +360,8 @@ Partial Public Class DraleRex
 
             PbsDate = CType(rs2.Fields("PbsDate").Value, Date)
 
-            Custyn = CType(rs2.Fields("CsgnYN").Value, Boolean)
-            CustWH = Trim(rs2.Fields("CsgnWH").Value & "")
+            CsgnYN = CType(rs2.Fields("CsgnYN").Value, Boolean)
+            CsgnWH = Trim(rs2.Fields("CsgnWH").Value & "")
             rs2.Close()
 
             If navigate = 0 Then
