@@ -38,7 +38,7 @@ Partial Public Class DraleRex
         Dim NewInvoiceNo As Long
         Dim NewPackSlipNo As Long
         Dim RecBatchNo As Long
-        Dim SupplierGroup As String
+        Dim CsgnWH As String
         Dim IncTaxPrice As Short
 
         Dim TaxRA As Double
@@ -153,9 +153,9 @@ Partial Public Class DraleRex
 
             rsInf.MoveFirst()
             OrderDate = rsInf.Fields("Pbsdate").Value
-            SupplierGroup = Trim(rsInf.Fields("CsgnWH").Value & "")
+            CsgnWH = Trim(rsInf.Fields("CsgnWH").Value & "")
 
-            If rsInf.Fields("CsgnYN").Value = False Then SupplierGroup = ""
+            If rsInf.Fields("CsgnYN").Value = False Then CsgnWH = ""
 
             If Val(PackSlip) = 0 Then
                 If EditRec(rsInf) = False Then Throw New Exception("Error-Edit " & rsInf.Name & "-" & errorMessage)
@@ -230,8 +230,8 @@ Partial Public Class DraleRex
                                 rsProd.Fields("LocalVal").Value = Val(rsProd.Fields("InStkQty").Value & "") * Val(rsProd.Fields("AveCost").Value & "")
                                 If UpdateRec(rsProd) = False Then Throw New Exception("Error-Update " & rsProd.Name & "-" & errorMessage)
 
-                                If SupplierGroup > "" Then
-                                    If Trim(Area) = "" Then Area = SupplierGroup
+                                If CsgnWH > "" Then
+                                    If Trim(Area) = "" Then Area = CsgnWH
 
                                     rsCsgn.Seek("=", Part, Area)
                                     If rsCsgn.NoMatch = False Then
@@ -435,14 +435,14 @@ Partial Public Class DraleRex
 
                             If Trim(rsProd.Fields("Location").Value & "") > "" Then rsStkTrn.Fields("Location").Value = Left(Trim(rsProd.Fields("Location").Value & ""), rsStkTrn.Fields("Location").Size)
 
-                            If SupplierGroup > "" Then
-                                If Trim(Area) = "" Then Area = SupplierGroup
+                            If CsgnWH > "" Then
+                                If Trim(Area) = "" Then Area = CsgnWH
 
                                 rsCsgn.Seek("=", Part, Area)
 
                                 If rsCsgn.NoMatch = False Then
                                     If Trim(rsCsgn.Fields("Location").Value & "") > "" Then rsStkTrn.Fields("Location").Value = Left(Trim(rsCsgn.Fields("Location").Value & ""), rsStkTrn.Fields("Location").Size)
-                                    If Area = SupplierGroup And (Trim(rsCsgn.Fields("Location").Value & "") = "" Or Trim(rsCsgn.Fields("Location").Value & "") = "TBA") Then If Trim(rsProd.Fields("Location").Value & "") > "" Then rsStkTrn.Fields("Location").Value = Left(Trim(rsProd.Fields("Location").Value & ""), rsStkTrn.Fields("Location").Size)
+                                    If Area = CsgnWH And (Trim(rsCsgn.Fields("Location").Value & "") = "" Or Trim(rsCsgn.Fields("Location").Value & "") = "TBA") Then If Trim(rsProd.Fields("Location").Value & "") > "" Then rsStkTrn.Fields("Location").Value = Left(Trim(rsProd.Fields("Location").Value & ""), rsStkTrn.Fields("Location").Size)
                                 End If
                             End If
 
@@ -472,8 +472,8 @@ Partial Public Class DraleRex
                             rsStkTrn.Fields("InStkQty").Value = Val(rsProd.Fields("LocalQty").Value & "")
                             If UpdateRec(rsProd) = False Then Throw New Exception("Error-Update " & rsProd.Name & "-" & errorMessage)
 
-                            If SupplierGroup > "" Then
-                                If Trim(Area) = "" Then Area = SupplierGroup
+                            If CsgnWH > "" Then
+                                If Trim(Area) = "" Then Area = CsgnWH
 
                                 rsCsgn.Seek("=", Part, Area)
                                 If rsCsgn.NoMatch = False Then
