@@ -84,7 +84,7 @@ Partial Public Class DraleRex
         daoProduct = daoDBLocation.OpenRecordset("Product")
         daoProduct.Index = "Part"
 
-            Dim InvDate As Double = 0
+            Dim firstStkTransUID As Double = 0
             Dim currentDate As Date = CDate(Format(lastDayOfStkTake, "01/MMM/yyyy"))
             Dim firstdayOfthisMonth As String = currentDate.ToString("dd/MMM/yyyy")
             Dim lastDayOflastStkTake As String = lastDayOfStkTake.ToString("dd/MMM/yyyy")
@@ -113,19 +113,19 @@ Partial Public Class DraleRex
 
             Dim daoInvDate As DAO.Recordset = daoDBLocation.OpenRecordset(sqlSelectInvDate)
             If daoStkTransUID.RecordCount > 0 Then
-                InvDate = daoStkTransUID.Fields("stktransuid").Value
+                firstStkTransUID = daoStkTransUID.Fields("stktransuid").Value
             End If
 
             If daoInvDate.RecordCount > 0 Then
-                If daoInvDate.Fields("stktransuid").Value < InvDate Or InvDate = 0 Then
-                    InvDate = daoInvDate.Fields("stktransuid").Value
+                If daoInvDate.Fields("stktransuid").Value < firstStkTransUID Or firstStkTransUID = 0 Then
+                    firstStkTransUID = daoInvDate.Fields("stktransuid").Value
                 End If
             End If
 
             daoStkTransUID.Close()
             daoInvDate.Close()
 
-            If InvDate > 0 Then
+            If firstStkTransUID > 0 Then
                 'Set records in Product table to 0
                 Dim sqlProduct As String = "Select"
                 sqlProduct = sqlProduct & " IEQty,GIQty,STQty,TIQty,KTQty,IEVal," &
@@ -175,12 +175,12 @@ Partial Public Class DraleRex
                 If (in999 = False) Then
                     inSelect = "Select part,supppart,trntype,supp,cost,price,nett from Pbs.Stktrans"
 
-                    inSelect = inSelect & " where stktrans.UID >= " & InvDate & " and (trntype='IE' or trntype = 'TI' or trntype = 'GI' or trntype ='KM' or trntype = 'ST')"
+                    inSelect = inSelect & " where stktrans.UID >= " & firstStkTransUID & " and (trntype='IE' or trntype = 'TI' or trntype = 'GI' or trntype ='KM' or trntype = 'ST')"
                     inSelect = inSelect & " order by stktrans.uid"
                 Else
                     inSelect = "Select part,supppart,trntype,supp,cost,price,nett from Pbo.Stktrans"
 
-                    inSelect = inSelect & " where stktrans.UID >= " & InvDate & " and (trntype='IE' or trntype = 'TI' or trntype = 'GI' or trntype ='KM' or trntype = 'ST')"
+                    inSelect = inSelect & " where stktrans.UID >= " & firstStkTransUID & " and (trntype='IE' or trntype = 'TI' or trntype = 'GI' or trntype ='KM' or trntype = 'ST')"
                     inSelect = inSelect & " order by stktrans.uid"
                 End If
                 daoStkTrans = daoDBLocation.OpenRecordset(inSelect)
@@ -227,11 +227,11 @@ Partial Public Class DraleRex
 
                 If (in999 = False) Then
                     inSelect = "Select part,supppart,trntype,supp,cost,price,nett from Pbs.Stktrans"
-                    inSelect = inSelect & " where (duedate >=# " & firstdayOfthisMonth & "# and duedate <=# " & lastDayOflastStkTake & "#) and stktrans.UID < " & InvDate & " and (trntype='IE' or trntype = 'TI' or trntype = 'GI' or trntype ='KM' or trntype = 'ST')"
+                    inSelect = inSelect & " where (duedate >=# " & firstdayOfthisMonth & "# and duedate <=# " & lastDayOflastStkTake & "#) and stktrans.UID < " & firstStkTransUID & " and (trntype='IE' or trntype = 'TI' or trntype = 'GI' or trntype ='KM' or trntype = 'ST')"
                     inSelect = inSelect & " order by stktrans.uid"
                 Else
                     inSelect = "Select part,supppart,trntype,supp,cost,price,nett from Pbo.Stktrans"
-                    inSelect = inSelect & " where (duedate >=# " & firstdayOfthisMonth & "# and duedate <=# " & lastDayOflastStkTake & "#) and stktrans.UID < " & InvDate & " and (trntype='IE' or trntype = 'TI' or trntype = 'GI' or trntype ='KM' or trntype = 'ST')"
+                    inSelect = inSelect & " where (duedate >=# " & firstdayOfthisMonth & "# and duedate <=# " & lastDayOflastStkTake & "#) and stktrans.UID < " & firstStkTransUID & " and (trntype='IE' or trntype = 'TI' or trntype = 'GI' or trntype ='KM' or trntype = 'ST')"
                     inSelect = inSelect & " order by stktrans.uid"
                 End If
                 daoStkTrans = daoDBLocation.OpenRecordset(inSelect)
@@ -263,11 +263,11 @@ Partial Public Class DraleRex
                 'below procedure handle the fwd issues in the future only.
                 If (in999 = False) Then
                     inSelect = "Select part,supppart,trntype,supp,cost,price,nett from Pbs.Stktrans"
-                    inSelect = inSelect & " where (duedate<# " & firstdayOfthisMonth & "# or  duedate ># " & lastDayOflastStkTake & "#) and stktrans.UID >= " & InvDate & " and (trntype='IE' or trntype = 'TI' or trntype = 'GI' or trntype ='KM' or trntype = 'ST')"
+                    inSelect = inSelect & " where (duedate<# " & firstdayOfthisMonth & "# or  duedate ># " & lastDayOflastStkTake & "#) and stktrans.UID >= " & firstStkTransUID & " and (trntype='IE' or trntype = 'TI' or trntype = 'GI' or trntype ='KM' or trntype = 'ST')"
                     inSelect = inSelect & " order by stktrans.uid"
                 Else
                     inSelect = "Select part,supppart,trntype,supp,cost,price,nett from Pbo.Stktrans"
-                    inSelect = inSelect & " where (duedate<# " & firstdayOfthisMonth & "# or  duedate ># " & lastDayOflastStkTake & "#) and stktrans.UID >= " & InvDate & " and (trntype='IE' or trntype = 'TI' or trntype = 'GI' or trntype ='KM' or trntype = 'ST')"
+                    inSelect = inSelect & " where (duedate<# " & firstdayOfthisMonth & "# or  duedate ># " & lastDayOflastStkTake & "#) and stktrans.UID >= " & firstStkTransUID & " and (trntype='IE' or trntype = 'TI' or trntype = 'GI' or trntype ='KM' or trntype = 'ST')"
                     inSelect = inSelect & " order by stktrans.uid"
                 End If
 
