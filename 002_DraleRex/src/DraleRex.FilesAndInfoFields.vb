@@ -216,7 +216,7 @@ Partial Public Class DraleRex
                 Dim FileVer As AssemblyFileVersionAttribute
 
                 FileVer = CType(Attrib, AssemblyFileVersionAttribute)
-                Return CType(FileVer, AssemblyFileVersionAttribute).Version
+                Return FileVer.Version
             End If
         Next
         'Version Attribute not found

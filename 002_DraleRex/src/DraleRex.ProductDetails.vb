@@ -50,9 +50,9 @@ Partial Public Class DraleRex
             Dim pCount As Integer
             Dim strnPrice As Double
             Dim dxArr(), PS() As String
-            Dim FS As String = CStr(Chr(149))
-            Dim RS As String = CStr(Chr(151))
-            Dim LS As String = CStr(Chr(155))
+            Dim FS As String = Chr(149)
+            Dim RS As String = Chr(151)
+            Dim LS As String = Chr(155)
             dx = dx.Replace("~~", FS)
             dx = dx.Replace("~_", RS)
             dx = dx.Replace("~|", LS)
@@ -146,17 +146,17 @@ Partial Public Class DraleRex
             For im = 1 To dxArr.GetUpperBound(0)
                 PS = dxArr(im).Split(CChar(RS))
 
-                strPart = PS(CInt(PartIdx))
-                strRefPart = PS(CInt(RefIdx))
+                strPart = PS(PartIdx)
+                strRefPart = PS(RefIdx)
 
                 If LCase(prod.Index <> "part") Then prod.Index = "Part"
                 prod.Seek("=", strPart)
                 If prod.NoMatch And (Trim(LCase(strRefPart)) <> Trim(LCase(strPart)) And Trim(strRefPart) > "") Then
                     prod.Seek("=", strRefPart)
                     If Not prod.NoMatch Then
-                        PS(CInt(PartIdx)) = strRefPart
-                        PS(CInt(RefIdx)) = strPart
-                        strPart = PS(CInt(PartIdx))
+                        PS(PartIdx) = strRefPart
+                        PS(RefIdx) = strPart
+                        strPart = PS(PartIdx)
                     End If
                 End If
 
@@ -165,9 +165,9 @@ Partial Public Class DraleRex
                         prod.Index = "BarCode"
                         prod.Seek("=", strPart)
                         If Not prod.NoMatch Then
-                            PS(CInt(PartIdx)) = CStr(prod.Fields("Part").Value & "")
-                            PS(CInt(RefIdx)) = strRefPart
-                            strPart = PS(CInt(PartIdx))
+                            PS(PartIdx) = CStr(prod.Fields("Part").Value & "")
+                            PS(RefIdx) = strRefPart
+                            strPart = PS(PartIdx)
                         End If
                     End If
                 End If
@@ -179,9 +179,9 @@ Partial Public Class DraleRex
                         compressedpart = strPart.Replace(" ", "").Replace("-", "").Replace(".", "")
                         prod.Seek("=", compressedpart)
                         If Not prod.NoMatch Then
-                            PS(CInt(PartIdx)) = CStr(prod.Fields("Part").Value & "")
-                            PS(CInt(RefIdx)) = strRefPart
-                            strPart = PS(CInt(PartIdx))
+                            PS(PartIdx) = CStr(prod.Fields("Part").Value & "")
+                            PS(RefIdx) = strRefPart
+                            strPart = PS(PartIdx)
                         End If
                     End If
                 End If
@@ -193,9 +193,9 @@ Partial Public Class DraleRex
                             prod.Index = "Part"
                             prod.Seek("=", Trim(CStr(ProdSupp.Fields("SuppProd").Value & "")))
                             If Not prod.NoMatch Then
-                                PS(CInt(PartIdx)) = CStr(prod.Fields("Part").Value & "")
-                                PS(CInt(RefIdx)) = Trim(CStr(ProdSupp.Fields("SuppPart").Value & ""))
-                                strPart = PS(CInt(PartIdx))
+                                PS(PartIdx) = CStr(prod.Fields("Part").Value & "")
+                                PS(RefIdx) = Trim(CStr(ProdSupp.Fields("SuppPart").Value & ""))
+                                strPart = PS(PartIdx)
                             End If
                         End If
                     End If
@@ -207,9 +207,9 @@ Partial Public Class DraleRex
                             prod.Index = "Part"
                             prod.Seek("=", Trim(CStr(ProdSupp.Fields("SuppProd").Value & "")))
                             If Not prod.NoMatch Then
-                                PS(CInt(PartIdx)) = CStr(prod.Fields("Part").Value & "")
-                                PS(CInt(RefIdx)) = Trim(CStr(ProdSupp.Fields("SuppPart").Value & ""))
-                                strPart = PS(CInt(PartIdx))
+                                PS(PartIdx) = CStr(prod.Fields("Part").Value & "")
+                                PS(RefIdx) = Trim(CStr(ProdSupp.Fields("SuppPart").Value & ""))
+                                strPart = PS(PartIdx)
                             End If
                         End If
                     End If
@@ -220,20 +220,20 @@ Partial Public Class DraleRex
                 Next
 
                 If PS.GetUpperBound(0) >= PriceIdx Then
-                    uidFldsArr(58) = PS(CInt(PriceIdx))
+                    uidFldsArr(58) = PS(PriceIdx)
                 Else
                     uidFldsArr(58) = ""
                 End If
 
                 If prod.NoMatch Then
 
-                    uidFldsArr(42) = PS(CInt(QtyIdx))
-                    uidFldsArr(1) = PS(CInt(PartIdx))
-                    uidFldsArr(2) = PS(CInt(RefIdx))
+                    uidFldsArr(42) = PS(QtyIdx)
+                    uidFldsArr(1) = PS(PartIdx)
+                    uidFldsArr(2) = PS(RefIdx)
                     uidFldsArr(3) = "Not Found"
                     uidFldsArr(8) = "X"
                 Else
-                    pQty = Val(PS(CInt(QtyIdx)))
+                    pQty = Val(PS(QtyIdx))
                     uidFldsArr(0) = 1
                     uidFldsArr(1) = Trim(prod.Fields("Part").Value & "")
                     uidFldsArr(2) = Trim(prod.Fields("OEM").Value & "")
