@@ -230,9 +230,7 @@ Partial Public Class DraleRex
             End If
 
             Dim origcount As Double = Val(Mid([cstr], 1, 6))
-            Dim ret As String = CreateDXFromDataTable(tbl, origcount)
-
-            Return ret
+            Return CreateDXFromDataTable(tbl, origcount)
 
         Catch ex As Exception
             Return "!" & ex.Message

@@ -140,8 +140,7 @@ Partial Public Class DraleRex
             sw.Stop()
             Return returnString
         Catch ex As Exception
-            Dim errMes As String = "!" & ex.Message
-            Return errMes
+            Return "!" & ex.Message
         End Try
 
     End Function
@@ -289,8 +288,7 @@ Partial Public Class DraleRex
             Return returnString
         Catch ex As Exception
             If db1 IsNot Nothing Then db1.Close()
-            Dim errMes As String = "!" & ex.Message
-            Return errMes
+            Return "!" & ex.Message
         End Try
     End Function
     Public Function GetSupplierDataSQLDX(suppliercontrolfields As String, suppcode As String, navigate As Integer, bufferRecords As Integer, DBLocation As String, db As String, dxUpdate As String, dxTable As String) As String
@@ -394,8 +392,7 @@ Partial Public Class DraleRex
             sw.Stop()
             Return returnString
         Catch ex As Exception
-            Dim errMes As String = "!" & ex.Message
-            Return errMes
+            Return "!" & ex.Message
         End Try
 
 

@@ -313,8 +313,7 @@ Partial Public Class DraleRex
 
         Catch ex As Exception
             If Not IsNothing(IndexDB) Then IndexDB.Close()
-            Dim Err1 As String = "!" & ex.Message
-            Return Err1
+            Return "!" & ex.Message
         End Try
 
     End Function

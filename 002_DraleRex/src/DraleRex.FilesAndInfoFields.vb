@@ -234,8 +234,7 @@ Partial Public Class DraleRex
             folderName = folderName.Replace("./", System.AppDomain.CurrentDomain.BaseDirectory)
 
             If System.IO.File.Exists(folderName & "\" & fileName) = True Then
-                Dim x As String = System.IO.File.ReadAllText(folderName & "\" & fileName)
-                Return x
+                Return System.IO.File.ReadAllText(folderName & "\" & fileName)
             Else
                 Return ""
             End If
@@ -280,8 +279,6 @@ Partial Public Class DraleRex
 
         WebURI = "http://" & serverIP & "/peltalia/dralerex.aspx"
 
-        Dim returnData As String = ""
-
         Try
 
             Using wc As New WebClient()
@@ -290,9 +287,7 @@ Partial Public Class DraleRex
 
                 Dim b As Byte() = Encoding.ASCII.GetBytes(param)
                 Dim x As Byte() = wc.UploadData(New Uri(WebURI), "POST", b)
-                returnData = Encoding.ASCII.GetString(x)
-
-                Return returnData
+                Return Encoding.ASCII.GetString(x)
             End Using
 
         Catch ex As Exception
@@ -646,9 +641,7 @@ Partial Public Class DraleRex
     Public Function getFileDate(ByVal folderName As String, ByVal fileName As String)
         folderName = folderName.Replace("./", System.AppDomain.CurrentDomain.BaseDirectory)
 
-        Dim x = System.IO.File.GetLastWriteTime(folderName & "\" & fileName).ToString("yyyy/MM/dd HH:mm")
-
-        Return x
+        Return System.IO.File.GetLastWriteTime(folderName & "\" & fileName).ToString("yyyy/MM/dd HH:mm")
     End Function
 
 End Class

@@ -53,9 +53,7 @@ Partial Public Class DraleRex
             If QOI = "JN" Then fldVal = Val(PBS.getD("Select JrnlNo from Info").Tables(0).Rows(0).Item("JrnlNo")) + 1
         End If
 
-        Dim rString As String
-        rString = sPrefix & Trim(Str(fldVal))
-        Return rString
+        Return sPrefix & Trim(Str(fldVal))
     End Function
 
     Public Function GenerateSupplierOrder(ByVal dxGenerate As String, WHArea As String, DBLocation As String) As String

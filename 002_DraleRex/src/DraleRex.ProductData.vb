@@ -330,9 +330,7 @@ Partial Public Class DraleRex
             Return (MyResults)
         Catch ex As Exception
             PBS.CloseAll(MyDB)
-            Dim result As String
-            result = "!" & ex.Message
-            Return result
+            Return "!" & ex.Message
         End Try
 
     End Function

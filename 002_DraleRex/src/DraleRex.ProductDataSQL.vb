@@ -273,8 +273,7 @@ Partial Public Class DraleRex
             Return resultStr
 
         Catch ex As Exception
-            Dim a As String = "!" & ex.Message
-            Return a
+            Return "!" & ex.Message
         End Try
     End Function
 

@@ -539,10 +539,7 @@ Partial Public Class DraleRex
             dbsPBS.Close()
         End Try
 
-        Dim dxPrice As String = CreateDXFromDataTable(tblPA, 0)
-
-
-        Return dxPrice
+        Return CreateDXFromDataTable(tblPA, 0)
 
 
     End Function

@@ -36,7 +36,6 @@ Partial Public Class DraleRex
         Dim dtPan As New DataTable
         Dim SQL As String = ""
         Dim SQL1 As String = ""
-        Dim picfile As String = ""
         Dim dir As String = System.AppDomain.CurrentDomain.BaseDirectory & "pics\"
         Dim sqr As String = ""
 
@@ -505,9 +504,7 @@ Partial Public Class DraleRex
             ' Values are not escaped, so text containing "~_" or "~|" shifts the fields the client
             ' reads.
             ProductArray(1) = String.Join("~_", ProductDetails)
-            picfile = String.Join("~|", ProductArray)
-
-            Return picfile
+            Return String.Join("~|", ProductArray)
 
         Catch ex As Exception
             ' Callers tell an error from data by a leading "!". No exception reaches the client.

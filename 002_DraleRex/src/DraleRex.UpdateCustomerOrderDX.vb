@@ -262,8 +262,7 @@ Partial Public Class DraleRex
     End Function
 
     Public Function UpdateCustomerOrderDS(ByVal ds As DataSet, ByVal DBLocation As String, ByVal dxTrn As String) As String
-        Dim packslip As String = UpdateCustomerOrder(ds, DBLocation, dxTrn)
-        Return packslip
+        Return UpdateCustomerOrder(ds, DBLocation, dxTrn)
     End Function
 
 End Class

@@ -358,16 +358,11 @@ Partial Public Class DraleRex
                 pLines = GetPDX(sSQL, DBLocation, db)
             End If
 
-            Dim sTemp As String
-            sTemp = sHeader & "~~" & pLines
-
-            Return sTemp
+            Return sHeader & "~~" & pLines
 
         Catch ex As Exception
             PBS.logError("Function:GetIDX ID=" & ID, ex.Message)
-            Dim sTemp As String
-            sTemp = "!" & ex.Message
-            Return sTemp
+            Return "!" & ex.Message
         End Try
 
     End Function
