@@ -439,17 +439,17 @@ Partial Public Class DraleRex
         result = result & " (uid INTEGER NOT NULL PRIMARY KEY AUTOINCREMENT, "
         For Each F In RS.Fields
             If LCase(F.Name) <> "uid" And LCase(F.Name) <> "120days" Then
-                If F.Type = 10 Then
+                If F.Type = DAO.DataTypeEnum.dbText Then
                     result = result & LCase(F.Name) & " TEXT NULL,"
-                ElseIf F.Type = 3 Or F.Type = 4 Then
+                ElseIf F.Type = DAO.DataTypeEnum.dbInteger Or F.Type = DAO.DataTypeEnum.dbLong Then
                     result = result & LCase(F.Name) & " INTEGER NULL,"
-                ElseIf F.Type = 5 Or F.Type = 6 Or F.Type = 7 Then
+                ElseIf F.Type = DAO.DataTypeEnum.dbCurrency Or F.Type = DAO.DataTypeEnum.dbSingle Or F.Type = DAO.DataTypeEnum.dbDouble Then
                     result = result & LCase(F.Name) & " REAL NULL,"
-                ElseIf F.Type = 12 Then
+                ElseIf F.Type = DAO.DataTypeEnum.dbMemo Then
                     result = result & LCase(F.Name) & " TEXT NULL,"
-                ElseIf F.Type = 1 Then
+                ElseIf F.Type = DAO.DataTypeEnum.dbBoolean Then
                     result = result & LCase(F.Name) & " INTEGER NULL,"
-                ElseIf F.Type = 8 Then
+                ElseIf F.Type = DAO.DataTypeEnum.dbDate Then
                     result = result & LCase(F.Name) & " TEXT NULL,"
                 End If
             End If

@@ -366,11 +366,11 @@ Partial Public Class DraleRex
                         Throw New Exception("Error-Edit " & Rst.Name & "-" & errorMessage)
                     End If
 
-                    If Rst.Fields(fieldName).Type = 1 Then 'yes/no
+                    If Rst.Fields(fieldName).Type = DAO.DataTypeEnum.dbBoolean Then 'yes/no
                         Rst.Fields(fieldName).Value = PBS.fnTrue(fieldValue)
                     End If
 
-                    If Rst.Fields(fieldName).Type = 8 Then 'dates
+                    If Rst.Fields(fieldName).Type = DAO.DataTypeEnum.dbDate Then 'dates
                         Dim x As Object = fieldValue
                         If IsDate(x) Then
                             Rst.Fields(fieldName).Value = CDate(x)
@@ -379,7 +379,7 @@ Partial Public Class DraleRex
                         End If
                     End If
 
-                    If Rst.Fields(fieldName).Type = 10 Then 'texts
+                    If Rst.Fields(fieldName).Type = DAO.DataTypeEnum.dbText Then 'texts
                         If fieldValue = "" Then
                             Rst.Fields(fieldName).Value = DBNull.Value
                         Else
@@ -397,11 +397,11 @@ Partial Public Class DraleRex
                         Throw New Exception("Error-Edit " & Rst1.Name & "-" & errorMessage)
                     End If
 
-                    If Rst1.Fields(fieldName).Type = 1 Then 'yes/no
+                    If Rst1.Fields(fieldName).Type = DAO.DataTypeEnum.dbBoolean Then 'yes/no
                         Rst1.Fields(fieldName).Value = PBS.fnTrue(fieldValue)
                     End If
 
-                    If Rst1.Fields(fieldName).Type = 8 Then 'dates
+                    If Rst1.Fields(fieldName).Type = DAO.DataTypeEnum.dbDate Then 'dates
                         Dim x As Object = fieldValue
                         If IsDate(x) Then
                             Rst1.Fields(fieldName).Value = CDate(x)
@@ -410,7 +410,7 @@ Partial Public Class DraleRex
                         End If
                     End If
 
-                    If Rst1.Fields(fieldName).Type = 10 Then 'texts
+                    If Rst1.Fields(fieldName).Type = DAO.DataTypeEnum.dbText Then 'texts
                         If fieldValue = "" Then
                             Rst1.Fields(fieldName).Value = DBNull.Value
                         Else
@@ -427,11 +427,11 @@ Partial Public Class DraleRex
                         Throw New Exception("Error-Edit " & Rst2.Name & "-" & errorMessage)
                     End If
 
-                    If Rst2.Fields(fieldName).Type = 1 Then 'yes/no
+                    If Rst2.Fields(fieldName).Type = DAO.DataTypeEnum.dbBoolean Then 'yes/no
                         Rst2.Fields(fieldName).Value = PBS.fnTrue(fieldValue)
                     End If
 
-                    If Rst2.Fields(fieldName).Type = 8 Then 'dates
+                    If Rst2.Fields(fieldName).Type = DAO.DataTypeEnum.dbDate Then 'dates
                         Dim x As Object = fieldValue
                         If IsDate(x) Then
                             Rst2.Fields(fieldName).Value = CDate(x)
@@ -440,7 +440,7 @@ Partial Public Class DraleRex
                         End If
                     End If
 
-                    If Rst2.Fields(fieldName).Type = 10 Then 'texts
+                    If Rst2.Fields(fieldName).Type = DAO.DataTypeEnum.dbText Then 'texts
                         If fieldValue = "" Then
                             Rst2.Fields(fieldName).Value = DBNull.Value
                         Else

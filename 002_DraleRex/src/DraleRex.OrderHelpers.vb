@@ -225,12 +225,12 @@ Partial Public Class DraleRex
                     '  7 - Double
                     '  8 - Date
                     ' 10 - Text
-                    If FieldType = 10 Then C.DataType = System.Type.GetType("System.String")
-                    If FieldType = 8 Then C.DataType = System.Type.GetType("System.DateTime")
+                    If FieldType = DAO.DataTypeEnum.dbText Then C.DataType = System.Type.GetType("System.String")
+                    If FieldType = DAO.DataTypeEnum.dbDate Then C.DataType = System.Type.GetType("System.DateTime")
                     ' Long, Currency, Single and Double all become Double; any type not mapped
                     ' here stays String.
-                    If FieldType = 4 Or FieldType = 5 Or FieldType = 6 Or FieldType = 7 Then C.DataType = System.Type.GetType("System.Double")
-                    If FieldType = 1 Then C.DataType = System.Type.GetType("System.Boolean")
+                    If FieldType = DAO.DataTypeEnum.dbLong Or FieldType = DAO.DataTypeEnum.dbCurrency Or FieldType = DAO.DataTypeEnum.dbSingle Or FieldType = DAO.DataTypeEnum.dbDouble Then C.DataType = System.Type.GetType("System.Double")
+                    If FieldType = DAO.DataTypeEnum.dbBoolean Then C.DataType = System.Type.GetType("System.Boolean")
                     C.ColumnName = FieldName
                     table.Columns.Add(C)
                 End With

@@ -254,9 +254,9 @@ Partial Public Class DraleRex
                             If LCase(updateSelectedValue) = "blank" Then
                                 rsdata.Fields(updateCode).Value = System.DBNull.Value
                             Else
-                                If rsdata.Fields(updateCode).Type = 1 Then rsdata.Fields(updateCode).Value = PBS.fnTrue(updateType)
+                                If rsdata.Fields(updateCode).Type = DAO.DataTypeEnum.dbBoolean Then rsdata.Fields(updateCode).Value = PBS.fnTrue(updateType)
                                 If rsdata.Fields(updateCode).Type > 3 And rsdata.Fields(updateCode).Type < 8 Then rsdata.Fields(updateCode).Value = Val(updateType & "")
-                                If rsdata.Fields(updateCode).Type = 8 Or rsdata.Fields(updateCode).Type = 10 Or rsdata.Fields(updateCode).Type = 12 Then rsdata.Fields(updateCode).Value = Trim(updateType)
+                                If rsdata.Fields(updateCode).Type = DAO.DataTypeEnum.dbDate Or rsdata.Fields(updateCode).Type = DAO.DataTypeEnum.dbText Or rsdata.Fields(updateCode).Type = DAO.DataTypeEnum.dbMemo Then rsdata.Fields(updateCode).Value = Trim(updateType)
                             End If
 
                             UpdateRec(rsdata)

@@ -152,11 +152,11 @@ Partial Public Class DraleRex
                 strFldName = fld.Name
                 Dim col As New DataColumn(strFldName)
                 col.DataType = System.Type.GetType("System.String")
-                If rsProduct.Fields(strFldName).Type = 8 Then
+                If rsProduct.Fields(strFldName).Type = DAO.DataTypeEnum.dbDate Then
                     col.DataType = System.Type.GetType("System.DateTime")
-                ElseIf rsProduct.Fields(strFldName).Type = 4 Or rsProduct.Fields(strFldName).Type = 5 Or rsProduct.Fields(strFldName).Type = 6 Or rsProduct.Fields(strFldName).Type = 7 Then
+                ElseIf rsProduct.Fields(strFldName).Type = DAO.DataTypeEnum.dbLong Or rsProduct.Fields(strFldName).Type = DAO.DataTypeEnum.dbCurrency Or rsProduct.Fields(strFldName).Type = DAO.DataTypeEnum.dbSingle Or rsProduct.Fields(strFldName).Type = DAO.DataTypeEnum.dbDouble Then
                     col.DataType = System.Type.GetType("System.Double")
-                ElseIf rsProduct.Fields(strFldName).Type = 1 Then
+                ElseIf rsProduct.Fields(strFldName).Type = DAO.DataTypeEnum.dbBoolean Then
                     col.DataType = System.Type.GetType("System.Boolean")
                 End If
                 col.ColumnName = strFldName

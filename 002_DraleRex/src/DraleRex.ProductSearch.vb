@@ -135,11 +135,11 @@ Inherits System.Web.UI.Page
                 Dim columnName As String = fld.Name
                 Dim Column As New DataColumn(columnName)
                 Column.DataType = System.Type.GetType("System.String")
-                If BOC.Fields(columnName).Type = 8 Then
+                If BOC.Fields(columnName).Type = DAO.DataTypeEnum.dbDate Then
                     Column.DataType = System.Type.GetType("System.DateTime")
-                ElseIf BOC.Fields(columnName).Type = 4 Or BOC.Fields(columnName).Type = 5 Or BOC.Fields(columnName).Type = 6 Or BOC.Fields(columnName).Type = 7 Then
+                ElseIf BOC.Fields(columnName).Type = DAO.DataTypeEnum.dbLong Or BOC.Fields(columnName).Type = DAO.DataTypeEnum.dbCurrency Or BOC.Fields(columnName).Type = DAO.DataTypeEnum.dbSingle Or BOC.Fields(columnName).Type = DAO.DataTypeEnum.dbDouble Then
                     Column.DataType = System.Type.GetType("System.Double")
-                ElseIf BOC.Fields(columnName).Type = 1 Then
+                ElseIf BOC.Fields(columnName).Type = DAO.DataTypeEnum.dbBoolean Then
                     Column.DataType = System.Type.GetType("System.Boolean")
                 End If
                 Column.ColumnName = columnName

@@ -242,18 +242,18 @@ Partial Public Class DraleRex
                         For nFld = 0 To NumEntries
                             nm = LCase(valueList(nFld))
                             If nm <> "uid" And nm <> "recordcount" Then
-                                If rs1.Fields(nm).Type = 10 Then
+                                If rs1.Fields(nm).Type = DAO.DataTypeEnum.dbText Then
                                     'treat this as a text field and trim as necessary
                                     If Values(nFld) > "" Then
                                         rs1.Fields(nm).Value = Trim(Left(Values(nFld), rs1.Fields(nm).Size) & "")
                                     Else
                                         rs1.Fields(nm).Value = System.DBNull.Value         'needed to make sure blank fields are Null in recordset
                                     End If
-                                ElseIf rs1.Fields(nm).Type = 4 Or rs1.Fields(nm).Type = 5 Or rs1.Fields(nm).Type = 6 Or rs1.Fields(nm).Type = 7 Then
+                                ElseIf rs1.Fields(nm).Type = DAO.DataTypeEnum.dbLong Or rs1.Fields(nm).Type = DAO.DataTypeEnum.dbCurrency Or rs1.Fields(nm).Type = DAO.DataTypeEnum.dbSingle Or rs1.Fields(nm).Type = DAO.DataTypeEnum.dbDouble Then
                                     rs1.Fields(nm).Value = Val(Values(nFld) & "")
-                                ElseIf rs1.Fields(nm).Type = 8 Then
+                                ElseIf rs1.Fields(nm).Type = DAO.DataTypeEnum.dbDate Then
                                     If IsDate(Values(nFld)) Then rs1.Fields(nm).Value = Values(nFld)
-                                ElseIf rs1.Fields(nm).Type = 1 Then     'handle boolean field
+                                ElseIf rs1.Fields(nm).Type = DAO.DataTypeEnum.dbBoolean Then     'handle boolean field
                                     If LCase(Values(nFld)) = "true" Or Val(Values(nFld)) = -1 Then rs1.Fields(nm).Value = -1 Else rs1.Fields(nm).Value = 0
                                 Else
                                     If Values(nFld) > "" Then rs1.Fields(nm).Value = Values(nFld) Else rs1.Fields(nm).Value = System.DBNull.Value              'needed to make sure blank fields are Null in recordset
