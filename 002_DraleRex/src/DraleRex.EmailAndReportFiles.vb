@@ -261,7 +261,7 @@ Partial Public Class DraleRex
                 If output > "" Then
                     output = output & "~|"
                 End If
-                fileName = fileName.Replace(Chr(0), " ")
+                fileName = fileName.Replace(vbNullChar, " ")
 
                 y = y + 1
                 output = output & Trim(Str(y)) & delim & fileName & delim & Format(fileInfo.LastWriteTime, "yyyyMMddHHmmss") & delim & fileInfo.Length
@@ -297,7 +297,7 @@ Partial Public Class DraleRex
                 If output > "" Then
                     output = output & "~|"
                 End If
-                fileName = fileName.Replace(Chr(0), " ")
+                fileName = fileName.Replace(vbNullChar, " ")
 
                 y = y + 1
                 output = output & Trim(Str(y)) & delim & fileName & delim & Format(fileInfo.LastWriteTime, "yyyyMMddHHmmss") & delim & fileInfo.Length

@@ -41,7 +41,7 @@ Partial Public Class DraleRex
                 Dim fn As String
                 fn = file.Name
                 If titleDX > "" Then titleDX = titleDX & "~|"
-                fn = fn.Replace(Chr(0), " ")
+                fn = fn.Replace(vbNullChar, " ")
                 fx = fx + 1
                 titleDX = titleDX & Trim(Str(fx)) & "~_" & fn & "~_" & file.Length
             Next

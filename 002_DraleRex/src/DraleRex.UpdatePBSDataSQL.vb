@@ -214,7 +214,7 @@ Partial Public Class DraleRex
 
                 Using fs As FileStream = New FileStream(dbLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                     Dim tw As StreamWriter = New StreamWriter(fs)
-                    tw.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & sPostingUID & " " & sDOCType & " " & dxs.Replace(Chr(13), "").Replace(Chr(10), ""))
+                    tw.WriteLine(Now.ToString("dd/MMM/yyyy HH:mm:ss") & " " & sPostingUID & " " & sDOCType & " " & dxs.Replace(vbCr, "").Replace(vbLf, ""))
                     tw.Flush()
                     tw.Close()
                 End Using
