@@ -123,7 +123,7 @@ Partial Public Class DraleRex
 
             col(0) = String.Join("~_", line)
 
-            Dim rs As String
+            Dim salesSQL As String
             Dim ctr As Integer
             Dim SupAvailable As Double
             Dim SupplierID As String
@@ -132,76 +132,76 @@ Partial Public Class DraleRex
             SupplierID = getO(orderO, 1, "SuppCode")
 
 
-            rs = ""
-            rs = "Select stktrans.part, sum(stktrans.supp) as unitSales from stktrans " &
+            salesSQL = ""
+            salesSQL = "Select stktrans.part, sum(stktrans.supp) as unitSales from stktrans " &
                  "inner join product on product.part = stktrans.part "
 
-            If IsDate(getO(orderO, 1, "FromDate")) Then rs = rs & " where  stktrans.duedate >= #" & getO(orderO, 1, "FromDate") & "#"
-            If IsDate(getO(orderO, 1, "ToDate")) Then rs = rs & " and stktrans.duedate <= #" & getO(orderO, 1, "ToDate") & "#"
-            If Trim(getO(orderO, 1, "FromInvoice")) > "" Then rs = rs & " and stktrans.id >= 'IE" & Replace(getO(orderO, 1, "FromInvoice"), "'", "''") & "'"
-            If Trim(getO(orderO, 1, "ToInvoice")) > "" Then rs = rs & " and stktrans.id <= 'IE" & Replace(getO(orderO, 1, "ToInvoice"), "'", "''") & "'"
-            rs = rs & " and stktrans.ID Like 'IE*' "
+            If IsDate(getO(orderO, 1, "FromDate")) Then salesSQL = salesSQL & " where  stktrans.duedate >= #" & getO(orderO, 1, "FromDate") & "#"
+            If IsDate(getO(orderO, 1, "ToDate")) Then salesSQL = salesSQL & " and stktrans.duedate <= #" & getO(orderO, 1, "ToDate") & "#"
+            If Trim(getO(orderO, 1, "FromInvoice")) > "" Then salesSQL = salesSQL & " and stktrans.id >= 'IE" & Replace(getO(orderO, 1, "FromInvoice"), "'", "''") & "'"
+            If Trim(getO(orderO, 1, "ToInvoice")) > "" Then salesSQL = salesSQL & " and stktrans.id <= 'IE" & Replace(getO(orderO, 1, "ToInvoice"), "'", "''") & "'"
+            salesSQL = salesSQL & " and stktrans.ID Like 'IE*' "
 
             If Not fnTrue(getO(orderO, 1, "SecondarySupplier")) Then
-                rs = rs & " and Product.PrefSupp='" & Replace(SupplierID, "'", "''") & "'"
+                salesSQL = salesSQL & " and Product.PrefSupp='" & Replace(SupplierID, "'", "''") & "'"
             Else
-                rs = rs & " and Product.PrefSupp2='" & Replace(SupplierID, "'", "''") & "'"
+                salesSQL = salesSQL & " and Product.PrefSupp2='" & Replace(SupplierID, "'", "''") & "'"
             End If
 
             If Trim(getO(orderO, 1, "GrpCode")) > "" Then
                 If Not fnTrue(getO(orderO, 1, "ExcludeGrpCode")) Then
-                    rs = rs & " and Product.GrpCode = '" & Replace(Trim(getO(orderO, 1, "GrpCode")), "'", "''") & "'"
+                    salesSQL = salesSQL & " and Product.GrpCode = '" & Replace(Trim(getO(orderO, 1, "GrpCode")), "'", "''") & "'"
                 Else
-                    rs = rs & " and Product.GrpCode <> '" & Replace(Trim(getO(orderO, 1, "GrpCode")), "'", "''") & "'"
+                    salesSQL = salesSQL & " and Product.GrpCode <> '" & Replace(Trim(getO(orderO, 1, "GrpCode")), "'", "''") & "'"
                 End If
             End If
 
 
 
             If fnTrue(getO(orderO, 1, "ExcludeZZ")) Then
-                rs = rs & " and (product.grpcode <>'ZZ' or isnull(grpcode)=true) "
+                salesSQL = salesSQL & " and (product.grpcode <>'ZZ' or isnull(grpcode)=true) "
             End If
 
             If Trim(getO(orderO, 1, "SubGroup")) > "" Then
                 If Not fnTrue(getO(orderO, 1, "ExcludeSubGroup")) Then
-                    rs = rs & " and Product.SubGroup = '" & Replace(Trim(getO(orderO, 1, "SubGroup")), "'", "''") & "'"
+                    salesSQL = salesSQL & " and Product.SubGroup = '" & Replace(Trim(getO(orderO, 1, "SubGroup")), "'", "''") & "'"
                 Else
-                    rs = rs & " and  Product.SubGroup <> '" & Replace(Trim(getO(orderO, 1, "SubGroup")), "'", "''") & "'"
+                    salesSQL = salesSQL & " and  Product.SubGroup <> '" & Replace(Trim(getO(orderO, 1, "SubGroup")), "'", "''") & "'"
                 End If
             End If
 
             If Trim(getO(orderO, 1, "Category")) > "" Then
                 If Not fnTrue(getO(orderO, 1, "ExcludeCategory")) Then
-                    rs = rs & " and  Product.Category = '" & Replace(Trim(getO(orderO, 1, "Category")), "'", "''") & "'"
+                    salesSQL = salesSQL & " and  Product.Category = '" & Replace(Trim(getO(orderO, 1, "Category")), "'", "''") & "'"
                 Else
-                    rs = rs & " and  Product.Category <> '" & Replace(Trim(getO(orderO, 1, "Category")), "'", "''") & "'"
+                    salesSQL = salesSQL & " and  Product.Category <> '" & Replace(Trim(getO(orderO, 1, "Category")), "'", "''") & "'"
                 End If
             End If
 
 
             If Trim(getO(orderO, 1, "Location")) > "" Then
                 If Trim(getO(orderO, 1, "ToLocation")) = "" Then
-                    rs = rs & " and  Product.Location = '" & Replace(Trim(getO(orderO, 1, "Location")), "'", "''") & "'"
+                    salesSQL = salesSQL & " and  Product.Location = '" & Replace(Trim(getO(orderO, 1, "Location")), "'", "''") & "'"
                 Else
-                    rs = rs & " and  Product.Location >= '" & Replace(Trim(getO(orderO, 1, "Location")), "'", "''") & "'"
-                    rs = rs & " and Product. Location <= '" & Replace(Trim(getO(orderO, 1, "ToLocation")), "'", "''") & "'"
+                    salesSQL = salesSQL & " and  Product.Location >= '" & Replace(Trim(getO(orderO, 1, "Location")), "'", "''") & "'"
+                    salesSQL = salesSQL & " and Product. Location <= '" & Replace(Trim(getO(orderO, 1, "ToLocation")), "'", "''") & "'"
                 End If
             End If
 
 
             If Trim(WHArea) > "" And UCase(Trim(WHArea)) <> "CONSOLIDATED" And UCase(Trim(WHArea)) <> "ALL" Then
-                rs = rs & " and  Stktrans.FromArea = '" & Replace(WHArea, "'", "''") & "'"
+                salesSQL = salesSQL & " and  Stktrans.FromArea = '" & Replace(WHArea, "'", "''") & "'"
             End If
 
-            If fnTrue(getO(orderO, 1, "ActiveOnly")) Then rs = rs & " and  Product.Active = true  "
-            If fnTrue(getO(orderO, 1, "Air")) Then rs = rs & " and Product.Air = true  "
-            If fnTrue(getO(orderO, 1, "Sea")) Then rs = rs & " and Product.Sea = true  "
+            If fnTrue(getO(orderO, 1, "ActiveOnly")) Then salesSQL = salesSQL & " and  Product.Active = true  "
+            If fnTrue(getO(orderO, 1, "Air")) Then salesSQL = salesSQL & " and Product.Air = true  "
+            If fnTrue(getO(orderO, 1, "Sea")) Then salesSQL = salesSQL & " and Product.Sea = true  "
 
 
-            rs = rs & " GROUP BY Stktrans.Part"
+            salesSQL = salesSQL & " GROUP BY Stktrans.Part"
 
 
-            rs2 = PBSdb.OpenRecordset(rs)
+            rs2 = PBSdb.OpenRecordset(salesSQL)
 
             Dim sw As New Stopwatch
             Dim productqty As Double
