@@ -350,9 +350,7 @@ Partial Public Class DraleRex
 
             End With
         Catch ex As Exception
-            Dim errs As String
-            errs = "!" & ex.Message
-            GetDX = errs
+            GetDX = "!" & ex.Message
             If RS IsNot Nothing Then RS.Close()
             If db1 IsNot Nothing Then db1.Close()
         End Try

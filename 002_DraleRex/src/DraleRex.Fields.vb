@@ -144,8 +144,7 @@ Partial Public Class DraleRex
             GetFieldsDX = ReturnStr
         Catch ex As Exception
             PBS.CloseAll(rs, dbPC)
-            Dim emsg As String = "!" & ex.Message
-            GetFieldsDX = emsg
+            GetFieldsDX = "!" & ex.Message
         End Try
     End Function
 
@@ -232,8 +231,7 @@ Partial Public Class DraleRex
             GetTableFieldsDX = CompleteReturnStr
         Catch ex As Exception
             PBS.CloseAll(db_path)
-            Dim emsg As String = "!" & ex.Message
-            GetTableFieldsDX = emsg
+            GetTableFieldsDX = "!" & ex.Message
         End Try
     End Function
 
@@ -282,8 +280,7 @@ Partial Public Class DraleRex
             ReturnStr = String.Join("~|", totals)
             GetFieldsSQLDX = ReturnStr
         Catch ex As Exception
-            Dim emsg As String = "!" & ex.Message
-            GetFieldsSQLDX = emsg
+            GetFieldsSQLDX = "!" & ex.Message
         End Try
         con.Close()
     End Function

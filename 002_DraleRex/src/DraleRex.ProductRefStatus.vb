@@ -48,8 +48,7 @@ Partial Public Class DraleRex
             If File.Exists("c:\ab_order.txt") Then
                 Dim myFile As System.IO.StreamReader
                 myFile = System.IO.File.OpenText("c:\ab_order.txt")
-                Dim dx3 As String = myFile.ReadToEnd
-                dx = dx3
+                dx = myFile.ReadToEnd
                 myFile.Close()
             End If
             dx = dx.Replace(vbCr, "")
