@@ -228,8 +228,8 @@ Partial Public Class DraleRex
                 End If
                 ds2(r + 1) = String.Join("~_", ds1)
             Next
-            Dim errs As String
-            errs = String.Join("~|", ds2)
+            Dim resultStr As String
+            resultStr = String.Join("~|", ds2)
 
             ds.Clear()
             baseRS.Close()
@@ -237,7 +237,7 @@ Partial Public Class DraleRex
             ref.Close()
             ref = Nothing
             sw.Stop()
-            GetCatalogRefCDX = errs
+            GetCatalogRefCDX = resultStr
 
         Catch ex As Exception
             errstr = "!" & ex.Message
