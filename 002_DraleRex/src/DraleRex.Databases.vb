@@ -117,10 +117,10 @@ Partial Public Class DraleRex
 
             If InStr(LCase(toDB), "pbs.mdb") > 0 Then
                 Dim rs = TDB.OpenTable("Info")
-                Dim res3Date As Date = CDate(rs.Fields("LastDate").Value)
+                Dim toLastDate As Date = CDate(rs.Fields("LastDate").Value)
 
                 Dim rs1 = FDB.OpenTable("Info")
-                Dim stockDate As Date = CDate(rs1.Fields("LastDate").Value)
+                Dim fromLastDate As Date = CDate(rs1.Fields("LastDate").Value)
 
                 rs.Edit()
                 rs.Fields("LastDate").Value = rs1.Fields("LastDate").Value
