@@ -34,12 +34,12 @@ Partial Public Class DraleRex
             wdb = de.OpenDatabase(db, , True, "")
             rs = wdb.OpenRecordset(TableName)
 
-            Dim idf1, idx2 As Index
+            Dim idx1, idx2 As Index
             Dim cnt1, cnt2, Matched As Integer
-            idf1 = Nothing : idx2 = Nothing : cnt1 = 0 : cnt2 = 0
+            idx1 = Nothing : idx2 = Nothing : cnt1 = 0 : cnt2 = 0
 
-            idf1 = wdb.TableDefs(TableName).Indexes(Index1)
-            cnt1 = idf1.Fields.count
+            idx1 = wdb.TableDefs(TableName).Indexes(Index1)
+            cnt1 = idx1.Fields.count
             If Index2 > "" Then
                 idx2 = wdb.TableDefs(TableName).Indexes(Index2)
                 cnt2 = idx2.Fields.count
@@ -50,15 +50,15 @@ Partial Public Class DraleRex
                 Matched = 0
                 rs.Index = Index1
                 If Trim(Index1) > "" Then
-                    If Trim(dtb.Rows(i).Item(idf1.Fields(0).name) & "") > "" Then
+                    If Trim(dtb.Rows(i).Item(idx1.Fields(0).name) & "") > "" Then
                         If cnt1 = 1 Then
-                            rs.Seek("=", dtb.Rows(i).Item(idf1.Fields(0).name))
+                            rs.Seek("=", dtb.Rows(i).Item(idx1.Fields(0).name))
                         End If
                         If cnt1 = 2 Then
-                            rs.Seek("=", dtb.Rows(i).Item(idf1.Fields(0).name), dtb.Rows(i).Item(idf1.Fields(1).name))
+                            rs.Seek("=", dtb.Rows(i).Item(idx1.Fields(0).name), dtb.Rows(i).Item(idx1.Fields(1).name))
                         End If
                         If cnt1 = 3 Then
-                            rs.Seek("=", dtb.Rows(i).Item(idf1.Fields(0).name), dtb.Rows(i).Item(idf1.Fields(1).name), dtb.Rows(i).Item(idf1.Fields(2).name))
+                            rs.Seek("=", dtb.Rows(i).Item(idx1.Fields(0).name), dtb.Rows(i).Item(idx1.Fields(1).name), dtb.Rows(i).Item(idx1.Fields(2).name))
                         End If
                         If cnt1 <= 3 AndAlso Not rs.NoMatch Then Matched = -1
                     End If
