@@ -125,9 +125,8 @@ Partial Public Class DraleRex
                                 End If
                             End If
                             CRefPrice = Val(rsRefPart.Fields("PriceA").Value & "")
-                            Dim x5 As Double = Val(rsRefPart.Fields("Cost").Value & "")
                             CustomerDisc = ""
-                            STRinf(Cost) = Format(x5, "#####0.00")
+                            STRinf(Cost) = Format(Val(rsRefPart.Fields("Cost").Value & ""), "#####0.00")
 
                             STRinf(Status) = Trim(rsRefPart.Fields("Status").Value & "")
                             STRinf(Rem1) = ""
@@ -186,9 +185,8 @@ Partial Public Class DraleRex
                                 End If
                             End If
                             CRefPrice = Val(rsRef.Fields("PriceA").Value & "")
-                            Dim x5 As Double = Val(rsRef.Fields("Cost").Value & "")
                             CustomerDisc = ""
-                            STRinf(Cost) = Format(x5, "#####0.00")
+                            STRinf(Cost) = Format(Val(rsRef.Fields("Cost").Value & ""), "#####0.00")
                             STRinf(Status) = Trim(rsRef.Fields("Status").Value & "")
                             STRinf(Rem1) = ""
                             If STRinf.Length > Lic Then
