@@ -193,17 +193,17 @@ Public Class UpdatePbsData
                         For fld = 0 To addUID - 1
                             fldName = LCase(dxField(fld))
                             If fldName <> "uid" And fldName <> "recordcount" Then
-                                If rcdSet1.Fields(fldName).Type = 10 Then
+                                If rcdSet1.Fields(fldName).Type = DAO.DataTypeEnum.dbText Then
                                     If fldData(fld) > "" Then
                                         rcdSet1.Fields(fldName).Value = Trim$(Left$(fldData(fld), rcdSet1.Fields(fldName).Size))
                                     Else
                                         rcdSet1.Fields(fldName).Value = DBNull.Value
                                     End If
-                                ElseIf rcdSet1.Fields(fldName).Type = 4 Or rcdSet1.Fields(fldName).Type = 5 Or rcdSet1.Fields(fldName).Type = 6 Or rcdSet1.Fields(fldName).Type = 7 Then
+                                ElseIf rcdSet1.Fields(fldName).Type = DAO.DataTypeEnum.dbLong Or rcdSet1.Fields(fldName).Type = DAO.DataTypeEnum.dbCurrency Or rcdSet1.Fields(fldName).Type = DAO.DataTypeEnum.dbSingle Or rcdSet1.Fields(fldName).Type = DAO.DataTypeEnum.dbDouble Then
                                     rcdSet1.Fields(fldName).Value = Val(fldData(fld))
-                                ElseIf rcdSet1.Fields(fldName).Type = 8 Then
+                                ElseIf rcdSet1.Fields(fldName).Type = DAO.DataTypeEnum.dbDate Then
                                     If IsDate(fldData(fld)) = True Then rcdSet1.Fields(fldName).Value = fldData(fld)
-                                ElseIf rcdSet1.Fields(fldName).Type = 1 Then
+                                ElseIf rcdSet1.Fields(fldName).Type = DAO.DataTypeEnum.dbBoolean Then
                                     If LCase(fldData(fld)) = "true" Or Val(fldData(fld)) = -1 Then
                                         rcdSet1.Fields(fldName).Value = -1
                                     Else
