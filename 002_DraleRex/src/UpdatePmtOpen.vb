@@ -534,8 +534,8 @@ Public Class UpdatePmtOpen
                 ' counts calendar months, not days. Example: posting month March and due month
                 ' January differ by 2, giving bucket "S". An invoice due in a later month has
                 ' Age1 > Age2 and stays "F".
-                Age1 = ((CType(DueDate, Date).Year * 12) + CType(DueDate, Date).Month)
-                Age2 = ((CType(PbsDateDT, Date).Year * 12) + CType(PbsDateDT, Date).Month)
+                Age1 = ((DueDate.Year * 12) + DueDate.Month)
+                Age2 = ((PbsDateDT.Year * 12) + PbsDateDT.Month)
                 ApplyAge = "F"
 
                 If Age1 = Age2 Then ApplyAge = "C"
@@ -579,7 +579,7 @@ Public Class UpdatePmtOpen
                     ' current GLInfo record. Here everything three or more months back goes to
                     ' G90, with no separate 120-day bucket.
                     Dim GLDate As Date = GLInfoSet.Fields("GLDate").Value
-                    Age2 = ((CType(GLDate, Date).Year * 12) + CType(GLDate, Date).Month)
+                    Age2 = ((GLDate.Year * 12) + GLDate.Month)
                     ApplyAge = "F"
                     If Age1 = Age2 Then ApplyAge = "C"
                     If Age1 = Age2 - 1 Then ApplyAge = "T"
