@@ -69,11 +69,11 @@ Partial Public Class UpdateSupplierOrder
             If AuthCode > "" Then
                 s += ",SalesMan ='" & SqlText(AuthCode) & "'"
             End If
-            s += ",Subtotal = " & Val(CDbl(SubTotal))
-            s += ",SalesTax = " & Val(CDbl(SalesTax))
+            s += ",Subtotal = " & Val(SubTotal)
+            s += ",SalesTax = " & Val(SalesTax)
             ' GST holds the same amount as SalesTax.
-            s += ",GST = " & Val(CDbl(SalesTax))
-            s += ",Total = " & Val(CDbl(Total))
+            s += ",GST = " & Val(SalesTax)
+            s += ",Total = " & Val(Total)
 
             s += " where ID = '" & SqlText(OrderNo) & "'"
             PBS.UpdateD(s)

@@ -155,8 +155,8 @@ Partial Public Class UpdateSupplierOrder
             Scan = CInt(Val(PBS.getO(pbsO, 1, "Scan")))
             SupplierCode = Trim(PBS.getO(pbsO, 1, "SuppCode"))
             SupplierOrdNo = Trim(PBS.getO(pbsO, 1, "SupplierOrdNo"))
-            CsgnWH = Trim(CStr(Infoset.Fields("CsgnWH").Value & ""))
-            PbsDate = Trim(CStr(Infoset.Fields("PbsDate").Value & ""))
+            CsgnWH = Trim(Infoset.Fields("CsgnWH").Value & "")
+            PbsDate = Trim(Infoset.Fields("PbsDate").Value & "")
             CsgnYN = CBool(Infoset.Fields("CsgnYn").Value & "")
             PBSUser = PBS.getO(pbsO, 1, "PBSUser")
             GSTIncPrice = CBool(Pbsinfoset.Fields("GSTIncPrice").Value)
@@ -170,7 +170,7 @@ Partial Public Class UpdateSupplierOrder
             EntryDate = CStr(Infoset.Fields("PbsDate").Value)
             DueDate = Trim(PBS.getO(pbsO, 1, "ShipDate"))
             EntryDateDT = CDate(Infoset.Fields("PbsDate").Value)
-            PBSDateDT = CDate(Trim(CStr(Infoset.Fields("PbsDate").Value & "")))
+            PBSDateDT = CDate(Trim(Infoset.Fields("PbsDate").Value & ""))
             DueDateDT = CDate(Trim(PBS.getO(pbsO, 1, "ShipDate")))
             COReference = Trim(PBS.getO(pbsO, 1, "COReference"))
             InvType = Trim(PBS.getO(pbsO, 1, "InvType"))
@@ -186,9 +186,9 @@ Partial Public Class UpdateSupplierOrder
             sCheckSQL = sCheckSQL & "and SuppCode ='" & Replace(PBS.getO(pbsO, 1, "SuppCode"), "'", "''") & "' and trntype = 'SO' order By UID Desc"
             rsCheck = Pbsdb.OpenRecordset(sCheckSQL)
             If rsCheck.RecordCount > 0 Then
-                If Trim(CStr(rsCheck.Fields("SuppCode").Value & "")) = Trim(PBS.getO(pbsO, 1, "SuppCode")) Then
+                If Trim(rsCheck.Fields("SuppCode").Value & "") = Trim(PBS.getO(pbsO, 1, "SuppCode")) Then
                     If Trim(PBS.getO(pbsO, 1, "BatchID")) > "0" Then
-                        If Trim(CStr(rsCheck.Fields("BatchID").Value & "")) = Trim(PBS.getO(pbsO, 1, "BatchID")) Then
+                        If Trim(rsCheck.Fields("BatchID").Value & "") = Trim(PBS.getO(pbsO, 1, "BatchID")) Then
                             rsCheck.Close()
                             Throw New Exception("Duplicate: This Goods In has already processed so it was not updated again. If this continues to happen please advise Jalnotia Software...")
                         End If
