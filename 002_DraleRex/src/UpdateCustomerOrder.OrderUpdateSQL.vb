@@ -410,7 +410,7 @@ Partial Public Class UpdateCustomerOrder
 
         ' Str puts a leading space before positive numbers, and Trim removes it. For example,
         ' prefix INV and 1235 give INV1235.
-        Return Trim(CStr(Businfoset.Fields("Prefix").Value & "")) & Trim(Str(NextNumber))
+        Return Trim(Businfoset.Fields("Prefix").Value & "") & Trim(Str(NextNumber))
 
     End Function
 
