@@ -1058,7 +1058,7 @@ Public Class UpdateGoodsImport
                     End If
 
                     ' ********************************  Sales  Order Invoice *******************************************
-                    If Trim(Trim(getO(pbsO, 1, "OrderNo"))) > "" Then
+                    If Trim(getO(pbsO, 1, "OrderNo")) > "" Then
                         ' Only an existing SOInv row for this supplier, order and part is updated.
                         ' None is created.
                         SOInvSet.Seek("=", Supplier, Trim(getO(pbsO, 1, "OrderNo")), Trim(Part))
