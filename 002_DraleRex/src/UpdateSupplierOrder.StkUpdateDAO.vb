@@ -14,10 +14,10 @@ Partial Public Class UpdateSupplierOrder
 
         Dim i As Integer 'Counters
         Dim Part, MPart, OrigPart, pSuppart As String
-        Dim SpyStr As String
+        Dim sqlStr As String
         Dim f1 As String
 
-        Dim Priceptr, Ltonptr As Double
+        Dim Price, Nett As Double
         Dim Qty, OrderUnit As Single
         Dim xFromArea As String
 
@@ -43,8 +43,8 @@ Partial Public Class UpdateSupplierOrder
                 ' Val turns non-numeric or empty text into 0, so a bad quantity or price is posted
                 ' as zero.
                 Qty = Val(getO(stkO, i, "Ord"))
-                Priceptr = Val(getO(stkO, i, "Price"))
-                Ltonptr = Val(getO(stkO, i, "Nett"))
+                Price = Val(getO(stkO, i, "Price"))
+                Nett = Val(getO(stkO, i, "Nett"))
                 ' A trimmed part compares greater than 20 spaces when it starts with a character
                 ' above a space, so blank parts fall to the misc branch.
                 If Part > Space(20) Then
@@ -64,7 +64,7 @@ Partial Public Class UpdateSupplierOrder
                         ' differs from the stored order. An unchanged recall leaves product and
                         ' area totals alone, so re-importing the same order does not count it
                         ' twice.
-                        If Part <> Trim(StkOrderSet.Fields("Part").Value & "") Or Qty <> Val(StkOrderSet.Fields("Ord").Value & "") Or Priceptr <> Val(StkOrderSet.Fields("Price").Value & "") Or xFromArea <> Trim(StkOrderSet.Fields("FromArea").Value & "") Then
+                        If Part <> Trim(StkOrderSet.Fields("Part").Value & "") Or Qty <> Val(StkOrderSet.Fields("Ord").Value & "") Or Price <> Val(StkOrderSet.Fields("Price").Value & "") Or xFromArea <> Trim(StkOrderSet.Fields("FromArea").Value & "") Then
 
                             'order change part convert to take off original part and add on new part 
                             'take off original FRom Area  The Orifinal qty and the updated price 
@@ -157,7 +157,7 @@ Partial Public Class UpdateSupplierOrder
                                 If Pbsinfoset.Fields("CodefieldasPart").Value = True Then
 
                                     If pSuppart > "" Then Prodset.Fields("Codefield").Value = Left(pSuppart, Prodset.Fields("Codefield").Size)
-                                    Prodset.Fields("CurrCost").Value = Priceptr
+                                    Prodset.Fields("CurrCost").Value = Price
 
                                 End If
 
@@ -165,7 +165,7 @@ Partial Public Class UpdateSupplierOrder
                                 ' when basecost is off and UpdateCurrentCost is 1.
                                 If Trim(Prodset.Fields("PrefSupp").Value & "") = SupplierCode Then
                                     If Infoset.Fields("basecost").Value = False Then
-                                        If Val(GetO(pbsO, 1, "UpdateCurrentCost")) = 1 Then Prodset.Fields("CurrCost").Value = Priceptr
+                                        If Val(GetO(pbsO, 1, "UpdateCurrentCost")) = 1 Then Prodset.Fields("CurrCost").Value = Price
                                     End If
                                 End If
 
@@ -212,14 +212,14 @@ Partial Public Class UpdateSupplierOrder
 
                             If Pbsinfoset.Fields("CodefieldasPart").Value = True Then
                                 If pSuppart > "" Then Prodset.Fields("Codefield").Value = Left(pSuppart, Prodset.Fields("Codefield").Size)
-                                Prodset.Fields("CurrCost").Value = Priceptr
+                                Prodset.Fields("CurrCost").Value = Price
 
                             End If
 
 
                             If Trim(Prodset.Fields("PrefSupp").Value & "") = Trim(GetO(pbsO, 1, "SuppCode")) Then
                                 If Infoset.Fields("basecost").Value = False Then
-                                    If Val(GetO(pbsO, 1, "UpdateCurrentCost")) = 1 Then Prodset.Fields("CurrCost").Value = Priceptr
+                                    If Val(GetO(pbsO, 1, "UpdateCurrentCost")) = 1 Then Prodset.Fields("CurrCost").Value = Price
                                 End If
                             End If
 
@@ -256,7 +256,7 @@ Partial Public Class UpdateSupplierOrder
                     ' Dates are stored as dd/MMM/yyyy text.
                     SOInvSet.Fields("DateOrdered").Value = DueDateDT.ToString("dd/MMM/yyyy")
                     SOInvSet.Fields("QtyOrdered").Value = Qty
-                    SOInvSet.Fields("PriceOrdered").Value = Priceptr
+                    SOInvSet.Fields("PriceOrdered").Value = Price
                     SOInvSet.Fields("Status").Value = "SO"
                     ' Lne records the 1-based row of stkO that this line came from.
                     SOInvSet.Fields("Lne").Value = i
@@ -382,10 +382,10 @@ Partial Public Class UpdateSupplierOrder
 
                         StkOrderSet.Fields("Ord").Value = Qty
                         StkOrderSet.Fields("Supp").Value = Val(getO(stkO, i, "supp"))
-                        StkOrderSet.Fields("PreTaxPrice").Value = Priceptr
+                        StkOrderSet.Fields("PreTaxPrice").Value = Price
                         StkOrderSet.Fields("SalesTax").Value = Val(getO(stkO, i, "SalesTax"))
-                        StkOrderSet.Fields("Price").Value = Priceptr
-                        StkOrderSet.Fields("FOB").Value = Priceptr
+                        StkOrderSet.Fields("Price").Value = Price
+                        StkOrderSet.Fields("FOB").Value = Price
                         StkOrderSet.Fields("Nett").Value = Val(getO(stkO, i, "Nett"))
 
                         If Prodset.NoMatch = False Then
@@ -408,7 +408,7 @@ Partial Public Class UpdateSupplierOrder
                         If Trim(getO(stkO, i, "PackSlip")) > "" Then StkOrderSet.Fields("PackSlip").Value = Left(Trim(getO(stkO, i, "PackSlip")), StkOrderSet.Fields("PackSlip").Size)
 
                         StkOrderSet.Fields("cutqty").Value = Qty
-                        StkOrderSet.Fields("RefPrice").Value = Priceptr
+                        StkOrderSet.Fields("RefPrice").Value = Price
 
 
                         ' By default the pack size is the order unit. When ROUnitQty is set,
@@ -429,7 +429,7 @@ Partial Public Class UpdateSupplierOrder
                         ' Example: pack 12, unit price 2.50 and quantity 24 give RefPrice 30 and
                         ' cutqty 2.
                         If OrderUnit > 1 Then
-                            StkOrderSet.Fields("RefPrice").Value = Priceptr * OrderUnit   'Boxes/drums etc your price is the per Unit Price from the Supplier
+                            StkOrderSet.Fields("RefPrice").Value = Price * OrderUnit   'Boxes/drums etc your price is the per Unit Price from the Supplier
 
                             If packstring > "" Then StkOrderSet.Fields("packsize").Value = Left(packstring, StkOrderSet.Fields("packsize").Size)
 
@@ -465,7 +465,7 @@ Partial Public Class UpdateSupplierOrder
                             ' An existing alternate supplier price changes only when
                             ' UpdateCurrentCost is 1. A new alternate record always takes the line
                             ' price.
-                            If Val(GetO(pbsO, 1, "UpdateCurrentCost")) = 1 Then Altset.Fields("SuppFob").Value = Priceptr
+                            If Val(GetO(pbsO, 1, "UpdateCurrentCost")) = 1 Then Altset.Fields("SuppFob").Value = Price
                             If pSuppart > "" Then Altset.Fields("SuppPart").Value = Left(pSuppart, Altset.Fields("SuppPart").Size)
                             If UpdateRec(Altset) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
 
@@ -473,7 +473,7 @@ Partial Public Class UpdateSupplierOrder
                             If AddNewRec(Altset) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
                             Altset.Fields("SuppCode").Value = Left(SupplierCode, Altset.Fields("SuppCode").Size)
                             Altset.Fields("SuppProd").Value = Part
-                            Altset.Fields("SuppFob").Value = Priceptr
+                            Altset.Fields("SuppFob").Value = Price
                             If pSuppart > "" Then Altset.Fields("SuppPart").Value = Left(pSuppart, Altset.Fields("SuppPart").Size)
                             If UpdateRec(Altset) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
                         End If
@@ -512,13 +512,13 @@ Partial Public Class UpdateSupplierOrder
                             End If
                             Rs.Close()
                         Else
-                            SpyStr = ""
-                            SpyStr = "Update stktrans set status = 'O*', Laybyord= '" & Replace(SupplierOrdNo, "'", "''") & "' , "
-                            SpyStr = SpyStr & " LaybyRef = '" & Replace(SupplierCode, "'", "''") & "' where part = '" & Replace(Part, "'", "''") & "'"
+                            sqlStr = ""
+                            sqlStr = "Update stktrans set status = 'O*', Laybyord= '" & Replace(SupplierOrdNo, "'", "''") & "' , "
+                            sqlStr = sqlStr & " LaybyRef = '" & Replace(SupplierCode, "'", "''") & "' where part = '" & Replace(Part, "'", "''") & "'"
                             ' In this SQL, * is the wildcard, so this matches every ID that begins
                             ' with CO.
-                            SpyStr = SpyStr & " and (isnull(status) or status <= 'O') and id like 'CO*'"
-                            Pbodb.Execute(SpyStr)
+                            sqlStr = sqlStr & " and (isnull(status) or status <= 'O') and id like 'CO*'"
+                            Pbodb.Execute(sqlStr)
 
 
                         End If
@@ -547,10 +547,10 @@ Partial Public Class UpdateSupplierOrder
                             End If
                             Rs.Close()
                         Else
-                            SpyStr = "Update stktrans set status = 'O*', Laybyord= '" & Replace(SupplierOrdNo, "'", "''") & "' , "
-                            SpyStr = SpyStr & " LaybyRef = '" & Replace(SupplierCode, "'", "''") & "' where part = '" & Replace(Part, "'", "''") & "'"
-                            SpyStr = SpyStr & " and (isnull(status) or status <= 'O') and id like 'JC*'"
-                            Pbsdb.Execute(SpyStr)
+                            sqlStr = "Update stktrans set status = 'O*', Laybyord= '" & Replace(SupplierOrdNo, "'", "''") & "' , "
+                            sqlStr = sqlStr & " LaybyRef = '" & Replace(SupplierCode, "'", "''") & "' where part = '" & Replace(Part, "'", "''") & "'"
+                            sqlStr = sqlStr & " and (isnull(status) or status <= 'O') and id like 'JC*'"
+                            Pbsdb.Execute(sqlStr)
 
 
                         End If
@@ -576,10 +576,10 @@ Partial Public Class UpdateSupplierOrder
                             End If
                             Rs.Close()
                         Else
-                            SpyStr = "Update stktrans set status = 'O*', Laybyord= '" & Replace(SupplierOrdNo, "'", "''") & "' , "
-                            SpyStr = SpyStr & " LaybyRef = '" & Replace(SupplierCode, "'", "''") & "' where part = '" & Replace(Part, "'", "''") & "'"
-                            SpyStr = SpyStr & " and (isnull(status) or status <= 'O') and id like 'BO*'"
-                            Pbodb.Execute(SpyStr)
+                            sqlStr = "Update stktrans set status = 'O*', Laybyord= '" & Replace(SupplierOrdNo, "'", "''") & "' , "
+                            sqlStr = sqlStr & " LaybyRef = '" & Replace(SupplierCode, "'", "''") & "' where part = '" & Replace(Part, "'", "''") & "'"
+                            sqlStr = sqlStr & " and (isnull(status) or status <= 'O') and id like 'BO*'"
+                            Pbodb.Execute(sqlStr)
 
 
                         End If
@@ -626,10 +626,10 @@ Partial Public Class UpdateSupplierOrder
                             StkOrderSet.Fields("TrnType").Value = "SO"
                             If Trim(getO(stkO, i, "Desc")) > "" Then StkOrderSet.Fields("Desc").Value = Left(Trim(getO(stkO, i, "Desc")), StkOrderSet.Fields("Desc").Size)
                             StkOrderSet.Fields("Ord").Value = Qty
-                            StkOrderSet.Fields("PreTaxPrice").Value = Priceptr
+                            StkOrderSet.Fields("PreTaxPrice").Value = Price
                             StkOrderSet.Fields("SalesTax").Value = Val(getO(stkO, i, "SalesTax"))
-                            StkOrderSet.Fields("Price").Value = Priceptr
-                            StkOrderSet.Fields("FOB").Value = Priceptr
+                            StkOrderSet.Fields("Price").Value = Price
+                            StkOrderSet.Fields("FOB").Value = Price
 
                             StkOrderSet.Fields("Nett").Value = Val(getO(stkO, i, "Nett"))
 
