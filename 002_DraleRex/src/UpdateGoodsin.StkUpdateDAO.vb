@@ -28,8 +28,8 @@ Partial Public Class UpdateGoodsin
 
 
     Private Function StkUpdateDAO() As Boolean
-        Dim TWN As Single, TOrd As Single, SQty As Single
-        Dim TNett As Double, TCost As Double, TMGC5 As Double, SQtyVal As Double
+        Dim TSupp As Single, TOrd As Single, SQty As Single
+        Dim TNett As Double, TCost As Double, UnitFreight As Double, SQtyVal As Double
         Dim OldValu As Double, NewValu As Double, mStr As String
 
         Dim xCSgnAveCost As Single, xCSgnInStkQty As Single
@@ -67,7 +67,7 @@ Partial Public Class UpdateGoodsin
 
                 If Not (Prodset.NoMatch) Then
 
-                    TWN = Val(getO(stkO, xi, "Supp"))
+                    TSupp = Val(getO(stkO, xi, "Supp"))
                     TNett = Val(getO(stkO, xi, "Nett"))
 
                     If EditRec(Prodset) = False Then
@@ -75,7 +75,7 @@ Partial Public Class UpdateGoodsin
                     End If
 
                     TCost = Val(getO(stkO, xi, "PreTax")) 'Ex Tax Price
-                    TMGC5 = 0
+                    UnitFreight = 0
                     SQty = 0
                     SQtyVal = 0
 
@@ -103,11 +103,11 @@ Partial Public Class UpdateGoodsin
 
 
                     'rem update totals
-                    TOrd = xInStkQty + (TWN - SQty)
+                    TOrd = xInStkQty + (TSupp - SQty)
                     Prodset.Fields("InstkQty").Value = TOrd
 
                     'update local supplier code only for purchase
-                    If TWN > 0 And KitMfg = 0 Then
+                    If TSupp > 0 And KitMfg = 0 Then
                         ' Last supplier, date and invoice change only on a positive receipt
                         ' outside kit manufacture; the invoice number is cut to the field size.
                         Prodset.Fields("LastSupp").Value = SupplierCode
@@ -127,15 +127,15 @@ Partial Public Class UpdateGoodsin
                             If Prodset.Fields("ZeroStock").Value = True Then
                                 NSCogs = NSCogs + TNett - SQtyVal
                             End If
-                            ' Totals are given the change TWN - SQty, not the full quantity, so a
+                            ' Totals are given the change TSupp - SQty, not the full quantity, so a
                             ' recall does not count the earlier posting twice.
-                            Qrec(Prodset, "PurQtyMtd", "", TWN - SQty)
-                            Qrec(Prodset, "PurQtyYtd", "", TWN - SQty)
+                            Qrec(Prodset, "PurQtyMtd", "", TSupp - SQty)
+                            Qrec(Prodset, "PurQtyYtd", "", TSupp - SQty)
                             Qrec(Prodset, "PurValMtd", "", TNett - SQtyVal)
                             Qrec(Prodset, "PurValYtd", "", TNett - SQtyVal)
                         End If
 
-                        If TWN > 0 Then
+                        If TSupp > 0 Then
                             ' Copied before LastCost is overwritten below, so AllocQty keeps the
                             ' previous last cost; moving this after that step would store the new
                             ' cost instead.
@@ -145,20 +145,20 @@ Partial Public Class UpdateGoodsin
 
                         '  rem update Costing
                         '  rem 28/08/98 bugfix for units of order
-                        If TWN > 0 Then
+                        If TSupp > 0 Then
                             ' Freight is spread per unit and added to the cost. Example: freight
                             ' 20 on 10 units adds 2.00, so a 5.00 ex-tax price gives a LastCost of
-                            ' 7.00. TWN > 0 guards the division.
-                            TMGC5 = (Val(getO(stkO, xi, "Freight"))) / TWN
+                            ' 7.00. TSupp > 0 guards the division.
+                            UnitFreight = (Val(getO(stkO, xi, "Freight"))) / TSupp
 
                         Else
-                            TMGC5 = 0
+                            UnitFreight = 0
                         End If
 
-                        If TWN > 0 Then Prodset.Fields("LastCost").Value = TCost + TMGC5
+                        If TSupp > 0 Then Prodset.Fields("LastCost").Value = TCost + UnitFreight
 
                         '  rem update Current cost from purchase only if not called via Assembly Calculator
-                        If UpdateCurrentCost And TWN > 0 Then
+                        If UpdateCurrentCost And TSupp > 0 Then
                             ' Current cost changes only when the setting allows any supplier, this
                             ' supplier is the preferred one, or no preferred supplier is set.
                             ' PrefSupp may already have been set to this supplier above. The
@@ -175,17 +175,17 @@ Partial Public Class UpdateGoodsin
                         ' From here TCost includes freight; average cost, area costs and the
                         ' transaction Price all use it. When this costing block is skipped, TCost
                         ' stays the ex-tax price.
-                        TCost = TCost + TMGC5
+                        TCost = TCost + UnitFreight
                         xNewInStkQty = Val(Prodset.Fields("InStkQty").Value & "")
                         'rem update AveCost
                         If (xAveCost = 0) Or (xInStkQty < 1) Or xNewInStkQty < 1 Then
                             Prodset.Fields("AveCost").Value = TCost
                         Else
                             If SQty = 0 Then
-                                Prodset.Fields("AveCost").Value = ((xInStkQty * xAveCost) + (TWN * TCost)) / xNewInStkQty
+                                Prodset.Fields("AveCost").Value = ((xInStkQty * xAveCost) + (TSupp * TCost)) / xNewInStkQty
                             Else
                                 OldValu = (xInStkQty * xAveCost) - SQtyVal
-                                Prodset.Fields("AveCost").Value = ((OldValu + (TWN * TCost)) / xNewInStkQty)
+                                Prodset.Fields("AveCost").Value = ((OldValu + (TSupp * TCost)) / xNewInStkQty)
                             End If
                         End If
                         'rem update Sell price
@@ -239,16 +239,16 @@ Partial Public Class UpdateGoodsin
 
                         xCSgnInStkQty = Val(CsgnSet.Fields("InStkQty").Value & "")
 
-                        Qrec(CsgnSet, "PurQtyMtd", "", TWN - SQty)
-                        Qrec(CsgnSet, "PurQtyYtd", "", TWN - SQty)
+                        Qrec(CsgnSet, "PurQtyMtd", "", TSupp - SQty)
+                        Qrec(CsgnSet, "PurQtyYtd", "", TSupp - SQty)
                         Qrec(CsgnSet, "PurValMtd", "", TNett - SQtyVal)
                         Qrec(CsgnSet, "PurValYtd", "", TNett - SQtyVal)
                         'need update lcn stk per area for specific supplier
-                        Qrec(CsgnSet, "InStkQty", "", TWN - SQty)
+                        Qrec(CsgnSet, "InStkQty", "", TSupp - SQty)
 
 
                         '          rem if updating cost
-                        If TWN > 0 Then
+                        If TSupp > 0 Then
 
                             ' Both CurrCost and LastCost take TCost here, which includes freight
                             ' when costing ran above, unlike the product's CurrCost.
@@ -261,10 +261,10 @@ Partial Public Class UpdateGoodsin
                                 CsgnSet.Fields("AveCost").Value = TCost
                             Else
                                 If SQty = 0 Then
-                                    CsgnSet.Fields("AveCost").Value = ((xCSgnInStkQty * xCSgnAveCost) + (TWN * TCost)) / xNewInStkQty
+                                    CsgnSet.Fields("AveCost").Value = ((xCSgnInStkQty * xCSgnAveCost) + (TSupp * TCost)) / xNewInStkQty
                                 Else
                                     NewValu = (xCSgnInStkQty * xCSgnAveCost) - SQtyVal
-                                    CsgnSet.Fields("AveCost").Value = ((NewValu + (TWN * TCost)) / xNewInStkQty)
+                                    CsgnSet.Fields("AveCost").Value = ((NewValu + (TSupp * TCost)) / xNewInStkQty)
                                 End If
                             End If
                         End If
@@ -296,12 +296,12 @@ Partial Public Class UpdateGoodsin
                             If Trim(CsgnSet.Fields("Location").Value & "") = "" Then CsgnSet.Fields("Location").Value = "TBA"
                             If Trim(Prodset.Fields("Location").Value & "") = "" Then Prodset.Fields("Location").Value = "TBA"
                             If CsgnList = CsgnWH Then
-                                If updateLcnDAO(ln, Trim(CsgnList), Trim(Prodset.Fields("Location").Value & ""), TWN - SQty) = False Then
+                                If updateLcnDAO(ln, Trim(CsgnList), Trim(Prodset.Fields("Location").Value & ""), TSupp - SQty) = False Then
 
                                     Throw New System.Exception("Error StkUpdate " & errorMessage)
                                 End If
                             Else
-                                If updateLcnDAO(ln, Trim(CsgnList), Trim(CsgnSet.Fields("Location").Value & ""), TWN - SQty) = False Then
+                                If updateLcnDAO(ln, Trim(CsgnList), Trim(CsgnSet.Fields("Location").Value & ""), TSupp - SQty) = False Then
 
                                     Throw New System.Exception("Error StkUpdate " & errorMessage)
                                 End If
@@ -330,7 +330,7 @@ Partial Public Class UpdateGoodsin
                         If (Businfoset.Fields("SyncLocationQty").Value = True) Then
                             If Trim(Prodset.Fields("Location").Value & "") = "" Then Prodset.Fields("Location").Value = "TBA"
 
-                            If updateLcnDAO(ln, "", Trim(Prodset.Fields("Location").Value & ""), TWN - SQty) = False Then
+                            If updateLcnDAO(ln, "", Trim(Prodset.Fields("Location").Value & ""), TSupp - SQty) = False Then
                                 Throw New System.Exception("Error StkUpdate " & errorMessage)
                             End If
                         End If
@@ -371,7 +371,7 @@ Partial Public Class UpdateGoodsin
                         ' quantity, never below zero. Example: Ord 10, BOrd 3 gives 7. TOrd is
                         ' reused; its stock value is no longer needed.
                         If Val(getO(stkO, xi, "UID")) > 0 Then
-                            TOrd = TWN
+                            TOrd = TSupp
                             If Val(getO(stkO, xi, "Ord")) > 0 Then
                                 TOrd = Val(getO(stkO, xi, "Ord")) - Val(getO(stkO, xi, "BOrd"))
                             End If
@@ -410,7 +410,7 @@ Partial Public Class UpdateGoodsin
                                 PGrphSet.Fields("Month").Value = Mth
                             End If
 
-                            Qrec(PGrphSet, "PurchQty", "", TWN - SQty)
+                            Qrec(PGrphSet, "PurchQty", "", TSupp - SQty)
                             Qrec(PGrphSet, "PurchVal", "", TNett - SQtyVal)
 
 
@@ -435,7 +435,7 @@ Partial Public Class UpdateGoodsin
                                     CsgnGrphSet.Fields("Month").Value = Mth
                                 End If
 
-                                Qrec(CsgnGrphSet, "PurchQty", "", TWN - SQty)
+                                Qrec(CsgnGrphSet, "PurchQty", "", TSupp - SQty)
                                 Qrec(CsgnGrphSet, "PurchVal", "", TNett - SQtyVal)
 
 
