@@ -67,10 +67,10 @@ Public Class DeleteCustomerOrder
     ''' rethrown; they only appear in Status.
     ''' </summary>
     Public Sub ProcessTransaction()
-        Dim OrigFileName As String
+        Dim startCurDir As String
         Try
             Dim TransID As String = _dxTransaction
-            OrigFileName = CurDir()
+            startCurDir = CurDir()
             ChDir(dbLocation)
             ' For a location such as "D:\Data", the second character is ":", so the drive is
             ' switched to "D".
@@ -88,10 +88,10 @@ Public Class DeleteCustomerOrder
             Else
                 Status = "Empty dxTransaction ..."
             End If
-            If (Mid(OrigFileName, 2, 1) = ":") Then
-                ChDrive(Mid(OrigFileName, 1, 1))
+            If (Mid(startCurDir, 2, 1) = ":") Then
+                ChDrive(Mid(startCurDir, 1, 1))
             End If
-            ChDir(OrigFileName)
+            ChDir(startCurDir)
         Catch ex As Exception
             Status = "!" & ex.Message
         End Try

@@ -129,7 +129,7 @@ Public Class UpdateCustomerCI
 
         Try
 
-            Dim DBPath As String
+            Dim startCurDir As String
 
             Dim dxTransaction As String
             dxTransaction = _dxTransaction
@@ -138,7 +138,7 @@ Public Class UpdateCustomerCI
 
             ' The working directory and drive are switched to the database folder and restored
             ' after the update. The drive is changed only for paths of the form "X:".
-            DBPath = CurDir()
+            startCurDir = CurDir()
             ChDir(Me.dbLocation)
             If Mid(Me.dbLocation, 2, 1) = ":" Then ChDrive(Mid(Me.dbLocation, 1, 1))
 
@@ -164,8 +164,8 @@ Public Class UpdateCustomerCI
             Else
                 Me.Status = "Empty dxTransaction ..."
             End If
-            If Mid(DBPath, 2, 1) = ":" Then ChDrive(Mid(DBPath, 1, 1))
-            ChDir(DBPath)
+            If Mid(startCurDir, 2, 1) = ":" Then ChDrive(Mid(startCurDir, 1, 1))
+            ChDir(startCurDir)
 
         Catch ex As Exception
 

@@ -73,7 +73,7 @@ Public Class UpdateGoodsImport
     Public Sub ProcessTransaction()
         ' The caller's directory and drive are put back at the end, whether or not the run
         ' throws.
-        Dim intCurrentLocation As String = CurDir()
+        Dim startCurDir As String = CurDir()
         Try
 
             Dim dxT As String = _dxTransaction
@@ -105,8 +105,8 @@ Public Class UpdateGoodsImport
         Catch ex As Exception
             Status = "!" & ex.Message
         Finally
-            If Mid(intCurrentLocation, 2, 1) = ":" Then ChDrive(Mid(intCurrentLocation, 1, 1))
-            ChDir(intCurrentLocation)
+            If Mid(startCurDir, 2, 1) = ":" Then ChDrive(Mid(startCurDir, 1, 1))
+            ChDir(startCurDir)
         End Try
     End Sub
 

@@ -109,7 +109,7 @@ Public Class UpdateRFC
     ''' </summary>
     Sub ProcessTransaction()
 
-        Dim stp As String = CurDir()
+        Dim startCurDir As String = CurDir()
         Try
 
             Dim dxTX As String = _dxTransaction
@@ -147,8 +147,8 @@ Public Class UpdateRFC
         Catch ex As Exception
             Status = "!" & ex.Message
         Finally
-            If Mid(stp, 2, 1) = ":" Then ChDrive(Mid(stp, 1, 1))
-            ChDir(stp)
+            If Mid(startCurDir, 2, 1) = ":" Then ChDrive(Mid(startCurDir, 1, 1))
+            ChDir(startCurDir)
         End Try
 
     End Sub

@@ -95,7 +95,7 @@ Public Class UpdateZeroInvoice
         Try
             Dim dxT As String = _dxTransaction
             Dim dxParts() As String
-            Dim dx As String = CurDir()
+            Dim startCurDir As String = CurDir()
             ' The working directory is switched to the database folder. Paths of the form "X:\..."
             ' also switch the drive, because ChDir does not change the drive.
             ChDir(dbLocation)
@@ -123,10 +123,10 @@ Public Class UpdateZeroInvoice
                 Status = "Empty dxTransaction ..."
             End If
             ' The drive and directory saved at the start are restored, drive first.
-            If Mid(dx, 2, 1) = ":" Then
-                ChDrive(Mid(dx, 1, 1))
+            If Mid(startCurDir, 2, 1) = ":" Then
+                ChDrive(Mid(startCurDir, 1, 1))
             End If
-            ChDir(dx)
+            ChDir(startCurDir)
 
         Catch ex As Exception
             Status = "!" + ex.Message
