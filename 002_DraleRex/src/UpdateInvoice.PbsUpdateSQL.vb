@@ -14,7 +14,7 @@ Partial Public Class UpdateInvoice
     Private Function PbsUpdateSQL() As Boolean
         Try
             Dim cDS As New DataSet, TaxA, TaxB, TaxC, TaxD, TaxE, TaxF, TaxG, TaxH As Double
-            Dim Clas As Integer
+            Dim sign As Integer
             cDS = PBS.getD("select CustCode,BillTo,Phone,Fax,GLCode,ID,RptCode,Terms,ABN from Customer where CustCode='" & Trim(PBS.getO(pbsO, 1, "CustCode")).Replace("'", "''") & "'")
 1000:       If cDS.Tables(0).Rows.Count = 0 Then Throw New Exception("Customer " + Trim(PBS.getO(pbsO, 1, "CustCode")) + " not Found...")
 
@@ -30,26 +30,26 @@ Partial Public Class UpdateInvoice
 
             ' Update Tax Ledgers
             TaxA = 0 : TaxB = 0 : TaxC = 0 : TaxD = 0 : TaxE = 0 : TaxF = 0 : TaxG = 0 : TaxH = 0
-            ' Credit notes are stored as negatives. Every money field below is multiplied by Clas.
+            ' Credit notes are stored as negatives. Every money field below is multiplied by sign.
             ' Example: a 110 credit with 0 paid gives Total -110 and Unpaid -110.
-            Clas = 1 : If InvType = "C" Then Clas = -1
-            Dim i As Integer, stkTax As String, stkDbl As Double
+            sign = 1 : If InvType = "C" Then sign = -1
+            Dim i As Integer, stkTax As String, stkNett As Double
             ' Index 0 of stkO is never read, and lines start at 1. An array with zero or one
             ' element leaves every Tax total at 0.
             For i = 1 To stkO.Length - 1
                 stkTax = Trim(PBS.getO(stkO, i, "TaxCode"))
-                stkDbl = Trim(PBS.getO(stkO, i, "Nett"))
+                stkNett = Trim(PBS.getO(stkO, i, "Nett"))
                 ' An empty code or a single letter outside A–H is counted under G. A longer code
                 ' that sorts between A and H matches no bucket and is not added to any Tax total.
                 If stkTax < "A" Or stkTax > "H" Then stkTax = "G"
-                If stkTax = "A" Then TaxA += stkDbl ' Tax Tag for Local
-                If stkTax = "B" Then TaxB += stkDbl ' Tax Tag for Interstate
-                If stkTax = "C" Then TaxC += stkDbl
-                If stkTax = "D" Then TaxD += stkDbl
-                If stkTax = "E" Then TaxE += stkDbl
-                If stkTax = "F" Then TaxF += stkDbl
-                If stkTax = "G" Then TaxG += stkDbl
-                If stkTax = "H" Then TaxH += stkDbl
+                If stkTax = "A" Then TaxA += stkNett ' Tax Tag for Local
+                If stkTax = "B" Then TaxB += stkNett ' Tax Tag for Interstate
+                If stkTax = "C" Then TaxC += stkNett
+                If stkTax = "D" Then TaxD += stkNett
+                If stkTax = "E" Then TaxE += stkNett
+                If stkTax = "F" Then TaxF += stkNett
+                If stkTax = "G" Then TaxG += stkNett
+                If stkTax = "H" Then TaxH += stkNett
             Next
 
             ' For exempt customers, the whole Total, including freight, is booked to TaxF and
@@ -62,7 +62,7 @@ Partial Public Class UpdateInvoice
             ' Assign INV Number according to INVoice, Credit or Transfer = IE or TI or Space
             Dim tCde As String = ""
             ' The prefix chosen here is used both as the Pbstrans key and, through TrnType, as the
-            ' record kind. Invoices and credits share IE and differ only by Clas and Status.
+            ' record kind. Invoices and credits share IE and differ only by sign and Status.
             If InvType = "I" Or InvType = "C" Then tCde = "IE" + Trim(InvoiceNo)
             If InvType = "T" Then tCde = "TI" + Trim(InvoiceNo)
             If InvType = "X" Then tCde = "CG" + Trim(InvoiceNo) ' Goods Return
@@ -124,39 +124,39 @@ Partial Public Class UpdateInvoice
             ' exempt from tax
             If Trim(PBS.getO(pbsO, 1, "TaxNumber")) = "EXEMPT" Then SalesTax = 0
 
-            s += ",SubTotal=" & Val(SubTotal) * Clas
-            s += ",SalesTax=" & Val(SalesTax) * Clas
-            s += ",GST=" & Val(SalesTax) * Clas
-            s += ",Freight=" & Val(Freight) * Clas
-            s += ",Labour=" & (Val(Labour) + InvLabour) * Clas
+            s += ",SubTotal=" & Val(SubTotal) * sign
+            s += ",SalesTax=" & Val(SalesTax) * sign
+            s += ",GST=" & Val(SalesTax) * sign
+            s += ",Freight=" & Val(Freight) * sign
+            s += ",Labour=" & (Val(Labour) + InvLabour) * sign
             ' Labour gets the invoice labour added, and Parts is SubTotal less that labour.
             ' Example: SubTotal 500 with InvLabour 120 gives Parts 380.
-            s += ",Parts=" & (Val(SubTotal) - InvLabour) * Clas
+            s += ",Parts=" & (Val(SubTotal) - InvLabour) * sign
             s += ",GLCode='" + Trim(PBS.getO(pbsO, 1, "GLCode")).Replace("'", "''") + "'"
             s += ",DeptCode='" + Trim(PBS.getO(pbsO, 1, "CurrentDept")).Replace("'", "''") + "'"
-            s += ",Total=" & Val(Total) * Clas
-            s += ",Paid=" & InvPaid * Clas
-            s += ",Received =" & InvPaid * Clas
+            s += ",Total=" & Val(Total) * sign
+            s += ",Paid=" & InvPaid * sign
+            s += ",Received =" & InvPaid * sign
             ' Unpaid is (Total - InvPaid) with the sign applied. Example: an invoice of 200 with
             ' 50 paid gives 150, and the same as a credit gives -150.
-            s += ",Unpaid=" & Val(Total) * Clas - InvPaid * Clas
+            s += ",Unpaid=" & Val(Total) * sign - InvPaid * sign
             s += ",Date='" + PBSDateDT.ToString("dd/MMM/yyyy") + "'"
-            s += ",Profit=" & InvProfit * Clas
-            s += ",COGS=" & COGS * Clas
-            s += ",NSCOGS=" & NSCOGS * Clas
-            s += ",RetailTax=" & RetailTax * Clas
+            s += ",Profit=" & InvProfit * sign
+            s += ",COGS=" & COGS * sign
+            s += ",NSCOGS=" & NSCOGS * sign
+            s += ",RetailTax=" & RetailTax * sign
             If IsDate(EntryDateDT) Then s += ",EntryDate='" + EntryDateDT.ToString("dd/MMM/yyyy") + "'" Else s += ",EntryDate='" + PBSDateDT.ToString("dd/MMM/yyyy") + "'"
             s += ",COReference =" + PBS.sqlDlm(COReference)
 
             ' Invoice Ledger Totals
-            s += ",TaxA = " & TaxA * Clas
-            s += ",TaxB = " & TaxB * Clas
-            s += ",TaxC = " & TaxC * Clas
-            s += ",TaxD = " & TaxD * Clas
-            s += ",TaxE = " & TaxE * Clas
-            s += ",TaxF = " & TaxF * Clas
-            s += ",TaxG = " & TaxG * Clas
-            s += ",TaxH = " & TaxH * Clas
+            s += ",TaxA = " & TaxA * sign
+            s += ",TaxB = " & TaxB * sign
+            s += ",TaxC = " & TaxC * sign
+            s += ",TaxD = " & TaxD * sign
+            s += ",TaxE = " & TaxE * sign
+            s += ",TaxF = " & TaxF * sign
+            s += ",TaxG = " & TaxG * sign
+            s += ",TaxH = " & TaxH * sign
 
             ' Invoice Dated 
             s += ",Status = '" + Replace(InvType, "'", "''") + "'"
@@ -201,9 +201,9 @@ Partial Public Class UpdateInvoice
 
             s += ",PmtMethod =" & Paymethod
             ' Tedered
-            s += ",Tendered =" & Tendered * Clas
-            s += ",Change =" & Change * Clas
-            s += ",Rounding =" & RoundingAmount * Clas
+            s += ",Tendered =" & Tendered * sign
+            s += ",Change =" & Change * sign
+            s += ",Rounding =" & RoundingAmount * sign
             ' CashDiscount
             s += ",CashDiscRate =" & PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscRate"))
             s += ",CashDiscAmount =" & PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscAmount"))
@@ -234,9 +234,9 @@ Partial Public Class UpdateInvoice
             If PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscRate")) > 0 And PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscAmount")) > 0 Then
                 ' Example: a rate of 2.5 and an amount of 12.5 give "A 2.5% discount of $12.50
                 ' applies if paid by ...". The amount is rounded with RoundTo before formatting.
-                Dim asDM As String = "A " & Trim(PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscRate"))) & "% discount of " & Format(PBS.Rounding(PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscAmount")), RoundTo), "$####0.#0") & " "
-                asDM += "applies if paid by " & PBS.getO(pbsO, 1, "PayDate") & "."
-                s += ",Note4='" & asDM.Replace("'", "''") & "'"
+                Dim strNote4 As String = "A " & Trim(PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscRate"))) & "% discount of " & Format(PBS.Rounding(PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscAmount")), RoundTo), "$####0.#0") & " "
+                strNote4 += "applies if paid by " & PBS.getO(pbsO, 1, "PayDate") & "."
+                s += ",Note4='" & strNote4.Replace("'", "''") & "'"
                 s += ",Note3='" + (Trim(PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscRate"))) & "% disc-" & Format(PBS.Rounding(PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscAmount")), RoundTo), "$####0.#0") & " Due " & PBS.getO(pbsO, 1, "PayDate")).Replace("'", "''") & "'"
             End If
 
@@ -294,7 +294,7 @@ Partial Public Class UpdateInvoice
                     ' Update Invoice 
                     c = "Update Pbstrans Set"
                     ' The full unsigned Total is added to the invoice's Paid and taken off its
-                    ' Unpaid. This is not scaled by Clas, because the amount reduces the invoice's
+                    ' Unpaid. This is not scaled by sign, because the amount reduces the invoice's
                     ' balance.
                     c += " Paid = Paid + " & Val(Total)
                     c += ",UnPaid = UnPaid - " & Val(Total)
