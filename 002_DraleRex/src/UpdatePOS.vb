@@ -716,7 +716,7 @@ Partial Public Class UpdatePOS
             Dim thisTax As Double
             Dim OrderUnpaid As Double
             Dim PmtsApplied, PriorPayments, PrePayments As Double
-            Dim DepPmtsApplied, Deposit, PackLab, popLab As Double
+            Dim DepPmtsApplied, Deposit, PackLab, POSLab As Double
             Dim OrderTotal As Double
             Dim thisTaxCode As String
             Dim CoDbCr As Integer = 1
@@ -746,7 +746,7 @@ Partial Public Class UpdatePOS
             DepPmtsApplied = Val(getO(pbsO, 1, "DepositPayment"))
             Deposit = Val(getO(pbsO, 1, "Deposit"))
             PackLab = Val(getO(pbsO, 1, "PackLabour"))
-            popLab = Val(getO(pbsO, 1, "POSLabour"))
+            POSLab = Val(getO(pbsO, 1, "POSLabour"))
             OrderTotal = Val(getO(pbsO, 1, "OrderTotal"))
 
 
@@ -968,7 +968,7 @@ Partial Public Class UpdatePOS
             ' Labour is stored exclusive of the primary GST rate. For example, 110 of labour at
             ' 10% is stored as 100. Parts is the subtotal less that labour and less the
             ' prepayments.
-            pbsset.Fields("Labour").Value = ((PackLab + popLab) / ((100 + PrimaryGSTRate) / 100)) * CoDbCr
+            pbsset.Fields("Labour").Value = ((PackLab + POSLab) / ((100 + PrimaryGSTRate) / 100)) * CoDbCr
             pbsset.Fields("Parts").Value = ((Val(SubTotal) - Val(pbsset.Fields("Labour").Value & "") * CoDbCr - PrePayments) * CoDbCr)
             ' Only the "POSPD" industry style stores the client's PrePayments as sent. Other
             ' styles store the applied or prior payments.
