@@ -48,7 +48,7 @@ Public Class UpdateDiscount
         ' The current directory is saved so it can be restored once the posting finishes.
         Dim CurrentDir As String = CurDir()
         Try
-            Dim tHold As String = _dxTransaction
+            Dim dxT As String = _dxTransaction
             ' ChDir does not switch drives, so the drive letter is changed separately when the
             ' path has one.
             ChDir(dbLocation)
@@ -57,18 +57,18 @@ Public Class UpdateDiscount
             End If
 
             ' A null transaction string compares as empty and takes the else branch.
-            If tHold > "" Then
+            If dxT > "" Then
                 ' Replacement order matters. "~~" is handled before "~_" and "~|", so a run such
                 ' as "~~_" becomes a table separator followed by "_".
-                tHold = tHold.Replace("^", "&")
-                tHold = tHold.Replace("~~", PBS.splitTables)
-                tHold = tHold.Replace("~_", PBS.splitColumns)
-                tHold = tHold.Replace("~|", PBS.splitRows)
-                ' The input needs at least one table separator; otherwise MStr(1) raises and the
+                dxT = dxT.Replace("^", "&")
+                dxT = dxT.Replace("~~", PBS.splitTables)
+                dxT = dxT.Replace("~_", PBS.splitColumns)
+                dxT = dxT.Replace("~|", PBS.splitRows)
+                ' The input needs at least one table separator; otherwise dxParts(1) raises and the
                 ' status gets the "!" message.
-                Dim MStr() As String = tHold.Split(PBS.splitTables)
-                pbsO = MStr(0).Split(PBS.splitRows)
-                stkO = MStr(1).Split(PBS.splitRows)
+                Dim dxParts() As String = dxT.Split(PBS.splitTables)
+                pbsO = dxParts(0).Split(PBS.splitRows)
+                stkO = dxParts(1).Split(PBS.splitRows)
                 UpDateRec()
             Else
                 Status = "Empty dxTransaction ..."
