@@ -28,23 +28,23 @@ Partial Public Class UpdateKitMfg
         Dim currDir = CurDir()
         Try
 
-            Dim s = _dxTransaction
+            Dim dxT = _dxTransaction
             ChDir(dbLocation)
 
             ' A path such as "D:\Data" has ":" as its second character, so its first character,
             ' "D", is passed to ChDrive.
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
-            If s > "" Then
+            If dxT > "" Then
                 '' check the format is ok
-                s = s.Replace("^", "&").Replace("`", "<")
-                s = s.Replace("~~", splitTables)
-                s = s.Replace("~_", splitColumns)
-                s = s.Replace("~|", splitRows)
+                dxT = dxT.Replace("^", "&").Replace("`", "<")
+                dxT = dxT.Replace("~~", splitTables)
+                dxT = dxT.Replace("~_", splitColumns)
+                dxT = dxT.Replace("~|", splitRows)
                 ' Index 0 is the header table and index 1 is the lines table. Input with fewer
                 ' than two tables throws here and is reported through Status.
-                Dim o() As String = s.Split(splitTables)
-                pbsO = o(0).Split(splitRows)
-                stkO = o(1).Split(splitRows)
+                Dim dxParts() As String = dxT.Split(splitTables)
+                pbsO = dxParts(0).Split(splitRows)
+                stkO = dxParts(1).Split(splitRows)
 
                 ' A non-empty SQL connection string selects the SQL Server path. Otherwise the
                 ' Access database is opened through DAO.

@@ -79,7 +79,7 @@ Partial Public Class UpdatePOS
         Try
             Dim dxTrans As String = _dxTransaction
 
-            Dim Args() As String
+            Dim dxParts() As String
 
             ' The drive is switched as well as the folder, so relative file names resolve under
             ' dbLocation. The DAO IN clause in UpdateTransaction depends on this.
@@ -93,11 +93,11 @@ Partial Public Class UpdatePOS
                 dxTrans = dxTrans.Replace("~_", PBS.splitColumns)
                 dxTrans = dxTrans.Replace("~|", PBS.splitRows)
                 ' The first table holds the header and the second holds the stock lines. Fewer
-                ' than two tables makes Args(1) throw, which ends up in Status as "!" plus the
+                ' than two tables makes dxParts(1) throw, which ends up in Status as "!" plus the
                 ' message.
-                Args = dxTrans.Split(PBS.splitTables)
-                pbsO = Args(0).Split(PBS.splitRows)
-                stkO = Args(1).Split(PBS.splitRows)
+                dxParts = dxTrans.Split(PBS.splitTables)
+                pbsO = dxParts(0).Split(PBS.splitRows)
+                stkO = dxParts(1).Split(PBS.splitRows)
                 UpdateTransaction()
             Else
                 Status = "Empty dxTransaction ..."

@@ -123,7 +123,7 @@ Public Class UpdatePmtOpen
             Dim dxT As String = _dxTransaction
 
 
-            Dim n() As String
+            Dim dxParts() As String
 
             ' The current directory is switched to the database folder and restored
             ' afterwards. ChDir alone does not change drive, hence ChDrive when the path
@@ -135,15 +135,15 @@ Public Class UpdatePmtOpen
 
             ' Escape tokens in the client text are swapped for the PBS separators before
             ' splitting. Table 0 holds the payment header and table 1 its lines. Text without
-            ' a table separator has no n(1), throws, and ends as a "!" status.
+            ' a table separator has no dxParts(1), throws, and ends as a "!" status.
             If dxT > "" Then
                 dxT = dxT.Replace("^", "&")
                 dxT = dxT.Replace("~~", PBS.splitTables)
                 dxT = dxT.Replace("~_", PBS.splitColumns)
                 dxT = dxT.Replace("~|", PBS.splitRows)
-                n = dxT.Split(PBS.splitTables)
-                pbsO = n(0).Split(PBS.splitRows)
-                stkO = n(1).Split(PBS.splitRows)                    ' Create the Sorted Stock Lines
+                dxParts = dxT.Split(PBS.splitTables)
+                pbsO = dxParts(0).Split(PBS.splitRows)
+                stkO = dxParts(1).Split(PBS.splitRows)                    ' Create the Sorted Stock Lines
 
                 ProcessPmtOpen()
             Else

@@ -96,7 +96,7 @@ Public Class UpdateStocktake
         Dim CurrentDir As String = CurDir()
         Try
             Dim dx_Transaction As String = _dxTransaction
-            Dim DBAll() As String
+            Dim dxParts() As String
             ' The working directory and drive are switched to the database folder and restored
             ' afterwards.
             ChDir(dbLocation)
@@ -108,11 +108,11 @@ Public Class UpdateStocktake
                 dx_Transaction = dx_Transaction.Replace("~~", PBS.splitTables)
                 dx_Transaction = dx_Transaction.Replace("~_", PBS.splitColumns)
                 dx_Transaction = dx_Transaction.Replace("~|", PBS.splitRows)
-                DBAll = dx_Transaction.Split(PBS.splitTables)
-                pbsO = DBAll(0).Split(PBS.splitRows)
+                dxParts = dx_Transaction.Split(PBS.splitTables)
+                pbsO = dxParts(0).Split(PBS.splitRows)
                 ' At least two tables are expected, and with fewer this index throws.
                 ' ProcessTransaction's Catch turns that into an error status.
-                stkO = DBAll(1).Split(PBS.splitRows)
+                stkO = dxParts(1).Split(PBS.splitRows)
                 UpdateStocktake()
             Else
                 Status = "Empty dxTransaction ..."
