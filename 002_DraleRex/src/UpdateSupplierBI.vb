@@ -166,7 +166,7 @@ Public Class UpdateSupplierBI
 
 #End Region
     Private Function SupplierBIUpdate() As Boolean
-        Dim stype, AccountType, TrnPeriod As String, amt, GSTamt, GPT, AmtSigned, tr1, B As Double
+        Dim stype, AccountType, TrnPeriod As String, amt, GSTamt, GPT, AmtSigned, Age1, Age2 As Double
         Try
             Dim suppcd As String = Trim(PBS.getO(pbsO, 1, "SuppCode"))
             ' A blank BillTo falls back to the supplier code. Balances then post to the same
@@ -206,18 +206,18 @@ Public Class UpdateSupplierBI
                     ' the purchase statistics. For example, Amount 115 with GST 15 gives 100.
                     AmtSigned = amt - GSTamt
                     ' Months are counted as year*12+month. A due date in March 2024 gives 24291,
-                    ' and April 2024 gives 24292, so tr1 = B-1 and the line ages as "T". A due
+                    ' and April 2024 gives 24292, so Age1 = Age2-1 and the line ages as "T". A due
                     ' month after the posting month stays "F".
-                    tr1 = (Year(DueDateDT) * 12 + Month(DueDateDT))
-                    B = (Year(PbsDateDT) * 12 + Month(PbsDateDT))
+                    Age1 = (Year(DueDateDT) * 12 + Month(DueDateDT))
+                    Age2 = (Year(PbsDateDT) * 12 + Month(PbsDateDT))
 
                     stype = "F"
-                    If tr1 = B Then stype = "C"
-                    If tr1 = B - 1 Then stype = "T"
-                    If tr1 = B - 2 Then stype = "S"
-                    If tr1 <= B - 3 Then stype = "N"
+                    If Age1 = Age2 Then stype = "C"
+                    If Age1 = Age2 - 1 Then stype = "T"
+                    If Age1 = Age2 - 2 Then stype = "S"
+                    If Age1 <= Age2 - 3 Then stype = "N"
                     ' This test must follow the "N" test so that it overrides it.
-                    If tr1 <= B - 4 Then stype = "O"
+                    If Age1 <= Age2 - 4 Then stype = "O"
 
                     ' ============
                     ' SUPPLIER INVOICE Update
@@ -246,13 +246,13 @@ Public Class UpdateSupplierBI
                     ' anything three or more months back goes to GL90Days.
                     If IsDate(GLInfoSet.Fields("GLDate").Value) Then
                         Dim GLDate As Date = GLInfoSet.Fields("GLDate").Value
-                        tr1 = (Year(DueDateDT) * 12 + Month(DueDateDT))
-                        B = (Year(GLDate) * 12 + Month(GLDate))
+                        Age1 = (Year(DueDateDT) * 12 + Month(DueDateDT))
+                        Age2 = (Year(GLDate) * 12 + Month(GLDate))
                         stype = "F"
-                        If tr1 = B Then stype = "C"
-                        If tr1 = B - 1 Then stype = "T"
-                        If tr1 = B - 2 Then stype = "S"
-                        If tr1 <= B - 3 Then stype = "N"
+                        If Age1 = Age2 Then stype = "C"
+                        If Age1 = Age2 - 1 Then stype = "T"
+                        If Age1 = Age2 - 2 Then stype = "S"
+                        If Age1 <= Age2 - 3 Then stype = "N"
 
                         If stype = "C" Then SuppSet.Fields("GLCurrent").Value = Val(SuppSet.Fields("GLCurrent").Value & "") + amt
                         If stype = "T" Then SuppSet.Fields("GL30Days").Value = Val(SuppSet.Fields("GL30Days").Value & "") + amt
