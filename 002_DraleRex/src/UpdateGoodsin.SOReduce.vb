@@ -258,57 +258,57 @@ Partial Public Class UpdateGoodsin
     Private Function AveVehiclesCostDAO(Part As String) As Boolean
         Try
             Dim s As String
-            Dim dbCost As DAO.Recordset
+            Dim VehicleSet As DAO.Recordset
             s = "Select * from Vehicle where StockID ='" & SqlText(Part) & "'"
-            dbCost = Pbsdb.OpenRecordset(s)
-            If dbCost.RecordCount > 0 Then
-                Dim pMake As String = Trim(dbCost.Fields("Make").Value & "")
-                Dim pModel As String = Trim(dbCost.Fields("Model").Value & "")
-                Dim p2 As Double
-                Dim n2 As Integer
-                p2 = 0 : n2 = 0
+            VehicleSet = Pbsdb.OpenRecordset(s)
+            If VehicleSet.RecordCount > 0 Then
+                Dim pMake As String = Trim(VehicleSet.Fields("Make").Value & "")
+                Dim pModel As String = Trim(VehicleSet.Fields("Model").Value & "")
+                Dim TotCost As Double
+                Dim TotInStockAndRego As Integer
+                TotCost = 0 : TotInStockAndRego = 0
                 If pMake > "" And pModel > "" Then
                     ' StockID >'0' leaves out vehicles whose StockID is empty.
                     s = "Select * from Vehicle where Make='" & SqlText(pMake) & "' and Model='" & SqlText(pModel) & "' and StockID >'0' Order By Rego"
-                    dbCost = Pbsdb.OpenRecordset(s)
-                    If dbCost.RecordCount > 0 Then
-                        dbCost.MoveFirst()
-                        Do While dbCost.EOF = False
-                            Prodset.Seek("=", dbCost.Fields("StockID").Value & "")
+                    VehicleSet = Pbsdb.OpenRecordset(s)
+                    If VehicleSet.RecordCount > 0 Then
+                        VehicleSet.MoveFirst()
+                        Do While VehicleSet.EOF = False
+                            Prodset.Seek("=", VehicleSet.Fields("StockID").Value & "")
                             If Prodset.NoMatch = False Then
                                 ' Only vehicles with exactly one unit in stock count. The product
                                 ' AveCost*1 is therefore just the cost.
                                 If Val(Prodset.Fields("InStkQty").Value & "") = 1 Then
-                                    p2 += Val(Prodset.Fields("AveCost").Value & "") * Val(Prodset.Fields("InStkQty").Value & "")
-                                    n2 += 1
+                                    TotCost += Val(Prodset.Fields("AveCost").Value & "") * Val(Prodset.Fields("InStkQty").Value & "")
+                                    TotInStockAndRego += 1
                                 End If
                             End If
-                            dbCost.MoveNext()
+                            VehicleSet.MoveNext()
                         Loop
                         ' A group with fewer than two qualifying vehicles, or with zero total
                         ' cost, is left unchanged.
-                        If p2 > 0 And n2 > 1 Then
-                            dbCost.MoveFirst()
-                            Do While dbCost.EOF = False
-                                Prodset.Seek("=", dbCost.Fields("StockID").Value & "")
+                        If TotCost > 0 And TotInStockAndRego > 1 Then
+                            VehicleSet.MoveFirst()
+                            Do While VehicleSet.EOF = False
+                                Prodset.Seek("=", VehicleSet.Fields("StockID").Value & "")
                                 If Prodset.NoMatch = False Then
                                     If Val(Prodset.Fields("InStkQty").Value & "") = 1 Then
                                         If EditRec(Prodset) = False Then
                                             Throw New Exception("Error AveVehicleCosts " & errorMessage)
                                         End If
-                                        Prodset.Fields("AveCost").Value = p2 / n2
+                                        Prodset.Fields("AveCost").Value = TotCost / TotInStockAndRego
                                         If UpdateRec(Prodset) = False Then
                                             Throw New Exception("Error AveVehicleCosts " & errorMessage)
                                         End If
                                     End If
                                 End If
-                                dbCost.MoveNext()
+                                VehicleSet.MoveNext()
                             Loop
                         End If
                     End If
                 End If
             End If
-            dbCost.Close()
+            VehicleSet.Close()
             Return True
         Catch ex As Exception
             errorMessage = ex.Message
