@@ -113,7 +113,7 @@ Public Class DeleteBranchTransfer
             PbsSet.Seek("=", dxID)
             If PbsSet.NoMatch Then Throw New Exception("Error Matching ID:" & dxID)
 
-            Dim strPart As String = "", sngQty As Double = 0, strFrom As String = "", strTo As String = "", strType As String = "", strSupp As Single = 0, strSuppPart As String = ""
+            Dim strPart As String = "", sngQty As Double = 0, strFrom As String = "", strTo As String = "", strType As String = "", sngSupp As Single = 0, strSuppPart As String = ""
             ' trn999DB names the file that holds the transaction tables, so this query on PBS.Mdb
             ' reads Stktrans from PBO.MDB when Activated999 is set. Single quotes in the ID are
             ' doubled.
@@ -128,7 +128,7 @@ Public Class DeleteBranchTransfer
                     ' Only the first letter of the status counts; lines that are neither "R" nor
                     ' "T" change no quantities but are still deleted.
                     strType = Mid(UCase(Trim(Recset2.Fields("Status").Value & "")), 1, 1)
-                    strSupp = Val(Recset2.Fields("Supp").Value & "")
+                    sngSupp = Val(Recset2.Fields("Supp").Value & "")
                     strSuppPart = Trim(Recset2.Fields("AltPart").Value & "")
 
                     ' Get Product record
@@ -150,8 +150,8 @@ Public Class DeleteBranchTransfer
                         ' 10, Supp 4, AveCost 2.5 gives 6 and takes 10 off JCOrdVal.
                         If strType = "R" Then
                             'JC Order Qty & Value
-                            CsgnSet.Fields("JCOrdQty").Value = Val(CsgnSet.Fields("JCOrdQty").Value & "") - strSupp
-                            CsgnSet.Fields("JCOrdVal").Value = Val(CsgnSet.Fields("JCOrdVal").Value & "") - Val(Prodset.Fields("AveCost").Value & "") * strSupp
+                            CsgnSet.Fields("JCOrdQty").Value = Val(CsgnSet.Fields("JCOrdQty").Value & "") - sngSupp
+                            CsgnSet.Fields("JCOrdVal").Value = Val(CsgnSet.Fields("JCOrdVal").Value & "") - Val(Prodset.Fields("AveCost").Value & "") * sngSupp
                         End If
 
                         ' Returns the stock to the source area. The value is recalculated from the
@@ -159,7 +159,7 @@ Public Class DeleteBranchTransfer
                         ' 2.5 gives InStkVal 25.
                         If strType = "T" Then
                             'In Stock Qty & Value
-                            CsgnSet.Fields("InStkQty").Value = Val(CsgnSet.Fields("InStkQty").Value & "") + strSupp
+                            CsgnSet.Fields("InStkQty").Value = Val(CsgnSet.Fields("InStkQty").Value & "") + sngSupp
                             CsgnSet.Fields("InStkVal").Value = CsgnSet.Fields("InStkQty").Value * Val(Prodset.Fields("AveCost").Value & "")
                         End If
                         If PBS.UpdateRec(CsgnSet) = False Then
@@ -176,7 +176,7 @@ Public Class DeleteBranchTransfer
                                 Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                             End If
                             ' In Stock Qty & Value
-                            CsgnSet.Fields("InStkQty").Value = Val(CsgnSet.Fields("InStkQty").Value & "") - strSupp
+                            CsgnSet.Fields("InStkQty").Value = Val(CsgnSet.Fields("InStkQty").Value & "") - sngSupp
                             CsgnSet.Fields("InStkVal").Value = CsgnSet.Fields("InStkQty").Value * Val(Prodset.Fields("AveCost").Value & "")
                             If PBS.UpdateRec(CsgnSet) = False Then
                                 Throw New Exception("Error StkUpdate " & PBS.errorMessage)
@@ -193,16 +193,16 @@ Public Class DeleteBranchTransfer
                         If strType = "R" Then
                             'Supp Order Qty & Value
                             If strSuppPart = strPart Then
-                                CsgnSet.Fields("SuppOrdQty").Value = Val(CsgnSet.Fields("SuppOrdQty").Value & "") - strSupp
-                                CsgnSet.Fields("SuppOrdVal").Value = Val(CsgnSet.Fields("SuppOrdVal").Value & "") - Val(Prodset.Fields("AveCost").Value & "") * strSupp
+                                CsgnSet.Fields("SuppOrdQty").Value = Val(CsgnSet.Fields("SuppOrdQty").Value & "") - sngSupp
+                                CsgnSet.Fields("SuppOrdVal").Value = Val(CsgnSet.Fields("SuppOrdVal").Value & "") - Val(Prodset.Fields("AveCost").Value & "") * sngSupp
                             End If
                         End If
 
                         If strType = "T" Then
                             'Supp Order Qty & Value
                             If strSuppPart = strPart Then
-                                CsgnSet.Fields("SuppOrdQty").Value = Val(CsgnSet.Fields("SuppOrdQty").Value & "") - strSupp
-                                CsgnSet.Fields("SuppOrdVal").Value = Val(CsgnSet.Fields("SuppOrdVal").Value & "") - Val(Prodset.Fields("AveCost").Value & "") * strSupp
+                                CsgnSet.Fields("SuppOrdQty").Value = Val(CsgnSet.Fields("SuppOrdQty").Value & "") - sngSupp
+                                CsgnSet.Fields("SuppOrdVal").Value = Val(CsgnSet.Fields("SuppOrdVal").Value & "") - Val(Prodset.Fields("AveCost").Value & "") * sngSupp
                             End If
                         End If
                         If PBS.UpdateRec(CsgnSet) = False Then
