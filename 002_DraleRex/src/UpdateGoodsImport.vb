@@ -976,8 +976,7 @@ Public Class UpdateGoodsImport
                         ' and a UID that MatchOrders gave to this line.
                         If Val(Prodset.Fields("SuppOrdQty").Value & "") > 0 And Val(getO(stkO, i, "UID")) > 0 Then
                             ' 1a. If SO qty then reduce SO qty
-                            Dim line As Integer = i
-                            SOReduce(Part, NewQty, Price, LastCost, Trim(getO(stkO, i, "OrderNo")), Val(getO(stkO, i, "UID")), line)
+                            SOReduce(Part, NewQty, Price, LastCost, Trim(getO(stkO, i, "OrderNo")), Val(getO(stkO, i, "UID")), i)
 
                             ' The product record is sought again before editing so that the
                             ' SuppordDate clear lands on this part.
