@@ -235,7 +235,7 @@ Partial Public Class UpdateGoodsin
             End If
 
             Dim q = "Select top 1 SuppCode, PackSlip,OrderNo,Total,PbsTime,BatchID from Pbstrans in " & _
-                     trn999DB & " where duedate = #" & CDate(DueDateDT).ToString("dd/MMM/yyyy") & "# "
+                     trn999DB & " where duedate = #" & DueDateDT.ToString("dd/MMM/yyyy") & "# "
             q = q & "and SuppCode ='" & Replace(PBS.getO(pbsO, 1, "SuppCode"), "'", "''") & "' and trntype = 'GI' order By UID Desc"
 
             Dim SuppCodeRS = Pbsdb.OpenRecordset(q)
