@@ -198,11 +198,9 @@ Public Class UpdateStocktake
     Private Function StocktakeUpdate() As Boolean
         Try
             Dim TransComment As String = PBS.getO(pbsO, 1, "Comment")
-            ' This local Status shadows the Status property, so inside this function Status is the
-            ' batch header value, and assigning it raises no StatusChanged event. "T" means add
-            ' the counted qty to stock on hand, and any other value means replace stock on hand
-            ' with it.
-            Dim Status As String = PBS.getO(pbsO, 1, "Status")
+            ' BatchStatus is the batch header value. "T" means add the counted qty to stock on
+            ' hand, and any other value means replace stock on hand with it.
+            Dim BatchStatus As String = PBS.getO(pbsO, 1, "Status")
             Dim GLCode As String = PBS.getO(pbsO, 1, "GLCode")
             Dim CGPart As String = ""
             Dim StkQty As Double = 0
@@ -246,7 +244,7 @@ Public Class UpdateStocktake
                                 ' SyncLocationQty is on.
                                 If Businfoset.Fields("SyncLocationQty").Value = True Then CsgnSet.Fields("Location").Value = "TBA"
                             End If
-                            If Status = "T" Then
+                            If BatchStatus = "T" Then
                                 CsgnSet.Fields("Instkqty").Value = Val(CsgnSet.Fields("Instkqty").Value & "") + StkQty
                             Else
                                 CsgnSet.Fields("Instkqty").Value = StkQty
@@ -261,20 +259,20 @@ Public Class UpdateStocktake
                             ' already includes the new count for this area.
                             ProdSet.Fields("InStkQty").Value = getInStkQtyDAO(CGPart, "ALL", CsgnYN)
                             If Businfoset.Fields("SyncLocationQty").Value = True Then
-                                If updateLcnDAO(CGPart, CsgnArea, Location, If(Status = "T", StkQty, StkQty - InstkQty)) = False Then
+                                If updateLcnDAO(CGPart, CsgnArea, Location, If(BatchStatus = "T", StkQty, StkQty - InstkQty)) = False Then
                                     Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                                 End If
                             End If
                         Else
                             Location = Trim(ProdSet.Fields("Location").Value & "")
                             InstkQty = Val(ProdSet.Fields("InStkQty").Value & "")
-                            If Status = "T" Then
+                            If BatchStatus = "T" Then
                                 ProdSet.Fields("Instkqty").Value = Val(ProdSet.Fields("Instkqty").Value & "") + StkQty
                             Else
                                 ProdSet.Fields("Instkqty").Value = StkQty
                             End If
                             If Businfoset.Fields("SyncLocationQty").Value = True Then
-                                If updateLcnDAO(CGPart, "", Location, If(Status = "T", StkQty, StkQty - InstkQty)) = False Then
+                                If updateLcnDAO(CGPart, "", Location, If(BatchStatus = "T", StkQty, StkQty - InstkQty)) = False Then
                                     Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                                 End If
                             End If
@@ -302,7 +300,7 @@ Public Class UpdateStocktake
                         StkSet.Fields("Price").Value = Val(ProdSet.Fields("AveCost").Value & "")
                         ' An add-to-stock batch records the counted qty itself as the movement.
                         ' For example, 12 on hand plus 3 gives 15 stored and Supp 3.
-                        If Status = "T" Then
+                        If BatchStatus = "T" Then
                             StkSet.Fields("Supp").Value = StkQty
                             StkSet.Fields("Nett").Value = StkQty * Val(ProdSet.Fields("AveCost").Value & "")
                         Else
