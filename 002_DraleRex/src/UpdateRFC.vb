@@ -491,13 +491,13 @@ Public Class UpdateRFC
                     ' posting March 2024 gives 24291. Due February 2024 gives 24290, one month
                     ' earlier, so the amount goes to ThirtyDays. A due month after the posting
                     ' month goes to Future.
-                    Dim DueDays As Long = (Year(DueDateDT) * 12) + Month(DueDateDT)
-                    Dim PostDays As Long = (Year(PBSDateDT) * 12) + Month(PBSDateDT)
+                    Dim DueMth As Long = (Year(DueDateDT) * 12) + Month(DueDateDT)
+                    Dim PostMth As Long = (Year(PBSDateDT) * 12) + Month(PBSDateDT)
                     Dim col As String = "F"
-                    If DueDays = PostDays Then col = "C"
-                    If DueDays = (PostDays - 1) Then col = "T"
-                    If DueDays = (PostDays - 2) Then col = "S"
-                    If DueDays <= (PostDays - 3) Then col = "N"
+                    If DueMth = PostMth Then col = "C"
+                    If DueMth = (PostMth - 1) Then col = "T"
+                    If DueMth = (PostMth - 2) Then col = "S"
+                    If DueMth <= (PostMth - 3) Then col = "N"
 
                     If col = "C" Then Suppset.Fields("Current").Value = Val(Suppset.Fields("Current").Value & "") + Val(PBS.getO(pbsO, 1, "Total"))
                     If col = "T" Then Suppset.Fields("ThirtyDays").Value = Val(Suppset.Fields("ThirtyDays").Value & "") + Val(PBS.getO(pbsO, 1, "Total"))
@@ -519,13 +519,13 @@ Public Class UpdateRFC
                         If PBS.EditRec(Suppset) = False Then Throw New Exception("Error SuppUpdate " & PBS.errorMessage)
 
                         'Ok, working with GL update
-                        DueDays = (Year(DueDateDT) * 12) + Month(DueDateDT)
-                        PostDays = (Year(GLDateDT) * 12) + Month(GLDateDT)
+                        DueMth = (Year(DueDateDT) * 12) + Month(DueDateDT)
+                        PostMth = (Year(GLDateDT) * 12) + Month(GLDateDT)
                         col = "F"
-                        If DueDays = PostDays Then col = "C"
-                        If DueDays = (PostDays - 1) Then col = "T"
-                        If DueDays = (PostDays - 2) Then col = "S"
-                        If DueDays <= (PostDays - 3) Then col = "N"
+                        If DueMth = PostMth Then col = "C"
+                        If DueMth = (PostMth - 1) Then col = "T"
+                        If DueMth = (PostMth - 2) Then col = "S"
+                        If DueMth <= (PostMth - 3) Then col = "N"
 
                         If col = "C" Then Suppset.Fields("GLCurrent").Value = Val(Suppset.Fields("GLCurrent").Value & "") + Val(PBS.getO(pbsO, 1, "Total"))
                         If col = "T" Then Suppset.Fields("GL30Days").Value = Val(Suppset.Fields("GL30Days").Value & "") + Val(PBS.getO(pbsO, 1, "Total"))
