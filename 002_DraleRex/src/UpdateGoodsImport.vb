@@ -461,17 +461,17 @@ Public Class UpdateGoodsImport
                     ' Dates are read by position as dd/MM/yyyy text, giving month index = year *
                     ' 12 + month. The index runs across year ends, so December before January
                     ' differs by 1.
-                    Dim DueDate As Long = (Val(Mid(getO(pbsO, 1, "DueDate"), 7, 4)) * 12 + Val(Mid(getO(pbsO, 1, "DueDate"), 4, 2))) '
+                    Dim DueMth As Long = (Val(Mid(getO(pbsO, 1, "DueDate"), 7, 4)) * 12 + Val(Mid(getO(pbsO, 1, "DueDate"), 4, 2))) '
                     Dim CurrMth As Long = (Val(Mid(PbsDate, 7, 4)) * 12 + Val(Mid(PbsDate, 4, 2))) 'Does not seem to work if current date is feb Sales are auto set in future
 
                     ' The same month as the current month is Current, one month earlier is
                     ' ThirtyDays, two earlier is SixtyDays, and three or more earlier is
                     ' NinetyDays. A later month is Future. Future amounts are left out of Total.
                     Dim SuppTyp As String = "F"
-                    If DueDate = CurrMth Then SuppTyp = "C"
-                    If DueDate = CurrMth - 1 Then SuppTyp = "T"
-                    If DueDate = CurrMth - 2 Then SuppTyp = "S"
-                    If DueDate <= CurrMth - 3 Then SuppTyp = "N"
+                    If DueMth = CurrMth Then SuppTyp = "C"
+                    If DueMth = CurrMth - 1 Then SuppTyp = "T"
+                    If DueMth = CurrMth - 2 Then SuppTyp = "S"
+                    If DueMth <= CurrMth - 3 Then SuppTyp = "N"
 
                     If SuppTyp = "C" Then Suppset.Fields("Current").Value = Val(Suppset.Fields("Current").Value & "") + Total
                     If SuppTyp = "T" Then Suppset.Fields("ThirtyDays").Value = Val(Suppset.Fields("ThirtyDays").Value & "") + Total
@@ -493,16 +493,16 @@ Public Class UpdateGoodsImport
                         If EditRec(Suppset) = False Then Throw New Exception("Error SuppUpdate " & PBS.errorMessage)
 
                         Dim strDueDateGL As String = getO(pbsO, 1, "DueDate")
-                        DueDate = (Val(Mid(strDueDateGL, 7, 4)) * 12 + Val(Mid(strDueDateGL, 4, 2))) '
+                        DueMth = (Val(Mid(strDueDateGL, 7, 4)) * 12 + Val(Mid(strDueDateGL, 4, 2))) '
                         ' The GL buckets age against GLInfo's GLDate instead of PbsDate, so the
                         ' two sets of buckets can differ.
                         CurrMth = (Val(Mid(GLInfoset.Fields("GLDate").Value, 7, 4)) * 12 + Val(Mid(GLInfoset.Fields("GLDate").Value, 4, 2)))
 
                         SuppTyp = "F"
-                        If DueDate = CurrMth Then SuppTyp = "C"
-                        If DueDate = CurrMth - 1 Then SuppTyp = "T"
-                        If DueDate = CurrMth - 2 Then SuppTyp = "S"
-                        If DueDate <= CurrMth - 3 Then SuppTyp = "N"
+                        If DueMth = CurrMth Then SuppTyp = "C"
+                        If DueMth = CurrMth - 1 Then SuppTyp = "T"
+                        If DueMth = CurrMth - 2 Then SuppTyp = "S"
+                        If DueMth <= CurrMth - 3 Then SuppTyp = "N"
 
                         If SuppTyp = "C" Then Suppset.Fields("GLCurrent").Value = Val(Suppset.Fields("GLCurrent").Value & "") + Total
                         If SuppTyp = "T" Then Suppset.Fields("GL30Days").Value = Val(Suppset.Fields("GL30Days").Value & "") + Total
