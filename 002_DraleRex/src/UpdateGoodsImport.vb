@@ -710,7 +710,7 @@ Public Class UpdateGoodsImport
 
         Dim OpnQty As Single
         Dim CostChg As Single
-        Dim X As Double
+        Dim OldLastCost As Double
 
         Dim LocalQty As Single
 
@@ -785,7 +785,7 @@ Public Class UpdateGoodsImport
                             ' weighted average needs the opening quantity and average, and
                             ' repricing needs the old LastCost.
                             AvgCost = Val(Prodset.Fields("AveCost").Value & "") 'Store  For Weighted Averga Algorithm
-                            X = Val(Prodset.Fields("LastCost").Value & "") 'for Round5090 Sell
+                            OldLastCost = Val(Prodset.Fields("LastCost").Value & "") 'for Round5090 Sell
                             OpnQty = Val(Prodset.Fields("InStkQty").Value & "") 'For Weighted Average Algorithm
 
                             PBS.Qrec(Prodset, "InStkQty", "", NewQty)
@@ -825,17 +825,17 @@ Public Class UpdateGoodsImport
                             If Val(getO(stkO, i, "RePrice")) = 1 And Price <> 0 Then
 
                                 CostChg = 0
-                                If X > 0 And NewLastCost > 0 Then
+                                If OldLastCost > 0 And NewLastCost > 0 Then
                                     ' Each sell price moves by the ratio of new cost to old cost
                                     ' and then goes through Round5090. For example, old cost 10,
                                     ' new cost 12 and Price1 19.95 give 23.94, which becomes
                                     ' 23.90. Nothing is repriced unless both costs are above 0.
-                                    Prodset.Fields("Price1").Value = Round5090(Val(Prodset.Fields("Price1").Value & "") * (NewLastCost / X))
-                                    Prodset.Fields("Price2").Value = Round5090(Val(Prodset.Fields("Price2").Value & "") * (NewLastCost / X))
-                                    Prodset.Fields("Price3").Value = Round5090(Val(Prodset.Fields("Price3").Value & "") * (NewLastCost / X))
-                                    Prodset.Fields("Price4").Value = Round5090(Val(Prodset.Fields("Price4").Value & "") * (NewLastCost / X))
-                                    Prodset.Fields("Price5").Value = Round5090(Val(Prodset.Fields("Price5").Value & "") * (NewLastCost / X))
-                                    Prodset.Fields("Price6").Value = Round5090(Val(Prodset.Fields("Price6").Value & "") * (NewLastCost / X))
+                                    Prodset.Fields("Price1").Value = Round5090(Val(Prodset.Fields("Price1").Value & "") * (NewLastCost / OldLastCost))
+                                    Prodset.Fields("Price2").Value = Round5090(Val(Prodset.Fields("Price2").Value & "") * (NewLastCost / OldLastCost))
+                                    Prodset.Fields("Price3").Value = Round5090(Val(Prodset.Fields("Price3").Value & "") * (NewLastCost / OldLastCost))
+                                    Prodset.Fields("Price4").Value = Round5090(Val(Prodset.Fields("Price4").Value & "") * (NewLastCost / OldLastCost))
+                                    Prodset.Fields("Price5").Value = Round5090(Val(Prodset.Fields("Price5").Value & "") * (NewLastCost / OldLastCost))
+                                    Prodset.Fields("Price6").Value = Round5090(Val(Prodset.Fields("Price6").Value & "") * (NewLastCost / OldLastCost))
 
                                 End If
 
