@@ -1427,20 +1427,20 @@ Public Class UpdateGoodsImport
     '************************************************************************************************
 
     Public Function Round5090(ByVal temp As Double)
-        Dim A As Integer, B As Integer
-        A = Int(temp)
+        Dim Dollars As Integer, Cents As Integer
+        Dollars = Int(temp)
         ' Assigning to Integer rounds the cents. Cents of 50 or less become .50, and anything
         ' above becomes .90. For example, 23.10 becomes 23.50, 23.94 becomes 23.90, and 23.00
         ' becomes 23.50.
-        B = (temp - Int(temp)) * 100
+        Cents = (temp - Int(temp)) * 100
 
-        If B <= 50 Then
-            B = 50
+        If Cents <= 50 Then
+            Cents = 50
         Else
-            B = 90
+            Cents = 90
         End If
 
-        Round5090 = A + (B / 100)
+        Round5090 = Dollars + (Cents / 100)
 
     End Function
 
