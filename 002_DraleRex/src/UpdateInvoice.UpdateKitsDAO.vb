@@ -92,7 +92,7 @@ Partial Public Class UpdateInvoice
                                     KitQty = Val(KitInvset.Fields("KitQty").Value & "")
                                     Prodset.Seek("=", pt)  'update stock balances
                                     If pt > Space(20) And Prodset.NoMatch = False Then
-                                        Dim Time As Double
+                                        Dim CompCost As Double
                                         If EditRec(Prodset) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
                                         InStock = Val(Prodset.Fields("InStkQty").Value & "")
                                         WHStock = 0
@@ -182,9 +182,9 @@ Partial Public Class UpdateInvoice
                                             ' AveCost 4.50 with KitQty 2 gives 9.00. KitTotalCost
                                             ' sums these across components to give the cost of one
                                             ' built kit.
-                                            Time = Val(Prodset.Fields("AveCost").Value & "") * KitQty
+                                            CompCost = Val(Prodset.Fields("AveCost").Value & "") * KitQty
                                             If Prodset.Fields("ZeroStock").Value = False Or Prodset.Fields("ZeroStock").Value = True Then
-                                                KitTotalCost = KitTotalCost + Time
+                                                KitTotalCost = KitTotalCost + CompCost
                                             End If
                                             InStock = Val(Prodset.Fields("InStkQty").Value & "")
                                             If UpdateRec(Prodset) = False Then Throw New Exception("Error UpdateKits " & PBS.errorMessage)
@@ -250,7 +250,7 @@ Partial Public Class UpdateInvoice
                                             Qtrn(StkSet, "Supp", -KitQty * Supp * K)
                                             ' Cost is per kit unit for this component, not the
                                             ' extended cost.
-                                            Qtrn(StkSet, "Cost", Time)
+                                            Qtrn(StkSet, "Cost", CompCost)
                                             Qtrn(StkSet, "InStkQty", InStock)
                                             Qtrn(StkSet, "WHQty", CsgnQty)
                                             Qtrn(StkSet, "BatchNo", recBatchNo)
