@@ -33,8 +33,8 @@ Partial Public Class UpdateGoodsin
                 ' Part.
                 If getO(stkO, p, "Part") > Space(20) Then
                     Dim xDS As New DataSet
-                    Dim p2 As String = SqlText(Trim(getO(stkO, p, "Part")))
-                    xDS = getD("Select Part,InStkQty,AveCost from Product where Part ='" & p2 & "'")
+                    Dim partText As String = SqlText(Trim(getO(stkO, p, "Part")))
+                    xDS = getD("Select Part,InStkQty,AveCost from Product where Part ='" & partText & "'")
                     ' Parts missing from Product are skipped entirely, including the transit
                     ' deduction.
                     If xDS.Tables(0).Rows.Count > 0 Then
@@ -49,27 +49,27 @@ Partial Public Class UpdateGoodsin
                             trnFrtVal = 0
                         End If
                         Dim zDS As New DataSet
-                        zDS = getD("Select Part,InStkQty,InStkVal,CustOrdQty,CustOrdVal,JCOrdQty,JCOrdVal,BkOrdQty,BkOrdVal,LastCost,AveCost,CurrCost from ProdCsgn where Part ='" & p2 & "' and Area ='TRNST'")
+                        zDS = getD("Select Part,InStkQty,InStkVal,CustOrdQty,CustOrdVal,JCOrdQty,JCOrdVal,BkOrdQty,BkOrdVal,LastCost,AveCost,CurrCost from ProdCsgn where Part ='" & partText & "' and Area ='TRNST'")
                         ' Creates the TRNST row first so the Rows(0) reads that follow always find
                         ' a row.
                         If zDS.Tables(0).Rows.Count = 0 Then
-                            writeD("Insert Into ProdCsgn (Part, Area) Values ('" & p2 & "','TRNST')")
-                            zDS = getD("Select Part,InStkQty,InStkVal,CustOrdQty,CustOrdVal,JCOrdQty,JCOrdVal,BkOrdQty,BkOrdVal,LastCost,AveCost,CurrCost from ProdCsgn where Part ='" & p2 & "' and Area ='TRNST'")
+                            writeD("Insert Into ProdCsgn (Part, Area) Values ('" & partText & "','TRNST')")
+                            zDS = getD("Select Part,InStkQty,InStkVal,CustOrdQty,CustOrdVal,JCOrdQty,JCOrdVal,BkOrdQty,BkOrdVal,LastCost,AveCost,CurrCost from ProdCsgn where Part ='" & partText & "' and Area ='TRNST'")
                         End If
                         c = "Update ProdCsgn Set"
                         c = c & " InStkQty = InStkQty -" & Val(getO(stkO, p, "Supp"))
                         c = c & ",InStkVal = InStkQty * AveCost"
-                        c = c & " where Part ='" & p2 & "' and Area ='TRNST'"
+                        c = c & " where Part ='" & partText & "' and Area ='TRNST'"
                         writeD(c)
                         supOrdQty = Val(zDS.Tables(0).Rows(0).Item("InStkQty") & "") - Val(getO(stkO, p, "Supp"))
                         trnOrd = Val(zDS.Tables(0).Rows(0).Item("InStkQty") & "") - Val(getO(stkO, p, "Supp"))
                         Dim tloc As String = SqlText(CsgnList)
                         Dim ws As New DataSet
-                        ws = getD("Select Part,InStkQty,InStkVal,CustOrdQty,CustOrdVal,JCOrdQty,JCOrdVal,BkOrdQty,BkOrdVal,LastCost,AveCost,CurrCost from ProdCsgn where Part ='" & p2 & "' and Area ='" & tloc & "'")
+                        ws = getD("Select Part,InStkQty,InStkVal,CustOrdQty,CustOrdVal,JCOrdQty,JCOrdVal,BkOrdQty,BkOrdVal,LastCost,AveCost,CurrCost from ProdCsgn where Part ='" & partText & "' and Area ='" & tloc & "'")
                         ' The receiving area row is created on first receipt for the same reason.
                         If ws.Tables(0).Rows.Count = 0 Then
-                            writeD("Insert Into ProdCsgn (Part, Area) Values ('" & p2 & "','" & tloc & "')")
-                            ws = getD("Select Part,InStkQty,InStkVal,CustOrdQty,CustOrdVal,JCOrdQty,JCOrdVal,BkOrdQty,BkOrdVal,LastCost,AveCost,CurrCost from ProdCsgn where Part ='" & p2 & "' and Area ='" & tloc & "'")
+                            writeD("Insert Into ProdCsgn (Part, Area) Values ('" & partText & "','" & tloc & "')")
+                            ws = getD("Select Part,InStkQty,InStkVal,CustOrdQty,CustOrdVal,JCOrdQty,JCOrdVal,BkOrdQty,BkOrdVal,LastCost,AveCost,CurrCost from ProdCsgn where Part ='" & partText & "' and Area ='" & tloc & "'")
                         End If
                         Dim oldQty2, newQty2 As Double
                         Dim WOtrnCost As Double
@@ -95,19 +95,19 @@ Partial Public Class UpdateGoodsin
                             End If
                         End If
                         c = c & ",InStkVal = InStkQty * AveCost"
-                        c = c & " where Part ='" & p2 & "' and Area ='" & tloc & "'"
+                        c = c & " where Part ='" & partText & "' and Area ='" & tloc & "'"
                         writeD(c)
 
                         If BusinfoDS.Tables(0).Rows(0).Item("SyncLocationQty") = True Then
                             If BusinfoDS.Tables(0).Rows(0).Item("SyncLocationQty") = True Then
                                 ' Locations sorting below '0', such as an empty string, are set to
                                 ' 'TBA'.
-                                writeD("Update ProdCsgn Set Location = 'TBA' where Part ='" & p2 & "' and Area ='" & tloc & "' and Location<'0'")
-                                writeD("Update Product Set Location = 'TBA' where Part ='" & p2 & "' and Location<'0'")
+                                writeD("Update ProdCsgn Set Location = 'TBA' where Part ='" & partText & "' and Area ='" & tloc & "' and Location<'0'")
+                                writeD("Update Product Set Location = 'TBA' where Part ='" & partText & "' and Location<'0'")
                             End If
                         End If
                         s = "Update Product Set"
-                        s = s & " InStkQty =" & PBS.getInStkQtySQL(p2, "ALL", CsgnYN)
+                        s = s & " InStkQty =" & PBS.getInStkQtySQL(partText, "ALL", CsgnYN)
                         Dim theOldQty, theNewQty As Single
                         Dim theAveCost As Double
                         ' xDS was read before this line's area updates, so these are the Product
@@ -124,7 +124,7 @@ Partial Public Class UpdateGoodsin
                                 s = s & ",AveCost =" & ((theOldQty * theAveCost + trnSup * (trnCost + trnFrtVal)) / theNewQty)
                             End If
                         End If
-                        s = s & " where Part ='" & p2 & "'"
+                        s = s & " where Part ='" & partText & "'"
                         writeD(s)
 
                         ' The Stktrans updates below are not filtered by part, so all matching
