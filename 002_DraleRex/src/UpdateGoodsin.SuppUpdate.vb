@@ -34,19 +34,19 @@ Partial Public Class UpdateGoodsin
                     If PBS.EditRec(Suppset) = False Then Throw New Exception("Error SuppUpdate " & PBS.errorMessage)
                     ' GET MONTH OF GOODSIN
                     '*******************************************************************
-                    Dim startDate As Long = DueDateDT.Year * 12 + DueDateDT.Month
-                    Dim endDate As Long = PBSDateDT.Year * 12 + PBSDateDT.Month
+                    Dim DueMth As Long = DueDateDT.Year * 12 + DueDateDT.Month
+                    Dim PostMth As Long = PBSDateDT.Year * 12 + PBSDateDT.Month
 
                     ' F stays only when the due month is after the posting month. Future amounts
                     ' are kept out of Total.
                     Dim days As String = "F"
-                    If startDate = endDate Then
+                    If DueMth = PostMth Then
                         days = "C"
-                    ElseIf startDate = endDate - 1 Then
+                    ElseIf DueMth = PostMth - 1 Then
                         days = "T"
-                    ElseIf startDate = endDate - 2 Then
+                    ElseIf DueMth = PostMth - 2 Then
                         days = "S"
-                    ElseIf startDate <= (endDate - 3) Then
+                    ElseIf DueMth <= (PostMth - 3) Then
                         days = "N"
                     End If
                     If days = "C" Then Suppset.Fields("Current").Value = Val(Suppset.Fields("Current").Value & "") + Val(PBS.getO(pbsO, 1, "Total"))
@@ -65,17 +65,17 @@ Partial Public Class UpdateGoodsin
                         If PBS.EditRec(Suppset) = False Then Throw New Exception("Error SuppUpdate " & PBS.errorMessage)
                         ' GET MONTH OF GoodsIn
                         '*******************************************************************
-                        startDate = DueDateDT.Year * 12 + DueDateDT.Month
-                        endDate = GLDateDT.Year * 12 + GLDateDT.Month
+                        DueMth = DueDateDT.Year * 12 + DueDateDT.Month
+                        PostMth = GLDateDT.Year * 12 + GLDateDT.Month
 
                         days = "F"
-                        If startDate = endDate Then
+                        If DueMth = PostMth Then
                             days = "C"
-                        ElseIf startDate = endDate - 1 Then
+                        ElseIf DueMth = PostMth - 1 Then
                             days = "T"
-                        ElseIf startDate = endDate - 2 Then
+                        ElseIf DueMth = PostMth - 2 Then
                             days = "S"
-                        ElseIf startDate <= (endDate - 3) Then
+                        ElseIf DueMth <= (PostMth - 3) Then
                             days = "N"
                         End If
 
@@ -147,17 +147,17 @@ Partial Public Class UpdateGoodsin
                 End If
                 ' GET MONTH OF GOODSIN
                 '*******************************************************************
-                Dim startDate As Long = DueDateDT.Year * 12 + DueDateDT.Month
-                Dim endDate As Long = PBSDateDT.Year * 12 + PBSDateDT.Month
+                Dim DueMth As Long = DueDateDT.Year * 12 + DueDateDT.Month
+                Dim PostMth As Long = PBSDateDT.Year * 12 + PBSDateDT.Month
 
                 Dim days As String = "F"
-                If startDate = endDate Then
+                If DueMth = PostMth Then
                     days = "C"
-                ElseIf startDate = endDate - 1 Then
+                ElseIf DueMth = PostMth - 1 Then
                     days = "T"
-                ElseIf startDate = endDate - 2 Then
+                ElseIf DueMth = PostMth - 2 Then
                     days = "S"
-                ElseIf startDate <= (endDate - 3) Then
+                ElseIf DueMth <= (PostMth - 3) Then
                     days = "N"
                 End If
                 ' Exactly one of the five bucket clauses is always added. Only that first clause
@@ -178,17 +178,17 @@ Partial Public Class UpdateGoodsin
                 If InfoDS.Tables(0).Rows(0).Item("GLYN") = True Then
                     ' GET MONTH OF GoodsIn
                     '*******************************************************************
-                    startDate = DueDateDT.Year * 12 + DueDateDT.Month
-                    endDate = GLDateDT.Year * 12 + GLDateDT.Month
+                    DueMth = DueDateDT.Year * 12 + DueDateDT.Month
+                    PostMth = GLDateDT.Year * 12 + GLDateDT.Month
 
                     days = "F"
-                    If startDate = endDate Then
+                    If DueMth = PostMth Then
                         days = "C"
-                    ElseIf startDate = endDate - 1 Then
+                    ElseIf DueMth = PostMth - 1 Then
                         days = "T"
-                    ElseIf startDate = endDate - 2 Then
+                    ElseIf DueMth = PostMth - 2 Then
                         days = "S"
-                    ElseIf startDate <= (endDate - 3) Then
+                    ElseIf DueMth <= (PostMth - 3) Then
                         days = "N"
                     End If
                     If days = "C" Then s = s + ",GLCurrent = GLCurrent + " & Val(PBS.getO(pbsO, 1, "Total"))
