@@ -6,7 +6,7 @@ Partial Public Class UpdateInvoice
 
     Public Function CustomerUpdateDAO() As Boolean
         Dim sign As Integer
-        Dim DD, PD As String
+        Dim DD, DueMth As String
         Dim custCode, BillTo As String
         Dim value, PftVal, PftPc, TCPMtd, TCPYtd, SaleVal, CurrBal As Double
 
@@ -25,9 +25,9 @@ Partial Public Class UpdateInvoice
             DD = Trim(getO(pbsO, 1, "DueDate"))
             ' Months are numbered as Year * 12 + Month, so March 2024 gives 24291 and a one-month
             ' gap is a difference of 1.
-            PD = Year(DueDateDT) * 12 + Month(DueDateDT)
+            DueMth = Year(DueDateDT) * 12 + Month(DueDateDT)
 
-            Dim invDate As String = Year(PBSDateDT) * 12 + Month(PBSDateDT)
+            Dim InvMth As String = Year(PBSDateDT) * 12 + Month(PBSDateDT)
 
             Custset.Index = "CustCode"
             custCode = Trim(getO(pbsO, 1, "CustCode"))
@@ -39,8 +39,8 @@ Partial Public Class UpdateInvoice
                 EditRec(Custset)
                 ' Year-to-date totals change only when the due month is not later than the invoice
                 ' month. Month-to-date totals change only when the two months are equal.
-                If PD <= invDate Then
-                    If PD = invDate Then
+                If DueMth <= InvMth Then
+                    If DueMth = InvMth Then
                         Custset.Fields("SalValMtd").Value = Val(Custset.Fields("SalValMtd").Value & "") + (Val(SubTotal) - SalesTaxInc) * sign
                         Custset.Fields("PftValMtd").Value = Val(Custset.Fields("PftValMtd").Value & "") + InvProfit * sign
                         Custset.Fields("TransMtd").Value = Val(Custset.Fields("TransMtd").Value & "") + 1
@@ -121,11 +121,11 @@ Partial Public Class UpdateInvoice
                 ' The aging bucket is chosen by the months between due date and invoice date: 0 is
                 ' Current, 1 is ThirtyDays, 2 is SixtyDays, 3 or more is NinetyDays, and a later
                 ' due month is Future.
-                If PD = invDate Then Custset.Fields("Current").Value = Val(Custset.Fields("Current").Value & "") + CurrBal
-                If PD = invDate - 1 Then Custset.Fields("ThirtyDays").Value = Val(Custset.Fields("ThirtyDays").Value & "") + CurrBal
-                If PD = invDate - 2 Then Custset.Fields("SixtyDays").Value = Val(Custset.Fields("SixtyDays").Value & "") + CurrBal
-                If PD <= invDate - 3 Then Custset.Fields("NinetyDays").Value = Val(Custset.Fields("NinetyDays").Value & "") + CurrBal
-                If PD > invDate Then Custset.Fields("Future").Value = Val(Custset.Fields("Future").Value & "") + CurrBal
+                If DueMth = InvMth Then Custset.Fields("Current").Value = Val(Custset.Fields("Current").Value & "") + CurrBal
+                If DueMth = InvMth - 1 Then Custset.Fields("ThirtyDays").Value = Val(Custset.Fields("ThirtyDays").Value & "") + CurrBal
+                If DueMth = InvMth - 2 Then Custset.Fields("SixtyDays").Value = Val(Custset.Fields("SixtyDays").Value & "") + CurrBal
+                If DueMth <= InvMth - 3 Then Custset.Fields("NinetyDays").Value = Val(Custset.Fields("NinetyDays").Value & "") + CurrBal
+                If DueMth > InvMth Then Custset.Fields("Future").Value = Val(Custset.Fields("Future").Value & "") + CurrBal
                 Custset.Fields("LastModified").Value = PBSDateDT.ToString("dd/MMM/yyyy")
                 Custset.Fields("BatchNo").Value = recBatchNo
 
@@ -143,7 +143,7 @@ Partial Public Class UpdateInvoice
 
     Public Function CustomerUpdateSQL() As Boolean
         Dim sign As Integer
-        Dim DD, PD As String
+        Dim DD, DueMth As String
         Dim custCode, BillTo As String
         Dim PftVal, PftPc, TCPMtd, TCPYtd, SaleVal, CurrBal As Double
 
@@ -158,9 +158,9 @@ Partial Public Class UpdateInvoice
             End If
 
             DD = Trim(getO(pbsO, 1, "DueDate"))
-            PD = Year(DueDateDT) * 12 + Month(DueDateDT)
+            DueMth = Year(DueDateDT) * 12 + Month(DueDateDT)
 
-            Dim invDate As String = Year(PBSDateDT) * 12 + Month(PBSDateDT)
+            Dim InvMth As String = Year(PBSDateDT) * 12 + Month(PBSDateDT)
 
             custCode = Trim(getO(pbsO, 1, "CustCode"))
             BillTo = Trim(getO(pbsO, 1, "BillTo"))
@@ -170,13 +170,13 @@ Partial Public Class UpdateInvoice
             s = "Update Customer Set"
             s &= " BatchNo = " & recBatchNo
 
-            If PD <= invDate Then
+            If DueMth <= InvMth Then
                 ' The same period rules apply as in CustomerUpdateDAO. IsNull treats an empty
                 ' total as 0.
                 s &= " ,SalValYtd = isNull(SalValYtd,0) + " & (Val(SubTotal) - SalesTaxInc) * sign
                 s &= ",PftValYtd = isNull(PftValYtd ,0) + " & InvProfit * sign
                 s &= ",TransYtd = isNull(TransYtd,0) + 1"
-                If PD = invDate Then
+                If DueMth = InvMth Then
                     s &= ",SalValMtd = isNull(SalValMtd,0) + " & (Val(SubTotal) - SalesTaxInc) * sign
                     s &= ",PftValMtd = isNull(PftValMtd,0) + " & InvProfit * sign
                     s &= ",TransMtd = isNull(TransMtd,0) + 1"
@@ -223,11 +223,11 @@ Partial Public Class UpdateInvoice
             s &= " Total = isNull(Total,0) + " & value
             ' The same aging buckets apply as in CustomerUpdateDAO, but here they are applied to
             ' the bill-to account.
-            If PD = invDate Then s &= ",[Current] = IsNull([Current],0) + " & (value)
-            If PD = invDate - 1 Then s &= ",ThirtyDays = IsNull(ThirtyDays,0) + " & (value)
-            If PD = invDate - 2 Then s &= ",SixtyDays = IsNull(SixtyDays,0) + " & (value)
-            If PD <= invDate - 3 Then s &= ",NinetyDays = IsNull(NinetyDays,0) + " & (value)
-            If PD > invDate Then s &= ",Future = IsNull(Future,0) + " & (value)
+            If DueMth = InvMth Then s &= ",[Current] = IsNull([Current],0) + " & (value)
+            If DueMth = InvMth - 1 Then s &= ",ThirtyDays = IsNull(ThirtyDays,0) + " & (value)
+            If DueMth = InvMth - 2 Then s &= ",SixtyDays = IsNull(SixtyDays,0) + " & (value)
+            If DueMth <= InvMth - 3 Then s &= ",NinetyDays = IsNull(NinetyDays,0) + " & (value)
+            If DueMth > InvMth Then s &= ",Future = IsNull(Future,0) + " & (value)
             s &= ",LastModified = '" & PBSDateDT.ToString("dd/MMM/yyyy") & "'"
             s &= ",BatchNo = " & recBatchNo
             s &= " where CustCode ='" & Replace(BillTo, "'", "''") & "'"
