@@ -321,11 +321,11 @@ Partial Public Class UpdateInvoice
                 ' goes from Paid 0, Unpaid 200 to Paid 50, Unpaid 150. The credit note just saved
                 ' goes from Paid 0, Unpaid -50 to Paid -50, Unpaid 0. Each side gets an InvPmt row
                 ' marked "APPLY" with reference "CR" plus the credit note number.
-                Dim ds As String
+                Dim strSQL As String
                 'set the paid and unpaid for the invoice number Onaccount value paid back
 
-                ds = "Select * from Pbstrans in " & trn999DB & " where ID='IE" & Replace(Trim(ApplyInvoiceNo), "'", "''") & "' and CustCode ='" & Replace(Trim(PBS.getO(pbsO, 1, "CustCode")), "'", "''") & "'" 'Changed on 8.4.12
-                Dim Set1 As DAO.Recordset = Pbsdb.OpenRecordset(ds)
+                strSQL = "Select * from Pbstrans in " & trn999DB & " where ID='IE" & Replace(Trim(ApplyInvoiceNo), "'", "''") & "' and CustCode ='" & Replace(Trim(PBS.getO(pbsO, 1, "CustCode")), "'", "''") & "'" 'Changed on 8.4.12
+                Dim Set1 As DAO.Recordset = Pbsdb.OpenRecordset(strSQL)
 
                 ' If no invoice matches both the ID and the customer code, nothing is changed and
                 ' no error is raised.
@@ -355,8 +355,8 @@ Partial Public Class UpdateInvoice
                 ' The credit note is found by "IE" plus its number because credit notes share the
                 ' "IE" prefix with invoices when Id is set. That row must already be saved by the
                 ' update above, or this query finds nothing.
-                ds = "Select * from Pbstrans in " & trn999DB & " where ID='IE" & Replace(Trim(InvoiceNo), "'", "''") & "' and CustCode ='" & Replace(Trim(PBS.getO(pbsO, 1, "CustCode")), "'", "''") & "'"  'Changed on 8.4.12
-                Set1 = Pbsdb.OpenRecordset(ds)
+                strSQL = "Select * from Pbstrans in " & trn999DB & " where ID='IE" & Replace(Trim(InvoiceNo), "'", "''") & "' and CustCode ='" & Replace(Trim(PBS.getO(pbsO, 1, "CustCode")), "'", "''") & "'"  'Changed on 8.4.12
+                Set1 = Pbsdb.OpenRecordset(strSQL)
 
                 If Set1.RecordCount > 0 Then
                     If PBS.EditRec(Set1) = False Then Throw New Exception("Error PbsUpdate " & PBS.errorMessage)
