@@ -109,7 +109,7 @@ Partial Public Module DataAccess
                 fieldName = field.Name
                 Dim col0 As New DataColumn(fieldName)
                 col0.DataType = System.Type.GetType("System.String")
-                If rs.Fields(fieldName).Type = 8 Then
+                If rs.Fields(fieldName).Type = dao.dataTypeEnum.dbDate Then
                     col0.DataType = System.Type.GetType("System.DateTime")
                 ElseIf rs.Fields(fieldName).Type = dao.dataTypeEnum.dbLong Or rs.Fields(fieldName).Type = dao.dataTypeEnum.dbCurrency Or rs.Fields(fieldName).Type = dao.dataTypeEnum.dbSingle Or rs.Fields(fieldName).Type = dao.dataTypeEnum.dbDouble Then
                     col0.DataType = System.Type.GetType("System.Double")
