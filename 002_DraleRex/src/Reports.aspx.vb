@@ -402,11 +402,11 @@ Public Class Reports
                 fldName = f.Name
                 Dim column As New DataColumn(fldName)
                 column.DataType = System.Type.GetType("System.String")
-                If rs.Fields(fldName).Type = 8 Then
+                If rs.Fields(fldName).Type = DAO.DataTypeEnum.dbDate Then
                     column.DataType = System.Type.GetType("System.DateTime")
-                ElseIf rs.Fields(fldName).Type = 4 Or rs.Fields(fldName).Type = 5 Or rs.Fields(fldName).Type = 6 Or rs.Fields(fldName).Type = 7 Then
+                ElseIf rs.Fields(fldName).Type = DAO.DataTypeEnum.dbLong Or rs.Fields(fldName).Type = DAO.DataTypeEnum.dbCurrency Or rs.Fields(fldName).Type = DAO.DataTypeEnum.dbSingle Or rs.Fields(fldName).Type = DAO.DataTypeEnum.dbDouble Then
                     column.DataType = System.Type.GetType("System.Double")
-                ElseIf rs.Fields(fldName).Type = 1 Then
+                ElseIf rs.Fields(fldName).Type = DAO.DataTypeEnum.dbBoolean Then
                     column.DataType = System.Type.GetType("System.Boolean")
                 End If
 
