@@ -189,12 +189,12 @@ Partial Public Module DataAccess
                 rts.Seek("=", partFrom)
                 ' The upper bound is inclusive, so these arrays have one unused slot beyond the
                 ' last field.
-                Dim strA() As String = New String(rts.Fields.Count) {}
-                Dim strF() As String = New String(rts.Fields.Count) {}
+                Dim oldValues() As String = New String(rts.Fields.Count) {}
+                Dim fldNames() As String = New String(rts.Fields.Count) {}
                 Dim nfieldName As String = ""
                 For ff As Integer = 0 To rts.Fields.Count - 1
-                    strA(ff) = Trim(rts.Fields(ff).Value & "")
-                    strF(ff) = rts.Fields(ff).Name
+                    oldValues(ff) = Trim(rts.Fields(ff).Value & "")
+                    fldNames(ff) = rts.Fields(ff).Name
                 Next
                 Dim fcostqty1 As Double = Val(rts.Fields("InStkQty").Value & "")
                 Dim fcostVal1 As Double = Val(rts.Fields("AveCost").Value & "")
@@ -208,24 +208,24 @@ Partial Public Module DataAccess
                 ' Both records come from the same table recordset, so field index ff names the
                 ' same column on each side.
                 For ff As Integer = 0 To rts.Fields.Count - 1
-                    nfieldName = strF(ff)
+                    nfieldName = fldNames(ff)
                     If rts.Fields(nfieldName).Type = DAO.DataTypeEnum.dbCurrency Or rts.Fields(nfieldName).Type = DAO.DataTypeEnum.dbSingle Or rts.Fields(nfieldName).Type = DAO.DataTypeEnum.dbDouble Then
                         ' Numeric fields whose names contain QTY or VAL are summed. Other numeric
                         ' fields take the old item's value only when it is positive and the
                         ' target's is zero.
                         If (InStr(UCase(nfieldName), "QTY") + InStr(UCase(nfieldName), "VAL")) > 0 Then
-                            rts.Fields(nfieldName).Value = Val(rts.Fields(nfieldName).Value & "") + Val(strA(ff) & "")
+                            rts.Fields(nfieldName).Value = Val(rts.Fields(nfieldName).Value & "") + Val(oldValues(ff) & "")
                         Else
-                            If Val(strA(ff) & "") > 0 And Val(rts.Fields(nfieldName).Value & "") = 0 Then
-                                rts.Fields(nfieldName).Value = Val(strA(ff) & "")
+                            If Val(oldValues(ff) & "") > 0 And Val(rts.Fields(nfieldName).Value & "") = 0 Then
+                                rts.Fields(nfieldName).Value = Val(oldValues(ff) & "")
                             End If
                         End If
                     Else
                         ' Date and text fields copy the old value only into a blank target field.
                         ' Fields of any other type keep the target's value.
                         If rts.Fields(nfieldName).Type = DAO.DataTypeEnum.dbDate Or rts.Fields(nfieldName).Type = DAO.DataTypeEnum.dbText Then
-                            If Trim(strA(ff) & "") > "" And Trim(rts.Fields(nfieldName).Value & "") = "" Then
-                                rts.Fields(nfieldName).Value = Trim(strA(ff) & "")
+                            If Trim(oldValues(ff) & "") > "" And Trim(rts.Fields(nfieldName).Value & "") = "" Then
+                                rts.Fields(nfieldName).Value = Trim(oldValues(ff) & "")
                             End If
                         End If
                     End If
