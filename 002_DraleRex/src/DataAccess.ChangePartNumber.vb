@@ -297,13 +297,13 @@ Partial Public Module DataAccess
                     rtsCsgnTo = mDb.OpenTable("Prodcsgn")
                     rtsCsgnTo.Index = "Part"
                     Dim Part As String = ""
-                    Dim SKU As String = ""
+                    Dim Area As String = ""
                     Part = partFrom
                     If rtsCsgnFrom.RecordCount > 0 Then
                         rtsCsgnFrom.MoveFirst()
                         Do While Not rtsCsgnFrom.EOF
-                            If Trim(rtsCsgnFrom.Fields("Part").Value & "") = Part And Trim(rtsCsgnFrom.Fields("Area").Value & "") = SKU Then
-                                rtsCsgnTo.Seek("=", Part, SKU)
+                            If Trim(rtsCsgnFrom.Fields("Part").Value & "") = Part And Trim(rtsCsgnFrom.Fields("Area").Value & "") = Area Then
+                                rtsCsgnTo.Seek("=", Part, Area)
                                 If rtsCsgnTo.NoMatch = False Then
                                     PBS.EditRec(rtsCsgnTo)
                                     rtsCsgnTo.Fields("InStkQty").Value = Val(rtsCsgnTo.Fields("InStkQty").Value & "") + Val(rtsCsgnFrom.Fields("InStkQty").Value & "")
@@ -322,7 +322,7 @@ Partial Public Module DataAccess
                                 PBS.DeleteRec(rtsCsgnFrom)
                             Else
                                 Part = Trim(rtsCsgnFrom.Fields("Part").Value & "")
-                                SKU = Trim(rtsCsgnFrom.Fields("Area").Value & "")
+                                Area = Trim(rtsCsgnFrom.Fields("Area").Value & "")
                             End If
                             rtsCsgnFrom.MoveNext()
                         Loop 'file
