@@ -208,7 +208,7 @@ Partial Module DataAccess
                 prevGrphRs.Close()
                 custGrphRs.Close()
 
-            Dim ignoreYN As Boolean = False
+            Dim sumYN As Boolean = False
             ' CustRs is still open in this branch; the source row is snapshotted by position
             ' before the target is edited.
             CustRs.Seek("=", custFrom)
@@ -232,15 +232,15 @@ Partial Module DataAccess
                 fldName = fldNames(k)
 
                 If CustRs.Fields(fldName).Type = DAO.DataTypeEnum.dbCurrency Or CustRs.Fields(fldName).Type = DAO.DataTypeEnum.dbSingle Or CustRs.Fields(fldName).Type = DAO.DataTypeEnum.dbDouble Then
-                    ignoreYN = False
+                    sumYN = False
 
                     ' Names are matched by substring anywhere, so any currency or float column
                     ' whose name contains MTD, YTD, LY, an ageing bucket, OPEN or CLOS is summed.
-                    If InStr(UCase(fldName), "MTD") + InStr(UCase(fldName), "YTD") + InStr(UCase(fldName), "LY") > 0 Then ignoreYN = True
-                    If InStr(UCase(fldName), "CURRENT") + InStr(UCase(fldName), "THIRTY") + InStr(UCase(fldName), "SIXTY") + InStr(UCase(fldName), "NINETY") + InStr(UCase(fldName), "120") > 0 Then ignoreYN = True
-                    If InStr(UCase(fldName), "OPEN") + InStr(UCase(fldName), "CLOS") > 0 Then ignoreYN = True
+                    If InStr(UCase(fldName), "MTD") + InStr(UCase(fldName), "YTD") + InStr(UCase(fldName), "LY") > 0 Then sumYN = True
+                    If InStr(UCase(fldName), "CURRENT") + InStr(UCase(fldName), "THIRTY") + InStr(UCase(fldName), "SIXTY") + InStr(UCase(fldName), "NINETY") + InStr(UCase(fldName), "120") > 0 Then sumYN = True
+                    If InStr(UCase(fldName), "OPEN") + InStr(UCase(fldName), "CLOS") > 0 Then sumYN = True
 
-                    If ignoreYN Then
+                    If sumYN Then
                         CustRs.Fields(fldName).Value = Val(CustRs.Fields(fldName).Value & "") + Val(oldValues(k) & "")
                     Else
                         ' Other numbers are filled only when the target is 0 and the source is
