@@ -332,7 +332,6 @@ Partial Module DataAccess
 
             Return "Success"
         Catch ex As Exception
-            Dim msg As String = ex.Message
             PBS.logError("Function:ChangeCustCode Part=" + custFrom + ":" + custTo, ex.Message)
             ' The error is logged with both codes, then returned with the "!" prefix that callers
             ' test for.

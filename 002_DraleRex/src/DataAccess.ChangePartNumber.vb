@@ -339,7 +339,6 @@ Partial Public Module DataAccess
             Return "Success"
         Catch ex As Exception
             PBS.CloseAll(mDb)
-            Dim emsg As String = ex.Message
             ' Both codes are logged. The message is returned with the "!" failure prefix.
             PBS.logError("Function:ChangePartNumber Part=" & partFrom & ":" & partTo, ex.Message)
             Return "!" & ex.Message

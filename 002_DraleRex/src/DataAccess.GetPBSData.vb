@@ -162,10 +162,8 @@ Partial Public Module DataAccess
         Dim sTime As Stopwatch
         Dim rs As DAO.Recordset
         Dim ex As Exception
-        Dim s As String
         If RemoteServerIP > "" Then
-            s = insertRemoteDataSQL(updSQL, getSQL, dbLocation, db, RemoteServerIP)
-            Return s
+            Return insertRemoteDataSQL(updSQL, getSQL, dbLocation, db, RemoteServerIP)
         End If
         DBase = New DAO.DBEngine
         If dbLocation = "." Then

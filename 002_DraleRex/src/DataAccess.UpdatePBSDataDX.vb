@@ -387,7 +387,7 @@ Partial Public Module DataAccess
                     End If
                     cmd.Connection = DBConnection
                     cmd.CommandText = sSql
-                    Dim iRowsAffected As Int32 = cmd.ExecuteNonQuery()
+                    cmd.ExecuteNonQuery()
                 Next
             Next
             dbTrans.Commit()
