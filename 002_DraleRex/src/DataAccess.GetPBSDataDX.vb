@@ -23,8 +23,8 @@ Partial Public Module DataAccess
         Dim recordsetPbs As DAO.Recordset = Nothing
         Dim SrchData As String = ""
         Dim DXData As String = ""
-        Dim fileNames() As String
-        Dim fileFiled() As String
+        Dim sqlCmds() As String
+        Dim pageFields() As String
         Dim SQLCmdTest As String = ""
         Dim pageDic As String = ""
         Dim sortCmd As String = ""
@@ -39,8 +39,8 @@ Partial Public Module DataAccess
         sqlCmd = sqlCmd.Replace("~|", chr155)
         pageField = pageField.Replace("~~", chr149)
 
-        fileNames = sqlCmd.Split(CChar(chr149))
-        fileFiled = pageField.Split(CChar(chr149))
+        sqlCmds = sqlCmd.Split(CChar(chr149))
+        pageFields = pageField.Split(CChar(chr149))
 
         SyncLock dbDirLock
             Dim dbOriginalDir As String = CurDir()
@@ -97,12 +97,12 @@ Partial Public Module DataAccess
                 Dim sW As New Stopwatch
                 sW.Start()
 
-                For i = 0 To fileNames.Length - 1
+                For i = 0 To sqlCmds.Length - 1
                     Dim sW2 As New Stopwatch
                     sqlCmdCount = ""
                     sortCmd = ""
                     sW2.Start()
-                    SQLCmdTest = fileNames(i)
+                    SQLCmdTest = sqlCmds(i)
                     'translate the & and < to alternatives
                     SQLCmdTest = SQLCmdTest.Replace("^", "&").Replace("`", "<").Replace("~", "=")
 
@@ -172,7 +172,7 @@ Partial Public Module DataAccess
                     recordsetPbs = dbPbs.OpenRecordset(SQLCmdTest)
                     pageDic = ""
                     If pageField > "" Then
-                        If fileFiled.Length > i Then pageDic = fileFiled(i)
+                        If pageFields.Length > i Then pageDic = pageFields(i)
                     End If
                     If Not TypedData Then
                         SrchData = CreateDXFromRecordset(recordsetPbs, recordCountPage, sortCmd, maxRecords, pageDic)
