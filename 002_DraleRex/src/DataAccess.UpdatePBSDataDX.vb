@@ -31,7 +31,7 @@ Partial Public Module DataAccess
         End If
 
 
-        Dim dbEngine As DAO.DBEngine, tempresult As Integer = 0
+        Dim dbEngine As DAO.DBEngine, useTransactions As Integer = 0
         dbEngine = New DAO.DBEngine
         Dim field As DAO.Field
         Dim rs As Recordset, RsBusinfo As Recordset
@@ -83,7 +83,7 @@ Partial Public Module DataAccess
             End If
 
             dbEngine.BeginTrans()
-            tempresult = -1  'indicates we've began a transaction - if anyone knows a better 
+            useTransactions = -1  'indicates we've began a transaction - if anyone knows a better 
             '               'way to find this couldn't find anything in the Engine to check
             For rec = 0 To records.Length - 1
                 recs = records(rec).Split(CType(ASCI155, Char))
@@ -215,7 +215,7 @@ Partial Public Module DataAccess
             If Mid(CurPath, 2, 1) = ":" Then ChDrive(Mid(CurPath, 1, 1))
             Return Trim("Success")
         Catch ex As Exception
-            If tempresult = -1 Then dbEngine.Rollback()
+            If useTransactions = -1 Then dbEngine.Rollback()
             PBS.CloseAll(Pbo, PbsDb)
             ChDir(CurPath)
             If Mid(CurPath, 2, 1) = ":" Then ChDrive(Mid(CurPath, 1, 1))
