@@ -226,13 +226,13 @@ Partial Public Module DataAccess
         Dim rs As DAO.Recordset
         Dim pbsDate As Date
         Dim todayDate As Date
-        Dim pbsDriveID As String
+        Dim CurPath As String
 
         Try
             wksEng = New DAO.DBEngine
             todayDate = Now.Date
 
-            pbsDriveID = CurDir()
+            CurPath = CurDir()
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then
                 ChDrive(Mid(dbLocation, 1, 1))
@@ -270,9 +270,9 @@ Partial Public Module DataAccess
                     wks.Close()
                 End If
             End If
-            ChDir(pbsDriveID)
-            If Mid(pbsDriveID, 2, 1) = ":" Then
-                ChDrive(Mid(pbsDriveID, 1, 1))
+            ChDir(CurPath)
+            If Mid(CurPath, 2, 1) = ":" Then
+                ChDrive(Mid(CurPath, 1, 1))
             End If
 
             tmpRefreshPBSDate = pbsDate.ToString("dd/MM/yyyy")
@@ -280,10 +280,10 @@ Partial Public Module DataAccess
         Catch ex As System.Exception
             tmpRefreshPBSDate = "!" & ex.Message
             PBS.CloseAll(rs, wks)
-            If pbsDriveID > "" Then
-                ChDir(pbsDriveID)
-                If Mid(pbsDriveID, 2, 1) = ":" Then
-                    ChDrive(Mid(pbsDriveID, 1, 1))
+            If CurPath > "" Then
+                ChDir(CurPath)
+                If Mid(CurPath, 2, 1) = ":" Then
+                    ChDrive(Mid(CurPath, 1, 1))
                 End If
             End If
         End Try
