@@ -163,18 +163,18 @@ Partial Public Module DataAccess
         Dim DS As New DataSet
         Try
             Dim r, c As Integer
-            Dim i, j, trow, tname As String
-            Dim tcol As Integer
+            Dim i, j, trow, dxTable As String
+            Dim t As Integer
             Dim a As String = Chr(149)
             Dim b As String = Chr(151)
             Dim cc As String = Chr(155)
             dx = dx.Replace("~~", a) : dx = dx.Replace("~_", b) : dx = dx.Replace("~|", cc)
             ' Each "~~" section becomes its own table, and every column is a string.
             Dim dxTables() As String = dx.Split(a)
-            For tcol = 0 To dxTables.Length - 1
-                tname = dxTables(tcol)
+            For t = 0 To dxTables.Length - 1
+                dxTable = dxTables(t)
                 Dim DT As New DataTable
-                Dim dxRows() As String = tname.Split(cc)
+                Dim dxRows() As String = dxTable.Split(cc)
                 'just the datarows here, nothing else
                 Dim dxCells() As String = dxRows(0).Split(b)
                 Dim dxValues() As String
