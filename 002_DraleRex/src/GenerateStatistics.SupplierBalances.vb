@@ -81,19 +81,19 @@ Partial Public Class GenerateStatistics
             ' Months are numbered as Year*12+Month so that adjacent months differ by one across a
             ' year end. December of year Y is Y*12+12 and January of Y+1 is Y*12+13, so "one month
             ' back" is always index minus 1.
-            thisPeriodUpperMtd = CInt(Year(startDate) * 12 + Month(startDate))
+            thisPeriodUpperMtd = Year(startDate) * 12 + Month(startDate)
             thisPeriodUpperYr = thisPeriodUpperMtd
             ' The financial year starts in July. From July onward the year began this July;
             ' otherwise it began last July. lastFY is the June just before, and nextPeriodLower is
             ' the July twelve months earlier, so last year spans exactly twelve month indexes.
             If (Month(startDate) > 6) Then
-                thisPeriodLowerYr = CInt(Year(startDate) * 12 + 7)
+                thisPeriodLowerYr = Year(startDate) * 12 + 7
                 ' Year to date runs from the July start through this month inclusive.
                 thisPeriodLowerMtd = thisPeriodUpperYr
                 nextPeriodLower = thisPeriodLowerYr - 12
                 lastFY = thisPeriodLowerYr - 1
             Else
-                thisPeriodLowerYr = CInt((Year(startDate) - 1) * 12 + 7)
+                thisPeriodLowerYr = (Year(startDate) - 1) * 12 + 7
                 thisPeriodLowerMtd = thisPeriodUpperYr
                 nextPeriodLower = thisPeriodLowerYr - 12
                 lastFY = thisPeriodLowerYr - 1
@@ -356,15 +356,15 @@ Partial Public Class GenerateStatistics
                 Return errorMessage
             End If
 
-            thisPeriodUpperMtd = CInt(Year(startDate) * 12 + Month(startDate))
+            thisPeriodUpperMtd = Year(startDate) * 12 + Month(startDate)
             thisPeriodUpperYr = thisPeriodUpperMtd
             If (Month(startDate) > 6) Then
-                thisPeriodLowerYr = CInt(Year(startDate) * 12 + 7)
+                thisPeriodLowerYr = Year(startDate) * 12 + 7
                 thisPeriodLowerMtd = thisPeriodUpperYr
                 nextPeriodLower = thisPeriodLowerYr - 12
                 lastFY = thisPeriodLowerYr - 1
             Else
-                thisPeriodLowerYr = CInt((Year(startDate) - 1) * 12 + 7)
+                thisPeriodLowerYr = (Year(startDate) - 1) * 12 + 7
                 thisPeriodLowerMtd = thisPeriodUpperYr
                 nextPeriodLower = thisPeriodLowerYr - 12
                 lastFY = thisPeriodLowerYr - 1
@@ -481,12 +481,12 @@ Partial Public Class GenerateStatistics
             Dim nextPeriodLower As Integer
             Dim lastFY As Integer
             If (Month(startDate) > 6) Then
-                thisPeriodLowerYr = CInt(Year(startDate) * 12 + 7)
+                thisPeriodLowerYr = Year(startDate) * 12 + 7
                 thisPeriodLowerMtd = thisPeriodUpperYr
                 nextPeriodLower = thisPeriodLowerYr - 12
                 lastFY = thisPeriodLowerYr - 1
             Else
-                thisPeriodLowerYr = CInt((Year(startDate) - 1) * 12 + 7)
+                thisPeriodLowerYr = (Year(startDate) - 1) * 12 + 7
                 thisPeriodLowerMtd = thisPeriodUpperYr
                 nextPeriodLower = thisPeriodLowerYr - 12
                 lastFY = thisPeriodLowerYr - 1
