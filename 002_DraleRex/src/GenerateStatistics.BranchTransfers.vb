@@ -47,7 +47,7 @@ Partial Public Class GenerateStatistics
             If Mid$(DBLocation, 2, 1) = ":" Then
                 ChDrive(Mid$(DBLocation, 1, 1))
             End If
-            pw = db.OpenDatabase("pbs.mdb", CBool(0), CBool(0), ";pwd=" & dbPwd)
+            pw = db.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
             tProduct = pw.OpenRecordset("Product")
             tProduct.Index = "Part"
             tProdCsgn = pw.OpenRecordset("ProdCsgn")
@@ -160,7 +160,7 @@ Partial Public Class GenerateStatistics
             If Mid$(dblocation, 2, 1) = ":" Then
                 ChDrive(Mid$(dblocation, 1, 1))
             End If
-            pw = db.OpenDatabase("pbs.mdb", CBool(0), CBool(0), ";pwd=" & dbPwd)
+            pw = db.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
             'Get current period
             trInfo = pw.OpenRecordset("Info")
             trInfo.MoveFirst()
