@@ -22,7 +22,7 @@ Partial Public Class GenerateStatistics
         Dim CsgnYN As Boolean = False
         Dim ConsolidatedMinmax As Boolean = False
         Dim SalesIncludeUsage As Boolean = False
-        Dim booVar As Boolean
+        Dim activated999 As Boolean
         Dim pbsCurrDate As DateTime
         Dim iMonth As Integer
         Dim iYear As Integer
@@ -50,7 +50,7 @@ Partial Public Class GenerateStatistics
             End If
             iMonth = Month(pbsCurrDate)
             iYear = Year(pbsCurrDate)
-            booVar = InfoDtr("Activated999")
+            activated999 = InfoDtr("Activated999")
             CsgnYN = InfoDtr("CsgnYN")
             ConsolidatedMinmax = InfoDtr("ConsolidateMinMax")
             SalesIncludeUsage = InfoDtr("SalesIncludeUsage")
@@ -180,7 +180,7 @@ Partial Public Class GenerateStatistics
             Dim CsgnYN As Boolean = False
             Dim ConsolidatedMinmax As Boolean = False
             Dim SalesIncludeUsage As Boolean = False
-            Dim booVar As Boolean
+            Dim activated999 As Boolean
             Dim pbsCurrDate As DateTime
 
             Dim timespent As New Stopwatch
@@ -199,7 +199,7 @@ Partial Public Class GenerateStatistics
                     Return "! Incorrect date format: " & currDate
                 End If
             End If
-            booVar = InfoDtr("Activated999")
+            activated999 = InfoDtr("Activated999")
             CsgnYN = InfoDtr("CsgnYN")
             ConsolidatedMinmax = InfoDtr("ConsolidateMinMax")
             SalesIncludeUsage = InfoDtr("SalesIncludeUsage")
@@ -291,7 +291,7 @@ Partial Public Class GenerateStatistics
         Dim CsgnYN As Boolean = False
         Dim ConsolidatedMinmax As Boolean = False
         Dim SalesIncludeUsage As Boolean = False
-        Dim booVar As Boolean
+        Dim activated999 As Boolean
         Dim pbsCurrDate As DateTime
         Dim iMonth As Integer
         Dim iYear As Integer
@@ -314,7 +314,7 @@ Partial Public Class GenerateStatistics
             End If
             iMonth = Month(pbsCurrDate)
             iYear = Year(pbsCurrDate)
-            booVar = InfoDtr("Activated999")
+            activated999 = InfoDtr("Activated999")
             CsgnYN = InfoDtr("CsgnYN")
             ConsolidatedMinmax = InfoDtr("ConsolidateMinMax")
             SalesIncludeUsage = InfoDtr("SalesIncludeUsage")
@@ -438,7 +438,7 @@ Partial Public Class GenerateStatistics
             Dim CsgnYN As Boolean = False
             Dim ConsolidatedMinmax As Boolean = False
             Dim SalesIncludeUsage As Boolean = False
-            Dim booVar As Boolean
+            Dim activated999 As Boolean
             Dim pbsCurrDate As DateTime
 
             Dim timespent As New Stopwatch
@@ -458,7 +458,7 @@ Partial Public Class GenerateStatistics
                     Return "! Incorrect date format: " & currDate
                 End If
             End If
-            booVar = InfoDtr("Activated999")
+            activated999 = InfoDtr("Activated999")
             CsgnYN = InfoDtr("CsgnYN")
             ConsolidatedMinmax = InfoDtr("ConsolidateMinMax")
             SalesIncludeUsage = InfoDtr("SalesIncludeUsage")
