@@ -83,26 +83,26 @@ Partial Public Class GenerateStatistics
                 toPart = toItem
             End If
 
-            Dim extacstr As String
+            Dim setClauses As String
             Dim i As Integer
-            extacstr = ""
+            setClauses = ""
             ' Builds u1=0,s1=0,p1=0,x1=0 through month 24, 96 columns in all. The later update
             ' only touches parts that join to csgngrph, so parts with no history in the window end
             ' at 0 instead of keeping old figures.
             For i = 1 To 24
-                If extacstr > "" Then
-                    extacstr = extacstr + ","
+                If setClauses > "" Then
+                    setClauses = setClauses + ","
                 End If
 
-                extacstr = extacstr + "u" + Trim(Str(i)) + "=0"
-                extacstr = extacstr + ",s" + Trim(Str(i)) + "=0"
-                extacstr = extacstr + ",p" + Trim(Str(i)) + "=0"
-                extacstr = extacstr + ",x" + Trim(Str(i)) + "=0"
+                setClauses = setClauses + "u" + Trim(Str(i)) + "=0"
+                setClauses = setClauses + ",s" + Trim(Str(i)) + "=0"
+                setClauses = setClauses + ",p" + Trim(Str(i)) + "=0"
+                setClauses = setClauses + ",x" + Trim(Str(i)) + "=0"
 
             Next i
 
             UpdtSQL = "update csgnstat set "
-            UpdtSQL = UpdtSQL + extacstr
+            UpdtSQL = UpdtSQL + setClauses
             ' Bounds are inclusive, so the part that ended the previous batch is zeroed and
             ' rebuilt again from the same data.
             UpdtSQL = UpdtSQL + " where part >='" & Replace(fromPart, "'", "''") & "' and part <='" & Replace(toPart, "'", "''") & "'"
@@ -151,21 +151,21 @@ Partial Public Class GenerateStatistics
                 Return errorMessage  'If update unsuccessful then stop execution
             End If
 
-            extacstr = ""
+            setClauses = ""
             For i = 1 To 24
-                If extacstr > "" Then
-                    extacstr = extacstr + ","
+                If setClauses > "" Then
+                    setClauses = setClauses + ","
                 End If
 
-                extacstr = extacstr + buildstatsql(currentYearMonth, i, "csgnstat", "u", "csgngrph", "salesqty", SalesIncludeUsage)
-                extacstr = extacstr + "," + buildstatsql(currentYearMonth, i, "csgnstat", "s", "csgngrph", "salesval", SalesIncludeUsage)
-                extacstr = extacstr + "," + buildstatsql(currentYearMonth, i, "csgnstat", "p", "csgngrph", "profitval", SalesIncludeUsage)
-                extacstr = extacstr + "," + buildstatsql(currentYearMonth, i, "csgnstat", "x", "csgngrph", "usageqty", SalesIncludeUsage)
+                setClauses = setClauses + buildstatsql(currentYearMonth, i, "csgnstat", "u", "csgngrph", "salesqty", SalesIncludeUsage)
+                setClauses = setClauses + "," + buildstatsql(currentYearMonth, i, "csgnstat", "s", "csgngrph", "salesval", SalesIncludeUsage)
+                setClauses = setClauses + "," + buildstatsql(currentYearMonth, i, "csgnstat", "p", "csgngrph", "profitval", SalesIncludeUsage)
+                setClauses = setClauses + "," + buildstatsql(currentYearMonth, i, "csgnstat", "x", "csgngrph", "usageqty", SalesIncludeUsage)
 
             Next i
 
             UpdtSQL = "update csgnstat inner join csgngrph on csgnstat.part=csgngrph.part and csgngrph.area=csgnstat.area SET "
-            UpdtSQL = UpdtSQL + extacstr
+            UpdtSQL = UpdtSQL + setClauses
             ' Only history from 24 months back onward joins in; for 24291 that is 24267, the month
             ' held in slot 1.
             UpdtSQL = UpdtSQL + " where( csgngrph.[month]+csgngrph.[year]*12)  >=" & (currentYearMonth - 24)

@@ -440,18 +440,18 @@ Partial Public Class GenerateStatistics
             End If
 
             ' get parts that qualify and table having default values
-            Dim lsUpdCay As String = ""
+            Dim setClauses As String = ""
             Dim x As Integer
             ' Builds u1=0,s1=0,p1=0,x1=0 through 24, 96 assignments in all, so months without
             ' ProdGrph rows end at 0.
             For x = 1 To 24
-                If lsUpdCay > "" Then lsUpdCay = lsUpdCay & ","
-                lsUpdCay = lsUpdCay & "u" & Trim(Str(x)) & "=0"
-                lsUpdCay = lsUpdCay & ",s" & Trim(Str(x)) & "=0"
-                lsUpdCay = lsUpdCay & ",p" & Trim(Str(x)) & "=0"
-                lsUpdCay = lsUpdCay & ",x" & Trim(Str(x)) & "=0"
+                If setClauses > "" Then setClauses = setClauses & ","
+                setClauses = setClauses & "u" & Trim(Str(x)) & "=0"
+                setClauses = setClauses & ",s" & Trim(Str(x)) & "=0"
+                setClauses = setClauses & ",p" & Trim(Str(x)) & "=0"
+                setClauses = setClauses & ",x" & Trim(Str(x)) & "=0"
             Next
-            sqlcmd = "update prodstat set " & lsUpdCay
+            sqlcmd = "update prodstat set " & setClauses
             sqlcmd = sqlcmd & " where part >='" & Replace(pfrompart, "'", "''") & "' and part <='" & Replace(ptopart, "'", "''") & "'"
             If UpdateSQL(sqlcmd, dbLocation, "pbs.mdb", "", True) <> "Success" Then
                 Return errorMessage
@@ -502,17 +502,17 @@ Partial Public Class GenerateStatistics
             End If
 
             'update the last 24 months
-            lsUpdCay = ""
+            setClauses = ""
             For x = 1 To 24
-                If lsUpdCay > "" Then lsUpdCay = lsUpdCay & ","
+                If setClauses > "" Then setClauses = setClauses & ","
                 ' Columns u, s, p and x take salesqty, salesval, profitval and usageqty for month
                 ' offset x from curYYYYMM. salesYN carries the SalesIncludeUsage setting.
-                lsUpdCay = lsUpdCay & buildstatsql(curYYYYMM, x, "prodstat", "u", "prodgrph", "salesqty", salesYN)
-                lsUpdCay = lsUpdCay & "," & buildstatsql(curYYYYMM, x, "prodstat", "s", "prodgrph", "salesval", salesYN)
-                lsUpdCay = lsUpdCay & "," & buildstatsql(curYYYYMM, x, "prodstat", "p", "prodgrph", "profitval", salesYN)
-                lsUpdCay = lsUpdCay & "," & buildstatsql(curYYYYMM, x, "prodstat", "x", "prodgrph", "usageqty", salesYN)
+                setClauses = setClauses & buildstatsql(curYYYYMM, x, "prodstat", "u", "prodgrph", "salesqty", salesYN)
+                setClauses = setClauses & "," & buildstatsql(curYYYYMM, x, "prodstat", "s", "prodgrph", "salesval", salesYN)
+                setClauses = setClauses & "," & buildstatsql(curYYYYMM, x, "prodstat", "p", "prodgrph", "profitval", salesYN)
+                setClauses = setClauses & "," & buildstatsql(curYYYYMM, x, "prodstat", "x", "prodgrph", "usageqty", salesYN)
             Next
-            sqlcmd = "update prodstat inner join prodgrph on prodgrph.part=prodstat.part SET " & lsUpdCay
+            sqlcmd = "update prodstat inner join prodgrph on prodgrph.part=prodstat.part SET " & setClauses
             ' Only graph rows from 24 months back onward are read; for March 2024 that is month
             ' number 24291-24 = 24267, which is March 2022.
             sqlcmd = sqlcmd & " where( prodgrph.[month]+prodgrph.[year]*12)  >=" & curYYYYMM - 24
