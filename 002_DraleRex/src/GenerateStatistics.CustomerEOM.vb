@@ -106,9 +106,9 @@ Partial Public Class GenerateStatistics
             ' Bounds are inclusive, so the part that ended the previous batch is zeroed and
             ' rebuilt again from the same data.
             UpdtSQL = UpdtSQL + " where part >='" & Replace(fromPart, "'", "''") & "' and part <='" & Replace(toPart, "'", "''") & "'"
-            Dim retStat14 As String
-            retStat14 = UpdateSQL(UpdtSQL, dbLocation, "pbs.mdb", "", True)
-            If retStat14 <> "Success" Then
+            Dim updateResult As String
+            updateResult = UpdateSQL(UpdtSQL, dbLocation, "pbs.mdb", "", True)
+            If updateResult <> "Success" Then
                 Return errorMessage  'If update unsuccessful then stop execution
             End If
 
@@ -132,22 +132,22 @@ Partial Public Class GenerateStatistics
             ' within this batch's range.
             UpdtSQL = "delete csgngrph.* from csgngrph left join product on product.part = csgngrph.part where isnull(product.part) "
             UpdtSQL = UpdtSQL + " and csgngrph.part >='" & Replace(fromPart, "'", "''") & "' and csgngrph.part <='" & Replace(toPart, "'", "''") & "'"
-            retStat14 = UpdateSQL(UpdtSQL, dbLocation, "pbs.mdb", "", True)
-            If retStat14 <> "Success" Then
+            updateResult = UpdateSQL(UpdtSQL, dbLocation, "pbs.mdb", "", True)
+            If updateResult <> "Success" Then
                 Return errorMessage  'If update unsuccessful then stop execution
             End If
 
             UpdtSQL = "delete csgnstat.* from csgnstat left join product on product.part = csgnstat.part where isnull(product.part) "
             UpdtSQL = UpdtSQL + " and csgnstat.part >='" & Replace(fromPart, "'", "''") & "' and csgnstat.part <='" & Replace(toPart, "'", "''") & "'"
-            retStat14 = UpdateSQL(UpdtSQL, dbLocation, "pbs.mdb", "", True)
-            If retStat14 <> "Success" Then
+            updateResult = UpdateSQL(UpdtSQL, dbLocation, "pbs.mdb", "", True)
+            If updateResult <> "Success" Then
                 Return errorMessage  'If update unsuccessful then stop execution
             End If
 
             UpdtSQL = "insert into csgnstat select csgngrph.part  from csgnstat left join csgngrph on csgnstat.part = csgngrph.part and csgnstat.area=csgngrph.area where isnull(csgnstat.part) "
             UpdtSQL = UpdtSQL + " and csgngrph.part >='" & Replace(fromPart, "'", "''") & "' and csgngrph.part <='" & Replace(toPart, "'", "''") & "'"
-            retStat14 = UpdateSQL(UpdtSQL, dbLocation, "pbs.mdb", "", True)
-            If retStat14 <> "Success" Then
+            updateResult = UpdateSQL(UpdtSQL, dbLocation, "pbs.mdb", "", True)
+            If updateResult <> "Success" Then
                 Return errorMessage  'If update unsuccessful then stop execution
             End If
 
@@ -170,8 +170,8 @@ Partial Public Class GenerateStatistics
             ' held in slot 1.
             UpdtSQL = UpdtSQL + " where( csgngrph.[month]+csgngrph.[year]*12)  >=" & (currentYearMonth - 24)
             UpdtSQL = UpdtSQL + " and csgngrph.part >='" & Replace(fromPart, "'", "''") & "' and csgngrph.part <='" & Replace(toPart, "'", "''") & "'"
-            retStat14 = UpdateSQL(UpdtSQL, dbLocation, "pbs.mdb", "", True)
-            If retStat14 <> "Success" Then
+            updateResult = UpdateSQL(UpdtSQL, dbLocation, "pbs.mdb", "", True)
+            If updateResult <> "Success" Then
                 Return errorMessage  'If update unsuccessful then stop execution
             End If
 
@@ -462,9 +462,9 @@ Partial Public Class GenerateStatistics
             ' The inclusive lower bound repeats the previous batch's last customer. All three
             ' statements give the same result when repeated.
             UpdtSQL = UpdtSQL + " where custcode >='" & Replace(fromCust, "'", "''") & "' and custcode <='" & Replace(toCust, "'", "''") & "'"
-            Dim retStat14 As String
-            retStat14 = UpdateSQL(UpdtSQL, dbLocation, "pbs.mdb", "", True)
-            If retStat14 <> "Success" Then
+            Dim updateResult As String
+            updateResult = UpdateSQL(UpdtSQL, dbLocation, "pbs.mdb", "", True)
+            If updateResult <> "Success" Then
                 Return errorMessage  'If update unsuccessful then stop execution
             End If
 
@@ -477,8 +477,8 @@ Partial Public Class GenerateStatistics
             UpdtSQL = UpdtSQL + " where isnull(custgrph.custcode) "
             UpdtSQL = UpdtSQL + " and customer.custcode >='" & Replace(fromCust, "'", "''") & "' and customer.custcode <='" & Replace(toCust, "'", "''") & "'"
             UpdtSQL = UpdtSQL + " and customer.total<>0 and not isnull(customer.total)"
-            retStat14 = UpdateSQL(UpdtSQL, dbLocation, "pbs.mdb", "", True)
-            If retStat14 <> "Success" Then
+            updateResult = UpdateSQL(UpdtSQL, dbLocation, "pbs.mdb", "", True)
+            If updateResult <> "Success" Then
                 Return errorMessage  'If update unsuccessful then stop execution
             End If
 
@@ -488,8 +488,8 @@ Partial Public Class GenerateStatistics
             UpdtSQL = UpdtSQL + " and custgrph.[month]=" & Month(currentPBSDate) & " and custgrph.[year] = " & Year(currentPBSDate) & ")"
             UpdtSQL = UpdtSQL & " set custgrph.balance = customer.total where (not isnull(customer.total) and customer.total <>0)"
             UpdtSQL = UpdtSQL + " and customer.custcode >='" & Replace(fromCust, "'", "''") & "' and customer.custcode <='" & Replace(toCust, "'", "''") & "'"
-            retStat14 = UpdateSQL(UpdtSQL, dbLocation, "pbs.mdb", "", True)
-            If retStat14 <> "Success" Then
+            updateResult = UpdateSQL(UpdtSQL, dbLocation, "pbs.mdb", "", True)
+            If updateResult <> "Success" Then
                 Return errorMessage  'If update unsuccessful then stop execution
             End If
 
