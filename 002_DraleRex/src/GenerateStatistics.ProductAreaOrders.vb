@@ -25,8 +25,8 @@ Partial Public Class GenerateStatistics
 
         Dim CMD As String
         Dim daoDbEngine As New DAO.DBEngine
-        Dim daoYBwDb As DAO.Database
-        Dim daoYBwRs As DAO.Recordset
+        Dim daoPbsDb As DAO.Database
+        Dim daoStkTransRs As DAO.Recordset
         Dim daoOhRs As DAO.Recordset
         Dim periodEndDate As Date
         Dim TmpStr = ""
@@ -112,7 +112,7 @@ Partial Public Class GenerateStatistics
 
 
             'PBS database
-            daoYBwDb = daoDbEngine.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
+            daoPbsDb = daoDbEngine.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
             If toItem = "" Then
                 'Purpose : retrieve high no of products for statistics top up
                 SqlWhr = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
@@ -172,7 +172,7 @@ Partial Public Class GenerateStatistics
             ' as the transaction array.
             SqlWhr = "Select " & SqlStr3 & " from ProdCsgn where part >'" & Replace(fromitmout, "'", "''") & "' and part <= '" & Replace(toitmout, "'", "''") & "'" & " order by part,area"
 
-            daoOhRs = daoYBwDb.OpenRecordset(SqlWhr)
+            daoOhRs = daoPbsDb.OpenRecordset(SqlWhr)
 
 
             ' Activated999 selects the pbo stock transaction table instead of the pbs one.
@@ -194,19 +194,19 @@ Partial Public Class GenerateStatistics
             SqlWhr = SqlWhr & " order by part, fromarea"
 
 
-            daoYBwRs = daoYBwDb.OpenRecordset(SqlWhr)
+            daoStkTransRs = daoPbsDb.OpenRecordset(SqlWhr)
 
-            If daoYBwRs.RecordCount > 0 Then
+            If daoStkTransRs.RecordCount > 0 Then
 
                 ' DAO's RecordCount only counts rows visited so far. Moving to the last row makes
                 ' it the full count before GetRows is sized with it.
-                daoYBwRs.MoveLast()
-                daoYBwRs.MoveFirst()
+                daoStkTransRs.MoveLast()
+                daoStkTransRs.MoveFirst()
 
-                rowCount2 = daoYBwRs.RecordCount
+                rowCount2 = daoStkTransRs.RecordCount
                 ' GetRows returns an array indexed (field, row) in the select order: 0 Part, 1
                 ' FromArea, 2 TrnType, 3 Ord, 4 Supp, 5 Price, 6 Nett, 7 Suspended.
-                arrArray2 = daoYBwRs.GetRows(rowCount2)
+                arrArray2 = daoStkTransRs.GetRows(rowCount2)
                 intRow2 = 0
                 intRow1 = 0
 
@@ -311,8 +311,8 @@ Partial Public Class GenerateStatistics
 
 
             daoOhRs.Close()
-            daoYBwRs.Close()
-            daoYBwDb.Close()
+            daoStkTransRs.Close()
+            daoPbsDb.Close()
 
             elapsedWatch.Stop()
 
