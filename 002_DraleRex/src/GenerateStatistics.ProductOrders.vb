@@ -24,7 +24,7 @@ Partial Public Class GenerateStatistics
         Dim VELVATIX999Active As Boolean = False
         Dim CSGN_Compliant As Boolean = False
         Dim Cons_MinMax As Boolean = False
-        Dim moreItems As Boolean = False
+        Dim lastBatch As Boolean = False
         Dim SaleIncludeUsage As Boolean = False
 
         fromItem = fromItem.Replace("^", "&").Replace("`", "<")
@@ -164,10 +164,10 @@ Partial Public Class GenerateStatistics
                 fromPart = fromItem
                 If maxRecords > 0 AndAlso table.Rows.Count > maxRecords Then
                     toPart = table.Rows(table.Rows.Count - 2)("Part")
-                    moreItems = False 'not the last part
+                    lastBatch = False 'not the last part
                 Else
                     If table.Rows.Count > 0 Then toPart = table.Rows(table.Rows.Count - 1)("Part")
-                    moreItems = True
+                    lastBatch = True
                 End If
 
                 'get the last part in the period
@@ -295,7 +295,7 @@ Partial Public Class GenerateStatistics
             db.Close()
             sw.Stop()
 
-            If moreItems Then
+            If lastBatch Then
                 toPart = ""
             End If
 

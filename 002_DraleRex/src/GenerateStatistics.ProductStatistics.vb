@@ -15,7 +15,7 @@ Partial Public Class GenerateStatistics
         Dim strSQL As String = ""
         Dim selFields As String = ""
         Dim fromPart As String = "", toPart As String = ""
-        Dim morePartsAvailable As Boolean = False
+        Dim lastBatch As Boolean = False
 
         ' Part codes arrive with "&" sent as "^" and "<" as "`"; they are mapped back before being
         ' compared with PART values.
@@ -95,13 +95,13 @@ Partial Public Class GenerateStatistics
                     ' ends at the last of the first maxRecords parts. Example: maxRecords 50
                     ' returns 51 rows and toPart is taken from row index 49.
                     toPart = pdt.Rows(pdt.Rows.Count - 2)("Part")
-                    morePartsAvailable = False
+                    lastBatch = False
                 Else
                     ' When no extra row comes back this is the final batch, and the True flag
                     ' makes the function return an empty string rather than a start point. With no
                     ' parts after fromItem the range is empty.
                     If pdt.Rows.Count > 0 Then toPart = pdt.Rows(pdt.Rows.Count - 1)("Part")
-                    morePartsAvailable = True
+                    lastBatch = True
                 End If
             Else
                 fromPart = fromItem
@@ -401,7 +401,7 @@ Partial Public Class GenerateStatistics
                 If Mid(newPBSdate, 1, 1) = "!" Then Throw New Exception(newPBSdate)
             End If
 
-            If morePartsAvailable Then toPart = ""
+            If lastBatch Then toPart = ""
 
             ' Returns the part to start the next batch from, an empty string when this was the
             ' final batch, or a "!"-prefixed message on failure. When toItem is given, toItem
