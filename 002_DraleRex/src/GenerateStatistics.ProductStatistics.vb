@@ -9,7 +9,7 @@ Partial Public Class GenerateStatistics
         Dim pbsDatabase As DAO.Database
         Dim prod As DAO.Recordset, prodGrph As DAO.Recordset
         Dim PbsDate As Date
-        Dim newPBSdate As String = "", rtnMsg As String
+        Dim results As String = "", rtnMsg As String
         Dim currLoc As String = "", counter As Integer = 0
         Dim lastPart As String = ""
         Dim strSQL As String = ""
@@ -152,8 +152,8 @@ Partial Public Class GenerateStatistics
                 ' Month-end processing runs over the same part range before the totals are
                 ' rebuilt. These routines report failure with a leading "!", which is rethrown so
                 ' the Catch returns it.
-                newPBSdate = GenerateProductEOM(dbLocation, NewPeriodYN, fromPart, toPart, maxRecords, currDate)
-                If Mid(newPBSdate, 1, 1) = "!" Then Throw New Exception(newPBSdate)
+                results = GenerateProductEOM(dbLocation, NewPeriodYN, fromPart, toPart, maxRecords, currDate)
+                If Mid(results, 1, 1) = "!" Then Throw New Exception(results)
             End If
 
             ' OpenDatabase below uses a relative file name, so the current directory and, for a
@@ -390,15 +390,15 @@ Partial Public Class GenerateStatistics
             If NewPeriodYN Then
                 ' This runs after the database is closed and the directory restored, and only for
                 ' a new period.
-                newPBSdate = GenerateProdStat24(dbLocation, NewPeriodYN, fromPart, toPart, maxRecords, currDate)
-                If Mid(newPBSdate, 1, 1) = "!" Then Throw New Exception(newPBSdate)
+                results = GenerateProdStat24(dbLocation, NewPeriodYN, fromPart, toPart, maxRecords, currDate)
+                If Mid(results, 1, 1) = "!" Then Throw New Exception(results)
             End If
 
 
             ' Area quantities are rebuilt only when consignment is enabled.
             If CsgnYN Then
-                newPBSdate = GenerateProductAreaQty(dbLocation, NewPeriodYN, fromPart, toPart, maxRecords, currDate)
-                If Mid(newPBSdate, 1, 1) = "!" Then Throw New Exception(newPBSdate)
+                results = GenerateProductAreaQty(dbLocation, NewPeriodYN, fromPart, toPart, maxRecords, currDate)
+                If Mid(results, 1, 1) = "!" Then Throw New Exception(results)
             End If
 
             If lastBatch Then toPart = ""
