@@ -148,10 +148,10 @@ Partial Public Class GenerateStatistics
                 Return PBS.errorMessage
             End If
             Dim rsProdGrphCount As Integer = 0, jj As Integer = 0, PSprod As String = "", PGprod As String = ""
-            Dim yy As Integer = 0, mm As Integer = 0, datePosition As Integer = 0, nn As Integer
+            Dim grphMonth As Integer = 0, grphYear As Integer = 0, datePosition As Integer = 0, nn As Integer
 
             ss = New Object
-            rsProdGrphCount = 0 : jj = 0 : PSprod = "" : PGprod = "" : yy = 0 : mm = 0 : datePosition = 0
+            rsProdGrphCount = 0 : jj = 0 : PSprod = "" : PGprod = "" : grphMonth = 0 : grphYear = 0 : datePosition = 0
 
             Dim u(), x(), s(), p() As Double
 
@@ -179,11 +179,11 @@ Partial Public Class GenerateStatistics
                             ' Prodstat.Part = Prodgrph.part :Store Salesqty ... by Date feld
                             While PGprod <= PSprod
                                 If PGprod = PSprod Then
-                                    yy = Val(ss(1, jj) & "") : mm = Val(ss(2, jj) & "") 'yy=Month mm=Year
+                                    grphMonth = Val(ss(1, jj) & "") : grphYear = Val(ss(2, jj) & "")
                                     ' Position 24 is the statistics month and position 1 is 23
                                     ' months earlier. With grphYM 24291 (March 2024), February
                                     ' 2024 maps to 23 and April 2022 maps to 1.
-                                    datePosition = 24 - (grphYM - ((mm * 12) + yy)) 'Gets the dateposition for the date from ss 
+                                    datePosition = 24 - (grphYM - ((grphYear * 12) + grphMonth)) 'Gets the dateposition for the date from ss 
 
                                     ' The query also returns the month exactly 24 back, which maps
                                     ' to 0 and is dropped here.
@@ -237,8 +237,8 @@ Partial Public Class GenerateStatistics
                         PBS.EditRec(rsProdStat)
                     End If
                     rsProdStat.Fields("Part").Value = Trim(ss(0, nn) & "")
-                    yy = Val(ss(1, nn) & "") : mm = Val(ss(2, nn) & "") 'yy=Month mm=Year
-                    datePosition = 24 - (grphYM - ((mm * 12) + yy)) 'Gets the dateposition for the date from ss 
+                    grphMonth = Val(ss(1, nn) & "") : grphYear = Val(ss(2, nn) & "")
+                    datePosition = 24 - (grphYM - ((grphYear * 12) + grphMonth)) 'Gets the dateposition for the date from ss 
                     For rii = 1 To 24
                         If (rii = datePosition) Then
                             rsProdStat.Fields("u" & Trim(Str(rii))).Value = Val(ss(3, nn) & "")  'SalesQty

@@ -129,7 +129,7 @@ Partial Public Class GenerateStatistics
             Dim csgnSalMTDVal, csgnSalYTDVal, csgnSalLYVal, csgnPurQtyMTD, CsgnPurQtYTD, CsgnPurQtLY As Double
             Dim csgnPurValMTD, csgnPurValYTD, csgnPurValLY, csgnPftMTD, csgnPftYTD, csgnPftLY As Double
             Dim csgnPftValMTD, csgnPftValYTD, csgnPftValLY As Double
-            Dim csgnIndex, csgnCurrYear As Integer
+            Dim grphYear, grphMonth As Integer
             Dim csgnRowsSaved As Integer = 0
             Dim QtyM1, QtyM2, QtyM3, salesqty3m, salesqty6, salesqty9, salesqty12 As Double
 
@@ -256,13 +256,13 @@ Partial Public Class GenerateStatistics
 
 
                                     ' Column 2 holds [Month] and column 3 holds [Year]. The
-                                    ' expression csgnIndex * 12 + csgnCurrYear is therefore
+                                    ' expression grphYear * 12 + grphMonth is therefore
                                     ' year*12+month, on the same scale as salMonthDate.
-                                    csgnCurrYear = Val(csgnrowvariant(2, csgncurrrow) & "")
-                                    csgnIndex = Val(csgnrowvariant(3, csgncurrrow) & "")
+                                    grphMonth = Val(csgnrowvariant(2, csgncurrrow) & "")
+                                    grphYear = Val(csgnrowvariant(3, csgncurrrow) & "")
 
 
-                                    If csgnIndex * 12 + csgnCurrYear = salMonthDate Then
+                                    If grphYear * 12 + grphMonth = salMonthDate Then
                                         csgnSalMTD = csgnSalMTD + Val(csgnrowvariant(4, csgncurrrow) & "") 'update running MTD totals
                                         csgnUseMTD = csgnUseMTD + Val(csgnrowvariant(5, csgncurrrow) & "")
                                         csgnSalMTDVal = csgnSalMTDVal + Val(csgnrowvariant(6, csgncurrrow) & "")
@@ -280,7 +280,7 @@ Partial Public Class GenerateStatistics
                                     End If
                                     ' Inclusive from July of the current financial year to the
                                     ' statistics month.
-                                    If csgnIndex * 12 + csgnCurrYear >= Sales24m And csgnIndex * 12 + csgnCurrYear <= FYSal2 Then 'financial year to date
+                                    If grphYear * 12 + grphMonth >= Sales24m And grphYear * 12 + grphMonth <= FYSal2 Then 'financial year to date
                                         csgnSalYTD = csgnSalYTD + Val(csgnrowvariant(4, csgncurrrow) & "")
                                         csgnUseYTD = csgnUseYTD + Val(csgnrowvariant(5, csgncurrrow) & "")
                                         csgnSalYTDVal = csgnSalYTDVal + Val(csgnrowvariant(6, csgncurrrow) & "")
@@ -294,7 +294,7 @@ Partial Public Class GenerateStatistics
                                         End If
                                     End If
                                     ' Inclusive July to June of the previous financial year.
-                                    If csgnIndex * 12 + csgnCurrYear >= FYPur2 And csgnIndex * 12 + csgnCurrYear <= FYPur Then 'FY ending last year
+                                    If grphYear * 12 + grphMonth >= FYPur2 And grphYear * 12 + grphMonth <= FYPur Then 'FY ending last year
                                         csgnSalLY = csgnSalLY + Val(csgnrowvariant(4, csgncurrrow) & "")
                                         csgnUseLY = csgnUseLY + Val(csgnrowvariant(5, csgncurrrow) & "")
                                         csgnSalLYVal = csgnSalLYVal + Val(csgnrowvariant(6, csgncurrrow) & "")
@@ -311,33 +311,33 @@ Partial Public Class GenerateStatistics
                                     ' M1, M2 and M3 are one, two and three months before the
                                     ' statistics month. If a month has more than one graph row,
                                     ' the last row wins here, while the totals add them all.
-                                    If csgnIndex * 12 + csgnCurrYear = salMonthDate - 1 Then
+                                    If grphYear * 12 + grphMonth = salMonthDate - 1 Then
                                         QtyM1 = Val(csgnrowvariant(4, csgncurrrow) & "")
                                     End If
 
-                                    If csgnIndex * 12 + csgnCurrYear = salMonthDate - 2 Then
+                                    If grphYear * 12 + grphMonth = salMonthDate - 2 Then
                                         QtyM2 = Val(csgnrowvariant(4, csgncurrrow) & "")
                                     End If
 
-                                    If csgnIndex * 12 + csgnCurrYear = salMonthDate - 3 Then
+                                    If grphYear * 12 + grphMonth = salMonthDate - 3 Then
                                         QtyM3 = Val(csgnrowvariant(4, csgncurrrow) & "")
                                     End If
 
                                     ' These windows exclude the statistics month itself. For month
                                     ' 24291, the 3-month window covers 24288 to 24290.
-                                    If csgnIndex * 12 + csgnCurrYear >= salMonthDate - 3 And csgnIndex * 12 + csgnCurrYear < salMonthDate Then
+                                    If grphYear * 12 + grphMonth >= salMonthDate - 3 And grphYear * 12 + grphMonth < salMonthDate Then
                                         salesqty3m = salesqty3m + Val(csgnrowvariant(4, csgncurrrow) & "")
                                     End If
 
-                                    If csgnIndex * 12 + csgnCurrYear >= salMonthDate - 6 And csgnIndex * 12 + csgnCurrYear < salMonthDate Then
+                                    If grphYear * 12 + grphMonth >= salMonthDate - 6 And grphYear * 12 + grphMonth < salMonthDate Then
                                         salesqty6 = salesqty6 + Val(csgnrowvariant(4, csgncurrrow) & "")
                                     End If
 
-                                    If csgnIndex * 12 + csgnCurrYear >= salMonthDate - 9 And csgnIndex * 12 + csgnCurrYear < salMonthDate Then
+                                    If grphYear * 12 + grphMonth >= salMonthDate - 9 And grphYear * 12 + grphMonth < salMonthDate Then
                                         salesqty9 = salesqty9 + Val(csgnrowvariant(4, csgncurrrow) & "")
                                     End If
 
-                                    If csgnIndex * 12 + csgnCurrYear >= salMonthDate - 12 And csgnIndex * 12 + csgnCurrYear < salMonthDate Then
+                                    If grphYear * 12 + grphMonth >= salMonthDate - 12 And grphYear * 12 + grphMonth < salMonthDate Then
                                         salesqty12 = salesqty12 + Val(csgnrowvariant(4, csgncurrrow) & "")
                                     End If
 

@@ -114,7 +114,7 @@ Partial Public Class GenerateStatistics
             Dim prodGrphRow As Integer = 0
             Dim prodGrphPart As String = "", currPart As String = ""
             Dim ctr As Integer = 0
-            Dim SalesQtyMonth As Integer, SalesQtyYear As Integer
+            Dim grphMonth As Integer, grphYear As Integer
             Dim salQtyTM As Double = 0
             Dim salQtyTY As Double = 0
             Dim salQtyLY As Double = 0
@@ -259,13 +259,13 @@ Partial Public Class GenerateStatistics
                                 Do Until prodGrphPart > currPart
                                     If prodGrphPart = currPart Then
                                         ' There is data in PRODGRP for this product, so read it
-                                        SalesQtyMonth = Val(prodGrphArr(1, prodGrphRow) & "")
-                                        SalesQtyYear = Val(prodGrphArr(2, prodGrphRow) & "")
+                                        grphMonth = Val(prodGrphArr(1, prodGrphRow) & "")
+                                        grphYear = Val(prodGrphArr(2, prodGrphRow) & "")
 
-                                        ' SalesQtyMonth and SalesQtyYear hold the Month and Year
+                                        ' grphMonth and grphYear hold the Month and Year
                                         ' columns, turned into the same month index as
                                         ' dateThisMonth.
-                                        If SalesQtyYear * 12 + SalesQtyMonth = dateThisMonth Then
+                                        If grphYear * 12 + grphMonth = dateThisMonth Then
                                             salQtyTM = salQtyTM + Val(prodGrphArr(3, prodGrphRow) & "")
                                             useQtyTM = useQtyTM + Val(prodGrphArr(4, prodGrphRow) & "")
                                             salValTM = salValTM + Val(prodGrphArr(5, prodGrphRow) & "")
@@ -280,7 +280,7 @@ Partial Public Class GenerateStatistics
                                         End If
 
 
-                                        If SalesQtyYear * 12 + SalesQtyMonth >= dateThisYearFrom And SalesQtyYear * 12 + SalesQtyMonth <= dateThisYearTo Then
+                                        If grphYear * 12 + grphMonth >= dateThisYearFrom And grphYear * 12 + grphMonth <= dateThisYearTo Then
                                             salQtyTY = salQtyTY + Val(prodGrphArr(3, prodGrphRow) & "")
                                             useQtyTY = useQtyTY + Val(prodGrphArr(4, prodGrphRow) & "")
                                             salValTY = salValTY + Val(prodGrphArr(5, prodGrphRow) & "")
@@ -290,7 +290,7 @@ Partial Public Class GenerateStatistics
                                             If salValTY <> 0 Then profPctTY = profValTY * 100 / salValTY Else profPctTY = 0
                                         End If
 
-                                        If SalesQtyYear * 12 + SalesQtyMonth >= dateLastYearFrom And SalesQtyYear * 12 + SalesQtyMonth <= dateLastYearTo Then
+                                        If grphYear * 12 + grphMonth >= dateLastYearFrom And grphYear * 12 + grphMonth <= dateLastYearTo Then
                                             salQtyLY = salQtyLY + Val(prodGrphArr(3, prodGrphRow) & "")
                                             useQtyLY = useQtyLY + Val(prodGrphArr(4, prodGrphRow) & "")
                                             salValLY = salValLY + Val(prodGrphArr(5, prodGrphRow) & "")
@@ -301,16 +301,16 @@ Partial Public Class GenerateStatistics
                                         End If
 
                                         ' If there is more that one record for the same part, make sure special fields are still available...
-                                        If SalesQtyYear * 12 + SalesQtyMonth = dateThisMonth - 1 Then prevMonth = Val(prodGrphArr(4, prodGrphRow) & "")
-                                        If SalesQtyYear * 12 + SalesQtyMonth = dateThisMonth - 2 Then prevMonth2 = Val(prodGrphArr(4, prodGrphRow) & "")
-                                        If SalesQtyYear * 12 + SalesQtyMonth = dateThisMonth - 3 Then prevMonth3 = Val(prodGrphArr(4, prodGrphRow) & "")
+                                        If grphYear * 12 + grphMonth = dateThisMonth - 1 Then prevMonth = Val(prodGrphArr(4, prodGrphRow) & "")
+                                        If grphYear * 12 + grphMonth = dateThisMonth - 2 Then prevMonth2 = Val(prodGrphArr(4, prodGrphRow) & "")
+                                        If grphYear * 12 + grphMonth = dateThisMonth - 3 Then prevMonth3 = Val(prodGrphArr(4, prodGrphRow) & "")
                                         ' Averages cover the N whole months before the current
                                         ' one, never the current month. Example: with
                                         ' dateThisMonth 24003, ave3 sums months 24000 to 24002.
-                                        If SalesQtyYear * 12 + SalesQtyMonth >= dateThisMonth - 3 And SalesQtyYear * 12 + SalesQtyMonth < dateThisMonth Then ave3 = ave3 + Val(prodGrphArr(4, prodGrphRow) & "")
-                                        If SalesQtyYear * 12 + SalesQtyMonth >= dateThisMonth - 6 And SalesQtyYear * 12 + SalesQtyMonth < dateThisMonth Then ave6 = ave6 + Val(prodGrphArr(4, prodGrphRow) & "")
-                                        If SalesQtyYear * 12 + SalesQtyMonth >= dateThisMonth - 9 And SalesQtyYear * 12 + SalesQtyMonth < dateThisMonth Then ave9 = ave9 + Val(prodGrphArr(4, prodGrphRow) & "")
-                                        If SalesQtyYear * 12 + SalesQtyMonth >= dateThisMonth - 12 And SalesQtyYear * 12 + SalesQtyMonth < dateThisMonth Then ave12 = ave12 + Val(prodGrphArr(4, prodGrphRow) & "")
+                                        If grphYear * 12 + grphMonth >= dateThisMonth - 3 And grphYear * 12 + grphMonth < dateThisMonth Then ave3 = ave3 + Val(prodGrphArr(4, prodGrphRow) & "")
+                                        If grphYear * 12 + grphMonth >= dateThisMonth - 6 And grphYear * 12 + grphMonth < dateThisMonth Then ave6 = ave6 + Val(prodGrphArr(4, prodGrphRow) & "")
+                                        If grphYear * 12 + grphMonth >= dateThisMonth - 9 And grphYear * 12 + grphMonth < dateThisMonth Then ave9 = ave9 + Val(prodGrphArr(4, prodGrphRow) & "")
+                                        If grphYear * 12 + grphMonth >= dateThisMonth - 12 And grphYear * 12 + grphMonth < dateThisMonth Then ave12 = ave12 + Val(prodGrphArr(4, prodGrphRow) & "")
 
                                         ctr = ctr + 1
                                     End If
