@@ -121,13 +121,13 @@ Partial Public Class GenerateStatistics
             Dim lastResult As String = ""
             Dim lastCustcode As String = ""
             Dim lastCount As Integer = 0
-            Dim lastSalesVal As Double = 0
-            Dim last1MSalesVal As Double = 0
-            Dim last3MSalesVal As Double = 0
-            Dim lastQSalesVal As Double = 0
-            Dim lastYSalesVal As Double = 0
-            Dim lastEndSalesVal As Double = 0
-            Dim msgTrans As Date
+            Dim currentVal As Double = 0
+            Dim thirtyDaysVal As Double = 0
+            Dim sixtyDaysVal As Double = 0
+            Dim ninetyDaysVal As Double = 0
+            Dim futureVal As Double = 0
+            Dim days120Val As Double = 0
+            Dim dueDate As Date
             Dim firstMth As Integer = 0
             Dim lastMth As Integer = 0
             Dim prevMth As Integer = 0
@@ -164,43 +164,43 @@ Partial Public Class GenerateStatistics
                     rs1.MoveFirst()
                     Do While rs1.EOF <> True
                         lastResult = Trim(rs1.Fields("custcode").Value & "")
-                        lastSalesVal = 0
-                        last1MSalesVal = 0
-                        last3MSalesVal = 0
-                        lastQSalesVal = 0
-                        lastEndSalesVal = 0
-                        lastYSalesVal = 0
+                        currentVal = 0
+                        thirtyDaysVal = 0
+                        sixtyDaysVal = 0
+                        ninetyDaysVal = 0
+                        days120Val = 0
+                        futureVal = 0
                         ' Both lists are ordered by code and walked together. A customer with no
                         ' open items, or one beyond the last transaction code once the array is
                         ' used up, is skipped and keeps the zero buckets set before the walk.
                         If lastCustcode <= lastResult Then
                             Do Until lastCustcode > lastResult
                                 If lastCustcode = lastResult Then
-                                    msgTrans = (result(2, rsRow))
+                                    dueDate = (result(2, rsRow))
                                     ' A due month equal to the period month is current, one less
                                     ' is 30 days, and two less is 60 days.
-                                    If (Year(msgTrans) * 12 + Month(msgTrans)) = last1MStart Then
-                                        lastSalesVal += Val(result(4, rsRow) & "")
+                                    If (Year(dueDate) * 12 + Month(dueDate)) = last1MStart Then
+                                        currentVal += Val(result(4, rsRow) & "")
                                     End If
-                                    If (Year(msgTrans) * 12 + Month(msgTrans) = last1MStart - 1) Then
-                                        last1MSalesVal += Val(result(4, rsRow) & "")
+                                    If (Year(dueDate) * 12 + Month(dueDate) = last1MStart - 1) Then
+                                        thirtyDaysVal += Val(result(4, rsRow) & "")
                                     End If
-                                    If (Year(msgTrans) * 12 + Month(msgTrans) = last1MStart - 2) Then
-                                        last3MSalesVal += Val(result(4, rsRow) & "")
+                                    If (Year(dueDate) * 12 + Month(dueDate) = last1MStart - 2) Then
+                                        sixtyDaysVal += Val(result(4, rsRow) & "")
                                     End If
                                     ' These buckets overlap: anything four or more months old is
                                     ' counted in both NinetyDays and 120Days.
-                                    If (Year(msgTrans) * 12 + Month(msgTrans) <= last1MStart - 3) Then
-                                        lastQSalesVal += Val(result(4, rsRow) & "")
+                                    If (Year(dueDate) * 12 + Month(dueDate) <= last1MStart - 3) Then
+                                        ninetyDaysVal += Val(result(4, rsRow) & "")
                                     End If
-                                    If (Year(msgTrans) * 12 + Month(msgTrans) <= last1MStart - 4) Then
-                                        lastEndSalesVal += Val(result(4, rsRow) & "")
+                                    If (Year(dueDate) * 12 + Month(dueDate) <= last1MStart - 4) Then
+                                        days120Val += Val(result(4, rsRow) & "")
                                     End If
 
                                     ' A due month after the period month counts as future and is
                                     ' left out of Total.
-                                    If (Year(msgTrans) * 12 + Month(msgTrans)) > last1MStart Then
-                                        lastYSalesVal += Val(result(4, rsRow) & "")
+                                    If (Year(dueDate) * 12 + Month(dueDate)) > last1MStart Then
+                                        futureVal += Val(result(4, rsRow) & "")
                                     End If
                                     lastCount += 1
                                 End If
@@ -212,17 +212,17 @@ Partial Public Class GenerateStatistics
                                 End If
                             Loop
                             PBS.EditRec(rs1)
-                            rs1.Fields("Current").Value = lastSalesVal
-                            rs1.Fields("ThirtyDays").Value = last1MSalesVal
-                            rs1.Fields("SixtyDays").Value = last3MSalesVal
-                            rs1.Fields("NinetyDays").Value = lastQSalesVal
-                            rs1.Fields("120Days").Value = lastEndSalesVal
-                            rs1.Fields("Future").Value = lastYSalesVal
+                            rs1.Fields("Current").Value = currentVal
+                            rs1.Fields("ThirtyDays").Value = thirtyDaysVal
+                            rs1.Fields("SixtyDays").Value = sixtyDaysVal
+                            rs1.Fields("NinetyDays").Value = ninetyDaysVal
+                            rs1.Fields("120Days").Value = days120Val
+                            rs1.Fields("Future").Value = futureVal
                             ' NinetyDays already holds everything three or more months old, and
                             ' 120Days is a subset of it, so Total sums only the first four buckets
                             ' to avoid counting old items twice. Future items are not yet due and
                             ' stay out.
-                            rs1.Fields("Total").Value = lastSalesVal + last1MSalesVal + last3MSalesVal + lastQSalesVal
+                            rs1.Fields("Total").Value = currentVal + thirtyDaysVal + sixtyDaysVal + ninetyDaysVal
                             PBS.UpdateRec(rs1)
                         End If
                         rs1.MoveNext()
