@@ -127,9 +127,9 @@ Partial Public Class GenerateStatistics
             Dim PbsMonth1 As Double = 0
             Dim PbsMonth2 As Double = 0
             Dim PbsMonth3 As Double = 0
-            Dim PbsMonth6 As Double = 0
+            Dim Pbs120Days As Double = 0
             Dim PbsFuture As Double = 0
-            Dim PbsPaymentDate As Date
+            Dim PbsDueDate As Date
             Dim recCt As Integer = 0
             Dim sqlFromSupp As String = Replace(fromSupp, "'", "''")
             Dim sqlToSupp As String = Replace(toSupp, "'", "''")
@@ -183,7 +183,7 @@ Partial Public Class GenerateStatistics
                         PbsMonth1 = 0
                         PbsMonth2 = 0
                         PbsMonth3 = 0
-                        PbsMonth6 = 0
+                        Pbs120Days = 0
                         PbsFuture = 0
                         ' Both lists are sorted by supplier code, so this is a single-pass merge.
                         ' A pending transaction code above this supplier means none of the
@@ -195,15 +195,15 @@ Partial Public Class GenerateStatistics
                             ' are stepped over without being counted.
                             While Not (PbsSuppCode > IDnumber)
                                 If PbsSuppCode = IDnumber Then
-                                    PbsPaymentDate = LastRow(2, rowIndex)
-                                    If (Year(PbsPaymentDate) * 12 + Month(PbsPaymentDate) = thisPeriodUpperMtd) Then
+                                    PbsDueDate = LastRow(2, rowIndex)
+                                    If (Year(PbsDueDate) * 12 + Month(PbsDueDate) = thisPeriodUpperMtd) Then
                                         PbsCurrent = PbsCurrent + Val(LastRow(4, rowIndex) & "")
                                     End If
-                                    If Year(PbsPaymentDate) * 12 + Month(PbsPaymentDate) = thisPeriodUpperMtd - 1 Then
+                                    If Year(PbsDueDate) * 12 + Month(PbsDueDate) = thisPeriodUpperMtd - 1 Then
                                         PbsMonth1 = PbsMonth1 + Val(LastRow(4, rowIndex) & "")
                                     End If
                                     ' current - 2
-                                    If Year(PbsPaymentDate) * 12 + Month(PbsPaymentDate) = thisPeriodUpperMtd - 2 Then
+                                    If Year(PbsDueDate) * 12 + Month(PbsDueDate) = thisPeriodUpperMtd - 2 Then
                                         PbsMonth2 = PbsMonth2 + Val(LastRow(4, rowIndex) & "")
                                     End If
                                     ' The buckets overlap. NinetyDays takes everything due three
@@ -211,15 +211,15 @@ Partial Public Class GenerateStatistics
                                     ' four or more, so an item due five months back lands in both.
                                     ' Total adds only Current through NinetyDays, so such an item
                                     ' is counted once and Future is left out.
-                                    If Year(PbsPaymentDate) * 12 + Month(PbsPaymentDate) <= thisPeriodUpperMtd - 3 Then
+                                    If Year(PbsDueDate) * 12 + Month(PbsDueDate) <= thisPeriodUpperMtd - 3 Then
                                         PbsMonth3 = PbsMonth3 + Val(LastRow(4, rowIndex) & "")
                                     End If
 
-                                    If Year(PbsPaymentDate) * 12 + Month(PbsPaymentDate) <= thisPeriodUpperMtd - 4 Then
-                                        PbsMonth6 = PbsMonth6 + Val(LastRow(4, rowIndex) & "")
+                                    If Year(PbsDueDate) * 12 + Month(PbsDueDate) <= thisPeriodUpperMtd - 4 Then
+                                        Pbs120Days = Pbs120Days + Val(LastRow(4, rowIndex) & "")
                                     End If
                                     'future                                               
-                                    If Year(PbsPaymentDate) * 12 + Month(PbsPaymentDate) > thisPeriodUpperMtd Then
+                                    If Year(PbsDueDate) * 12 + Month(PbsDueDate) > thisPeriodUpperMtd Then
                                         PbsFuture = PbsFuture + Val(LastRow(4, rowIndex) & "")
                                     End If
                                     PbsRowIndex = PbsRowIndex + 1
@@ -237,7 +237,7 @@ Partial Public Class GenerateStatistics
                             recPtr.Fields("ThirtyDays").Value = PbsMonth1
                             recPtr.Fields("SixtyDays").Value = PbsMonth2
                             recPtr.Fields("NinetyDays").Value = PbsMonth3
-                            recPtr.Fields("120Days").Value = PbsMonth6
+                            recPtr.Fields("120Days").Value = Pbs120Days
                             recPtr.Fields("Future").Value = PbsFuture
                             recPtr.Fields("Total").Value = PbsCurrent + PbsMonth1 + PbsMonth2 + PbsMonth3
                             UpdateRec(recPtr)
