@@ -5,7 +5,7 @@ Partial Public Class GenerateStatistics
     ''' </summary>
     Public Function GenerateProductStatistics(ByVal dbLocation As String, NewPeriodYN As Boolean, Optional ByVal fromItem As String = "", Optional ByVal toItem As String = "", Optional ByVal maxRecords As Integer = 0, Optional ByVal currDate As String = "") As String
 
-        Dim PBSdb As New DAO.DBEngine
+        Dim dbEngine As New DAO.DBEngine
         Dim pbsDatabase As DAO.Database
         Dim prod As DAO.Recordset, prodGrph As DAO.Recordset
         Dim PbsDate As Date
@@ -164,7 +164,7 @@ Partial Public Class GenerateStatistics
 
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
 
-            pbsDatabase = PBSdb.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
+            pbsDatabase = dbEngine.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
 
 
             sw.Start()

@@ -8,7 +8,7 @@ Partial Public Class GenerateStatistics
     Public Function GenerateCustomerStatistics(ByVal dbLocation As String, ByVal NewPeriodYN As Boolean,
                                                Optional ByVal fromItem As String = "", Optional ByVal toItem As String = "",
                                                Optional ByVal maxRecords As Integer = 0, Optional currDate As String = "") As String
-        Dim PBSdb As DAO.DBEngine = New DAO.DBEngine
+        Dim dbEngine As DAO.DBEngine = New DAO.DBEngine
         Dim PBOdb As DAO.Database
         Dim Custs As DAO.Recordset
         Dim Info As DAO.Recordset
@@ -26,7 +26,7 @@ Partial Public Class GenerateStatistics
             oldDir = CurDir()
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
-            PBOdb = PBSdb.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
+            PBOdb = dbEngine.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
             BusI = PBOdb.OpenRecordset("Select Activated999 from Businfo")
             Info = PBOdb.OpenRecordset("Select PbsDate,YearEndMth from Info")
             pbsDate = CDate(Info("PbsDate").Value)
@@ -159,7 +159,7 @@ Partial Public Class GenerateStatistics
     Public Function GenerateSupplierStatistics(ByVal dbLocation As String, ByVal NewPeriodYN As Boolean,
                                                Optional ByVal fromItem As String = "", Optional ByVal toItem As String = "",
                                                Optional ByVal maxRecords As Integer = 0, Optional currDate As String = "") As String
-        Dim PBSdb As DAO.DBEngine = New DAO.DBEngine
+        Dim dbEngine As DAO.DBEngine = New DAO.DBEngine
         Dim PBOdb As DAO.Database
         Dim Supps As DAO.Recordset
         Dim Info As DAO.Recordset
@@ -177,7 +177,7 @@ Partial Public Class GenerateStatistics
             oldDir = CurDir()
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
-            PBOdb = PBSdb.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
+            PBOdb = dbEngine.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
             BusI = PBOdb.OpenRecordset("Select Activated999 from Businfo")
             Info = PBOdb.OpenRecordset("Select PbsDate,YearEndMth from Info")
             pbsDate = CDate(Info("PbsDate").Value)
