@@ -10,7 +10,7 @@ Partial Public Class GenerateStatistics
     ''' </summary>
     Public Function generateBranchTransfers(ByVal DBLocation As String) As String
         Dim db As New DAO.DBEngine
-        Dim pw As DAO.Database
+        Dim pbsDb As DAO.Database
         Dim tProduct, tProdCsgn, trStkTrans As DAO.Recordset
         Dim PBSDate As Date
         Dim i As Integer
@@ -47,10 +47,10 @@ Partial Public Class GenerateStatistics
             If Mid$(DBLocation, 2, 1) = ":" Then
                 ChDrive(Mid$(DBLocation, 1, 1))
             End If
-            pw = db.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
-            tProduct = pw.OpenRecordset("Product")
+            pbsDb = db.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
+            tProduct = pbsDb.OpenRecordset("Product")
             tProduct.Index = "Part"
-            tProdCsgn = pw.OpenRecordset("ProdCsgn")
+            tProdCsgn = pbsDb.OpenRecordset("ProdCsgn")
             tProdCsgn.Index = "Part"
             If activated999 Then
                 sql = "Select Part,TrnType,Ord,Supp,Price,Nett,FromArea,ToArea,Status from pbo.Stktrans"
@@ -59,7 +59,7 @@ Partial Public Class GenerateStatistics
             End If
             sql &= " where (id like 'BT*')"
             sql &= " order by part"
-            trStkTrans = pw.OpenRecordset(sql)
+            trStkTrans = pbsDb.OpenRecordset(sql)
             If trStkTrans.RecordCount > 0 Then
                 ' MoveLast then MoveFirst fills the DAO recordset fully and returns to the first
                 ' transfer.
@@ -128,14 +128,14 @@ Partial Public Class GenerateStatistics
             tProduct.Close()
             tProdCsgn.Close()
             trStkTrans.Close()
-            pw.Close()
+            pbsDb.Close()
             ChDir(sStart)
             If Mid$(sStart, 2, 1) = ":" Then
                 ChDrive(Mid$(sStart, 1, 1))
             End If
             Return "Success"
         Catch ex As Exception
-            PBS.CloseAll(pw)
+            PBS.CloseAll(pbsDb)
             If sStart <> "" Then
                 ChDir(sStart)
                 If Mid$(sStart, 2, 1) = ":" Then
@@ -148,7 +148,7 @@ Partial Public Class GenerateStatistics
 
 
     Public Function SetNewPeriod(ByVal dblocation As String)
-        Dim pw As DAO.Database
+        Dim pbsDb As DAO.Database
         Dim sStart As String = CurDir$()
         Try
             Dim db As New DAO.DBEngine
@@ -160,9 +160,9 @@ Partial Public Class GenerateStatistics
             If Mid$(dblocation, 2, 1) = ":" Then
                 ChDrive(Mid$(dblocation, 1, 1))
             End If
-            pw = db.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
+            pbsDb = db.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
             'Get current period
-            trInfo = pw.OpenRecordset("Info")
+            trInfo = pbsDb.OpenRecordset("Info")
             trInfo.MoveFirst()
             oldPeriod = trInfo.Fields("PbsDate").Value
             ' Moves to day 1 of the following month. Any day of month 12 of year Y becomes day 1
@@ -179,10 +179,10 @@ Partial Public Class GenerateStatistics
                 Throw New Exception("Error SetNewPeriod " & PBS.errorMessage)
             End If
             trInfo.Close()
-            pw.Close()
+            pbsDb.Close()
             Return "Success"
         Catch ex As Exception
-            PBS.CloseAll(pw)
+            PBS.CloseAll(pbsDb)
             Return "!" & ex.Message
         Finally
             ChDir(sStart)

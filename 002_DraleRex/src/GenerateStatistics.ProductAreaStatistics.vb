@@ -12,7 +12,7 @@ Partial Public Class GenerateStatistics
                               Optional maxRecords As Integer = 0, _
                               Optional ByVal currDate As String = "") As String
         Dim db As DAO.DBEngine = New DAO.DBEngine()
-        Dim d As DAO.Database
+        Dim pbsDb As DAO.Database
         Dim rs, rs2 As DAO.Recordset
         Dim SQL, LastPart, CurrPart As String
         Dim RecordsRead As Integer = 0
@@ -115,7 +115,7 @@ Partial Public Class GenerateStatistics
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
             'Open Peach database
-            d = db.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
+            pbsDb = db.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
 
             sw.Stop()
 
@@ -165,7 +165,7 @@ Partial Public Class GenerateStatistics
             SQL = SQL & " order by prodcsgn.part,prodcsgn.area"
 
             'Get Months Sales Prod table records
-            rs = d.OpenRecordset(SQL)
+            rs = pbsDb.OpenRecordset(SQL)
 
             sw.Stop()
 
@@ -180,7 +180,7 @@ Partial Public Class GenerateStatistics
             ' 2024 that is July 2022.
             SQL = SQL & " where csgngrph.part >'" & Replace(LastPart, "'", "''") & "' and csgngrph.part <= '" & Replace(CurrPart, "'", "''") & "' and [year] >= " & Year(pbsdate) - 2
             SQL = SQL & " order by csgngrph.part, csgngrph.area"
-            rs2 = d.OpenRecordset(SQL)
+            rs2 = pbsDb.OpenRecordset(SQL)
             sw.Stop()
 
             sw.Start()
@@ -404,7 +404,7 @@ Partial Public Class GenerateStatistics
             End If
             rs.Close()
             rs2.Close()
-            d.Close()
+            pbsDb.Close()
             sw.Stop()
 
             ChDir(prevDBLocation)
@@ -423,7 +423,7 @@ Partial Public Class GenerateStatistics
             If finishedYN Then CurrPart = ""
             Return CurrPart
         Catch ex As Exception
-            releaseQuietly(d, prevDBLocation, rs, rs2)
+            releaseQuietly(pbsDb, prevDBLocation, rs, rs2)
             Return "!" & ex.Message
         End Try
 

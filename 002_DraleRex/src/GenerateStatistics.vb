@@ -9,7 +9,7 @@ Partial Public Class GenerateStatistics
                                                Optional ByVal fromItem As String = "", Optional ByVal toItem As String = "",
                                                Optional ByVal maxRecords As Integer = 0, Optional currDate As String = "") As String
         Dim dbEngine As DAO.DBEngine = New DAO.DBEngine
-        Dim PBOdb As DAO.Database
+        Dim pbsDb As DAO.Database
         Dim Custs As DAO.Recordset
         Dim Info As DAO.Recordset
         Dim BusI As DAO.Recordset
@@ -26,9 +26,9 @@ Partial Public Class GenerateStatistics
             oldDir = CurDir()
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
-            PBOdb = dbEngine.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
-            BusI = PBOdb.OpenRecordset("Select Activated999 from Businfo")
-            Info = PBOdb.OpenRecordset("Select PbsDate,YearEndMth from Info")
+            pbsDb = dbEngine.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
+            BusI = pbsDb.OpenRecordset("Select Activated999 from Businfo")
+            Info = pbsDb.OpenRecordset("Select PbsDate,YearEndMth from Info")
             pbsDate = CDate(Info("PbsDate").Value)
             If NewPeriodYN = True Then pbsDate = DateAdd(DateInterval.Month, 1, pbsDate).ToString("01/MMM/yyyy")
             If currDate > "" Then
@@ -48,9 +48,9 @@ Partial Public Class GenerateStatistics
 
             BusI.Close()
             Info.Close()
-            Custs = PBOdb.OpenRecordset("Customer")
+            Custs = pbsDb.OpenRecordset("Customer")
             Custs.Index = "CustCode"
-            CustGr = PBOdb.OpenRecordset("CustGrph")
+            CustGr = pbsDb.OpenRecordset("CustGrph")
             CustGr.Index = "CustCode"
 
             If fromItem > "" Then
@@ -58,7 +58,7 @@ Partial Public Class GenerateStatistics
                 If Custs.NoMatch = True Then
                     CustGr.Close()
                     Custs.Close()
-                    PBOdb.Close()
+                    pbsDb.Close()
                     Return "! CustCode:" & fromItem & "Not found."
                 End If
             Else
@@ -141,7 +141,7 @@ Partial Public Class GenerateStatistics
             If Custs.EOF = True Then strNext = ""
             Custs.Close()
             CustGr.Close()
-            PBOdb.Close()
+            pbsDb.Close()
             ChDir(oldDir)
             If Mid(oldDir, 2, 1) = ":" Then ChDrive(Mid(oldDir, 1, 1))
             Return strNext
@@ -160,7 +160,7 @@ Partial Public Class GenerateStatistics
                                                Optional ByVal fromItem As String = "", Optional ByVal toItem As String = "",
                                                Optional ByVal maxRecords As Integer = 0, Optional currDate As String = "") As String
         Dim dbEngine As DAO.DBEngine = New DAO.DBEngine
-        Dim PBOdb As DAO.Database
+        Dim pbsDb As DAO.Database
         Dim Supps As DAO.Recordset
         Dim Info As DAO.Recordset
         Dim BusI As DAO.Recordset
@@ -177,9 +177,9 @@ Partial Public Class GenerateStatistics
             oldDir = CurDir()
             ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
-            PBOdb = dbEngine.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
-            BusI = PBOdb.OpenRecordset("Select Activated999 from Businfo")
-            Info = PBOdb.OpenRecordset("Select PbsDate,YearEndMth from Info")
+            pbsDb = dbEngine.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
+            BusI = pbsDb.OpenRecordset("Select Activated999 from Businfo")
+            Info = pbsDb.OpenRecordset("Select PbsDate,YearEndMth from Info")
             pbsDate = CDate(Info("PbsDate").Value)
             If NewPeriodYN = True Then pbsDate = DateAdd(DateInterval.Month, 1, pbsDate).ToString("01/MMM/yyyy")
             If currDate > "" Then
@@ -199,16 +199,16 @@ Partial Public Class GenerateStatistics
 
             BusI.Close()
             Info.Close()
-            Supps = PBOdb.OpenRecordset("Supplier")
+            Supps = pbsDb.OpenRecordset("Supplier")
             Supps.Index = "SuppCode"
-            SuppGr = PBOdb.OpenRecordset("SuppGrph")
+            SuppGr = pbsDb.OpenRecordset("SuppGrph")
             SuppGr.Index = "SuppCode"
             If fromItem > "" Then
                 Supps.Seek(">", fromItem)
                 If Supps.NoMatch = True Then
                     Supps.Close()
                     SuppGr.Close()
-                    PBOdb.Close()
+                    pbsDb.Close()
                     Return "! SuppCode:" & fromItem & "Not found."
                 End If
             Else
@@ -275,7 +275,7 @@ Partial Public Class GenerateStatistics
             If Supps.EOF = True Then strNext = ""
             Supps.Close()
             SuppGr.Close()
-            PBOdb.Close()
+            pbsDb.Close()
             ChDir(oldDir)
             If Mid(oldDir, 2, 1) = ":" Then ChDrive(Mid(oldDir, 1, 1))
             Return strNext
