@@ -83,27 +83,27 @@ Partial Public Class GenerateStatistics
                 Dim yr As Integer = ppyr
                 Dim avSale As Double = 0
                 For c As Integer = 1 To 24
-                    Dim L1 As Integer = 0
-                    Dim L2 As Integer = 0
-                    Dim L3 As Integer = 0
-                    If mth = ppmth And yr = ppyr Then L3 = 1
-                    If (eMth - ((yr * 12) + mth)) < 12 Then L2 = 1
-                    If (eMth - ((yr * 12) + mth) < 24 And eMth - ((yr * 12) + mth) >= 12) Then L1 = 1
+                    Dim inLY As Integer = 0
+                    Dim inYTD As Integer = 0
+                    Dim inMTD As Integer = 0
+                    If mth = ppmth And yr = ppyr Then inMTD = 1
+                    If (eMth - ((yr * 12) + mth)) < 12 Then inYTD = 1
+                    If (eMth - ((yr * 12) + mth) < 24 And eMth - ((yr * 12) + mth) >= 12) Then inLY = 1
                     CustGr.Seek("=", Custs("CustCode"), yr, mth)
                     If CustGr.NoMatch = False Then
-                        If L1 = 1 Then
+                        If inLY = 1 Then
                             Custs("SalValLy").Value = Val(Custs("SalValLy").Value & "") + Val(CustGr("SalesVal").Value & "")
                             Custs("PftValLy").Value = Val(Custs("PftValLy").Value & "") + Val(CustGr("ProfitVal").Value & "")
                             Custs("RecLy").Value = Val(Custs("RecLy").Value & "") + Val(CustGr("RcptVal").Value & "")
                             Custs("TransLy").Value = Val(Custs("TransLy").Value & "") + Val(CustGr("Trans").Value & "")
                         End If
-                        If L2 = 1 Then
+                        If inYTD = 1 Then
                             Custs("SalValYtd").Value = Val(Custs("SalValYtd").Value & "") + Val(CustGr("SalesVal").Value & "")
                             Custs("PftValYtd").Value = Val(Custs("PftValYtd").Value & "") + Val(CustGr("ProfitVal").Value & "")
                             Custs("RecYtd").Value = Val(Custs("RecYtd").Value & "") + Val(CustGr("RcptVal").Value & "")
                             Custs("TransYtd").Value = Val(Custs("TransYtd").Value & "") + Val(CustGr("Trans").Value & "")
                         End If
-                        If L3 = 1 Then
+                        If inMTD = 1 Then
                             Custs("SalValMtd").Value = Val(Custs("SalValMtd").Value & "") + Val(CustGr("SalesVal").Value & "")
                             Custs("PftValMtd").Value = Val(Custs("PftValMtd").Value & "") + Val(CustGr("ProfitVal").Value & "")
                             Custs("RecMtd").Value = Val(Custs("RecMtd").Value & "") + Val(CustGr("RcptVal").Value & "")
@@ -233,25 +233,25 @@ Partial Public Class GenerateStatistics
                 Dim yr As Integer = ppyr
                 Dim avSale As Double = 0
                 For c As Integer = 1 To 24
-                    Dim L1 As Integer = 0
-                    Dim L2 As Integer = 0
-                    Dim L3 As Integer = 0
-                    If mth = ppmth And yr = ppyr Then L3 = 1
-                    If (eMth - ((yr * 12) + mth)) < 12 Then L2 = 1
-                    If (eMth - ((yr * 12) + mth) < 24 And eMth - ((yr * 12) + mth) >= 12) Then L1 = 1
+                    Dim inLY As Integer = 0
+                    Dim inYTD As Integer = 0
+                    Dim inMTD As Integer = 0
+                    If mth = ppmth And yr = ppyr Then inMTD = 1
+                    If (eMth - ((yr * 12) + mth)) < 12 Then inYTD = 1
+                    If (eMth - ((yr * 12) + mth) < 24 And eMth - ((yr * 12) + mth) >= 12) Then inLY = 1
                     SuppGr.Seek("=", Supps("SuppCode"), yr, mth)
                     If SuppGr.NoMatch = False Then
-                        If L1 = 1 Then
+                        If inLY = 1 Then
                             Supps("PurValLy").Value = Val(Supps("PurValLy").Value & "") + Val(SuppGr("PurchVal").Value & "")
                             Supps("FOBValLy").Value = Val(Supps("FOBValLy").Value & "") + Val(SuppGr("PurchFOB").Value & "")
                             Supps("PaidLy").Value = Val(Supps("PaidLy").Value & "") + Val(SuppGr("PaidVal").Value & "")
                         End If
-                        If L2 = 1 Then
+                        If inYTD = 1 Then
                             Supps("PurValYtd").Value = Val(Supps("PurValYtd").Value & "") + Val(SuppGr("PurchVal").Value & "")
                             Supps("FOBValYtd").Value = Val(Supps("FOBValYtd").Value & "") + Val(SuppGr("PurchFOB").Value & "")
                             Supps("PaidYtd").Value = Val(Supps("PaidYtd").Value & "") + Val(SuppGr("PaidVal").Value & "")
                         End If
-                        If L3 = 1 Then
+                        If inMTD = 1 Then
                             Supps("PurValMtd").Value = Val(Supps("PurValMtd").Value & "") + Val(SuppGr("PurchVal").Value & "")
                             Supps("FOBValMtd").Value = Val(Supps("FOBValMtd").Value & "") + Val(SuppGr("PurchFOB").Value & "")
                             Supps("PaidMtd").Value = Val(Supps("PaidMtd").Value & "") + Val(SuppGr("PaidVal").Value & "")
