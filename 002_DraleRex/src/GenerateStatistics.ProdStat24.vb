@@ -27,7 +27,7 @@ Partial Public Class GenerateStatistics
 
         Dim sd As DateTime, PSm As Integer, prevDir As String
         Dim SQL As String, CursorType As Integer, loadRowsNo As Integer, ss As Object
-        Dim lastRowToProcess As Boolean, maxFromPart As String = "", ProcessedUpTo As String = "", PSpart As String
+        Dim lastRowToProcess As Boolean, maxFromPart As String = "", ProcessedUpTo As String = "", partSQL As String
         Dim FrmTo As String = ""
         Dim TotalTransactions As Integer = 0, useLatestSalesYN As Boolean
         Dim ToAddback As String = ""
@@ -105,8 +105,8 @@ Partial Public Class GenerateStatistics
                 ' One row more than maxRecords is fetched so that a surplus row shows more items
                 ' remain. In that case the batch ends at the second-last row and the surplus row
                 ' is left for the next call.
-                PSpart = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & fromItem.Replace("'", "''") & "'order by part"
-                Dim dt As DataTable = DataAccess.GetPBSData(PSpart, "Product", dbLocation).Tables(0)
+                partSQL = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & fromItem.Replace("'", "''") & "'order by part"
+                Dim dt As DataTable = DataAccess.GetPBSData(partSQL, "Product", dbLocation).Tables(0)
                 maxFromPart = fromItem
                 If maxRecords > 0 AndAlso dt.Rows.Count > maxRecords Then
                     ProcessedUpTo = dt.Rows(dt.Rows.Count - 2).Item("Part")
