@@ -49,7 +49,7 @@ Public Class XLReport
         i = 0
         ' Product must return at least one row, or Rows(0) throws. Stripping the apostrophe keeps
         ' the quoted filter below well formed.
-        rowtmp = Trim((dsData.Rows(i)("GrpCode") & "").ToString()).Replace("/", "").Replace(".", "").Replace(";", "").Replace("'", "")
+        rowtmp = Trim(dsData.Rows(i)("GrpCode") & "").Replace("/", "").Replace(".", "").Replace(";", "").Replace("'", "")
 
         rowNew = dsData.NewRow
         rowNew("GrpCode") = "Group: " & rowtmp
@@ -58,8 +58,8 @@ Public Class XLReport
         ' Stops one row short of the end because each pass also reads row i + 1; each inserted row
         ' moves i past itself.
         While i < dsData.Rows.Count - 1
-            rowtmp = Trim((dsData.Rows(i)("GrpCode") & "").ToString()).Replace("/", "").Replace(".", "").Replace(";", "").Replace("'", "")
-            rowtmp1 = Trim((dsData.Rows(i + 1)("GrpCode") & "").ToString()).Replace("/", "").Replace(".", "").Replace(";", "").Replace("'", "")
+            rowtmp = Trim(dsData.Rows(i)("GrpCode") & "").Replace("/", "").Replace(".", "").Replace(";", "").Replace("'", "")
+            rowtmp1 = Trim(dsData.Rows(i + 1)("GrpCode") & "").Replace("/", "").Replace(".", "").Replace(";", "").Replace("'", "")
             ' For codes A, A, B the table becomes Group: A, A, A, SubTotal, blank, Group: B, B.
             If rowtmp1 <> rowtmp Then
                 rowNew = dsData.NewRow
@@ -81,7 +81,7 @@ Public Class XLReport
         End While
 
         ' The last group has no following row to differ from, so its subtotal is added here.
-        rowtmp = Trim((dsData.Rows(dsData.Rows.Count - 1)("GrpCode") & "").ToString()).Replace("/", "").Replace(".", "").Replace(";", "").Replace("'", "")
+        rowtmp = Trim(dsData.Rows(dsData.Rows.Count - 1)("GrpCode") & "").Replace("/", "").Replace(".", "").Replace(";", "").Replace("'", "")
         rowNew = dsData.NewRow
         rowNew("Total") = dsData.Compute("Sum(Total)", "GrpCode ='" & rowtmp & "'")
         rowNew("GrpCode") = "SubTotal"
