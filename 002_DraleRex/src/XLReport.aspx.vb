@@ -21,15 +21,15 @@ Public Class XLReport
         Dim dsData, dsPbsInfo As DataTable
         Dim i As Integer
         Dim rowNew As DataRow
-        Dim rowtmp As String
-        Dim rowtmp1 As String
+        Dim grpCode As String
+        Dim nextGrpCode As String
         Dim sqlText As String
         Dim filesPath As String
         Dim sw As New Stopwatch()
         Dim strSQL As String
 
-        rowtmp = ""
-        rowtmp1 = ""
+        grpCode = ""
+        nextGrpCode = ""
 
         If cmbMonths.Text = "Current" Then
             filesPath = "\pbsvb"
@@ -44,26 +44,26 @@ Public Class XLReport
         sqlText = "Select top 40000 GrpCode ,Part, Descr as Description, BarCode,CurrCost, LastCost, AveCost,InStkQty,  AveCost*InStkQty as Total,SalQtyYtd, SalQtyLY, CreateDate from Product Order By GrpCode, Part"
 
         dsData = pos.GetPBSData(sqlText, "Product", filesPath).Tables(0)
-        rowtmp = ""
+        grpCode = ""
 
         i = 0
         ' Product must return at least one row, or Rows(0) throws. Stripping the apostrophe keeps
         ' the quoted filter below well formed.
-        rowtmp = Trim(dsData.Rows(i)("GrpCode") & "").Replace("/", "").Replace(".", "").Replace(";", "").Replace("'", "")
+        grpCode = Trim(dsData.Rows(i)("GrpCode") & "").Replace("/", "").Replace(".", "").Replace(";", "").Replace("'", "")
 
         rowNew = dsData.NewRow
-        rowNew("GrpCode") = "Group: " & rowtmp
+        rowNew("GrpCode") = "Group: " & grpCode
         dsData.Rows.InsertAt(rowNew, i)
         i = i + 1
         ' Stops one row short of the end because each pass also reads row i + 1; each inserted row
         ' moves i past itself.
         While i < dsData.Rows.Count - 1
-            rowtmp = Trim(dsData.Rows(i)("GrpCode") & "").Replace("/", "").Replace(".", "").Replace(";", "").Replace("'", "")
-            rowtmp1 = Trim(dsData.Rows(i + 1)("GrpCode") & "").Replace("/", "").Replace(".", "").Replace(";", "").Replace("'", "")
+            grpCode = Trim(dsData.Rows(i)("GrpCode") & "").Replace("/", "").Replace(".", "").Replace(";", "").Replace("'", "")
+            nextGrpCode = Trim(dsData.Rows(i + 1)("GrpCode") & "").Replace("/", "").Replace(".", "").Replace(";", "").Replace("'", "")
             ' For codes A, A, B the table becomes Group: A, A, A, SubTotal, blank, Group: B, B.
-            If rowtmp1 <> rowtmp Then
+            If nextGrpCode <> grpCode Then
                 rowNew = dsData.NewRow
-                rowNew("Total") = dsData.Compute("Sum(Total)", "GrpCode ='" & rowtmp & "'")
+                rowNew("Total") = dsData.Compute("Sum(Total)", "GrpCode ='" & grpCode & "'")
                 rowNew("GrpCode") = "SubTotal"
                 dsData.Rows.InsertAt(rowNew, i + 1)
                 i = i + 1
@@ -72,7 +72,7 @@ Public Class XLReport
                 dsData.Rows.InsertAt(rowNew, i + 1)
                 i = i + 1
                 rowNew = dsData.NewRow
-                rowNew("GrpCode") = "Group: " & rowtmp1
+                rowNew("GrpCode") = "Group: " & nextGrpCode
                 dsData.Rows.InsertAt(rowNew, i + 1)
                 i = i + 1
 
@@ -81,9 +81,9 @@ Public Class XLReport
         End While
 
         ' The last group has no following row to differ from, so its subtotal is added here.
-        rowtmp = Trim(dsData.Rows(dsData.Rows.Count - 1)("GrpCode") & "").Replace("/", "").Replace(".", "").Replace(";", "").Replace("'", "")
+        grpCode = Trim(dsData.Rows(dsData.Rows.Count - 1)("GrpCode") & "").Replace("/", "").Replace(".", "").Replace(";", "").Replace("'", "")
         rowNew = dsData.NewRow
-        rowNew("Total") = dsData.Compute("Sum(Total)", "GrpCode ='" & rowtmp & "'")
+        rowNew("Total") = dsData.Compute("Sum(Total)", "GrpCode ='" & grpCode & "'")
         rowNew("GrpCode") = "SubTotal"
         dsData.Rows.Add(rowNew)
         i = i + 1
