@@ -102,7 +102,7 @@ Public Class XLReport
         Dim ef As New ExcelFile
         ' Add a new worksheet to the document.
         Dim ws As ExcelWorksheet = ef.Worksheets.Add("Report")
-        Dim c3 As ExcelCell
+        Dim cell As ExcelCell
         Dim hf As SheetHeaderFooter = ws.HeadersFooters
         ws.Panes = New WorksheetPanes(PanesState.Frozen, 0, 1, "A2", PanePosition.BottomLeft)
 
@@ -114,45 +114,45 @@ Public Class XLReport
 
         i = 0
         For j As Integer = 0 To dsData.Columns.Count - 1
-            c3 = ws.Cells(i, j)
-            c3.Value = dsData.Columns(j).ColumnName
-            c3.Style.Font.Name = "Arial"
+            cell = ws.Cells(i, j)
+            cell.Value = dsData.Columns(j).ColumnName
+            cell.Style.Font.Name = "Arial"
             ' Font sizes are in twentieths of a point: 180 is 9 pt, 220 is 11 pt.
-            c3.Style.Font.Size = 180
-            c3.Style.FillPattern.SetSolid(ColorTranslator.FromHtml("#4c68a2"))
-            c3.Style.Font.Color = Color.White
-            c3.Style.Borders.SetBorders(MultipleBorders.Outside, Color.Silver, LineStyle.Thin)
-            c3.Style.HorizontalAlignment = HorizontalAlignmentStyle.Center
+            cell.Style.Font.Size = 180
+            cell.Style.FillPattern.SetSolid(ColorTranslator.FromHtml("#4c68a2"))
+            cell.Style.Font.Color = Color.White
+            cell.Style.Borders.SetBorders(MultipleBorders.Outside, Color.Silver, LineStyle.Thin)
+            cell.Style.HorizontalAlignment = HorizontalAlignmentStyle.Center
         Next
         ' Sheet row is ItemRow + 1 because row 0 holds the column names.
         For ItemRow As Integer = 0 To dsData.Rows.Count - 1
             i = i + 1
             For CellCols As Integer = 0 To dsData.Columns.Count - 1
-                c3 = ws.Cells(i, CellCols)
+                cell = ws.Cells(i, CellCols)
 
                 ' Styling keys off the first column, GrpCode, so a group literally named "Total"
                 ' or "SubTotal" is styled the same way.
                 If (dsData.Rows(ItemRow).Item(0) & "" = "Total") Then
-                    c3.Style.Font.Name = "Arial"
-                    c3.Style.Font.Size = 180
-                    c3.Style.FillPattern.SetSolid(ColorTranslator.FromHtml("#4c68a2"))
-                    c3.Style.Font.Color = Color.White
-                    c3.Style.Borders.SetBorders(MultipleBorders.Outside, Color.Silver, LineStyle.Thin)
+                    cell.Style.Font.Name = "Arial"
+                    cell.Style.Font.Size = 180
+                    cell.Style.FillPattern.SetSolid(ColorTranslator.FromHtml("#4c68a2"))
+                    cell.Style.Font.Color = Color.White
+                    cell.Style.Borders.SetBorders(MultipleBorders.Outside, Color.Silver, LineStyle.Thin)
                 End If
 
                 If (dsData.Rows(ItemRow).Item(0) & "" = "SubTotal") Then
-                    c3.Style.Font.Name = "Arial"
-                    c3.Style.Font.Size = 180
-                    c3.Style.FillPattern.SetSolid(Color.LightBlue)
-                    c3.Style.Font.Color = Color.Black
-                    c3.Style.Borders.SetBorders(MultipleBorders.Outside, Color.Silver, LineStyle.Thin)
+                    cell.Style.Font.Name = "Arial"
+                    cell.Style.Font.Size = 180
+                    cell.Style.FillPattern.SetSolid(Color.LightBlue)
+                    cell.Style.Font.Color = Color.Black
+                    cell.Style.Borders.SetBorders(MultipleBorders.Outside, Color.Silver, LineStyle.Thin)
                 End If
                 If Mid(Trim(dsData.Rows(ItemRow).Item(0) & ""), 1, 6) = "Group:" Then
-                    c3.Style.Font.Name = "Arial"
-                    c3.Style.Font.Size = 220
+                    cell.Style.Font.Name = "Arial"
+                    cell.Style.Font.Size = 220
                 End If
-                c3.Value = dsData.Rows(ItemRow).Item(CellCols)
-                c3.Style.Borders.SetBorders(MultipleBorders.Outside, Color.Silver, LineStyle.Thin)
+                cell.Value = dsData.Rows(ItemRow).Item(CellCols)
+                cell.Style.Borders.SetBorders(MultipleBorders.Outside, Color.Silver, LineStyle.Thin)
             Next
         Next
 
