@@ -445,8 +445,6 @@ Public Class Reports
 
             GetPBSData = ds
         Catch ex As Exception
-            Dim strError As String
-            strError = ex.Message()
             PBS.CloseAll(rs, Db1)
             Throw
         End Try
