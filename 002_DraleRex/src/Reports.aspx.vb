@@ -390,9 +390,9 @@ Public Class Reports
 
 
             Dim fldInc As Integer
-            Dim tblName As String
-            tblName = "dsPBS" & rs.RecordCount.ToString
-            ds = New DataSet(tblName)
+            Dim datasetName As String
+            datasetName = "dsPBS" & rs.RecordCount.ToString
+            ds = New DataSet(datasetName)
 
 
             Dim table As DataTable = New DataTable(SrchTbl)
