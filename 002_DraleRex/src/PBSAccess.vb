@@ -416,9 +416,7 @@ Public Class PbsData
                     Dim postData As Byte() = Text.Encoding.ASCII.GetBytes(functionParams)
                     AddHandler client.UploadProgressChanged, New System.Net.UploadProgressChangedEventHandler(AddressOf UploadProgressChanged)
                     AddHandler client.UploadDataCompleted, New System.Net.UploadDataCompletedEventHandler(AddressOf UploadDataCompleted)
-                    Dim ux As Object
-                    ux = functionID
-                    client.UploadDataAsync(New Uri(SvrAddress), "POST", postData, ux)
+                    client.UploadDataAsync(New Uri(SvrAddress), "POST", postData, functionID)
                 End Using
             Else
                 'Access Data Locally
