@@ -272,22 +272,22 @@ Module PBS
         ' Called by:    Draw_ExcelView
         '========================================================================================
         If temp > 9999999 Or temp < -9999999 Then Return temp
-        Dim tmp1 As Integer
+        Dim sign As Integer
         Rounding = temp
-        tmp1 = 1
-        If temp < 0 Then tmp1 = -1
+        sign = 1
+        If temp < 0 Then sign = -1
         temp = Math.Abs(temp)
         If (Int(RoundTo * 100) / 100) = 0.01 Then
-            temp = Int(((temp + 0.005) * 100)) / 100 * tmp1
+            temp = Int(((temp + 0.005) * 100)) / 100 * sign
         End If 'round to nearest cent
         If (Int(RoundTo * 100) / 100) = 0.05 Then
-            temp = Int(((temp + 0.025) * 20)) / 20 * tmp1
+            temp = Int(((temp + 0.025) * 20)) / 20 * sign
         End If 'round to nearest 5 cents
         If (Int(RoundTo * 1000) / 1000) = 0.055 Then
-            temp = Int(((temp * 20) + 0.99)) / 20 * tmp1
+            temp = Int(((temp * 20) + 0.99)) / 20 * sign
         End If '20 cents round
         If (Int(RoundTo * 100) / 100) = 0.1 Then
-            temp = Int(((temp + 0.05) * 10)) / 10 * tmp1
+            temp = Int(((temp + 0.05) * 10)) / 10 * sign
         End If 'round to nearest 10 cents
         Rounding = temp
 
