@@ -798,7 +798,7 @@ CREATE TABLE "Customer" (
   "emailinvoiceyn" BOOLEAN DEFAULT 0,
   "pricedisk" BOOLEAN DEFAULT 0,
   "primarysupplierpricef" BOOLEAN DEFAULT 0,
-  "nostatement" BOOLEAN DEFAULT 0 -- field list, DraleRex.ProductDataSQL.vb:339
+  "nostatement" BOOLEAN DEFAULT 0 -- field list, DraleRex.ProductDataSQL.vb:338
 );
 CREATE UNIQUE INDEX "Customer.UID" ON "Customer" ("UID");
 CREATE INDEX "Customer.CustCode" ON "Customer" ("custcode");
@@ -971,7 +971,7 @@ CREATE TABLE "Supplier" (
   "discount" DOUBLE,
   "bank" TEXT(30) COLLATE NOCASE,
   "notes" MEMO COLLATE NOCASE,
-  "terms" TEXT(255) COLLATE NOCASE -- field list, DraleRex.CustomerSupplierData.vb:189
+  "terms" TEXT(255) COLLATE NOCASE -- field list, DraleRex.CustomerSupplierData.vb:188
 );
 CREATE UNIQUE INDEX "Supplier.UID" ON "Supplier" ("UID");
 CREATE INDEX "Supplier.SuppCode" ON "Supplier" ("suppcode");

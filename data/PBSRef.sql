@@ -43,7 +43,7 @@ CREATE TABLE "WHStock" (
   "MEL" DOUBLE,
   "PER" DOUBLE,
   "Total" DOUBLE,
-  "SKU" TEXT(255) COLLATE NOCASE -- index SKU, DraleRex.ProductRefStatus.vb:141
+  "SKU" TEXT(255) COLLATE NOCASE -- index SKU, DraleRex.ProductRefStatus.vb:139
 );
 CREATE UNIQUE INDEX "WHStock.UID" ON "WHStock" ("UID");
 CREATE INDEX "WHStock.SKU" ON "WHStock" ("SKU");

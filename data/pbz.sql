@@ -5,7 +5,7 @@ CREATE TABLE "SetupOpt" (
   "Category" TEXT(255) COLLATE NOCASE,
   "Description" TEXT(255) COLLATE NOCASE,
   "SortOrder" LONG,
-  "dataField" TEXT(255) COLLATE NOCASE -- DraleRex.FilesAndInfoFields.vb:599
+  "dataField" TEXT(255) COLLATE NOCASE -- DraleRex.FilesAndInfoFields.vb:594
 );
 CREATE UNIQUE INDEX "SetupOpt.UID" ON "SetupOpt" ("UID");
 
