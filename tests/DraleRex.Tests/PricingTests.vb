@@ -149,8 +149,7 @@ Public Class PricingTests
         Dim dir = MakePricingCompany()
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET InStkQty = 0 WHERE Part = 'P1'; INSERT INTO Product (Part, Descr, InStkQty) VALUES ('P4', 'Wiper', 7);")
         Assert.Equal("", Rpc("generateproductareaqty", Loc(dir), "false", "", "", "0"))
-        Dim db = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb")
-        Assert.Equal({12.0, 7.0}, {db.OpenRecordset("Select InStkQty from Product where Part = 'P1'").Fields(0).Value, db.OpenRecordset("Select InStkQty from Product where Part = 'P4'").Fields(0).Value})
+        Assert.Equal({12.0, 7.0}, {PostingData.Cell(dir, "PBS.Mdb", "Select InStkQty from Product where Part = 'P1'"), PostingData.Cell(dir, "PBS.Mdb", "Select InStkQty from Product where Part = 'P4'")})
         Assert.Equal("", Rpc("generateproductareastatistics", Loc(dir), "false", "", "", "0"))
     End Sub
 
@@ -159,7 +158,7 @@ Public Class PricingTests
         Dim dir = MakePricingCompany()
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "INSERT INTO Supplier (SuppCode, BillTo, Name, Total) VALUES ('S1', 'S1', 'One', 10), ('S2', 'S2', 'Two', 20);")
         Assert.Equal("", Rpc("generatesuppliereom", Loc(dir), "false", "", "", "0"))
-        Assert.Equal(20.0, New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb").OpenRecordset("Select OpenBal from Supplier where SuppCode = 'S2'").Fields(0).Value)
+        Assert.Equal(20.0, PostingData.Cell(dir, "PBS.Mdb", "Select OpenBal from Supplier where SuppCode = 'S2'"))
     End Sub
 
     <Fact>
@@ -167,8 +166,7 @@ Public Class PricingTests
         Dim dir = MakePricingCompany()
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET SalQtyYTD = 5 WHERE Part = 'P3';")
         Assert.Equal("", Rpc("generateproductstatistics", Loc(dir), "false", "", "", "10"))
-        Dim db = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb")
-        Assert.Equal({5.0, 5.0}, {db.OpenRecordset("Select SalQtyYTD from Product where Part = 'P3'").Fields(0).Value, db.OpenRecordset("Select SalQtyYTD from Product where Part = 'P1'").Fields(0).Value})
+        Assert.Equal({5.0, 5.0}, {PostingData.Cell(dir, "PBS.Mdb", "Select SalQtyYTD from Product where Part = 'P3'"), PostingData.Cell(dir, "PBS.Mdb", "Select SalQtyYTD from Product where Part = 'P1'")})
     End Sub
 
     <Fact>
@@ -180,10 +178,8 @@ Public Class PricingTests
             " ('IE1', 'C2', 'C2', '2026-12-10 00:00:00', 30, 30, 0, 0), ('GI1', 'S2', 'S2', '2026-12-10 00:00:00', 25, 25, 0, 0);")
         Assert.Equal("", Rpc("generatecustomerbalances", Loc(dir), "false", "", "", "10"))
         Assert.Equal("", Rpc("generatesupplierbalances", Loc(dir), "false", "", "", "10"))
-        Dim db = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb")
-        Assert.Equal({0.0, 30.0}, {db.OpenRecordset("Select Total from Customer where CustCode = 'C1'").Fields(0).Value, db.OpenRecordset("Select Total from Customer where CustCode = 'C2'").Fields(0).Value})
-        Assert.Equal({0.0, 25.0}, {db.OpenRecordset("Select Total from Supplier where SuppCode = 'S1'").Fields(0).Value, db.OpenRecordset("Select Total from Supplier where SuppCode = 'S2'").Fields(0).Value})
-        db.Close()
+        Assert.Equal({0.0, 30.0}, {PostingData.Cell(dir, "PBS.Mdb", "Select Total from Customer where CustCode = 'C1'"), PostingData.Cell(dir, "PBS.Mdb", "Select Total from Customer where CustCode = 'C2'")})
+        Assert.Equal({0.0, 25.0}, {PostingData.Cell(dir, "PBS.Mdb", "Select Total from Supplier where SuppCode = 'S1'"), PostingData.Cell(dir, "PBS.Mdb", "Select Total from Supplier where SuppCode = 'S2'")})
         ' A due date missing fails the batch, which hands back the working folder it found.
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE PbsTrans SET DueDate = NULL WHERE ID = 'GI1';")
         Dim here = Directory.GetCurrentDirectory()
@@ -198,9 +194,8 @@ Public Class PricingTests
             "INSERT INTO Summary ([month], [year], lastpostinguid) VALUES (11, 2026, '5');" &
             "INSERT INTO StkTrans (ID, Part, TrnType, Supp, Price, DueDate) VALUES ('ST1', 'P1', 'ST', 3, 10, '2026-12-10 00:00:00'), ('IE7', 'P1', 'IE', 2, 40, '2026-12-11 00:00:00');")
         Assert.Equal("Success", Rpc("generateeomsummary", Loc(dir)))
-        Dim db = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb")
-        Assert.Equal(80.0, db.OpenRecordset("Select salesgenmtd from Summary where [month] = 12").Fields(0).Value)
-        Assert.Equal("5", db.OpenRecordset("Select lastpostinguid from Summary where [month] = 11").Fields(0).Value)
+        Assert.Equal(80.0, PostingData.Cell(dir, "PBS.Mdb", "Select salesgenmtd from Summary where [month] = 12"))
+        Assert.Equal("5", PostingData.Cell(dir, "PBS.Mdb", "Select lastpostinguid from Summary where [month] = 11"))
     End Sub
 
     <Fact>
