@@ -68,6 +68,10 @@ Partial Public Class DraleRex
         dt4 = New DataTable()
         dt5 = New DataTable()
         Try
+            If Not IsColumnListDX(customercontrolfields) Then
+                Throw New ArgumentException("Invalid customer field list.")
+            End If
+
             dtInfo = getD("Select PbsDate,CsgnWH,CsgnYN,BOSystem from Info").Tables(0)
             pbsDate = dtInfo.Rows(0)("PbsDate")
 
@@ -189,6 +193,10 @@ Partial Public Class DraleRex
             suppliercontrolfields = suppliercontrolfields.Replace("[suppliercontrolfields]", " " & controlFields & " ")
         End If
         Try
+            If Not IsColumnListDX(suppliercontrolfields) Then
+                Throw New ArgumentException("Invalid supplier field list.")
+            End If
+
             If DBLocation = "." Then
                 DBLocation = AppDomain.CurrentDomain.BaseDirectory()
             End If
@@ -332,6 +340,10 @@ Partial Public Class DraleRex
         dtSuppGraph = New DataTable()
         dtContacts = New DataTable()
         Try
+            If Not IsColumnListDX(suppliercontrolfields) Then
+                Throw New ArgumentException("Invalid supplier field list.")
+            End If
+
             dtInfo = getD("Select PbsDate,CsgnWH,CsgnYN,BOSystem from Info").Tables(0)
             pbsDate = dtInfo.Rows(0)("PbsDate")
 

@@ -123,6 +123,10 @@ Partial Public Class DraleRex
         dsProdLcn = New DataTable
 
         Try
+            If Not IsColumnListDX(productcontrolfields) Then
+                Throw New ArgumentException("Invalid product field list.")
+            End If
+
             dsVB = PBS.getD("Select PbsDate,CsgnWH,CsgnYN,BOSystem from Info").Tables(0) 'Get the PbsDate by default
             PbsDate = CType(dsVB.Rows(0).Item("PbsDate"), Date)
             Csgnyn = CType(dsVB.Rows(0).Item("CsgnYN"), Boolean)
@@ -340,6 +344,10 @@ Partial Public Class DraleRex
         End If
 
         Try
+            If Not IsColumnListDX(customercontrolfields) Then
+                Throw New ArgumentException("Invalid customer field list.")
+            End If
+
             If DBLocation = "." Then DBLocation = System.AppDomain.CurrentDomain.BaseDirectory
             If Left(DBLocation, 2) = "./" Then
                 DBLocation = System.AppDomain.CurrentDomain.BaseDirectory & Mid(DBLocation, 3, Len(DBLocation) - 2)
