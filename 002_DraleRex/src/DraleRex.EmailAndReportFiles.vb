@@ -188,7 +188,7 @@ Partial Public Class DraleRex
         Try
             Dim fileName As String = reportName
             fileName = fileName.Replace("./", System.AppDomain.CurrentDomain.BaseDirectory).Replace("/", "\")
-            If InStr(LCase(fileName), ".rdl") = 0 Then
+            If LCase(Right(fileName, 4)) <> ".rdl" Then
                 fileName = fileName & ".rdl"
             End If
 

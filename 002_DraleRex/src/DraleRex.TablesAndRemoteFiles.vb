@@ -323,6 +323,7 @@ Partial Public Class DraleRex
     Public Function getWebData(ByVal sURL As String) As String
         Dim SourceCode As String
         Try
+            If Not IsWebAddress(sURL) Then Return "!Not a web address: " & sURL
             Using wClient As New WebClient
                 SourceCode = wClient.DownloadString(sURL)
             End Using
@@ -339,6 +340,7 @@ Partial Public Class DraleRex
         dxRequests = dxRequests.Replace("^", "&")
         dxRequests = dxRequests.Replace("`", "<")
         Try
+            If Not IsWebAddress(dxLogin) Or Not IsWebAddress(dxRequests) Then Return "!Not a web address"
             Dim _CookieAwareWebClient As New CookieAwareWebClient()
             Using (_CookieAwareWebClient)
                 Dim loginPage As String = _CookieAwareWebClient.DownloadString(dxLogin)
@@ -350,5 +352,9 @@ Partial Public Class DraleRex
             Return ("!" & Mid(ex.Message & "", 1, 250))
         End Try
 
+    End Function
+    Private Function IsWebAddress(ByVal url As String) As Boolean
+        Dim address As Uri = Nothing
+        Return Uri.TryCreate(url, UriKind.Absolute, address) AndAlso (address.Scheme = Uri.UriSchemeHttp Or address.Scheme = Uri.UriSchemeHttps)
     End Function
 End Class
