@@ -196,6 +196,7 @@ Partial Public Class DraleRex
                         ' CQty reaches their break.
                         If CQty >= Val(custprceset(Qty, Prow) & "") Or Val(custprceset(Qty, Prow) & "") <= 1 Then
                             TmpPrice = retp
+                            CustomerRefPrice = ContPrice
                             ' Mupval is recorded as the customer discount only for level A, for
                             ' numeric levels, or when PrntRetail is off.
                             If (CustPriceLvl = "A" Or Val(CustPriceLvl) > 0 Or Infoset("PrntRetail").Value = False) And Mupval > 0 Then CustomerDisc = Mupval

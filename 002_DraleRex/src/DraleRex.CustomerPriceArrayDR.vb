@@ -272,6 +272,7 @@ Partial Public Class DraleRex
                         If CQty >= Val(dvCustPrce(rowc)(PrcUseQty) & "") Or Val(dvCustPrce(rowc)(PrcUseQty) & "") <= 1 Then
 
                             Price = CostP
+                            CustomerRefPrice = Lvlx
 
                             ' The discount is recorded only for level A, for a code without a
                             ' level letter, or when PrntRetail is off.

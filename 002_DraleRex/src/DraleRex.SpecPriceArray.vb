@@ -168,6 +168,7 @@ Partial Public Class DraleRex
                     ' CustomerDisc is read straight after each call, so oCDisc holds the discount
                     ' of the call whose price was kept.
                     oCDisc = CustomerDisc
+                    strLvlM = CustomerRefPrice
                 End If
             End If
 
@@ -176,6 +177,7 @@ Partial Public Class DraleRex
                 If SpecPrice > 0 Then
                     SpecDR = SpecPrice
                     oCDisc = CustomerDisc
+                    strLvlM = CustomerRefPrice
                 End If
             End If
 
@@ -183,6 +185,7 @@ Partial Public Class DraleRex
             If SpecPrice > 0 Then
                 SpecDR = SpecPrice
                 oCDisc = CustomerDisc
+                strLvlM = CustomerRefPrice
             End If
         End If
 

@@ -39,6 +39,7 @@ Partial Public Class DraleRex
                 If cPrice > 0 Then
                     BPrice = cPrice
                     CD = CustomerDisc
+                    CR = CustomerRefPrice
                 End If
             End If
 
@@ -49,6 +50,7 @@ Partial Public Class DraleRex
                 If cPrice > 0 Then
                     BPrice = cPrice
                     CD = CustomerDisc
+                    CR = CustomerRefPrice
                 End If
             End If
 
@@ -59,6 +61,7 @@ Partial Public Class DraleRex
             If cPrice > 0 Then
                 BPrice = cPrice
                 CD = CustomerDisc
+                CR = CustomerRefPrice
             End If
         End If
 

@@ -23,6 +23,7 @@ Partial Class DraleRex
 
     Dim CustomerDisc As String = ""
     Dim CustomerPLvl As String = ""
+    Dim CustomerRefPrice As String = ""
     Dim CustomerLineDisc As String = ""
     Dim QtyPriceLevels As String = ""
     Dim CustomerEmail As String = ""
