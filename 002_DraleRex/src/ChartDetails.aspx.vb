@@ -77,7 +77,7 @@ Public Class ChartDetails
         dt = p2.GetPBSData(strSQL, "PpAdHoc", filesPath).Tables(0)
 
         p2.PpAdHoc = dt
-        p2.dvPpAdHoc.RowFilter = " (SUBSTRING(Part,4,1) <> '1' or YYear = '2006') and (SUBSTRING(Part,4,1) <> '1' Or YYear ='2007') and (SUBSTRING(Part,4,1) <> '1' Or YYear ='2008')and (SUBSTRING(Part,4,1) <> '1' Or YYear ='2009')and (SUBSTRING(Part,4,1) <> '1' Or YYear ='2010')"
+        p2.dvPpAdHoc.RowFilter = " (SUBSTRING(Part,4,1) <> '1' or YYear = '2006' Or YYear ='2007' Or YYear ='2008' Or YYear ='2009' Or YYear ='2010')"
         Dim Name As String
         ChartAdHoc.Titles.Add("Ad Hoc")
 

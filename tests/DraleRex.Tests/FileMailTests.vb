@@ -1,5 +1,5 @@
 ' File, mail and page jobs of the web part: the Excel round trip, a transaction mailed as a PDF report,
-' the MURound codes and the XLReport spreadsheet's group subtotals.
+' the MURound codes, the XLReport spreadsheet's group subtotals and the ad hoc chart's parts.
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
@@ -102,6 +102,33 @@ Public Class FileMailTests
             Return message.ToString()
         End Using
     End Function
+
+    <Fact>
+    Public Sub ChartDetails_AdHoc_ShowsAPartMarked1_OnlyInTheListedYears()
+        Dim month = "charttest-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim dir = Path.Combine("/pbsvb", month)
+        Directory.CreateDirectory(dir)
+        Try
+            RunSqlite(Path.Combine(dir, "PBS.Mdb"), File.ReadAllText(Path.Combine(RepoRoot(), "data", "PBS.sql")) &
+                "INSERT INTO Info (Name, PbsDate) VALUES ('Test Traders', '2024-01-31 00:00:00');" &
+                "INSERT INTO PpAdHoc (part, YYear, CurrBal) VALUES ('AAA1X', '2007', 11), ('AAA1Y', '2015', 21), ('BBB2Z', '2015', 31);")
+            Dim page As New DraleRex.ChartDetails()
+            Dim months As New DropDownList()
+            months.Items.Add(month)
+            GetType(DraleRex.ChartDetails).GetProperty("cmbMonths", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(page, months)
+            Dim charts As New Dictionary(Of String, System.Web.UI.DataVisualization.Charting.Chart)
+            For Each name In {"chartProduct", "chartProductCurrent", "chartAdHoc"}
+                charts(name) = New System.Web.UI.DataVisualization.Charting.Chart()
+                charts(name).Series.Add(New System.Web.UI.DataVisualization.Charting.Series())
+                charts(name).ChartAreas.Add(New System.Web.UI.DataVisualization.Charting.ChartArea())
+                GetType(DraleRex.ChartDetails).GetProperty(name, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(page, charts(name))
+            Next
+            GetType(DraleRex.ChartDetails).GetMethod("GenerateReport", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(page, Nothing)
+            Assert.Equal({"AAA1X", "BBB2Z"}, charts("chartAdHoc").Series(0).Points.Select(Function(p) p.AxisLabel))
+        Finally
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
 
     ''' <summary>Runs the XLReport page's postback for the month folder and returns the spreadsheet it sends.</summary>
     Private Shared Function PostXLReport(month As String) As Byte()
