@@ -159,8 +159,13 @@ Public Class DeleteCustomerOrder
 
                         If Not Prodset.NoMatch Then
                             EditRec(Prodset)
-                            Prodset.Fields.Item("CustOrdQty").Value = Val(Prodset.Fields.Item("CustOrdQty").Value & "") - qty
-                            Prodset.Fields.Item("CustOrdVal").Value = Val(Prodset.Fields.Item("CustOrdVal").Value & "") - qty * Val(StkTset.Fields.Item("Price").Value & "")
+                            If StkTset.Fields.Item("Suspended").Value = True Then
+                                Prodset.Fields.Item("JCOrdQty").Value = Val(Prodset.Fields.Item("JCOrdQty").Value & "") - qty
+                                Prodset.Fields.Item("JCOrdVal").Value = Val(Prodset.Fields.Item("JCOrdVal").Value & "") - qty * Val(StkTset.Fields.Item("Price").Value & "")
+                            Else
+                                Prodset.Fields.Item("CustOrdQty").Value = Val(Prodset.Fields.Item("CustOrdQty").Value & "") - qty
+                                Prodset.Fields.Item("CustOrdVal").Value = Val(Prodset.Fields.Item("CustOrdVal").Value & "") - qty * Val(StkTset.Fields.Item("Price").Value & "")
+                            End If
                             ' Must follow the CustOrdQty change because it uses the new value. For
                             ' example, InStk 20 - CustOrd 7 - JCOrd 2 = 11.
                             Prodset.Fields.Item("LocalQty").Value = Val(Prodset.Fields.Item("InStkQty").Value & "") - Val(Prodset.Fields.Item("CustOrdQty").Value & "") _

@@ -161,6 +161,12 @@ Public Class PostingTests
         Assert.Equal(0.0, Num(dir, "Select CustOrdVal from Product where Part = 'P2'"))
         Assert.Equal("DEL", Cell(dir, "PBS.Mdb", "Select Status from COInv where PackSlip = '301' and Part = 'P2'"))
         Assert.Null(Cell(dir, "PBO.Mdb", "Select ID from PbsTrans where ID = 'CO301'"))
+        ' A suspended order's line is counted in the JC totals, and comes off them.
+        Assert.Equal("CO302", Post(OrderDX("O"), "CO", dir))
+        RunSqlite(Path.Combine(dir, "PBO.Mdb"), "UPDATE StkTrans SET Suspended = -1 WHERE ID = 'CO302';")
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET CustOrdQty = 0, CustOrdVal = 0, JCOrdQty = 2, JCOrdVal = 50 WHERE Part = 'P2';")
+        Assert.Equal("CO302", Post("CO302", "COX", dir))
+        Assert.Equal({0.0, 0.0}, {Num(dir, "Select CustOrdQty from Product where Part = 'P2'"), Num(dir, "Select JCOrdQty from Product where Part = 'P2'")})
     End Sub
 
     <Fact>
