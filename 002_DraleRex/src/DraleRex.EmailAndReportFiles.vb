@@ -81,10 +81,10 @@ Partial Public Class DraleRex
                     MyMailMessage.To.Add(eEmailTo)
                 End If
                 If InStr(eEmailCC, "@") > 0 Then
-                    MyMailMessage.CC.Add(eEmailCC)
+                    MyMailMessage.CC.Add(eEmailCC.Replace(";", ","))
                 End If
                 If InStr(strBCCAddress, "@") > 0 Then
-                    MyMailMessage.Bcc.Add(strBCCAddress)
+                    MyMailMessage.Bcc.Add(strBCCAddress.Replace(";", ","))
                 End If
 
 

@@ -37,8 +37,10 @@ Public Class FileMailTests
         Try
             Dim received = Task.Run(Function() ReceiveMail(sink))
             ' The folder as the code's callers write it, with backslashes.
-            Assert.Equal("Success", web.emailID(id, "POLInvoice", dir.Replace("/", "\"), "customer@test.example", "", "Thank you"))
+            ' A copy list is written as the To list may be, with semicolons.
+            Assert.Equal("Success", web.emailID(id, "POLInvoice", dir.Replace("/", "\"), "customer@test.example", "accounts@test.example;boss@test.example", "Thank you"))
             Dim mail = received.Result
+            Assert.Matches("(?im)^cc:.*accounts@test\.example.*boss@test\.example", mail)
             Assert.Contains("Subject: Transaction " & id & " attached from Test Traders", mail)
             Dim attachment = Regex.Match(mail, "filename=" & id & "\.pdf\r?\n\r?\n([A-Za-z0-9+/=\r\n]+)", RegexOptions.IgnoreCase)
             Dim pdf = Encoding.ASCII.GetString(Convert.FromBase64String(attachment.Groups(1).Value))
