@@ -271,6 +271,7 @@ Public Function GetProductPriceDS(ByVal SrchSQL As String, ByVal SrchTbl As Stri
             dxProduct = dxProduct.Replace("^", "&").Replace("`", "<")
             Dim dt As DataTable = CreateDataTableFromDX(dxProduct)
             Dim dtOut As DataTable = GetCustomerPricingDT(dt, DBLocation, CustCode, RebateYN, PromoYN, F8Only, "", showqtypriceYN)
+            If Mid(dtOut.TableName, 1, 1) = "!" Then Return dtOut.TableName
             Return CreateDXFromDataTable(dtOut, 0)
 
         Catch ex As Exception

@@ -13,6 +13,7 @@ Public Class PricingTests
         Assert.Equal("BOB-PAD", Cell(dx, 1, "customerpart"))
         Dim priced = Rpc("getcustomerpricingdx", "1~_Part~|1~_P1~|2~_NOPE", Loc(dir), "C1", "false", "false")
         Assert.Equal({"25", "0"}, {Cell(priced, 1, "F8Price"), Cell(priced, 2, "F8Price")})
+        Assert.Equal("! Customer not found", Rpc("getcustomerpricingdx", "1~_Part~|1~_P1", Loc(dir), "NOPE", "false", "false"))
         ' The special's own reference price replaces the one shown.
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE CustPrce SET RefPrice = '45';")
         Assert.Equal("45", Cell(Rpc("getspecificproductpricedx", "P1", "MAIN", Loc(dir), "C1", "S1", "false", "1"), 1, "refprice"))
