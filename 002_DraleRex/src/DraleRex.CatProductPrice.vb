@@ -286,12 +286,24 @@ Partial Public Class DraleRex
                                 CustomerDisc = ""
                             End If
                         End If
+                        If RebateYN = True Then
+                            If Val(Trim(rs5.Fields("Rebate").Value & "")) <> 0 Then
+                                If Trim(rs.Fields("PriceLvl").Value & "") <> "N" Then
+                                    CustomerPrice = CustomerPrice * (100 - Val(Trim(rs5.Fields("Rebate").Value & ""))) / 100
+                                    CustomerPrice = Rounding(CustomerPrice, 0.01)
+                                    CRefPrice = CRefPrice * (100 - Val(Trim(rs5.Fields("Rebate").Value & ""))) / 100
+                                    CRefPrice = Rounding(CRefPrice, 0.01)
+                                End If
+                            End If
+                        End If
                         If CRefPrice < CustomerPrice Then CRefPrice = CustomerPrice
                         If CRefPrice > 0 Then CatMyArray(6) = Format(CRefPrice, "#####0.00") '"refprice"
                         CatMyArray(8) = Format(CustomerPrice, "#####0.00")
                         CatMyArray(9) = Format(CustomerPrice, "#####0.00")
                         CatMyArray(10) = Val(rs.Fields("InStkQty").Value & "") 'this includes customer orders quantities
                         CatMyArray(11) = Val(rs.Fields("InStkQty").Value & "") - Val(rs.Fields("CustOrdQty").Value & "") - Val(rs.Fields("JCOrdQty").Value & "") - Val(rs.Fields("BkOrdQty").Value & "")
+                        CatMyArray(27) = Val(rs.Fields("CustOrdQty").Value & "")
+                        CatMyArray(28) = Val(rs.Fields("BkOrdQty").Value & "")
                         CatMyArray(29) = Val(rs.Fields("InStkQty").Value & "") 'consolidated instock quantity
                         CatMyArray(30) = fnPad(rs.Fields("TaxCode").Value & "")
                         CatMyArray(31) = fnPad(rs.Fields("Category").Value & "")

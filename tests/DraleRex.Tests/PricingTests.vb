@@ -242,6 +242,15 @@ Public Class PricingTests
     End Sub
 
     <Fact>
+    Public Sub CatalogueSearch_TakesTheRebate_AndShowsEachPartsOrderQuantities()
+        Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Customer SET Rebate = 10 WHERE CustCode = 'C2'; UPDATE Product SET CustOrdQty = 3, BkOrdQty = 1 WHERE Part = 'P1'; UPDATE Info SET CsgnYN = 0;")
+        Dim dx = Rpc("getcatproductpricedx", "P1", "", "", "", "", "", Loc(dir), "0", "C2", "true", "1")
+        Assert.Equal("36.00", Cell(Rpc("getproductpricedx", "Part = 'P1'", "", Loc(dir), "0", "C2", "true", "1"), 1, "PriceExGst"))
+        Assert.Equal({"36.00", "3", "1"}, {Cell(dx, 1, "PriceExGst"), Cell(dx, 1, "CustOrdQty"), Cell(dx, 1, "BkOrdQty")})
+    End Sub
+
+    <Fact>
     Public Sub PartWithAnApostrophe_IsFoundAndPriced()
         Dim dir = MakePricingCompany()
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET Part = 'O''RING' WHERE Part = 'P3';")
