@@ -65,8 +65,7 @@ Partial Public Class DraleRex
             End If
         End If
 
-        ' This reads CustomerDisc as it stands after the lookups, before it is reset from CD.
-        L1 = UCase(Mid(CustomerDisc, 1, 1))
+        L1 = UCase(Mid(CustomerPLvl, 1, 1))
 
 
         If dtPBSInfo.Rows(0).Item("PriceDecimal") = False Then BPrice = Rounding(BPrice, 0.01)

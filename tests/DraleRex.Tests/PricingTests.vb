@@ -14,6 +14,9 @@ Public Class PricingTests
         Dim priced = Rpc("getcustomerpricingdx", "1~_Part~|1~_P1~|2~_NOPE", Loc(dir), "C1", "false", "false")
         Assert.Equal({"25", "0"}, {Cell(priced, 1, "F8Price"), Cell(priced, 2, "F8Price")})
         Assert.Equal("! Customer not found", Rpc("getcustomerpricingdx", "1~_Part~|1~_P1", Loc(dir), "NOPE", "false", "false"))
+        ' A cost-based group special shows Price1 as the reference price.
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "INSERT INTO CustPrce (CustCode, [Group], Disc) VALUES ('C1', 'BRK', 'X25');")
+        Assert.Equal("40.00", Cell(Rpc("getproductpricealtdx", "Part = 'P1'", "ProdAlt.SuppPart Like 'S9*'", "MAIN", Loc(dir), "10", "C1", "false", "1"), 1, "RefPrice"))
         ' The special's own reference price replaces the one shown.
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE CustPrce SET RefPrice = '45';")
         Assert.Equal("45", Cell(Rpc("getspecificproductpricedx", "P1", "MAIN", Loc(dir), "C1", "S1", "false", "1"), 1, "refprice"))
