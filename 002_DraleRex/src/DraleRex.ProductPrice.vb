@@ -687,7 +687,8 @@ Partial Public Class DraleRex
 
                             If Rs6.NoMatch = False Then
                                 Fields(14) = Rs6.Fields("Specs").Value & ""
-
+                            Else
+                                Fields(14) = Rs.Fields("Notes").Value & ""
                             End If
 
                         Else

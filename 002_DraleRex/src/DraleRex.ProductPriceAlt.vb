@@ -562,7 +562,7 @@ Partial Public Class DraleRex
 
                         If swTXT Then
                             rsProdSpec.Seek("=", Trim(dvRow("Part")))
-                            If Not rsProdSpec.NoMatch Then arrayPart(14) = rsProdSpec.Fields("Specs").Value & ""
+                            If Not rsProdSpec.NoMatch Then arrayPart(14) = rsProdSpec.Fields("Specs").Value & "" Else arrayPart(14) = dvRow("Notes") & ""
                         Else
                             arrayPart(14) = dvRow("Notes") & ""
                         End If

@@ -254,6 +254,19 @@ Public Class PricingTests
     End Sub
 
     <Fact>
+    Public Sub ProductSearches_WithASpecsTable_ShowAPartsOwnNotesWhenItHasNoSpecs()
+        Dim dir = MakePricingCompany()
+        ' The specs table is read once it holds more than 100 rows.
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET Notes = 'filter notes' WHERE Part = 'P2';" &
+            "WITH RECURSIVE n(i) AS (SELECT 1 UNION ALL SELECT i + 1 FROM n WHERE i < 100) INSERT INTO ProdSpec (Part, Specs) SELECT 'X' || i, 'spec' FROM n;" &
+            "INSERT INTO ProdSpec (Part, Specs) VALUES ('P1', 'pad specs');")
+        Dim found = Rpc("getproductpricedx", "Part In ('P1', 'P2')", "MAIN", Loc(dir), "10", "C2", "false", "1")
+        Assert.Equal({"pad specs", "filter notes"}, {Cell(found, 1, "Notes"), Cell(found, 2, "Notes")})
+        found = Rpc("getproductpricealtdx", "Part In ('P1', 'P2')", "ProdAlt.SuppPart Like 'S9*'", "MAIN", Loc(dir), "10", "C2", "false", "1")
+        Assert.Equal({"pad specs", "filter notes"}, {Cell(found, 1, "Notes"), Cell(found, 2, "Notes")})
+    End Sub
+
+    <Fact>
     Public Sub PartWithAnApostrophe_IsFoundAndPriced()
         Dim dir = MakePricingCompany()
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET Part = 'O''RING' WHERE Part = 'P3';")
