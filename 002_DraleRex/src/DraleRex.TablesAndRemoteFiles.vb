@@ -211,6 +211,8 @@ Partial Public Class DraleRex
                         NumEntries = Values.GetUpperBound(0)
 
                         If Values.Length < 1 Then Exit For
+                        Dim deleting As Boolean = uidField > -1 AndAlso Val(Values(uidField)) < 0
+                        If deleting Then Values(uidField) = CStr(-Val(Values(uidField)))
 
                         If iSeek.Length = 1 Then
                             rs1.Seek("=", Values(iSeek(0)))
@@ -223,7 +225,7 @@ Partial Public Class DraleRex
                         End If
 
                         If uidField > -1 Then
-                            If Val(Values(uidField)) < 0 Then
+                            If deleting Then
                                 If Not rs1.NoMatch Then
                                     If DeleteRec(rs1) = False Then Throw New Exception("Error-Deleting " & rs1.Name & "-" & errorMessage)
                                 End If
@@ -238,7 +240,7 @@ Partial Public Class DraleRex
                             If AddNewRec(rs1) = False Then Throw New Exception("Error-AddNew " & rs1.Name & "-" & errorMessage)
                         End If
 
-                        If uidField > -1 AndAlso Val(Values(uidField)) < 0 Then Continue For
+                        If deleting Then Continue For
                         For nFld = 0 To NumEntries
                             nm = LCase(valueList(nFld))
                             If nm <> "uid" And nm <> "recordcount" Then

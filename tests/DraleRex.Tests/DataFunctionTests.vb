@@ -41,6 +41,15 @@ Public Class DataFunctionTests
     End Sub
 
     <Fact>
+    Public Sub UpdateTablesDX_OnTheUIDIndex_AddsEditsAndDeletes()
+        Dim dir = Company()
+        Assert.Equal("Success", Post("updatetablesdx", "UID~_CustCode~_Name~|0~_C4~_Fourth~|1~_C1~_First Renamed~|-2~_~_", "Customer", "UID", dir, "pbs.mdb"))
+        Assert.Equal("Fourth", Scalar(dir, "Select Name from Customer where CustCode = 'C4'"))
+        Assert.Equal("First Renamed", Scalar(dir, "Select Name from Customer where UID = 1"))
+        Assert.Equal(0, CInt(Scalar(dir, "Select Count(*) from Customer where CustCode = 'C2'")))
+    End Sub
+
+    <Fact>
     Public Sub ChangePartNumber_RenamesThenMerges()
         Dim dir = Company()
         RunSqlite(Path.Combine(dir, "PBSTRN.Mdb"), File.ReadAllText(Path.Combine(RepoRoot(), "data", "PBO.sql")))
