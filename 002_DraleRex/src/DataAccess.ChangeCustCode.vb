@@ -235,9 +235,9 @@ Partial Module DataAccess
                     sumYN = False
 
                     ' Names are matched by substring anywhere, so any currency or float column
-                    ' whose name contains MTD, YTD, LY, an ageing bucket, OPEN or CLOS is summed.
+                    ' whose name contains MTD, YTD, LY, an ageing bucket, FUTURE, TOTAL, OPEN or CLOS is summed.
                     If InStr(UCase(fldName), "MTD") + InStr(UCase(fldName), "YTD") + InStr(UCase(fldName), "LY") > 0 Then sumYN = True
-                    If InStr(UCase(fldName), "CURRENT") + InStr(UCase(fldName), "THIRTY") + InStr(UCase(fldName), "SIXTY") + InStr(UCase(fldName), "NINETY") + InStr(UCase(fldName), "120") > 0 Then sumYN = True
+                    If InStr(UCase(fldName), "CURRENT") + InStr(UCase(fldName), "THIRTY") + InStr(UCase(fldName), "SIXTY") + InStr(UCase(fldName), "NINETY") + InStr(UCase(fldName), "120") + InStr(UCase(fldName), "FUTURE") + InStr(UCase(fldName), "TOTAL") > 0 Then sumYN = True
                     If InStr(UCase(fldName), "OPEN") + InStr(UCase(fldName), "CLOS") > 0 Then sumYN = True
 
                     If sumYN Then
@@ -308,6 +308,11 @@ Partial Module DataAccess
 
             sql = "UPDATE Collect Set CollCust = '" + custToSql + "' WHERE CollCust = '" + custFromSql + "'"
             PBSDb.Execute(sql)
+
+            Dim custPrceQuery As DAO.QueryDef = PBSDb.CreateQueryDef("", "PARAMETERS pTo Text ( 255 ), pFrom Text ( 255 ); UPDATE CustPrce Set CustCode = pTo WHERE CustCode = pFrom")
+            custPrceQuery.Parameters("pTo").Value = custTo
+            custPrceQuery.Parameters("pFrom").Value = custFrom
+            custPrceQuery.Execute()
 
             sql = "UPDATE CustMkt Set CustCode = '" + custToSql + "' WHERE CustCode = '" + custFromSql + "'"
             PBSDb.Execute(sql)

@@ -120,8 +120,12 @@ Public Class DataFunctionTests
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Customer SET PriceAs = 'C2' WHERE CustCode = 'C1'; INSERT INTO Customer (CustCode, BillTo, Name) VALUES ('C3', 'C3', 'Third Customer');")
         Assert.Equal("Success", Post("changecustcode", "C2", "C20", "false", dir))
         Assert.Equal("C20", Scalar(dir, "Select PriceAs from Customer where CustCode = 'C1'"))
+        ' A merge adds the balances up and keeps the merged account's special prices.
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Customer SET [Current] = 100, total = 100 WHERE CustCode = 'C20'; UPDATE Customer SET [Current] = 10, total = 10 WHERE CustCode = 'C3'; INSERT INTO CustPrce (CustCode, Part, Price) VALUES ('C20', 'P2', 6);")
         Assert.Equal("Success", Post("changecustcode", "C20", "C3", "true", dir))
         Assert.Equal("C3", Scalar(dir, "Select PriceAs from Customer where CustCode = 'C1'"))
+        Assert.Equal({110.0, 110.0}, {Scalar(dir, "Select [Current] from Customer where CustCode = 'C3'"), Scalar(dir, "Select total from Customer where CustCode = 'C3'")})
+        Assert.Equal("C3", Scalar(dir, "Select CustCode from CustPrce where Part = 'P2'"))
         Assert.StartsWith("!CustCode: C3 cannot be merged into itself", Post("changecustcode", "C3", "C3", "true", dir))
         Assert.Equal("Third Customer", Scalar(dir, "Select Name from Customer where CustCode = 'C3'"))
     End Sub
