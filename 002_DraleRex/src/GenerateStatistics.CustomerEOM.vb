@@ -144,7 +144,7 @@ Partial Public Class GenerateStatistics
                 Return errorMessage  'If update unsuccessful then stop execution
             End If
 
-            UpdtSQL = "insert into csgnstat select csgngrph.part  from csgnstat left join csgngrph on csgnstat.part = csgngrph.part and csgnstat.area=csgngrph.area where isnull(csgnstat.part) "
+            UpdtSQL = "insert into csgnstat select distinct csgngrph.part, csgngrph.area from csgngrph left join csgnstat on csgnstat.part = csgngrph.part and csgnstat.area=csgngrph.area where isnull(csgnstat.part) "
             UpdtSQL = UpdtSQL + " and csgngrph.part >='" & Replace(fromPart, "'", "''") & "' and csgngrph.part <='" & Replace(toPart, "'", "''") & "'"
             updateResult = UpdateSQL(UpdtSQL, dbLocation, "pbs.mdb", "", True)
             If updateResult <> "Success" Then
@@ -192,8 +192,8 @@ Partial Public Class GenerateStatistics
     ''' <summary>
     ''' Returns one SET clause for column statfld+monthno. Slot monthno holds the month
     ''' startmtd-25+monthno. With startmtd 24291, slot 1 is 24267 (March 2022) and slot 24 is 24290
-    ''' (February 2024), so the current month is in no slot. A joined row from any other month gives
-    ''' 0.
+    ''' (February 2024), so the current month is in no slot. A joined row from any other month keeps
+    ''' the slot's value, so each month's row fills its own slot.
     ''' </summary>
     Public Function buildstatsql(ByVal startmtd As Integer, ByVal monthno As Integer, ByVal stattbl As String, ByVal statfld As String, ByVal grphtbl As String, _
                              ByVal grphfld As String, ByVal SalesIncludeUsage As Boolean) As String
@@ -206,11 +206,11 @@ Partial Public Class GenerateStatistics
         If statfld = "x" And SalesIncludeUsage = True Then
             resstr = resstr + " IIF (" + grphtbl + ".[month] + " + grphtbl + ".[year]*12 = " + Trim(Str(startmtd - 24 - 1 + monthno))
             ' Concatenating '' turns a null salesqty into an empty string, which Val reads as 0.
-            resstr = resstr + ",val(" + grphtbl + ".[salesqty] & '') + val(" + grphtbl + ".[usageqty]),0) "
+            resstr = resstr + ",val(" + grphtbl + ".[salesqty] & '') + val(" + grphtbl + ".[usageqty])," + stattbl + "." + statfld + Trim(Str(monthno)) + ") "
         Else
-            ' A null source value gives 0 instead of writing null into the slot.
+            ' A null source value keeps the slot instead of writing null into it.
             resstr = resstr + " IIF (" + grphtbl + ".[month] + " + grphtbl + ".[year]*12 = " + Trim(Str(startmtd - 24 - 1 + monthno)) + " and isnull(" + grphtbl + ".[" + grphfld + "]) = false"
-            resstr = resstr + "," + grphtbl + ".[" + grphfld + "],0)"
+            resstr = resstr + "," + grphtbl + ".[" + grphfld + "]," + stattbl + "." + statfld + Trim(Str(monthno)) + ")"
         End If
 
         Return resstr

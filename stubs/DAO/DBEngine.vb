@@ -149,7 +149,7 @@ Public Class Database
     Public Sub Execute(Query As String, Optional Options As Object = Nothing)
         For Each stmt In JetSql.Translate(Me, Query, Nothing).Statements
             Using cmd As New SqliteCommand(stmt, Engine.Conn)
-                cmd.ExecuteNonQuery()
+                JetSql.Run(cmd)
             End Using
         Next
     End Sub

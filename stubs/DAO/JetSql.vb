@@ -185,10 +185,24 @@ Friend Module JetSql
         If tgt Is Nothing Then tgt = ctx.Tables(0)
         Dim whereSql = If(whereAt < toks.Count, " " & Emit(toks, whereAt, toks.Count, ctx), "")
         Dim rowMatch = If(whereSql = "", " WHERE ", " WHERE (" & Emit(toks, whereAt + 1, toks.Count, ctx) & ") AND ") & """" & tgt(2) & """.rowid = ""__u"".rowid"
-        Dim sets = assigns.Select(Function(a, k) """" & Target(toks, a).Text & """ = (SELECT " & Emit(values(k), 0, values(k).Count, ctx) & " " & fromSql & rowMatch & ")")
+        ' Jet updates a target row once for each row it joins, in turn: round @__n (see Run) takes the row's n+1th joined row.
+        Dim nth = " ORDER BY " & String.Join(", ", ctx.Tables.Select(Function(t) """" & t(2) & """.rowid")) & " LIMIT 1 OFFSET @__n"
+        Dim sets = assigns.Select(Function(a, k) """" & Target(toks, a).Text & """ = (SELECT " & Emit(values(k), 0, values(k).Count, ctx) & " " & fromSql & rowMatch & nth & ")")
         Return "UPDATE """ & tgt(0) & """.""" & tgt(1) & """ AS ""__u"" SET " & String.Join(", ", sets) &
-            " WHERE ""__u"".rowid IN (SELECT """ & tgt(2) & """.rowid " & fromSql & whereSql & ")"
+            " WHERE ""__u"".rowid IN (SELECT """ & tgt(2) & """.rowid " & fromSql & whereSql & " GROUP BY """ & tgt(2) & """.rowid HAVING count(*) > @__n)"
     End Function
+
+    ''' <summary>Runs a translated statement; an UPDATE over a join runs a round for each joined row until no target row has one more.</summary>
+    Public Sub Run(cmd As SqliteCommand)
+        If Not cmd.CommandText.Contains("@__n") Then
+            cmd.ExecuteNonQuery()
+            Return
+        End If
+        Dim round = cmd.Parameters.AddWithValue("@__n", 0)
+        While cmd.ExecuteNonQuery() > 0
+            round.Value = CInt(round.Value) + 1
+        End While
+    End Sub
 
     ''' <summary>The value of each SET item as tokens. Jet applies the items left to right, so a field set by an
     ''' earlier item is read as that item's value.</summary>

@@ -183,7 +183,7 @@ Public Class QueryDef
                 For Each kv In mParameters.Values()
                     cmd.Parameters.AddWithValue("@" & kv.Key, JetTypes.ToStore(kv.Value, 0))
                 Next
-                cmd.ExecuteNonQuery()
+                JetSql.Run(cmd)
             End Using
         Next
     End Sub

@@ -83,6 +83,18 @@ Public Class PricingTests
     End Sub
 
     <Fact>
+    Public Sub Stat24SQL_AddsMissingAreaRows_AndKeepsEveryMonth()
+        Dim dir = MakePricingCompany()
+        RunSqlite(Path.Combine(dir, "pbzsql.mdb"), File.ReadAllText(Path.Combine(RepoRoot(), "data", "pbssql.sql")))
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "INSERT INTO CsgnGrph (Part, Area, year, month, salesqty) VALUES ('P1', 'NTH', 2026, 10, 2), ('P1', 'NTH', 2026, 11, 3);")
+        Dim stats As New DraleRex.GenerateStatistics()
+        Assert.Equal("", stats.GenerateCsgnStat24SQL(Loc(dir), False, "", "", 10))
+        Assert.Equal({2.0, 3.0}, {PostingData.Cell(dir, "PBS.Mdb", "Select u23 from CsgnStat where Part = 'P1' and Area = 'NTH'"), PostingData.Cell(dir, "PBS.Mdb", "Select u24 from CsgnStat where Part = 'P1' and Area = 'NTH'")})
+        Assert.Equal("", stats.GenerateProdStat24SQL(Loc(dir), False, "", "", 10))
+        Assert.Equal({2.0, 3.0}, {PostingData.Cell(dir, "PBS.Mdb", "Select u23 from ProdStat where Part = 'P1'"), PostingData.Cell(dir, "PBS.Mdb", "Select u24 from ProdStat where Part = 'P1'")})
+    End Sub
+
+    <Fact>
     Public Sub SetNewPeriod_RollsToTheFirstOfNextMonth()
         Dim dir = MakePricingCompany()
         Assert.Equal("Success", Rpc("setnewperiod", Loc(dir)))
