@@ -127,7 +127,7 @@ Partial Public Class PeachDB
             ' get PBS Trans Record
             '==================================
             Reference = dsPbsTrans.Rows(0)("CustCode")
-            OrderNo = Val(dsPbsTrans.Rows(0)("OrderNo"))
+            OrderNo = dsPbsTrans.Rows(0)("OrderNo") & ""
             PackSlip = dsPbsTrans.Rows(0)("PackSlip")
             Status = dsPbsTrans.Rows(0)("Status")
             dtmDueDate = dsPbsTrans.Rows(0)("DueDate")

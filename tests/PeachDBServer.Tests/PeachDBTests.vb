@@ -63,7 +63,7 @@ Public Class PeachDBTests
             p.Columns.Add(c).DefaultValue = ""
         Next
         Dim r = p.NewRow()
-        r("CustCode") = "C1" : r("OrderNo") = "555" : r("PackSlip") = "0" : r("Status") = "F" : r("DueDate") = "31/01/2024" : r("Freight") = freight
+        r("CustCode") = "C1" : r("OrderNo") = "PO555" : r("PackSlip") = "0" : r("Status") = "F" : r("DueDate") = "31/01/2024" : r("Freight") = freight
         p.Rows.Add(r)
         Dim s = ds.Tables.Add("Stktrans")
         For Each c In {"UID", "Part", "Ord", "Supp", "Description", "RefPart", "Price", "RefPrice", "Disc"}
@@ -94,8 +94,8 @@ Public Class PeachDBTests
         Assert.Equal({"P1|2|8", "P2|2|3"}, prod.Rows.Cast(Of DataRow).Select(Function(x) String.Join("|", x.ItemArray)).ToArray())
         Dim coinv = pdb.GetDS("Select PackSlip, Part, QtyOrdered from COInv order by Part", dir & "/PBS.Mdb", "C").Tables("C")
         Assert.Equal({"101|P1|2", "101|P2|1"}, coinv.Rows.Cast(Of DataRow).Select(Function(x) String.Join("|", x.ItemArray)).ToArray())
-        Dim orders = pdb.GetDS("Select CustCode, PackSlip, Part, Nett from Orders order by Part", dir & "/Online.Mdb", "O").Tables("O")
-        Assert.Equal({"C1|101|P1|18", "C1|101|P2|12"}, orders.Rows.Cast(Of DataRow).Select(Function(x) String.Join("|", x.ItemArray)).ToArray())
+        Dim orders = pdb.GetDS("Select CustCode, OrderNo, PackSlip, Part, Nett from Orders order by Part", dir & "/Online.Mdb", "O").Tables("O")
+        Assert.Equal({"C1|PO555|101|P1|18", "C1|PO555|101|P2|12"}, orders.Rows.Cast(Of DataRow).Select(Function(x) String.Join("|", x.ItemArray)).ToArray())
         Assert.Equal("101", pdb.GetDS("Select PackSlipNo from Info", dir & "/PBS.Mdb", "I").Tables("I").Rows(0)(0).ToString())
         Assert.True(File.Exists(Path.Combine(dir, "Store", "C1.XCO")))
     End Sub
