@@ -96,7 +96,7 @@ Partial Public Class qualenia
                         strValue = ""
                         intcount = 0
                         Dim row As DataRow
-                        Dim intStkQty As Integer
+                        Dim intStkQty As String
                         Dim intMaxStkQty As Integer
                         For intcount = 0 To productDataSet.Tables(0).Rows.Count - 1
                             row = productDataSet.Tables(0).Rows(intcount)
@@ -163,7 +163,7 @@ Partial Public Class qualenia
                             ' is 0.
                             intMaxStkQty = CInt(Val(txtQtyMask.Text & ""))
                             If intMaxStkQty > 0 And Val(intStkQty) > intMaxStkQty Then
-                                intStkQty = CInt(CStr(intMaxStkQty) & "+")
+                                intStkQty = CStr(intMaxStkQty) & "+"
                             End If
 
                             ' This runs after the cap, so zeroing applies to the capped value. Kit

@@ -65,12 +65,14 @@ Partial Public Class qualenia
                         Exit While
                     End If
                     ' Only the first order line picks the customer, and later lines reuse its
-                    ' CustCode. Here a "!" result is only shown and the import carries on.
+                    ' CustCode. A "!" result is shown and ends the import with it as TableName.
                     If CustExists = False Then
                         CustCode = CheckCustomerExists(Customer, False)
                         CustExists = True
                         If Mid(CustCode, 1, 1) = "!" Then
                             MsgBox(CustCode)
+                            PbstransDT.TableName = CustCode
+                            Exit While
                         End If
                     End If
                     Dim Bill1 As String = Trim(Mid(Customer(1), 1, 40) & "")

@@ -21,6 +21,6 @@ Public Class ExportProductsTests
         Dim lines = File.ReadAllLines(Path.Combine(dir, "Product", "Product.txt"))
         Assert.Equal(2, lines.Length)
         Assert.StartsWith("Part,Descr,", lines(0))
-        Assert.Equal("BP100,Brake pad,,,BRK,,,,100,49.50,0.00,0.00,0.00,0.00,0.00,20.00,1.5,", lines(1))
+        Assert.Equal("BP100,Brake pad,,,BRK,,,,100+,49.50,0.00,0.00,0.00,0.00,0.00,20.00,1.5,", lines(1))
     End Sub
 End Class

@@ -33,6 +33,11 @@ Partial Public Class ImportOrdersTests
         Dim co = Rows(Path.Combine(dir, "PBO.Mdb"), "Select SalesTax, Total from PbsTrans where TrnType = 'CO' and OrderNo = 'W200'")
         Assert.Equal(7.23, co(0)("SalesTax"))
         Assert.Equal(79.5, co(0)("Total"))
+        ' Without the DX method, a fixed customer code that is not on file ends the import: the order is not filed as imported.
+        dir = MakeShop()
+        ImportFile(dir, "FSWeb", False, False, "W300.csv",
+            Quoted({"W300", "12 Beach Rd", "", "", "Bondi", "NSW", "2026", "jsmith", "John Smith", "2024/05/15", "web", "BP100", "Brake pad", "", "1", "49.50"}, 29) & vbCrLf, "NOPE")
+        Assert.False(File.Exists(Path.Combine(dir, "Orders", "History", "w300.csv")))
     End Sub
 
     <Fact>
@@ -84,9 +89,11 @@ Partial Public Class ImportOrdersTests
         Return String.Join(",", values.Concat(Enumerable.Repeat("", count - values.Length)).Select(Function(v) """" & v & """"))
     End Function
 
-    ''' <summary>Logs in, drops the file in the import folder, ticks or clears the DX method and presses Import Orders.</summary>
-    Private Shared Sub ImportFile(dir As String, def As String, invoice As Boolean, dx As Boolean, name As String, content As String)
+    ''' <summary>Logs in, drops the file in the import folder, ticks or clears the DX method and the fixed customer code, and presses Import Orders.</summary>
+    Private Shared Sub ImportFile(dir As String, def As String, invoice As Boolean, dx As Boolean, name As String, content As String, Optional fixedCustomer As String = "")
         Dim f = OpenMainWindow(dir)
+        Check(f, "chkCustCode", fixedCustomer > "")
+        Find(f, "txtCustCode").Text = fixedCustomer
         CType(Find(f, "cboOrderDef"), ComboBox).SelectedItem = def
         CType(Find(f, "dateOnlyAfter"), DateTimePicker).Value = #1/1/2020#
         Check(f, If(invoice, "radInvoice", "radOrder"), True)
