@@ -302,9 +302,9 @@ Partial Public Module DataAccess
             Using wClient As WebClient = New WebClient()
                 wClient.Proxy = Nothing
                 wClient.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                Dim PB As Byte() = System.Text.Encoding.ASCII.GetBytes(arg)
+                Dim PB As Byte() = System.Text.Encoding.UTF8.GetBytes(arg)
                 Dim nbData As Byte() = wClient.UploadData(New Uri(URI), "POST", PB)
-                response = System.Text.Encoding.ASCII.GetString(nbData)
+                response = System.Text.Encoding.UTF8.GetString(nbData)
                 Return response
             End Using
         Catch ex As Exception
@@ -321,9 +321,9 @@ Partial Public Module DataAccess
             Using wClient As WebClient = New WebClient()
                 wClient.Proxy = Nothing
                 wClient.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                Dim PB As Byte() = System.Text.Encoding.ASCII.GetBytes(arg)
+                Dim PB As Byte() = System.Text.Encoding.UTF8.GetBytes(arg)
                 Dim nbData As Byte() = wClient.UploadData(New Uri(URI), "POST", PB)
-                response = System.Text.Encoding.ASCII.GetString(nbData)
+                response = System.Text.Encoding.UTF8.GetString(nbData)
                 Return response
             End Using
         Catch ex As Exception

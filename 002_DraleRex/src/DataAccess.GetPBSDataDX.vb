@@ -217,9 +217,9 @@ Partial Public Module DataAccess
             Using webclientObject As New Net.WebClient
                 webclientObject.Proxy = Nothing
                 webclientObject.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                Dim datatosend As Byte() = System.Text.Encoding.ASCII.GetBytes(postdata)
+                Dim datatosend As Byte() = System.Text.Encoding.UTF8.GetBytes(postdata)
                 Dim dataReceived As Byte() = webclientObject.UploadData(New Uri(url), "POST", datatosend)
-                result = System.Text.Encoding.ASCII.GetString(dataReceived)
+                result = System.Text.Encoding.UTF8.GetString(dataReceived)
             End Using
             '---------convert the string to a dataset
             If Mid(result, 1, 1) = "!" Then Throw New Exception(result)
@@ -253,9 +253,9 @@ Partial Public Module DataAccess
             Using webclientObject As New Net.WebClient
                 webclientObject.Proxy = Nothing
                 webclientObject.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                Dim datatosend As Byte() = System.Text.Encoding.ASCII.GetBytes(postdata)
+                Dim datatosend As Byte() = System.Text.Encoding.UTF8.GetBytes(postdata)
                 Dim dataReceived As Byte() = webclientObject.UploadData(New Uri(url), "POST", datatosend)
-                result = System.Text.Encoding.ASCII.GetString(dataReceived)
+                result = System.Text.Encoding.UTF8.GetString(dataReceived)
             End Using
 
             If Mid(result, 1, 1) = "!" Then Throw New Exception(result)
@@ -277,9 +277,9 @@ Partial Public Module DataAccess
             Using webclientObject As New Net.WebClient
                 webclientObject.Proxy = Nothing
                 webclientObject.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                Dim datatosend As Byte() = System.Text.Encoding.ASCII.GetBytes(postData)
+                Dim datatosend As Byte() = System.Text.Encoding.UTF8.GetBytes(postData)
                 Dim dataReceived As Byte() = webclientObject.UploadData(New Uri(url), "POST", datatosend)
-                result = System.Text.Encoding.ASCII.GetString(dataReceived)
+                result = System.Text.Encoding.UTF8.GetString(dataReceived)
                 getRemotePbsDataDX = result
                 Exit Function
             End Using

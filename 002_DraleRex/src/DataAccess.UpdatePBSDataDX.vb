@@ -225,6 +225,13 @@ Partial Public Module DataAccess
     End Function
 
     Public Function UpdatePBSDataCDX(ByVal dx As String, ByVal dxTable As String, ByVal dbLocation As String, ByVal db As String, Optional ByVal remoteServerIP As String = "", Optional ByVal ownerLock As Boolean = False) As String
+        If remoteServerIP > "" Then Return updateRemotePbsDataDX(dx, dxTable, dbLocation, db, remoteServerIP, ownerLock)
+
+        If Not ownerLock Then
+            Dim LockStatus As String = getLockStatus(dbLocation, "WRITE")
+            If Mid(LockStatus, 1, 1) = "!" Then Return LockStatus
+        End If
+
         Dim item As Integer, fld As Integer, rec As Integer
         Dim dxLogEntry As String = dxTable & "||" & dx
 

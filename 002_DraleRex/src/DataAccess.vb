@@ -2,6 +2,7 @@ Imports DAO
 
 Partial Public Module DataAccess
     Dim dbPwd As String = "YOUR_DB_PASSWORD"
+    Private ReadOnly lockFileLock As New Object
     ''' <summary>
     ''' Returns "Success", or "!" followed by the error message.
     ''' </summary>
@@ -21,6 +22,8 @@ Partial Public Module DataAccess
             Else : lockMode = "WRITE"
             End If
 
+            ' The check and the write are one step, so two requests cannot both take the lock.
+            SyncLock lockFileLock
             'Check to see if lock is possible
             Dim lockStat As String = getLockStatus(DBLocation, lockMode)
             ' A leading "!" means the lock is blocked or the check failed, so no lock file is
@@ -41,6 +44,7 @@ Partial Public Module DataAccess
                 sw.Flush()
                 sw.Close()
             End Using
+            End SyncLock
 
             Return "Success"
         Catch ex As Exception

@@ -263,6 +263,7 @@ Public Class DeleteCustomerOrder
 
             UpdateD("BEGIN TRAN T1")
             DBBeginTrans = -1
+            CsgnYN = (getD("Select CsgnYN from Info").Tables(0).Rows(0).Item("CsgnYN") & "")
 
             sqlUpdate = ""
             sqlFields = ""
@@ -287,7 +288,8 @@ Public Class DeleteCustomerOrder
                 sqlFields += "ProdCsgn.CustOrdQty = IsNull(ProdCsgn.CustOrdQty,0) - Stktrans.Ord"
                 sqlFields += ",ProdCsgn.CustOrdVal = IsNull(ProdCsgn.CustOrdVal,0) - Stktrans.Ord*Stktrans.Price"
                 sqlUpdate = "Update ProdCsgn set " & sqlFields & " from ProdCsgn inner Join Stktrans on Stktrans.Part = ProdCsgn.Part"
-                sqlUpdate = sqlUpdate & " where Stktrans.id ='" & idSql & "' and Area ='" & CsgnList & "'"
+                ' The area is the order header's, as in DeleteCustomerOrderDAO.
+                sqlUpdate = sqlUpdate & " where Stktrans.id ='" & idSql & "' and Area = (Select Area from Pbstrans where ID ='" & idSql & "')"
 
                 If UpdateD(sqlUpdate) = -1 Then
                     Throw New Exception("Order Delete:" & errorMessage)

@@ -351,7 +351,7 @@ Partial Public Class DraleRex
             ChDrive(Mid(dbLocation, 1, 1))
         End If
         Try
-            db_path = engine.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
+            db_path = engine.OpenDatabase(dbLocation & db, False, False, ";pwd=" & dbPwd)
         Catch dberr As Exception
             ChDir(dbLocation)
             db_path = engine.OpenDatabase(dbLocation & db, False, False, ";pwd=" & dbPwd)

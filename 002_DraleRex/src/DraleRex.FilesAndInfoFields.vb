@@ -285,9 +285,9 @@ Partial Public Class DraleRex
                 wc.Proxy = Nothing
                 wc.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
 
-                Dim b As Byte() = Encoding.ASCII.GetBytes(param)
+                Dim b As Byte() = Encoding.UTF8.GetBytes(param)
                 Dim x As Byte() = wc.UploadData(New Uri(WebURI), "POST", b)
-                Return Encoding.ASCII.GetString(x)
+                Return Encoding.UTF8.GetString(x)
             End Using
 
         Catch ex As Exception

@@ -244,8 +244,8 @@ Inherits System.Web.UI.Page
 
             intCounter = view2.Count
             Dim rowcount As Integer
-            If intCounter > SearchRecords Then
-                intCounter = SearchRecords
+            If intCounter > dbRecords Then
+                intCounter = dbRecords
             End If
 
             BOC = MyDB.OpenRecordset("Select * From Info")
@@ -296,7 +296,7 @@ Inherits System.Web.UI.Page
 
                     If editCell Then
                         If rowCount > strArray.Length - 1 Then ReDim Preserve strArray(rowCount)
-                        If rowCount > SearchRecords Then
+                        If rowCount > dbRecords Then
                             Exit For
                         End If
 

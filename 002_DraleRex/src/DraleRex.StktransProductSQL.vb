@@ -318,7 +318,12 @@ Partial Public Class DraleRex
                         'Stock Level Report
                         rsfield(49) = Trim(dts2.Rows(rowindex)("SubGroup") & "")
 
-                        rsfield(66) = Trim(dts2.Rows(rowindex)("Deposit") & "")
+                        ' The customer part of a customer's order, invoice or quote line, as the DAO version reads it.
+                        Dim lineType As String = Trim(dts2.Rows(rowindex)("TrnType") & "")
+                        If dtsT.Rows(0)("CustomerPart") = True And (lineType = "CO" Or lineType = "IE" Or lineType = "QT") Then
+                            Dim dtc As DataTable = PBS.getParamD("Select custpart from custprce where custcode = @p0 and part = @p1", Trim(dts2.Rows(rowindex)("Reference") & ""), Trim(dts2.Rows(rowindex)("Part") & "")).Tables(0)
+                            If dtc.Rows.Count > 0 Then rsfield(66) = Trim(dtc.Rows(0)("CustPart") & "")
+                        End If
                         rsfield(67) = Trim(dts2.Rows(rowindex)("Tag") & "")
                         rsfield(68) = dts2.Rows(rowindex)("ZeroStock") & ""
 

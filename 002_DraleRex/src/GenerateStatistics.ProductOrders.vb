@@ -79,7 +79,7 @@ Partial Public Class GenerateStatistics
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
 
             'open the database
-            db = dbEng.OpenDatabase("pbs.mdb", False, False, ";pwd=" & dbPwd)
+            db = dbEng.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
             Dim boMonths As Integer = 0
             Dim coMonths As Integer = 0
             Dim soMonths As Integer = 0

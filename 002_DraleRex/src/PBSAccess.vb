@@ -413,7 +413,7 @@ Public Class PbsData
                     client.Proxy = Nothing
 
                     client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                    Dim postData As Byte() = Text.Encoding.ASCII.GetBytes(functionParams)
+                    Dim postData As Byte() = Text.Encoding.UTF8.GetBytes(functionParams)
                     AddHandler client.UploadProgressChanged, New System.Net.UploadProgressChangedEventHandler(AddressOf UploadProgressChanged)
                     AddHandler client.UploadDataCompleted, New System.Net.UploadDataCompletedEventHandler(AddressOf UploadDataCompleted)
                     client.UploadDataAsync(New Uri(SvrAddress), "POST", postData, functionID)

@@ -127,18 +127,17 @@ Partial Public Class UpdateGoodsin
                         s = s & " where Part ='" & partText & "'"
                         writeD(s)
 
-                        ' The Stktrans updates below are not filtered by part, so all matching
-                        ' transfer rows are rewritten on every line.
+                        ' The Stktrans updates below take this line's part, as CsgnTfrUpdateDAO does.
                         s = "Update Stktrans in " & trn999DB & " Set"
                         s = s & " TOArea ='" & SqlText(CsgnList) & "'"
-                        s = s & " where Reference = '" & SqlText(Trim(CsgnList)) & "' and (ID LIKE 'CG*' and FromArea='" & SqlText(CsgnFrom) & "' and ToArea='TRNST' and InvNo='" & SqlText(Trim(getO(pbsO, 1, "InvNo"))) & "')"
+                        s = s & " where Reference = '" & SqlText(Trim(CsgnList)) & "' and (ID LIKE 'CG*' and FromArea='" & SqlText(CsgnFrom) & "' and ToArea='TRNST' and InvNo='" & SqlText(Trim(getO(pbsO, 1, "InvNo"))) & "') and Part ='" & partText & "'"
                         writeD(s)
                         s = "Update Stktrans in " & trn999DB & " Set"
                         s = s & " TOArea ='" & SqlText(CsgnList) & "'"
                         ' trnOrd is the TRNST quantity read before the deduction, plus the
                         ' supplied quantity.
                         s = s & ", WHQty =" & trnOrd
-                        s = s & " where Reference = '" & SqlText(Trim(CsgnList)) & "' and (ID LIKE 'CT*' and FromArea='" & SqlText(CsgnFrom) & "' and ToArea='TRNST' and InvNo='" & SqlText(Trim(getO(pbsO, 1, "InvNo"))) & "')"
+                        s = s & " where Reference = '" & SqlText(Trim(CsgnList)) & "' and (ID LIKE 'CT*' and FromArea='" & SqlText(CsgnFrom) & "' and ToArea='TRNST' and InvNo='" & SqlText(Trim(getO(pbsO, 1, "InvNo"))) & "') and Part ='" & partText & "'"
                         writeD(s)
                     End If
                 End If

@@ -110,11 +110,11 @@ Partial Public Class UpdateGoodsin
                     sqlFields += "  ,Product.PurValMtd = IsNull(Product.PurValMtd,0) + TrnList.PreTaxPrice*TrnList.Supp"
                     sqlFields += "  ,Product.PurValYtd = IsNull(Product.PurValYtd,0) + TrnList.PreTaxPrice*TrnList.Supp"
                 End If
-                ' These CASE expressions have no ELSE, so a line with Supp of 0 or less sets the
-                ' column to NULL rather than leaving it as it was. LastCost spreads freight over
-                ' the units: price 10, freight 6, Supp 3 gives 10 + 6/3 = 12.
-                sqlFields += ",Product.LastCost = CASE WHEN (TrnList.Supp>0) THEN TrnList.PreTaxPrice + TrnList.Freight/TrnList.Supp END"
-                sqlFields += ",Product.AllocQty = CASE WHEN (TrnList.Supp>0) THEN TrnList.PreTaxPrice END"
+                ' A line with Supp of 0 or less leaves both columns as they were. As in
+                ' StkUpdateDAO, AllocQty keeps the last cost from before this receipt. LastCost
+                ' spreads freight over the units: price 10, freight 6, Supp 3 gives 10 + 6/3 = 12.
+                sqlFields += ",Product.LastCost = CASE WHEN (TrnList.Supp>0) THEN TrnList.PreTaxPrice + TrnList.Freight/TrnList.Supp ELSE Product.LastCost END"
+                sqlFields += ",Product.AllocQty = CASE WHEN (TrnList.Supp>0) THEN Product.LastCost ELSE Product.AllocQty END"
                 'Update Currentcost
                 If UpdateCurrentCost Then
                     ' With ActivePartsOnly set, current cost can only rise: it changes only when

@@ -26,7 +26,7 @@ Public Module Company
             "~|1~_0~_0~_" & part & "~_Brake pad~_" & qty & "~_" & qty & "~_0~_" & price & "~_0~_" & price & "~_" & qty * price & "~_G~_4"
     End Function
     ''' <summary>Serves dralerex.aspx of another company on a free localhost port while act runs with its ServerIP
-    ''' ("localhost:port"): each of the requests posts its values, by position, to getFunction of this process.</summary>
+    ''' ("localhost:port"): each of the requests posts its values, by position, to getFunction of this process, answered in UTF-8 as the page answers.</summary>
     Public Sub ServeDraleRexPage(requests As Integer, act As Action(Of String))
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
         probe.Start()
@@ -43,7 +43,7 @@ Public Module Company
                                         For i = 0 To form.Count - 1
                                             rp(i) = form(i)
                                         Next
-                                        Dim reply = Text.Encoding.ASCII.GetBytes(New DraleRex.DraleRex().getFunction(rp))
+                                        Dim reply = Text.Encoding.UTF8.GetBytes(New DraleRex.DraleRex().getFunction(rp))
                                         ctx.Response.OutputStream.Write(reply, 0, reply.Length)
                                         ctx.Response.Close()
                                     Next

@@ -70,12 +70,15 @@ Public Class DataFunctionTests
         Dim dir = Company()
         Assert.Equal("Success", Post("lockdatabase", dir, "LOCKWRITE", "Stocktake", "600"))
         Assert.StartsWith("!Server Lock: Stocktake", Post("updatesql", "Update Product set Descr = 'x'", dir, "p"))
+        Assert.StartsWith("!Server Lock: Stocktake", Post("updatepbsdatacdx", "UID~_CustCode~_Name~|0~_C5~_Five", "Customer", dir, "pbs.mdb"))
         Assert.Equal("Brake pad", Scalar(dir, "Select Descr from Product where Part = 'P1'"))
         Assert.Equal("Success", Post("lockdatabase", dir, "LOCKREAD", "Backup", "600"))
         Assert.StartsWith("!Server Lock: Backup", Post("updatesql", "Update Product set Descr = 'x'", dir, "p"))
         Assert.Equal("Success", Post("unlockdatabase", dir))
         Assert.Equal("Success", Post("updatesql", "Update Product set Descr = 'x' where Part = 'P1'", dir, "p"))
         Assert.Equal("x", Scalar(dir, "Select Descr from Product where Part = 'P1'"))
+        Assert.Equal("Success", Post("updatepbsdatacdx", "UID~_CustCode~_Name~|0~_C5~_Five", "Customer", dir, "pbs.mdb"))
+        Assert.Equal("Five", Scalar(dir, "Select Name from Customer where CustCode = 'C5'"))
     End Sub
 
     <Fact>
@@ -84,6 +87,7 @@ Public Class DataFunctionTests
         Assert.Equal("Success", Post("lockdatabase", dir, "LOCKWRITE", "Stocktake", "600"))
         ServeDraleRexPage(1, Sub(serverIP) Assert.Equal("Success", DraleRex.DataAccess.UpdatePBSDataDX("UID~_CustCode~_Name~|0~_C4~_Café Müller", "Customer", dir, "pbs.mdb", serverIP, True)))
         Assert.Equal("Café Müller", Scalar(dir, "Select Name from Customer where CustCode = 'C4'"))
+        ServeDraleRexPage(1, Sub(serverIP) Assert.EndsWith("~|0~_Café Müller", New DraleRex.DraleRex().getServerDataDX(serverIP, "f=getpbsdatadx&sql=Select Name from Customer where CustCode = 'C4'&lcn=" & dir & "&db=pbs.mdb")))
     End Sub
 
     <Fact>

@@ -55,6 +55,8 @@ Public Class PricingTests
         Assert.DoesNotContain("~_P3~_", dx)
         Assert.Equal("6", Cell(dx, 1, "packsize"))
         Assert.Equal("fits V8", Cell(dx, 1, "notes"))
+        ' A search size of 0 takes the default of ten.
+        Assert.Equal("P2", Cell(Rpc("getproductsearchdx", "Descr like '*filter*'", "ProdAlt.SuppPart like 'S2*'", "MAIN", Loc(dir), "0"), 1, "part"))
     End Sub
 
     <Fact>
