@@ -47,6 +47,13 @@ Public Class PricingTests
     End Sub
 
     <Fact>
+    Public Sub PercentPriceChange_RoundsUpToFiveCents()
+        Dim dir = MakePricingCompany()
+        Assert.Equal("Success", Rpc("updatepercpricechangedx", Loc(dir), "Select * from Product where Part = 'P2'", "Price A~_110~_Price A~_0", "options~|0~_0~_0~_0~_0~_0~_0~_0~_0.05"))
+        Assert.Equal(13.6, PostingData.Cell(dir, "PBS.Mdb", "Select Price1 from Product where Part = 'P2'"), 6)
+    End Sub
+
+    <Fact>
     Public Sub ProductSearch_FindsByDescription()
         Dim dir = MakePricingCompany()
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET Notes = 'fits V8', PackSize = 6 WHERE Part = 'P2';")
