@@ -374,17 +374,17 @@ Partial Public Module DataAccess
                             End If
                         End If
                     Next
+                    Dim pboPrefix As String = ""
+                    If (LCase(tables(rec)) = "pbstrans" Or LCase(tables(rec)) = "stktrans") And LCase(db) = "pbs.mdb" And HasPBO Then pboPrefix = "pbo."
                     If Val(DXFieldNames(UIDPos)) < 0 Then
                         If Not InStr(LCase(tables(rec)), "info") > 0 Then
-                            sSql = "Delete from " & tables(rec) & " where uid = " & -Val(DXFieldNames(UIDPos))
+                            sSql = "Delete from " & pboPrefix & tables(rec) & " where uid = " & -Val(DXFieldNames(UIDPos))
                         End If
                     Else
                         If InStr(LCase(tables(rec)), "info") > 0 Then
                             'Always edit the first record in the table
                             sSql = "Update " & tables(rec) & " set  " & sUpdate
                         Else
-                            Dim pboPrefix As String = ""
-                            If (LCase(tables(rec)) = "pbstrans" Or LCase(tables(rec)) = "stktrans") And LCase(db) = "pbs.mdb" And HasPBO Then pboPrefix = "pbo."
                             If Val(DXFieldNames(UIDPos)) > 0 Then
                                 sSql = "Update " & pboPrefix & tables(rec) & " set  " & sUpdate & " where uid = " & Val(DXFieldNames(UIDPos))
                             Else

@@ -316,7 +316,7 @@ Inherits System.Web.UI.Page
                             rstProdCsgn.Seek("=", drvResult("Part") & "", WHInUse)
                             If Not rstProdCsgn.NoMatch Then
                                 strRecord(9) = Format(Val(rstProdCsgn.Fields("Instkqty").Value & ""), "#####0")
-                                strRecord(10) = Format(Val(rstProdCsgn.Fields("Instkqty").Value & "") - Val(rstProdCsgn.Fields("CustOrdQty").Value & ""), "#####0")
+                                strRecord(10) = Format(Val(rstProdCsgn.Fields("Instkqty").Value & "") - Val(rstProdCsgn.Fields("CustOrdQty").Value & "") - Val(rstProdCsgn.Fields("JCOrdQty").Value & ""), "#####0")
                             Else
                                 strRecord(9) = 0
                                 strRecord(10) = 0
@@ -326,7 +326,7 @@ Inherits System.Web.UI.Page
                             strRecord(10) = Format(Val(drvResult("InStkQty") & "") - Val(drvResult("CustOrdQty") & "") - Val(drvResult("JCOrdQty") & ""), "#####0")
                         End If
 
-                        strRecord(11) = Format(Val(drvresult("Price1") & ""), "#####0")
+                        strRecord(11) = Format(Val(drvresult("Price1") & ""), "#####0.00")
                         strRecord(12) = drvResult("PackSize") & ""
 
                         strRecord(13) = drvResult("Notes") & ""

@@ -250,11 +250,11 @@ Partial Public Class DraleRex
                         rsfield(4) = fnPad(dts2.Rows(rowindex)("GrpCode") & "")
                         rsfield(5) = fnPad(dts2.Rows(rowindex)("PrefSupp") & "")
                         rsfield(6) = fnPad(dts2.Rows(rowindex)("Location") & "")
-                        rsfield(7) = formatN1(Val(dts2.Rows(rowindex)("InStkQty") & ""))
+                        rsfield(7) = formatN1(Val(dts2.Rows(rowindex)("ProductInstkQty") & ""))
                         ' Available is stock less customer and job orders. For example, 10 in
                         ' stock, 3 on customer order and 2 on job order gives 5. A null figure
                         ' counts as 0.
-                        rsfield(8) = formatN1((Val(dts2.Rows(rowindex)("InStkQty") & "")) - Val(dts2.Rows(rowindex)("CustOrdQty") & "") - Val(dts2.Rows(rowindex)("JCOrdQty") & ""))
+                        rsfield(8) = formatN1((Val(dts2.Rows(rowindex)("ProductInstkQty") & "")) - Val(dts2.Rows(rowindex)("ProductCustOrdQty") & "") - Val(dts2.Rows(rowindex)("ProductJCOrdQty") & ""))
                         ' Unlike the other quantities, this one is a whole number: 12.6 becomes
                         ' "13".
                         rsfield(9) = Format(Val(dts2.Rows(rowindex)("Instkqty") & ""), "#####0")

@@ -129,6 +129,7 @@ Partial Public Class DraleRex
             rsStkTrnW.Index = "UID"
             rsCGph.Index = "CustCode"
             rsPGph.Index = "Part"
+            rsCoInv.Index = "COPart"
 
             Wa.BeginTrans()
 
@@ -534,8 +535,8 @@ Partial Public Class DraleRex
 
                     If Val(tbs.Rows(icnt).Item("UID")) > 0 And Val(tbc.Rows(0).Item("PackSlip")) > 0 Then
 
-                        rsStkTrnW.Seek("=", Val(tbs.Rows(icnt).Item("UID")))
-                        If rsStkTrnW.NoMatch = True Then
+                        rsCoInv.Seek("=", CustCode, Trim(Str(NewPackSlipNo)), Part)
+                        If rsCoInv.NoMatch = True Then
                             If AddNewRec(rsCoInv) = False Then Throw New Exception("Error-AddNew " & rsCoInv.Name & "-" & errorMessage)
                         Else
                             If EditRec(rsCoInv) = False Then Throw New Exception("Error-Edit " & rsCoInv.Name & "-" & errorMessage)

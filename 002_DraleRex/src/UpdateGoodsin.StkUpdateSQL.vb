@@ -150,9 +150,9 @@ Partial Public Class UpdateGoodsin
             If KitMfg = 0 Then
                 ' Depends on KitMfg only, so the last-purchase fields are set even when GITfr is
                 ' 1.
-                sqlFields += ",Product.LPurDate = CASE WHEN (TrnList.Supp>0) THEN  '" & DueDateDT.ToString("dd/MMM/yyyy") & "' END"
-                sqlFields += ",Product.LastSupp = CASE WHEN (TrnList.Supp>0) THEN  '" & SqlText(SupplierCode) & "' END"
-                sqlFields += ",Product.LastGIInvoice = CASE WHEN (TrnList.Supp>0) THEN  '" & SqlText(PBS.getO(pbsO, 1, "InvNo")) & "' END"
+                sqlFields += ",Product.LPurDate = CASE WHEN (TrnList.Supp>0) THEN  '" & DueDateDT.ToString("dd/MMM/yyyy") & "' ELSE Product.LPurDate END"
+                sqlFields += ",Product.LastSupp = CASE WHEN (TrnList.Supp>0) THEN  '" & SqlText(SupplierCode) & "' ELSE Product.LastSupp END"
+                sqlFields += ",Product.LastGIInvoice = CASE WHEN (TrnList.Supp>0) THEN  '" & SqlText(PBS.getO(pbsO, 1, "InvNo")) & "' ELSE Product.LastGIInvoice END"
             End If
             ' LastModified takes PBSDateDT, while the purchase dates in this method take
             ' DueDateDT.
@@ -213,7 +213,7 @@ Partial Public Class UpdateGoodsin
                 sqlFields += "  ,ProdCsgn.PurValYtd = IsNull(ProdCsgn.PurValYtd,0) + TrnList.PreTaxPrice*TrnList.Supp"
                 sqlFields += "  ,ProdCsgn.InStkVal = (IsNull(ProdCsgn.InStkQty,0) + TrnList.Supp) * Product.AveCost"
                 sqlFields += "  ,ProdCsgn.LPurDate = '" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
-                sqlFields += "  ,ProdCsgn.FPurDate = CASE WHEN (isDate(ProdCsgn.FPurDate)= 0) THEN  '" & DueDateDT.ToString("dd/MMM/yyyy") & "'  END"
+                sqlFields += "  ,ProdCsgn.FPurDate = CASE WHEN (isDate(ProdCsgn.FPurDate)= 0) THEN  '" & DueDateDT.ToString("dd/MMM/yyyy") & "' ELSE ProdCsgn.FPurDate END"
                 sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part inner Join Product on Product.Part = ProdCsgn.Part" _
                         & " where TrnList.id ='" & SqlText(trnID) & "' and TrnList.Part >'.' and Area ='" & SqlText(CsgnList) & "'"
                 If Not writeD(sqlUpdate) Then

@@ -82,6 +82,15 @@ Public Class DataFunctionTests
     End Sub
 
     <Fact>
+    Public Sub UpdatePBSDataCDX_DeletesAnOrderLineFromTheOrdersFile()
+        Dim dir = Company()
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE BusInfo SET Activated999 = -1; INSERT INTO StkTrans (UID, ID, Part) VALUES (1, 'IE9', 'P2');")
+        RunSqlite(Path.Combine(dir, "PBO.Mdb"), "INSERT INTO StkTrans (UID, ID, Part) VALUES (1, 'CO9', 'P2');")
+        Assert.Equal("Success", Post("updatepbsdatacdx", "UID~_ID~|-1~_CO9", "StkTrans", dir, "pbs.mdb"))
+        Assert.Equal({0, 1}, {CInt(Scalar(dir, "Select Count(*) from StkTrans in '" & dir & "\PBO.Mdb'")), CInt(Scalar(dir, "Select Count(*) from StkTrans"))})
+    End Sub
+
+    <Fact>
     Public Sub UpdatePBSDataDX_OnAnotherServer_KeepsAccentsAndTheOwnersLock()
         Dim dir = Company()
         Assert.Equal("Success", Post("lockdatabase", dir, "LOCKWRITE", "Stocktake", "600"))

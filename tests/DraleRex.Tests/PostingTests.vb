@@ -360,7 +360,7 @@ Public Class PostingTests
     <Fact>
     Public Sub UpdateCustomerOrderDX_TaxesFreightOnceAndEachLineAtItsCodesRate_AndKeepsTheAreaOrderValue()
         Dim dir = MakePostingCompany()
-        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Info SET CsgnYN = -1, CsgnWH = 'A1'; UPDATE Product SET TaxCode = 'G';")
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Info SET CsgnYN = -1, CsgnWH = 'A1'; UPDATE Product SET TaxCode = 'G'; INSERT INTO COInv (CustCode, PackSlip, Part) VALUES ('A2', '99', 'P9');")
         Dim head = "UID=0;CustCode=C1;BillTo=C1;PackSlip=;OrderNo=77;Status=O;UserID=tester;SalesMan=;Freight=5;Area=A1;DueDate=" & TodayText & ";Reference=;Courier=;ConNote=;Cartons=;Weight=;Message=;DelName=;DelAd1=;DelAd2=;DelAd3=;" &
             "Paid=0;Tendered=0;Change=0;InvoicedBy=;PackedBy=;CheckedBy=;CashDiscRate=;CashDiscAmount=;CommRate=;CommAmount=;PayDays=;PayDate=;DeptCode=;GLCode="
         Dim line = "RecordCount=0;Part=P1;RefPart=;Description=Brake pad;Status=ORD;Ord=2;Supp=2;RefPrice=40;Disc=;Price=40;UID="
@@ -373,6 +373,14 @@ Public Class PostingTests
         Dim uid = Function(p As String) Num(dir, "Select UID from StkTrans where ID = 'CO301' and Part = '" & p & "'", "PBO.Mdb").ToString()
         Assert.Equal("301", order("301", uid("P1"), uid("P2")))
         Assert.Equal(80.0, Num(dir, "Select CustOrdVal from ProdCsgn where Part = 'P1' and Area = 'A1'"))
+        ' The edit rewrites the order's own invoice lines and no other.
+        Dim coinv = New DAO.DBEngine().OpenDatabase(dir & "\PBS.Mdb").OpenRecordset("Select CustCode & ' ' & PackSlip & ' ' & Part from COInv order by CustCode, Part")
+        Dim lines As New List(Of String)
+        While Not coinv.EOF
+            lines.Add(coinv.Fields(0).Value)
+            coinv.MoveNext()
+        End While
+        Assert.Equal({"A2 99 P9", "C1 301 P1", "C1 301 P2"}, lines)
         ' a line of tax code F is taxed at that code's rate: 80 at 5%, 80 at 10% and freight of 5 at 10%
         RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE PBSInfo SET TaxRateF = 5; UPDATE Product SET TaxCode = 'F' WHERE Part = 'P1';")
         Assert.Equal("302", order("", "", ""))

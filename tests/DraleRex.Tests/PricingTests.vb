@@ -56,12 +56,14 @@ Public Class PricingTests
     <Fact>
     Public Sub ProductSearch_FindsByDescription()
         Dim dir = MakePricingCompany()
-        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET Notes = 'fits V8', PackSize = 6 WHERE Part = 'P2';")
+        RunSqlite(Path.Combine(dir, "PBS.Mdb"), "UPDATE Product SET Notes = 'fits V8', PackSize = 6 WHERE Part = 'P2'; UPDATE ProdCsgn SET JCOrdQty = 1 WHERE Part = 'P2';")
         Dim dx = Rpc("getproductsearchdx", "Descr like '*filter*'", "ProdAlt.SuppPart like 'S2*'", "MAIN", Loc(dir), "10")
         Assert.Equal("P2", Cell(dx, 1, "part"))
         Assert.DoesNotContain("~_P3~_", dx)
         Assert.Equal("6", Cell(dx, 1, "packsize"))
         Assert.Equal("fits V8", Cell(dx, 1, "notes"))
+        Assert.Equal("12.34", Cell(dx, 1, "price1"))
+        Assert.Equal("2", Cell(dx, 1, "areaavailable"))
         ' A search size of 0 takes the default of ten.
         Assert.Equal("P2", Cell(Rpc("getproductsearchdx", "Descr like '*filter*'", "ProdAlt.SuppPart like 'S2*'", "MAIN", Loc(dir), "0"), 1, "part"))
     End Sub
