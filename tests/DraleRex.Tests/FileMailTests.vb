@@ -62,14 +62,10 @@ Public Class FileMailTests
 
     <Fact>
     Public Sub XLReport_PutsEachGroupUnderItsHeadingWithASubtotal_AndAGrandTotal()
-        ' The page reads \pbsvb or a month folder in it; the month folder is this test's own.
-        Dim month = "xltest-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim month = MakeMonthCompany("xltest-",
+            "INSERT INTO Product (Part, Descr, GrpCode, InStkQty, AveCost) VALUES ('B1', 'Brake pad', 'BRAKES', 10, 12.5), ('B2', 'Brake disc', 'BRAKES', 4, 55), ('F1', 'Oil filter', 'FILTERS', 30, 4.2);")
         Dim dir = Path.Combine("/pbsvb", month)
-        Directory.CreateDirectory(dir)
         Try
-            RunSqlite(Path.Combine(dir, "PBS.Mdb"), File.ReadAllText(Path.Combine(RepoRoot(), "data", "PBS.sql")) &
-                "INSERT INTO Info (Name, PbsDate) VALUES ('Test Traders', '2024-01-31 00:00:00');" &
-                "INSERT INTO Product (Part, Descr, GrpCode, InStkQty, AveCost) VALUES ('B1', 'Brake pad', 'BRAKES', 10, 12.5), ('B2', 'Brake disc', 'BRAKES', 4, 55), ('F1', 'Oil filter', 'FILTERS', 30, 4.2);")
             Dim xls = Path.Combine(dir, "report.xls")
             File.WriteAllBytes(xls, PostXLReport(month))
             Dim rows = New DraleRex.DraleRex().readExcelFileDX(xls).Split({"~|"}, StringSplitOptions.None).Select(Function(r) r.Split({"~_"}, StringSplitOptions.None)).ToList()
@@ -79,6 +75,18 @@ Public Class FileMailTests
             Directory.Delete(dir, True)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' A month folder of \pbsvb, which the XLReport and chart pages read, named by prefix and a random tail so it is this
+    ''' test's own, holding a PBS.Mdb with its Info row and the rows given. Returns the month.
+    ''' </summary>
+    Private Shared Function MakeMonthCompany(prefix As String, rows As String) As String
+        Dim month = prefix & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Directory.CreateDirectory(Path.Combine("/pbsvb", month))
+        RunSqlite(Path.Combine("/pbsvb", month, "PBS.Mdb"), File.ReadAllText(Path.Combine(RepoRoot(), "data", "PBS.sql")) &
+            "INSERT INTO Info (Name, PbsDate) VALUES ('Test Traders', '2024-01-31 00:00:00');" & rows)
+        Return month
+    End Function
 
     ''' <summary>Answers one SMTP client and returns the message text it sent.</summary>
     Private Shared Function ReceiveMail(listener As TcpListener) As String
@@ -107,13 +115,9 @@ Public Class FileMailTests
 
     <Fact>
     Public Sub ChartDetails_AdHoc_ShowsAPartMarked1_OnlyInTheListedYears()
-        Dim month = "charttest-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim month = MakeMonthCompany("charttest-", "INSERT INTO PpAdHoc (part, YYear, CurrBal) VALUES ('AAA1X', '2007', 11), ('AAA1Y', '2015', 21), ('BBB2Z', '2015', 31);")
         Dim dir = Path.Combine("/pbsvb", month)
-        Directory.CreateDirectory(dir)
         Try
-            RunSqlite(Path.Combine(dir, "PBS.Mdb"), File.ReadAllText(Path.Combine(RepoRoot(), "data", "PBS.sql")) &
-                "INSERT INTO Info (Name, PbsDate) VALUES ('Test Traders', '2024-01-31 00:00:00');" &
-                "INSERT INTO PpAdHoc (part, YYear, CurrBal) VALUES ('AAA1X', '2007', 11), ('AAA1Y', '2015', 21), ('BBB2Z', '2015', 31);")
             Dim page As New DraleRex.ChartDetails()
             Dim months As New DropDownList()
             months.Items.Add(month)
